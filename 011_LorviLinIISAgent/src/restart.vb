@@ -1,0 +1,36 @@
+Imports System.Threading.Thread
+
+Friend Class restart
+    Dim mydebug As New mydebug
+    Dim admin As New admin
+    Friend bdebug As Boolean
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        ' Hide rather than Close keeps the form instance so it can be shown again.
+        Me.Hide()
+    End Sub
+
+    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+        On Error GoTo err
+        Dim sMoniker As String = "[" & CurrentThread.ManagedThreadId.ToString & "]"
+        ' bDebug and sDebugFile are Shared, so these settings apply to every mydebug instance.
+        mydebug.bDebug = bdebug
+        mydebug.sDebugFile = "iismmc.txt"
+        mydebug.message("a", "Button2.called")
+        ' The dialog hides after iisreset, and also after an error, since the handler resumes.
+        admin.runcmd("iisreset", "", True)
+        Me.Hide()
+        Exit Sub
+err:
+        mydebug.message("a", "env.---------- WARNING ERROR " & Err.Description)
+        Resume Next 'failes silently
+    End Sub
+
+    Private Sub restart_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+
+    End Sub
+
+    Private Sub Label2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+
+    End Sub
+
+End Class
