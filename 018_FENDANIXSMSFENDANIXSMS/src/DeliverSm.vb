@@ -143,7 +143,7 @@ Imports System.Text
             ' The UDHI bit in esm_class tells whether the user data begins with a header.
             Dim udhi As Boolean = Me.MessageFeature = GSMSpecificFeatures.UDHI OrElse Me.MessageFeature = GSMSpecificFeatures.UDHIandReplyPath
             _user_data = UserData.Parse(_user_data_buf.Buffer, udhi)
-            Dim hdr As UserDataHeader = _user_data.Headers(InformationElementIdentifiers.ConcatenatedShortMessage8Bit)
+            Dim hdr As UserDataHeader = _user_data.Headers(InformationElementIdentifiers.ConcatenatedShortMessages8bit)
             If hdr IsNot Nothing Then
                 'Concatenated Short Messages 8 bit reference, using 1 byte
                 _msg_ref_num = hdr.Data(0)

@@ -118,7 +118,7 @@ Public Enum ConnectionMode
 End Enum
 
 Public Enum ConnectionStatus
-    Open = 0
+    Connected = 0
     Bound = 1
     Closed = 2
 End Enum
@@ -210,6 +210,8 @@ Public Enum SubmitMode
     ShortMessage = 1
     ''' <summary> Messages have a message payload optional parameter in the optional parameter details of the pdu</summary>
     Payload = 2
+    ''' <summary> What 001 smpp.vb asks for: short message fields, split into concatenated parts when too long</summary>
+    [Default] = 0
 End Enum
 
 ''' <summary>
@@ -291,6 +293,10 @@ Public Enum OptionalTags As UInt16
     SARReferenceNumber = &H20C
     SARTotalSegments = &H20E
     SARSequenceNumber = &H20F
+    ' DeliverSm.vb's names for the same three tags
+    sar_msg_ref_num = SARReferenceNumber
+    sar_total_segments = SARTotalSegments
+    sar_segment_seqnum = SARSequenceNumber
     MoreMessagesToSend = &H426
     MessageState = &H427
 End Enum

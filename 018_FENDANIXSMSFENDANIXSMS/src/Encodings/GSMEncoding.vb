@@ -16,7 +16,7 @@ Namespace Encodings
         ''' </summary>
         Private IsoGsmMap() As Char = New Char() {ChrW(64), ChrW(163), ChrW(36), ChrW(165), ChrW(232), _
             ChrW(233), ChrW(249), ChrW(236), ChrW(242), ChrW(199), _
-            Convert.ToChar(10), ChrW(216), ChrW(248), Convert.ToChar(13), ChrW(197), _
+            System.Convert.ToChar(10), ChrW(216), ChrW(248), System.Convert.ToChar(13), ChrW(197), _
             ChrW(229), ChrW(916), ChrW(95), ChrW(934), ChrW(915), _
             ChrW(923), ChrW(937), ChrW(928), ChrW(936), ChrW(931), _
             ChrW(920), ChrW(926), ChrW(96), ChrW(198), ChrW(230), _
@@ -117,11 +117,11 @@ Namespace Encodings
                     gsmChar = GetExtGsmChar(i)
                     If gsmChar <> -1 Then
                         Trace("GetBytes: Char not found in extended isoGsmMap: Escaping")
-                        bytes(System.Math.Max(System.Threading.Interlocked.Increment(currByte), currByte - 1)) = ESC_BYTE
+                        bytes(System.Threading.Interlocked.Increment(currByte) - 1) = ESC_BYTE
                     End If
                 End If
                 ' This falls back to the system default code page. If that does not give exactly
-                ' one byte, -1 reaches Convert.ToByte below, which throws OverflowException.
+                ' one byte, -1 reaches System.Convert.ToByte below, which throws OverflowException.
                 If gsmChar = -1 Then
                     Trace("GetBytes: Char not found: Using ASCII")
                     gsmChar = GetASCIIChar(i)
@@ -129,7 +129,7 @@ Namespace Encodings
                     Trace("GetBytes: got gsm")
                 End If
                 Trace("GetBytes: writing to byte index: " & currByte.ToString())
-                bytes(currByte) = Convert.ToByte(gsmChar)
+                bytes(currByte) = System.Convert.ToByte(gsmChar)
                 System.Threading.Interlocked.Increment(currByte)
                 System.Threading.Interlocked.Increment(currChar)
             End While
@@ -151,7 +151,7 @@ Namespace Encodings
             Dim unpackEsc As Boolean = False
             iByte = index
             While iByte < count
-                Dim i As Short = Convert.ToInt16(bytes(iByte))
+                Dim i As Short = System.Convert.ToInt16(bytes(iByte))
                 Dim c As Short = -1
                 ' An escape byte produces no character itself, and the byte after it produces one,
                 ' so {27, x, y} counts 2.
@@ -181,7 +181,7 @@ Namespace Encodings
             Dim readByte As Integer
             readByte = byteIndex
             While readByte < byteCount
-                Dim currByte As Short = Convert.ToInt16(bytes(readByte))
+                Dim currByte As Short = System.Convert.ToInt16(bytes(readByte))
                 Dim converted As Short = -1
                 ' This only sets the flag; the next byte is then read from the extension table.
                 If currByte = ESC_BYTE Then
@@ -191,13 +191,13 @@ Namespace Encodings
                     ' page. A byte that fails both lookups becomes "?".
                     converted = GetIsoChar(currByte)
                     If converted >= 0 Then
-                        chars(System.Math.Max(System.Threading.Interlocked.Increment(currChar), currChar - 1)) = Convert.ToChar(converted)
+                        chars(System.Threading.Interlocked.Increment(currChar) - 1) = System.Convert.ToChar(converted)
                     Else
                         converted = GetASCIIChar(currByte)
                         If converted >= 0 Then
-                            chars(System.Math.Max(System.Threading.Interlocked.Increment(currChar), currChar - 1)) = Convert.ToChar(converted)
+                            chars(System.Threading.Interlocked.Increment(currChar) - 1) = System.Convert.ToChar(converted)
                         Else
-                            chars(System.Math.Max(System.Threading.Interlocked.Increment(currChar), currChar - 1)) = "?"c
+                            chars(System.Threading.Interlocked.Increment(currChar) - 1) = "?"c
                         End If
                     End If
                 Else
@@ -205,9 +205,9 @@ Namespace Encodings
                     ' up either way.
                     converted = GetExtIsoChar(currByte)
                     If converted >= 0 Then
-                        chars(System.Math.Max(System.Threading.Interlocked.Increment(currChar), currChar - 1)) = Convert.ToChar(converted)
+                        chars(System.Threading.Interlocked.Increment(currChar) - 1) = System.Convert.ToChar(converted)
                     Else
-                        chars(System.Math.Max(System.Threading.Interlocked.Increment(currChar), currChar - 1)) = "?"c
+                        chars(System.Threading.Interlocked.Increment(currChar) - 1) = "?"c
                     End If
                     unpackEsc = False
                 End If
@@ -259,7 +259,7 @@ Namespace Encodings
             Dim index As Integer = 0
             While index < IsoGsmMap.Length
                 If IsoGsmMap(index) = isoChar Then
-                    gsmChar = Convert.ToInt16(index)
+                    gsmChar = System.Convert.ToInt16(index)
                     Exit While
                 End If
                 Math.Max(System.Threading.Interlocked.Increment(index), index - 1)
@@ -289,7 +289,7 @@ Namespace Encodings
             Dim bytes() As Byte
             ' The code is taken as a UTF-16 code unit and then encoded in the default code page;
             ' the result is -1 unless that gives one byte.
-            bytes = System.Text.Encoding.Default.GetBytes(New Char() {Convert.ToChar(gsmChar)})
+            bytes = System.Text.Encoding.Default.GetBytes(New Char() {System.Convert.ToChar(gsmChar)})
             If (Not bytes Is Nothing) AndAlso (bytes.Length = 1) Then isoChar = bytes(0)
             Return isoChar
         End Function
@@ -317,7 +317,7 @@ Namespace Encodings
             ' Codes past the end of the table give -1. Callers pass bytes, so the index is never
             ' negative.
             If gsmChar < IsoGsmMap.Length Then
-                isoChar = Convert.ToInt16(IsoGsmMap(gsmChar))
+                isoChar = System.Convert.ToInt16(IsoGsmMap(gsmChar))
             End If
             Return isoChar
         End Function
@@ -326,7 +326,7 @@ Namespace Encodings
             ' This gives the same result as a key lookup, and -1 when the code is absent.
             For Each i As Short In ExtIsoGsmMap.Keys
                 If i = gsmChar Then
-                    isoChar = Convert.ToInt16(ExtIsoGsmMap.Item(i))
+                    isoChar = System.Convert.ToInt16(ExtIsoGsmMap.Item(i))
                     Exit For
                 End If
             Next
@@ -338,7 +338,7 @@ Namespace Encodings
             MyBase.New()
             ' The entries are added once per instance, and Add throws on a duplicate key.
             ExtIsoGsmMap = New Dictionary(Of Short, Char)
-            ExtIsoGsmMap.Add(&HA, Convert.ToChar(&HC)) ' Form-feed
+            ExtIsoGsmMap.Add(&HA, System.Convert.ToChar(&HC)) ' Form-feed
             ExtIsoGsmMap.Add(&H14, "^"c)
             ExtIsoGsmMap.Add(&H28, "{"c)
             ExtIsoGsmMap.Add(&H29, "}"c)
