@@ -223,7 +223,7 @@ Public Class AuditLog
         Dim hostname As String = Dns.GetHostName
         If AppEnvironment.bUseSyslog Then
             mydebug.message("a", "log.syslog enabled server=" & AppEnvironment.sSyslogServerAddress)
-            Dim syslog As New dratavan.Syslog.Client
+            Dim syslog As New lorvilin.Syslog.Client
             syslog.HostIp = AppEnvironment.sSyslogServerAddress
             Dim facility = 4 'security messages
             Dim slogmessage As String = ""
@@ -235,7 +235,7 @@ Public Class AuditLog
                 slogmessage = sDateTime & " " & hostname & " " & CallingProcess & " " & "UserID=" & UserID & " " & message
             End If
             mydebug.message("a", "log.syslog sending message " & slogmessage)
-            syslog.Send(New dratavan.Syslog.Message(facility, syslogpri, slogmessage))
+            syslog.Send(New lorvilin.Syslog.Message(facility, syslogpri, slogmessage))
             syslog.Close()
         Else
             mydebug.message("a", "log.syslog disabled")

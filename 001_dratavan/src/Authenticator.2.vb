@@ -323,13 +323,13 @@ Partial Friend Class Authenticator
                 bSimpleSMS = False
             End If
             mydebug.message("a", "auth.auth.Simple SMS Messages=" + CStr(bSimpleSMS), "")
-            Dim oldgateway As dratavan.secommon.Gateway_To_Check
+            Dim oldgateway As lorvilin.secommon.Gateway_To_Check
 
             If sUserData.Substring(12, 5) = "00000" Then
                 bHelpdesk_Enrol = True
                 bHelpDeskEnrol = True
                 bDoingEnrol = True
-                oldgateway = dratavan.secommon.Gateway_To_Check.SMS
+                oldgateway = lorvilin.secommon.Gateway_To_Check.SMS
             Else
                 bHelpdesk_Enrol = False
                 bHelpDeskEnrol = False

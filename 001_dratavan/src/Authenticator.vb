@@ -70,7 +70,7 @@ Partial Friend Class Authenticator
     Private bDoingEnrol As Boolean
 
 
-    Enum eMode
+    Enum eAuthMode
         Authentication
         Enrol
     End Enum

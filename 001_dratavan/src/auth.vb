@@ -152,7 +152,7 @@ failsafesessionkey:
             Return False
         End If
 
-        Dim totp_id As String = dratavan.softtoken.GenerateSeedHash(Me.softtoken.bytSeed, "", -1, -1)
+        Dim totp_id As String = lorvilin.softtoken.GenerateSeedHash(Me.softtoken.bytSeed, "", -1, -1)
         Call Me.mydebug.message("a", "auth.PushInit.token id:" & sReturnB, "")
 
         If totp_id.Length > 0 Then

@@ -147,7 +147,7 @@ L0:
         ' Five bytes per character give 10 * iLenght hex digits, exactly the ten slices of iLenght
         ' cut below. For example, iLenght 6 gives 30 bytes and 60 hex digits.
         Dim bytes(iLenght * 5 - 1) As Byte
-        Dim gen As Security.Cryptography.RandomNumberGenerator = Security.Cryptography.RNGCryptoServiceProvider.Create()
+        Dim gen As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RNGCryptoServiceProvider.Create()
         gen.GetNonZeroBytes(bytes)
 
         temp = BitConverter.ToString(bytes).Replace("-", "")
@@ -166,7 +166,7 @@ L0:
                 ' A fresh buffer is drawn for every character. Only its column x is used, paired
                 ' with column x of sfasi to form a two-digit hex value from 0 to 255.
                 Dim bytesAlfanumeric(iLenght * 5 - 1) As Byte
-                Dim genAlfanumeric As Security.Cryptography.RandomNumberGenerator = Security.Cryptography.RNGCryptoServiceProvider.Create()
+                Dim genAlfanumeric As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RNGCryptoServiceProvider.Create()
                 genAlfanumeric.GetNonZeroBytes(bytesAlfanumeric)
                 Dim tempAlfanumeric As String = BitConverter.ToString(bytesAlfanumeric).Replace("-", "")
                 Dim sfasiAlfanumeric(10) As String
@@ -242,7 +242,7 @@ L0:
         ' There is one non-zero byte per character, read back as two hex digits, so randValue is
         ' 1-255.
         Dim bytes(iLenght - 1) As Byte
-        Dim gen As Security.Cryptography.RandomNumberGenerator = Security.Cryptography.RNGCryptoServiceProvider.Create()
+        Dim gen As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RNGCryptoServiceProvider.Create()
         gen.GetNonZeroBytes(bytes)
 
         temp = BitConverter.ToString(bytes).Replace("-", "")

@@ -42,7 +42,7 @@ Class yubikey
         'get the Key
         Dim oSecure As New secure
         Dim sKey = oSecure.getkey2("KEY_SEED_PLACEHOLDER")
-        Dim oAes As New aes
+        Dim oAes As New AesCrypto
         sSecretKey = oAes.DecryptStrStr(sSecretKeyEnc, sKey, True)
 
         'create nonce
@@ -191,7 +191,7 @@ ErrorHandler:
         End Try
     End Function
     Private Sub ybs1()
-        Dim oWeb As New dratavan.web
+        Dim oWeb As New lorvilin.web
         oWeb.lTimeout = lTimeout
         oWeb.sGetPost = "GET"
         oWeb.sURL = "https://" & sServer1 & "/wsapi/2.0/verify?id=" & sClientID & "&otp=" & sPasscode & "&nonce=" & nonce
@@ -202,7 +202,7 @@ ErrorHandler:
         sResponse1 = sTemp
     End Sub
     Private Sub ybs2()
-        Dim oWeb As New dratavan.web
+        Dim oWeb As New lorvilin.web
         oWeb.lTimeout = lTimeout
         oWeb.sGetPost = "GET"
         oWeb.sURL = "https://" & sServer2 & "/wsapi/2.0/verify?id=" & sClientID & "&otp=" & sPasscode & "&nonce=" & nonce
@@ -213,7 +213,7 @@ ErrorHandler:
         sResponse2 = sTemp
     End Sub
     Private Sub ybs3()
-        Dim oWeb As New dratavan.web
+        Dim oWeb As New lorvilin.web
         oWeb.lTimeout = lTimeout
         oWeb.sGetPost = "GET"
         oWeb.sURL = "https://" & sServer3 & "/wsapi/2.0/verify?id=" & sClientID & "&otp=" & sPasscode & "&nonce=" & nonce
@@ -224,7 +224,7 @@ ErrorHandler:
         sResponse3 = sTemp
     End Sub
     Private Sub ybs4()
-        Dim oWeb As New dratavan.web
+        Dim oWeb As New lorvilin.web
         oWeb.lTimeout = lTimeout
         oWeb.sGetPost = "GET"
         oWeb.sURL = "https://" & sServer4 & "/wsapi/2.0/verify?id=" & sClientID & "&otp=" & sPasscode & "&nonce=" & nonce
@@ -235,7 +235,7 @@ ErrorHandler:
         sResponse4 = sTemp
     End Sub
     Private Sub ybs5()
-        Dim oWeb As New dratavan.web
+        Dim oWeb As New lorvilin.web
         oWeb.lTimeout = lTimeout
         oWeb.sGetPost = "GET"
         oWeb.sURL = "https://" & sServer5 & "/wsapi/2.0/verify?id=" & sClientID & "&otp=" & sPasscode & "&nonce=" & nonce

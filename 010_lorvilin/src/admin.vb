@@ -5,13 +5,13 @@ Partial  Public Class admin
 
     Private mydebug As New lorvilin.mydebug()
     Private oCrypt As New lorvilin.scrypt
-    Private _aesCipher As New lorvilin.AesCipher
+    Private _aesCipher As New lorvilin.AesCrypto
     Private seldap As New lorvilin.seldap
     Private log As New lorvilin.AuditLog
     Private inifile As New lorvilin.inifile
     Private mobilenumber As New lorvilin.mobilenumber
     Private env As New lorvilin.AppSettings
-    Private envm As New lorvilin.DomainEnvironment
+    Private envm As New lorvilin.EnvironmentConfig
     ''' <summary>
     ''' softtoken and secommon are given the same envm instance that Init later loads with
     ''' getconfig("1").

@@ -22,6 +22,7 @@ Friend Class AppSettings
         Debug_deploy
         Debug_report
         Debug_none
+        Debug_radius_server
     End Enum
     ''' <summary>
     ''' After getconfig this holds the server.ini text, not the local.ini text. It is an empty
@@ -146,6 +147,19 @@ Friend Class AppSettings
     'administrator caching
     Friend Shared bAdminDataCache As Boolean
     Friend Shared sAdminDataEnc As String 'The whois for that admin
+    'install folder ending in "\" (the folder getconfig read, else the parent of the current one)
+    Friend Shared sInstallDirFromEnv As String
+    Friend Shared bSAASEnabled As Boolean
+    Friend Shared bSAASConFigAllow As Boolean
+    Friend Shared bCSPEnabled As Boolean
+    Friend Shared bRESTEnabled As Boolean
+    Friend Shared bSyncServerINI As Boolean
+    Friend Shared bNotifyUserAdminDisabled As Boolean
+    Friend Shared bSecMail_AuthSenderPasscode As Boolean
+    Friend Shared bUnknownDomainSetToDefaultDomain As Boolean
+    Friend Shared bRadiusPasswordNotRequired As Boolean
+    Friend Shared bWebAppsUseDomainSearch As Boolean
+    Friend Shared sSimpleSMSForCountries As String
 
     ''' <summary>
     ''' Instance field, False by default. When True it silences every log line in getconfig and
@@ -171,6 +185,12 @@ Friend Class AppSettings
     '
     ' Abstract: get config info form the local machines .ini file
     '==============================================================
+    ''' <summary>
+    ''' The form with a third argument, as the programs call it; every caller passes False.
+    ''' </summary>
+    Friend Function getconfig(ByVal MyDebugType As DebugType, ByVal sInstallDir As String, ByVal bReserved As Boolean) As Boolean
+        Return getconfig(MyDebugType, sInstallDir)
+    End Function
     Friend Function getconfig(ByVal MyDebugType As DebugType, ByVal sInstallDir As String) As Boolean
         'merges the local and server .ini together to get the current configuration of the script. Important we run this first
         On Error GoTo errorhandler
@@ -213,6 +233,7 @@ Friend Class AppSettings
 
         ' When sInstallDir is empty, local.ini is resolved against the parent of the process's
         ' current directory, not the folder of the executable.
+        sInstallDirFromEnv = If(sInstallDir = "", "..", sInstallDir.TrimEnd("\"c)) & "\"
         If sInstallDir = "" Then
             sConfigs = getfile("..\local.ini")
         Else
@@ -294,6 +315,17 @@ Friend Class AppSettings
                 ' TimeToLive keys behave the same way.
                 If Left(sConfig, InStr(sConfig, "=") - 1) = "MailTrialCount" Then iMailTrialCount = CShort(Mid(sConfig, InStr(sConfig, "=") + 1))
                 If Left(sConfig, InStr(sConfig, "=") - 1) = "License" Then sLicense = Mid(sConfig, InStr(sConfig, "=") + 1)
+                If Left(sConfig, InStr(sConfig, "=") - 1) = "SAASEnabled" Then bSAASEnabled = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
+                If Left(sConfig, InStr(sConfig, "=") - 1) = "SAASConFigAllow" Then bSAASConFigAllow = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
+                If Left(sConfig, InStr(sConfig, "=") - 1) = "CSPEnabled" Then bCSPEnabled = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
+                If Left(sConfig, InStr(sConfig, "=") - 1) = "RESTEnabled" Then bRESTEnabled = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
+                If Left(sConfig, InStr(sConfig, "=") - 1) = "SyncServerINI" Then bSyncServerINI = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
+                If Left(sConfig, InStr(sConfig, "=") - 1) = "NotifyUserAdminDisabled" Then bNotifyUserAdminDisabled = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
+                If Left(sConfig, InStr(sConfig, "=") - 1) = "SecMail_AuthSenderPasscode" Then bSecMail_AuthSenderPasscode = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
+                If Left(sConfig, InStr(sConfig, "=") - 1) = "UnknownDomainSetToDefaultDomain" Then bUnknownDomainSetToDefaultDomain = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
+                If Left(sConfig, InStr(sConfig, "=") - 1) = "RadiusPasswordNotRequired" Then bRadiusPasswordNotRequired = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
+                If Left(sConfig, InStr(sConfig, "=") - 1) = "WebAppsUseDomainSearch" Then bWebAppsUseDomainSearch = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
+                If Left(sConfig, InStr(sConfig, "=") - 1) = "SimpleSMSForCountries" Then sSimpleSMSForCountries = Mid(sConfig, InStr(sConfig, "=") + 1)
                 If Left(sConfig, InStr(sConfig, "=") - 1) = "QuotaEnabled" Then bQuotaEnabled = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
                 If Left(sConfig, InStr(sConfig, "=") - 1) = "Virus_Checking" Then bVirusChecking = CBool(Mid(sConfig, InStr(sConfig, "=") + 1))
                 If Left(sConfig, InStr(sConfig, "=") - 1) = "Virus_Command" Then sVirusCommand = Mid(sConfig, InStr(sConfig, "=") + 1)
