@@ -8,6 +8,9 @@ Partial Public Class admin
         MOBILE = 0
         EMAIL = 1
         BOTH = 2
+        'names the portal and helpdesk use
+        MobileNumber = 0
+        SMS = 0
     End Enum
 
 
@@ -15,6 +18,8 @@ Partial Public Class admin
         DISABLED = 0
         ENABLED = 1
         ICE = 2
+        eDisabled = 0
+        eEnabled = 1
     End Enum
 
 
@@ -28,6 +33,12 @@ Partial Public Class admin
         SOFTTOKEN = 6
         VOICECALL = 7
         NONE = 8
+        dayCodes = 2
+        TMPPW = 3
+        TempPass = 3
+        TmpCode = 3
+        YUBIKEY = 8
+        YubikeyOnly = 8
     End Enum
 
 
@@ -38,7 +49,25 @@ Partial Public Class admin
         FULL = 3
         UNCHANGED = 4
         LOG = 5
+        NonAdmin = 0
+        HelpDeskAdmin = 1
+        ConfigAdmin = 2
+        AllAdmin = 3
+        Logging = 5
+        LogAdmin = 5
     End Enum
+
+    ''' <summary>
+    ''' The user's distinguished name, as the portal and deploy call DistinguishedName.
+    ''' </summary>
+    Public Property sDN As String
+        Get
+            Return DistinguishedName
+        End Get
+        Set(value As String)
+            DistinguishedName = value
+        End Set
+    End Property
 
 #Region "quota"
 
