@@ -37,6 +37,7 @@ Public Class AuditLog
         Warning = 3
         Fatal = 4
         Information = 5
+        PLAIN = 6 'the message alone, as the gateway writes its own lines
     End Enum
 
     Friend Enum AlertType
@@ -194,6 +195,9 @@ Public Class AuditLog
                 End If
             Case AuditLog.MessageType.Information
                 sMT = "Information"
+                eMT = EventLogEntryType.Information
+                syslogpri = 6 'informational
+            Case AuditLog.MessageType.PLAIN
                 eMT = EventLogEntryType.Information
                 syslogpri = 6 'informational
         End Select

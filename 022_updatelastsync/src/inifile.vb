@@ -392,4 +392,22 @@ bad:
         End If
     End Sub
 
+    ''' <summary>
+    ''' The values of one key for every domain, by the key as the file writes it ("LdapType",
+    ''' "2LdapType" ...); domain 1's unprefixed value is also given as "1LdapType".
+    ''' </summary>
+    Public Function GetValuesForAllDomains(ByVal sKeyName As String) As Hashtable
+        Dim ht As New Hashtable
+        For Each sLine As String In File.ReadAllLines(sInifile)
+            If InStr(sLine, "=") > 0 Then
+                Dim sKey As String = Left(sLine, InStr(sLine, "=") - 1)
+                Dim sValue As String = Mid(sLine, InStr(sLine, "=") + 1)
+                If sKey.TrimStart("0123456789".ToCharArray()) = sKeyName Then
+                    ht(sKey) = sValue
+                    If sKey = sKeyName Then ht("1" & sKey) = sValue
+                End If
+            End If
+        Next
+        Return ht
+    End Function
 End Class
