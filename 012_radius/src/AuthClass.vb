@@ -24,7 +24,7 @@ Class AuthClass
     Private mydebug As New mydebug
     Private oCrypt As New scrypt
     Private log As New log
-    Private aes As New aes
+    Private aes As New AesCrypto
     Private license As New license(envm)
     Private seldap As New seldap
     Private sAttLines As String
@@ -261,7 +261,7 @@ Class AuthClass
         Dim bIsInTrustedGroup As Boolean = False
 
         If sGroupToTrust <> "" AndAlso bNoPin = True Then
-            If mycustomer.init() = False Then
+            If mycustomer.Initialize() = False Then
                 GoTo NoAuth
             End If
             sDomainNumber = mycustomer.getusersdomain(sUserID, mycustomer.sDefaultDomainNumber)
@@ -335,19 +335,19 @@ Class AuthClass
         If bIsInTrustedGroup = True Then
             sResponce = "OK,AUTHOK"
         Else
-            sResponce = mycustomer.f()					'Perfom Authentication
+            sResponce = mycustomer.Authenticate()					'Perfom Authentication
         End If
         If bIsInTrustedGroup = True Then
             sResponce = "OK,AUTHOK"
         End If
 
-        sDN = mycustomer.sDN
+        sDN = mycustomer.UserDn
         sDomainNumber = mycustomer.sDomainNumber
         If mycustomer.sLdapPasscodes = "" Then sGroupToAuthenticate = ""
 
         If sGroupToAuthenticate <> "" Then
             sAttLines = ""
-            getldapgroups(mycustomer.sDN, mycustomer.sDomainNumber, False, bGroupToAuthenticateNested, "", "", "")
+            getldapgroups(mycustomer.UserDn, mycustomer.sDomainNumber, False, bGroupToAuthenticateNested, "", "", "")
             mydebug.message("a", "radauth.this user is a member of the following LDAP groups:" & vbCrLf & sAttLines)
             If InStr(sAttLines, sGroupToAuthenticate & vbCrLf) > 0 Then
                 mydebug.message("a", "radauth.user is a member of " & sGroupToAuthenticate)
@@ -393,11 +393,11 @@ groupOK:
                     bNestedGroups = True
                 End If
                 mydebug.message("a", "radauth.Nested Groups=" & bNestedGroups)
-                getldapgroups(mycustomer.sDN, mycustomer.sDomainNumber, bGroupAsDN, bNestedGroups, sPassbackPrepend, sPassbackSep, sPassbackFilter)
+                getldapgroups(mycustomer.UserDn, mycustomer.sDomainNumber, bGroupAsDN, bNestedGroups, sPassbackPrepend, sPassbackSep, sPassbackFilter)
 
             ElseIf sPassback = "UserDN" Then
                 mydebug.message("a", "radauth,Passing back userDN")
-                sAttLines = sAttLines & sPassbackAttributeAll & mycustomer.sDN & vbCrLf
+                sAttLines = sAttLines & sPassbackAttributeAll & mycustomer.UserDn & vbCrLf
                 mydebug.message("a", "radauth.Existing Attributes Updated To " & sAttLines)
             End If
             mydebug.message("a", "radauth.Sending Access-Accept")
