@@ -7,7 +7,7 @@ Module Module1
     Private aes As New aes
     Private seldap As New seldap
     Private admin As New lorvilin.admin
-    Private adminlog As New lorvilin.log
+    Private adminlog As New lorvilin.AuditLog
     Private env As New env
     Private envm As New envm
 	Private secommon As New secommon(envm)
@@ -801,7 +801,7 @@ L0:
 							auth.bDebug = mydebug.bDebug
 							auth.log_CallingProcess = log.CallingProcess
                             auth.sInstallDir = "..\"
-                            retval = auth.f()
+                            retval = auth.Authenticate()
 							If Left(retval, 9) <> "OK,AUTHOK" Then
 								' Invalid Passcode
 								log.Add(log.MessageType.Information, sUserIDFQ, "Access Denied", log.AlertType.None)
