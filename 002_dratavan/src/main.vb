@@ -879,7 +879,7 @@ ErrorHandler:
     Private Function IsMessageIDInDir(ByVal sID As String) As Boolean
         If String.IsNullOrEmpty(sID) Then Return False
         Try
-            Dim sBase As String = Path.GetFullPath(sDir).TrimEnd(Path.DirectorySeparatorChar, Path.FendanixDirectorySeparatorChar)
+            Dim sBase As String = Path.GetFullPath(sDir).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)
             Dim sFull As String = Path.GetFullPath(Path.Combine(sBase, sID))
             Return String.Equals(Path.GetDirectoryName(sFull), sBase, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
@@ -1174,7 +1174,7 @@ ErrorHandler:
             auth.sPinSource = "NONE"
         End If
 
-        sOut = auth.f()
+        sOut = auth.Authenticate()
 
         ':if its not the right version then send out the upgrade now message
         ':send the out string
@@ -1808,7 +1808,7 @@ ErrorHandler:
                         auth.sCustomMessage = sCustomMessage
 
                         bLoadGetPasscode = True
-                        sOut = auth.f()
+                        sOut = auth.Authenticate()
                         If auth.bPushTimedOut = True Then
                             mydebug.message("a", "flagdesktop.push timed out, continuing with init", "")
                         Else
@@ -1911,7 +1911,7 @@ ErrorHandler:
         ' * Auth step
 DoAuth:
 
-        sOut = auth.f()
+        sOut = auth.Authenticate()
         mydebug.message("a", "flagdesktop.auth returned " & sOut, "")
 
         If Left(sOut, 3) = "ERR" Then
@@ -2011,7 +2011,7 @@ ErrorHandler:
             Else
                 iKey.iCount = 0
             End If
-            sCurrentOffLineStep0 = iKey.oath()
+            sCurrentOffLineStep0 = iKey.ComputeOtp()
 
             mydebug.message("a", "getofflineseed.Server's Seed OffLineStep0=" & sCurrentOffLineStep0, "")
 
@@ -2104,7 +2104,7 @@ ErrorHandler:
             auth.sDefaultDomain = "Search"
             auth.bOnlyAllowThisDomain = False
 
-            Dim sReturn As String = auth.f()
+            Dim sReturn As String = auth.Authenticate()
             mydebug.message("a", "flagintegrated.auth returned " & sReturn, "")
             If Left(sReturn, 3) = "ERR" Then
                 sAuth = sReturn
@@ -2114,8 +2114,8 @@ ErrorHandler:
                 seldap.bEnterpriseLicense = True
                 seldap.remoteldap(auth.sDomainNumber)
                 envm.getconfig(auth.sDomainNumber)
-                seldap.sDN = auth.sDN
-                sDN = auth.sDN
+                seldap.sDN = auth.UserDn
+                sDN = auth.UserDn
                 seldap.sUserID = auth.sUserID
 
                 Dim sstatus As String

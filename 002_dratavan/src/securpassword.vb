@@ -3,9 +3,9 @@ Imports System.Text
 Imports System.Web
 Imports System.Security.Cryptography
 Public Class securpassword
-    Dim auth As dratavan.auth
-    Dim envm As dratavan.envm
-    Dim secommon As dratavan.secommon
+    Dim auth As auth
+    Dim envm As envm
+    Dim secommon As secommon
     Friend sUserID As String = ""
     Friend sPasscode As String = ""
     Friend sAttribute As String = ""
@@ -26,16 +26,16 @@ Public Class securpassword
     Friend bHideEntryBox As Boolean
     Friend sRemoteID As String
     Friend bUseTwoStepAuthentication As Boolean
-    Private mydebug As New dratavan.mydebug
-    Private seldap As New dratavan.seldap
-    Private aes As New dratavan.aes
+    Private mydebug As New mydebug
+    Private seldap As New seldap
+    Private aes As New AesCrypto
     Private log As New log
     Private oCrypt As New scrypt
     Dim sUserIDFQ As String
-    Sub New(ByRef envm As dratavan.envm)
+    Sub New(ByRef envm As envm)
         Me.envm = envm
-        auth = New dratavan.auth(envm)
-        secommon = New dratavan.secommon(envm)
+        auth = New auth(envm)
+        secommon = New secommon(envm)
     End Sub
     Friend Sub lookup_policy()
         On Error GoTo ErrorHandler
@@ -460,7 +460,7 @@ ErrorHandler:
         seldap.bEnterpriseLicense = True
         seldap.remoteldap(sDomainNumber)
         mydebug.message("a", "securpassword.getquestion.sDN=" & sDN)
-        Dim sTmp As String = seldap.getonepropertymulti(sDN, seldap.sLdapAttribute2)
+        Dim sTmp As String = seldap.getonepropertymulti(sDN, seldap.sLdapAttribute2, 3, True)
         If sTmp <> "OK" Then
             mydebug.message("a", "securpassword.getquestion.getonepropertymulti returned " & sTmp)
             log.Add(log.MessageType.Warning, sUserIDFQ, sTmp)
@@ -479,7 +479,7 @@ ErrorHandler:
         'get step 3 if it's there
         If envm.bEnrolThreeSecretQuestions = True Then
             seldap.LDAPValue = ""
-            sTmp = seldap.getonepropertymulti(sDN, seldap.sLdapAttribute2, 6) 'get the answer
+            sTmp = seldap.getonepropertymulti(sDN, seldap.sLdapAttribute2, 6, True) 'get the answer
             If sTmp <> "OK" Then
                 mydebug.message("a", "getquestion.getonepropertymulti returned " & sTmp)
                 log.Add(log.MessageType.Warning, sUserIDFQ, sTmp)
@@ -496,7 +496,7 @@ ErrorHandler:
         Dim location As Integer = stry.Substring(6, 1) 'current question location
 
         mydebug.message("a", "securpassword.getquestion.current question location is SE" & location)
-        sTmp = seldap.getonepropertymulti(sDN, seldap.sLdapAttribute2, location)
+        sTmp = seldap.getonepropertymulti(sDN, seldap.sLdapAttribute2, location, True)
         If sTmp <> "OK" Then
             mydebug.message("a", "securpassword.getquestion.getonepropertymulti returned " & sTmp)
             log.Add(log.MessageType.Warning, sUserIDFQ, sTmp)
@@ -596,7 +596,7 @@ ErrorHandler:
         Dim sUserData As String = ""
         Dim ldaps As String = ""
         Dim sLDAPDate As String = ""
-        ldaps = seldap.getonepropertymulti(sDN, seldap.sLdapAttribute2)
+        ldaps = seldap.getonepropertymulti(sDN, seldap.sLdapAttribute2, 3, True)
         If ldaps <> "OK" Then
             mydebug.message("a", "securpassword.updatectrl.getonepropertymulti returned " & ldaps)
             log.Add(log.MessageType.Warning, sUserIDFQ, ldaps)
@@ -628,7 +628,7 @@ ErrorHandler:
 
         Dim sUpdated As String = sLDAPDate & location
         mydebug.message("a", "securpassword.updatectrl.Updated control data=" & sUpdated)
-        Dim sTmp As String = seldap.setonepropertymulti(seldap.sDN, seldap.sLdapAttribute2, 3, sUpdated)
+        Dim sTmp As String = seldap.setonepropertymulti(seldap.sDN, seldap.sLdapAttribute2, 3, sUpdated, True)
         If sTmp <> "OK" Then
             mydebug.message("a", "securpassword.updatectrl.setonepropertymulti returned " & sTmp)
             log.Add(log.MessageType.Warning, sUserIDFQ, sTmp)
