@@ -16,7 +16,7 @@ Public Class FORM
             ' would be escaped again. Example: "svc*(x)" becomes "svc\2a\28x\29" in the LDAP
             ' filter.
             Dim safeUser As String = user.Replace("\", "\5c").Replace("*", "\2a").Replace("(", "\28").Replace(")", "\29").Replace(ControlChars.NullChar, "\00")
-            Dim searchAd As DirectorySearcher = New DirectorySearcher("[ADSI]")
+            Dim searchAd As DirectorySearcher = New DirectorySearcher(New DirectoryEntry(), "[ADSI]")
             searchAd.Filter = "(&(objectClass=User)(samAccountName=" + safeUser + "))"
             Dim resultAd As SearchResult = searchAd.FindOne()
             If Not resultAd Is Nothing Then
@@ -36,7 +36,7 @@ Public Class FORM
         Try
             Dim netbiosName = ""
             ' Depends on root having been set in FORM_Load.
-            Dim search As DirectorySearcher = New DirectorySearcher(New DirectoryEntry("LDAP://CN=Partitions,CN=Configuration," + root))
+            Dim search As DirectorySearcher = New DirectorySearcher(New DirectoryEntry("LDAP://localhost/CN=Partitions,CN=Configuration," + root))
             search.Filter = "(netbiosname=*)"
             search.PropertiesToLoad.Add("cn")
             Dim result As SearchResult = search.FindOne()
@@ -47,7 +47,7 @@ Public Class FORM
                 End If
             End If
 
-            Dim user As DirectoryEntry = New DirectoryEntry("LDAP://" & userDn)
+            Dim user As DirectoryEntry = New DirectoryEntry("LDAP://localhost/" & userDn)
             ' Produces "NETBIOS\samAccountName". If no NetBIOS name was found, the result starts
             ' with "\".
             Return netbiosName + "\" + user.Properties("samAccountName").Value
