@@ -476,6 +476,7 @@ Public Class SubmitSm
         ' A zero length leaves _user_data_buf unset.
         If _sm_length > 0 Then
             _user_data_buf = New SmppBuffer(buf.SmppBufferToByteArray(offset, _sm_length))
+            _user_data = UserData.Parse(_user_data_buf.Buffer, (_esm_class And &H40) <> 0)
         End If
 
         ' Bytes remaining up to the command length are read as TLVs. Each TLV consumes at
