@@ -86,7 +86,10 @@ class Session(socketserver.BaseRequestHandler):
                 if command in BINDS:
                     self.bind(command, seq, Reader(body))
                 elif command == SUBMIT_SM:
-                    self.submit(seq, Reader(body))
+                    try:
+                        self.submit(seq, Reader(body))
+                    except (ValueError, IndexError):  # body shorter than its fields
+                        self.send(GENERIC_NACK, RINVCMDLEN, seq)
                 elif command == ENQUIRE_LINK:
                     self.send(0x80000015, ROK, seq)
                 elif command == UNBIND:
