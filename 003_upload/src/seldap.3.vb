@@ -449,6 +449,8 @@ L0:
 
 
         objADuser = objADCon.Children.Add(sChild & sUserID, sProperty)
+        ' Mono's directory client sends only the properties set, so the class is set here too.
+        If objADuser.Properties("objectClass").Count = 0 Then objADuser.Properties("objectClass").Add(sProperty)
         objADuser.Properties("displayName").Value = sUserID
 
         ' Empty names are not added, so the entry can be created without givenName or sn.

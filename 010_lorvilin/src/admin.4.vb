@@ -514,7 +514,7 @@ vbErrorHandler:
 
         mydebug.message("a", "GetLicInfo.Decrypted License=" & sDecrypted, "")
 
-        If sDecrypted.Substring(0, 1) = "D" And sDecrypted.Substring(5, 1) = "P" And sDecrypted.Substring(8, 1) = "T" And sDecrypted.EndsWith("END") Then
+        If Len(sDecrypted) > 8 AndAlso sDecrypted.Substring(0, 1) = "D" AndAlso sDecrypted.Substring(5, 1) = "P" AndAlso sDecrypted.Substring(8, 1) = "T" AndAlso sDecrypted.EndsWith("END") Then
             getlicinfo = sDecrypted
         Else
             mydebug.message("a", "GetLicInfo.Failed to decrypt correctly, returning default license D0100P00T1U10CunknownI0Z0END", "")

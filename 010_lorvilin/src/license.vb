@@ -36,7 +36,7 @@ Public Class license
         Dim sKey As String = key.getkey("LICENSE_KEY_SEED_PLACEHOLDER")
         Dim sDecrypted As String = _aesCipher.DecryptASCII7(sLicense, sKey)
         mydebug.message("a", "GetLicInfo.Decrypted License=" & sDecrypted, "")
-        If sDecrypted.Substring(0, 1) = "D" And sDecrypted.Substring(5, 1) = "P" And sDecrypted.Substring(8, 1) = "T" And sDecrypted.EndsWith("END") Then
+        If Len(sDecrypted) > 8 AndAlso sDecrypted.Substring(0, 1) = "D" AndAlso sDecrypted.Substring(5, 1) = "P" AndAlso sDecrypted.Substring(8, 1) = "T" AndAlso sDecrypted.EndsWith("END") Then
             getlicinfo = sDecrypted
         Else
             getlicinfo = "D0100P00T1U10CunknownI0Z0END"
@@ -45,8 +45,7 @@ Public Class license
         Exit Function
 vbErrorHandler:
         If Err.Number <> 0 Then
-            mydebug.message("a", "GetLicInfo.Failed to decrypt correctly, returning default license D0100P00T1U10CunknownI0Z0END " & Err.Description, "")
-            getlicinfo = "D0100P00T1U10CunknownI0Z0END"
+            mydebug.message("a", "GetLicInfo.---------- WARNING ERROR " & Err.Description, "")
             Resume Next
         End If
     End Function
