@@ -1,6 +1,9 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
+' The tests share one directory, one sample install and the library's Shared settings: run them one at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Shared helpers of the tests: pressing a control the way a user does.</summary>
 Public Module Helpers
 
@@ -40,5 +43,31 @@ Public Module Dialogs
                            End Sub
         t.Start()
     End Sub
+
+End Module
+
+Public Module Cgi
+
+    ''' <summary>
+    ''' Runs a built CGI program under mono as the web server does: the CGI variables in its environment,
+    ''' the body on standard input, the given working directory; returns what it wrote (headers and page).
+    ''' </summary>
+    Public Function RunCgi(exe As String, workDir As String, query As String, Optional body As String = "", Optional cookie As String = "", Optional method As String = "") As String
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = workDir}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("REQUEST_METHOD") = If(method <> "", method, If(body = "", "GET", "POST"))
+        psi.EnvironmentVariables("QUERY_STRING") = query
+        psi.EnvironmentVariables("CONTENT_LENGTH") = body.Length.ToString()
+        psi.EnvironmentVariables("HTTP_COOKIE") = cookie
+        psi.EnvironmentVariables("REMOTE_ADDR") = "127.0.0.1"
+        psi.EnvironmentVariables("SERVER_NAME") = "127.0.0.1"
+        Using p = Process.Start(psi)
+            p.StandardInput.Write(body)
+            p.StandardInput.Close()
+            Dim output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit(60000)
+            Return output
+        End Using
+    End Function
 
 End Module
