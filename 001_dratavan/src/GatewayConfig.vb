@@ -13,7 +13,7 @@ Class GatewayConfig
     Friend Shared logtest_body As String = ""
 
     Friend Shared Sub shared_debug(ByRef s As String, Optional ByRef smodule As String = "Main")
-        If (Not mydebug Is Nothing AndAlso dratavan.mydebug.bDebug = True) Then
+        If (Not mydebug Is Nothing AndAlso mydebug.bDebug = True) Then
             ' Calls to mydebug.message are serialised across threads. The module name is padded to
             ' 12 characters so messages line up, and longer names are not cut.
             SyncLock debuglock

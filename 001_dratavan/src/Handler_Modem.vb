@@ -140,7 +140,7 @@ ErrorHandler:
     Private Function setlock(ByVal contents As String) As Boolean
         On Error GoTo ErrorHandler
         Dim filename As String = lockfilename()
-        Dim s As String = "setlock: Creating " & filename & " file in " & smsgateway_tmp_dir.path()
+        Dim s As String = "setlock: Creating " & filename & " file in " & smsgateway_tmp_dir.path
         debug(s)
         smsgateway_tmp_dir.writefile(filename, contents)
 ErrorHandler:
@@ -154,7 +154,7 @@ ErrorHandler:
     Private Function clearlock() As Boolean
         On Error GoTo ErrorHandler
         Dim filename As String = lockfilename()
-        Dim s As String = "clearlock: removing " & filename & " file in " & smsgateway_tmp_dir.path()
+        Dim s As String = "clearlock: removing " & filename & " file in " & smsgateway_tmp_dir.path
         debug(s)
         smsgateway_tmp_dir.delete(filename)
 ErrorHandler:

@@ -1122,7 +1122,7 @@ Friend Class Handler_Push
                             http2_request.url = http2_url & "/" & "3/device/" & request.sDestination
                             debug("Send: url: " & http2_request.url)
                             ' Each request gets a new hyphenated GUID as its apns-id.
-                            http2_request.headers.Add("apns-id", Guid.NewGuid().ToString("D"))
+                            http2_request.headers.Add("apns-id", System.Guid.NewGuid().ToString("D"))
                             http2_request.headers.Add("apns-expiration", "0")
                             http2_request.headers.Add("apns-priority", "10")
                             http2_request.headers.Add("apns-topic", "com.lorvilin.www.softtoken")

@@ -344,22 +344,4 @@ vbErrorHandler:
         End If
     End Sub
 
-    ''' <summary>
-    ''' The root is given exactly one trailing separator, so a sibling folder such as "MAILBOX2"
-    ''' cannot pass a prefix match for "MAILBOX". The comparison ignores case to match Windows
-    ''' paths. Any exception from GetFullPath, such as illegal characters or Nothing, returns False.
-    ''' </summary>
-    Private Function IsPathInsideFolder(ByVal baseDir As String, ByVal candidate As String) As Boolean
-        Try
-            Dim root As String = Path.GetFullPath(baseDir).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-            ' GetFullPath resolves ".." first. A candidate of "D:\data\MAILBOX\..\CONTROL\X_CTL"
-            ' becomes "D:\data\CONTROL\X_CTL", which does not start with "D:\data\MAILBOX\" and so
-            ' gives False.
-            Dim full As String = Path.GetFullPath(candidate)
-            Return full.StartsWith(root, StringComparison.OrdinalIgnoreCase)
-        Catch
-            Return False
-        End Try
-    End Function
-
 End Module

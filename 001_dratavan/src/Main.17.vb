@@ -118,14 +118,14 @@ Partial Module Main
 
             ' AndAlso skips remoteldap(1) when no primary domain is set. When one is set, a False
             ' result stops the page with an error.
-            If Not String.IsNullOrWhiteSpace(AppEnvironment.sLdapPrimaryDomain) AndAlso Not remoteldap(1) Then
+            If Not String.IsNullOrWhiteSpace(AppEnvironment.sLdapPrimaryDomain) AndAlso Not seldap.remoteldap(1) Then
                 Senderror("Multi Domain Setup Error, Check Log File For Details", False)
                 Exit Function
             End If
 
         ElseIf bHelpDeskAdmin AndAlso AppEnvironment.bCSPEnabled AndAlso AppEnvironment.bSAASConFigAllow Then
             ' The result of remoteldap is not checked on this path.
-            remoteldap(sDomainNumber)
+            seldap.remoteldap(sDomainNumber)
         Else
             mydebug.message("a", "goCONFIG.config menu is blocked sending error", "")
             Senderror("You do not have access to this menu", False)
@@ -803,7 +803,7 @@ Partial Module Main
                 Dim sGroupCheck1 As String = nvQuery.Item("DeployCheck")
                 Dim sGroupCheck2 As String = Mid(sGroupCheck1, InStr(sGroupCheck1, "@") + 1)
                 mydebug.message("a", "goUPDATECONF.Adding group=" & sGroupCheck2, "")
-                update("GroupDeployGroupName", sGroupCheck2, "")
+                inifile.update("GroupDeployGroupName", sGroupCheck2, "")
                 sGroupDeployGroupName = sGroupCheck2
             End If
 
@@ -1181,9 +1181,9 @@ Partial Module Main
 
         ' remoteldap is called again with the selected domain number before GetLocalAdmin0 is
         ' read; the earlier call for full and config admins used domain 1.
-        remoteldap(sDomainNumber)
+        seldap.remoteldap(sDomainNumber)
 
-        Dim aLocaladmin0 = GetLocalAdmin0()
+        Dim aLocaladmin0 = seldap.GetLocalAdmin0()
         If aLocaladmin0.bIceEnabled Then
             PageHtml = secommon.SafeHTMLReplace(PageHtml, "$ICE$", "checked")
         Else

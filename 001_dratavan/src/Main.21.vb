@@ -590,8 +590,8 @@ eTrap:
             If sParent Is Nothing Then
                 Return False
             End If
-            Return String.Equals(sBase.TrimEnd(Path.DirectorySeparatorChar, Path.FendanixDirectorySeparatorChar), _
-                sParent.TrimEnd(Path.DirectorySeparatorChar, Path.FendanixDirectorySeparatorChar), StringComparison.OrdinalIgnoreCase)
+            Return String.Equals(sBase.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar), _
+                sParent.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar), StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
             Return False
         End Try

@@ -51,7 +51,7 @@ Partial Module Main
 
         ' When gateway.ini does not exist yet, the values just loaded are written out, so the file
         ' exists after the first visit.
-        If File.Exists(dratavan.AppEnvironment.sInstallDirFromEnv & "\gateway.ini") = False Then
+        If File.Exists(AppEnvironment.sInstallDirFromEnv & "\gateway.ini") = False Then
             sGatewayAdmin.WriteGatewayIni()
         End If
 
@@ -473,7 +473,7 @@ Partial Module Main
         sDomainOptionsHTML = "<option value="""">[any]</option>" & sDomainOptionsHTML
         sTemplateHTML = sTemplateHTML.Replace("$DOMAINS$", sDomainOptionsHTML)
 
-        sTemplateHTML = secommon.SafeHTMLReplace(sTemplateHTML, "$COUNTRYCODE$", dratavan.AppEnvironment.sCountryCode)
+        sTemplateHTML = secommon.SafeHTMLReplace(sTemplateHTML, "$COUNTRYCODE$", AppEnvironment.sCountryCode)
 
         ' The page is dropped only when the whole text equals "ERROR".
         If sTemplateHTML = "ERROR" Then

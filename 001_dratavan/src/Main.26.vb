@@ -695,7 +695,7 @@ oops:
         mydebug.message("a", "findDN.Binding to LDAP with LDAP://" & sServer)
         Dim ldapentry As New DirectoryEntry("LDAP://" & sServer)
         Dim searcher As New DirectorySearcher(ldapentry)
-        searcher.SearchScope = SearchScope.Subtree
+        searcher.SearchScope = DirectoryServices.SearchScope.Subtree
         searcher.PropertiesToLoad.Add("distinguishedname")
         ' Each limit is 15 seconds, so a slow or unreachable server cannot hold the request longer
         ' than that.

@@ -1,5 +1,4 @@
 Imports System
-Imports System.IO.File
 Imports System.Runtime.InteropServices
 Imports System.Management
 Imports System.DirectoryServices

@@ -6,7 +6,6 @@ Imports System.Math
 Imports System.Web
 Imports System.Net.Mail
 Imports System.Convert
-Imports System.String
 Imports System.Security
 Imports System.Security.Cryptography
 Imports System.Net

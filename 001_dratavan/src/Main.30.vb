@@ -271,7 +271,7 @@ WarningMessage:
         ' Replaces nvQuery with a fresh parse of the current query string.
         nvQuery = System.Web.HttpUtility.ParseQueryString(sQueryString)
         sFilePath = nvQuery.Item("filepath")
-        Dim res As secommon.Resource = Main.secommon.GetResource(sFilePath)
+        Dim res As secommon.Resource = dratavan.Main.secommon.GetResource(sFilePath)
         If res Is Nothing Then
             Console.Write("Status: 404 Not Found" & vbCrLf & vbCrLf)
         Else
@@ -285,7 +285,7 @@ WarningMessage:
             Dim inStream As MemoryStream = New MemoryStream(res.Data)
 
             Using outStream As Stream = Console.OpenStandardOutput()
-                Main.secommon.StreamCopy(outStream, inStream)
+                dratavan.Main.secommon.StreamCopy(outStream, inStream)
             End Using
         End If
     End Sub

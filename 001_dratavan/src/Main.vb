@@ -10,7 +10,7 @@ Partial Module Main
     ''' </summary>
     Private mydebug As mydebug = New mydebug()
     Private admin As lorvilin.admin = New lorvilin.admin()
-    Private adminlog As lorvilin.log = New lorvilin.log()
+    Private adminlog As AuditLog = New AuditLog()
     Private bActionOnly As Boolean = False
     Private oCrypt As scrypt = New scrypt()
     Private _aesCipher As AesCipher = New AesCipher()

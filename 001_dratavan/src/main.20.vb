@@ -108,17 +108,17 @@ Partial Module Main
 
         Dim shtml2 As String = ""
         shtml2 = secommon.GetMultiDomainTemplate(sTemplate, "nfc\nfctemplateconfirm.html", sAdministrator)
-        shtml2 = SafeHTMLReplace(shtml2, "$APPNAME$", sAppName)
-        shtml2 = SafeHTMLReplace(shtml2, "$DISPLAYNAME$", sDisplayName)
-        shtml2 = SafeHTMLReplace(shtml2, "$ICON$", sIcon)
-        shtml2 = SafeHTMLReplace(shtml2, "$APPURL$", sAppURL)
-        shtml2 = SafeHTMLReplace(shtml2, "$WEBAUTHURL$", sWebauthURL)
+        shtml2 = secommon.SafeHTMLReplace(shtml2, "$APPNAME$", sAppName)
+        shtml2 = secommon.SafeHTMLReplace(shtml2, "$DISPLAYNAME$", sDisplayName)
+        shtml2 = secommon.SafeHTMLReplace(shtml2, "$ICON$", sIcon)
+        shtml2 = secommon.SafeHTMLReplace(shtml2, "$APPURL$", sAppURL)
+        shtml2 = secommon.SafeHTMLReplace(shtml2, "$WEBAUTHURL$", sWebauthURL)
 
-        shtml2 = SafeHTMLReplace(shtml2, "$FORMACTION$", sFormAction)
-        shtml2 = SafeHTMLReplace(shtml2, "$ENCTYPE$", sEncType)
-        shtml2 = SafeHTMLReplace(shtml2, "$USERNAME$", sUsername)
+        shtml2 = secommon.SafeHTMLReplace(shtml2, "$FORMACTION$", sFormAction)
+        shtml2 = secommon.SafeHTMLReplace(shtml2, "$ENCTYPE$", sEncType)
+        shtml2 = secommon.SafeHTMLReplace(shtml2, "$USERNAME$", sUsername)
         shtml2 = shtml2.Replace("$USERNAMEHELPER$", "Will contain <span class=""input-content-box"">Username</span>")
-        shtml2 = SafeHTMLReplace(shtml2, "$PASSWORD$", sPassword)
+        shtml2 = secommon.SafeHTMLReplace(shtml2, "$PASSWORD$", sPassword)
         If String.IsNullOrWhiteSpace(sPasscode) Then
             shtml2 = shtml2.Replace("$PASSWORDHELPER$", "Will contain <span class=""input-content-box"">Password</span><span class=""input-content-box"">Passcode</span><span class=""input-content-box"">Passcode2</span><strong> -nfconly</strong>")
             shtml2 = shtml2.Replace("$PASSCODEHELPER$", "")
@@ -299,7 +299,7 @@ eh:
         Dim ext As String = ".html"
         Dim num As Integer = 1
 
-        If Not IsFileInFolder(dir, nametouse & ext) Then
+        If Not IsNameInFolder(dir, nametouse & ext) Then
             mydebug.message("a", "goNFCTemplateComplete.Invalid application name for template file", "")
             sMessage = "Error: Invalid application name"
             send_data("", sAdminURL & "?action=nfc&senonce=" & sCookieNonce)
@@ -346,7 +346,7 @@ eh:
         End If
     End Sub
 
-    Private Function IsFileInFolder(ByVal _dir As String, ByVal _fileName As String) As Boolean
+    Private Function IsNameInFolder(ByVal _dir As String, ByVal _fileName As String) As Boolean
         Try
             Dim sBase As String = Path.GetDirectoryName(Path.GetFullPath(_dir & "x"))
             Dim sTarget As String = Path.GetDirectoryName(Path.GetFullPath(_dir & _fileName))

@@ -77,7 +77,7 @@ Partial Module Main
         ' Helpdesk admins are held to their own domain and allowed group only while multi-domain
         ' helpdesk is off. With it on, a helpdesk admin skips both the domain check and the group
         ' check.
-        If dratavan.AppEnvironment.bAllow_Helpdesk_MultiDomain = False And bHelpDeskAdmin = True Then 'restrict the help desk admin if bAllow_Helpdesk_MultiDomain=not checked
+        If AppEnvironment.bAllow_Helpdesk_MultiDomain = False And bHelpDeskAdmin = True Then 'restrict the help desk admin if bAllow_Helpdesk_MultiDomain=not checked
             If sHelpdeskAdmin_DomainNumber <> sDomain Then
                 Senderror("Access Denied, this user is not a member of your domain", False)
                 Exit Sub
@@ -129,7 +129,7 @@ Partial Module Main
         PageHtml = userdefaults(PageHtml)
         ' The create-user button is offered only for ADAM directories or when OpenLDAP user
         ' editing is on.
-        If InStr(dratavan.AppEnvironment.sConfigs, "LdapType=ADAM") > 0 Or dratavan.AppEnvironment.bOpenLdapUserEdit = True Then
+        If InStr(AppEnvironment.sConfigs, "LdapType=ADAM") > 0 Or AppEnvironment.bOpenLdapUserEdit = True Then
             PageHtml = Replace(PageHtml, "$CREATEUSERBUTTON$", sCreateUserButton)
         Else
             PageHtml = secommon.SafeHTMLReplace(PageHtml, "$CREATEUSERBUTTON$", "")
