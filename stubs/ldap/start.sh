@@ -54,7 +54,7 @@ rwm-map attribute distinguishedName entryDN
 CONF
 
 slapadd -q -f "$WORK/slapd.conf" -l "$HERE/directory.ldif"
-slapd -f "$WORK/slapd.conf" -h "$URL"
+slapd -f "$WORK/slapd.conf" -h "$URL" || { echo "slapd did not start on $URL (port in use?)" >&2; exit 1; }
 i=0
 until ldapsearch -x -H "$URL" -b "" -s base namingContexts >/dev/null 2>&1; do
   i=$((i+1)); [ $i -gt 100 ] && { echo "slapd did not answer on $URL" >&2; exit 1; }
