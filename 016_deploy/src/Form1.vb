@@ -9,7 +9,7 @@ Public Class Form1
     Dim mydebug As New mydebug
     Dim env As New AppSettings
     Dim envm As New ModeSettings
-    Dim seldap As New deploy.seldap
+    Dim seldap As New lorvilin.seldap
     Dim aes As New AesCipher
     ''' <summary>
     ''' Every call to search replaces this collection, and the list, deploy and unmanage steps all
