@@ -1587,7 +1587,7 @@ ErrorHandler:
                 sReply = sReply & "AUTH:REQUESTPASSWORD" & vbCrLf
 
                 Dim sSessionKeyx As String
-                sSessionKeyx = Mid(securpassword.createcookie(sUserID, securpassword.sDomainNumber, True), 20)
+                sSessionKeyx = Mid(securpassword.createcookie(sUserID, securpassword.sDomainNumber, True), 18)
 
                 sReply = sReply & "SESSIONKEY:" & sSessionKeyx & vbCrLf
 
