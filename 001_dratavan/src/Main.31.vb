@@ -64,7 +64,7 @@ Partial Module Main
             iRead += n
         End While
         Dim sContentType As String = Environ("CONTENT_TYPE")
-        If sContentType.ToLower.StartsWith("multipart/form-data") Then
+        If InStr(LCase(sContentType), "multipart/form-data") = 1 Then
             multipartform = New HttpMultipartParser(body, sContentType)
         Else
             postdata = System.Text.Encoding.GetEncoding(AppEnvironment.sStringEncoding).GetString(body, 0, iRead)
