@@ -1,7 +1,8 @@
 ' Stand-in for the SafeGuard scripting API (Utimaco.SafeGuard.AdministrationConsole.Scripting) that
 ' 007 setsophospassword, 009 testlogin and 022 updatelastsync call. Only the members they call.
 ' It keeps its officers, users, their computers (inventory values such as LastServerContact) and
-' certificates in one XML file: %SAFEGUARD_STORE%, else safeguard.xml beside the program:
+' certificates in one XML file: %SAFEGUARD_STORE%, else safeguard.xml in the working directory
+' (the callers start the tools in InstallDir\sophos):
 '   <safeguard><officer name="" password=""/>
 '     <user name="" path=""><computer name="" path="" LastServerContact="2026-03-07T09:05:00"/>
 '       <certificate id="" subject="" issuer="" serial="" password=""/></user></safeguard>
@@ -15,7 +16,7 @@ Namespace Utimaco.SafeGuard.AdministrationConsole.Scripting
 
         Friend Function FileName() As String
             Dim s = Environ("SAFEGUARD_STORE")
-            Return If(s <> "", s, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "safeguard.xml"))
+            Return If(s <> "", s, "safeguard.xml")
         End Function
 
         Friend Function Fail(sMessage As String) As Integer
