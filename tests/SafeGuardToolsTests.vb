@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
 Imports Xunit
 
@@ -96,7 +97,7 @@ Public Class SafeGuardToolsTests
 
     ''' <summary>
     ''' Runs updatelastsync on a copy of the sample install with its own registry (install/setup.sh), alice and
-    ''' bob as day-code users (their token in LdapAttribute); gives their LdapAttribute2 records after the run
+    ''' bob as day-code users (their token in LdapAttribute) in domains 1 and 2; gives their LdapAttribute2 records after the run
     ''' and puts the directory back.
     ''' </summary>
     Private Function UpdateLastSync(args As String, ByRef records As String, Optional ldapServer As String = "127.0.0.1") As String
@@ -104,7 +105,9 @@ Public Class SafeGuardToolsTests
         For Each f In {"local.ini", "server.ini", "config.db", "setup.sh", "windir/seiis.ini"}
             File.Copy(Path.Combine(root, "install", f), Path.Combine(install, f), True)
         Next
-        File.WriteAllText(install & "/server.ini", Text.RegularExpressions.Regex.Replace(File.ReadAllText(install & "/server.ini"), "(LdapServer1|LdapActiveServer)=[^\r\n]*", "$1=" & ldapServer))
+        ' Domain 2 is a copy of domain 1 on the live directory; domain 1's server is ldapServer.
+        Dim ini = Regex.Replace(File.ReadAllText(install & "/server.ini"), "(?m)^(Ldap[^\r\n]*)", "$1" & vbCrLf & "2$1")
+        File.WriteAllText(install & "/server.ini", Regex.Replace(ini, "(?m)^(LdapServer1|LdapActiveServer)=[^\r\n]*", "$1=" & ldapServer))
         Run("sh", install & "/setup.sh", registry:=install & "/registry")
         Dim env As New lorvilin.AppSettings
         env.getconfig(lorvilin.AppSettings.DebugType.Debug_none, install)
@@ -133,7 +136,7 @@ Public Class SafeGuardToolsTests
         Assert.Equal("OK", UpdateLastSync("", records))
         Assert.Contains("dn: cn=alice,cn=Users,dc=example,dc=local" & vbLf & "employeeType: SE007032609050000000000,", records)
         File.WriteAllText(storeFile, Store.Replace("2026-03-07T09:05", "2026-12-24T23:59"))
-        Assert.Equal("OK", UpdateLastSync("1 batch", records))
+        Assert.Equal("OK", UpdateLastSync("2 batch", records, "127.0.0.1:1"))
         Assert.Contains("employeeType: SE024122623590000000000,", records)
     End Sub
 
