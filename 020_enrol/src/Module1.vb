@@ -23,6 +23,7 @@ Module Module1
         OneswipeHandler.admin = New lorvilin.admin
         admin.bDebug = env.bDebug
         admin.sDebugFile = "enrol.txt"
+        admin.sInstallDir = "..\"
         seldap.remoteldap("1")
 
         Dim sQueryString As String = Environ("QUERY_STRING")
@@ -51,6 +52,7 @@ Module Module1
         admin.listuser(_userDn)
         admin.bCalledByEnrol = bCalledByEnrol
         admin.Mode = lorvilin.admin.eMode.SOFTTOKEN
+        admin.sSoftTokenEnrolURL = sSoftTokenURL
         admin.sPasscodeUpdate = softtoken.sPasscodes
         sResult = admin.edituser()
         mydebug.message("a", "setinfo_softtoken.edituser returned " & sResult)
