@@ -87,6 +87,7 @@ Partial Module Main
 
         ' Cookies: LorviLinAdmin (session), LorviLinNonce, LorviLinGroup (group picker), LorviLinMessage
         Dim Value As String
+        sCookieGroup = ""
         For Each Value In Split(Environ("HTTP_COOKIE"), ";")
             If InStr(Value, "=") > 0 Then
                 Dim sName As String = Trim(Left(Value, InStr(Value, "=") - 1))
@@ -145,6 +146,7 @@ Partial Module Main
                 Senderror("Invalid Request, Please Select The Page From The Menu", False)
                 Exit Sub
             End If
+            seldap.sCookieNonce = sCookieNonce
             Dispatch()
         End If
         Exit Sub

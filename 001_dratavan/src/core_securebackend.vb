@@ -327,11 +327,11 @@ Public Class reportajax
         sSessionID = (1000000 + CInt(BitConverter.ToUInt32(bytes, 0) Mod 8999999UI)).ToString
 
         Dim p As New Process
-        p.StartInfo.FileName = "admin.exe"
+        p.StartInfo.FileName = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "admin.exe")
         ' The whole query string goes as one quoted argument, so '&' and spaces reach the worker
         ' unsplit.
         p.StartInfo.Arguments = "reportworker " & QuoteArgument(qs & "&sessionid=" & sSessionID)
-        p.StartInfo.UseShellExecute = True
+        p.StartInfo.UseShellExecute = False
         Try
             p.Start()
             WriteSessionFile("PROGRESS " & GenerateProgessBar(0, 0))
