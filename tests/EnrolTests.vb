@@ -158,14 +158,17 @@ Public Class EnrolTests
         Dim aes As New lorvilin.AesCrypto
         aes.SetIV256(iv)
         Dim key = lorvilin.byteutils.ByteArrayToHexString(Security.Cryptography.SHA256.Create().ComputeHash(seed))
-        Dim blob = aes.EncryptBinInBinOut(Encoding.UTF8.GetBytes("A=sample&P=pw1&p1=123456&p2=654321"), key)
-        Dim data = lorvilin.byteutils.ByteArrayToHexString(iv.Concat(blob).ToArray())
+        Dim nfc = Function(content As String) Run(Signed("OneswipeNfc=9000&USERID=enr5&DATA=" & lorvilin.byteutils.ByteArrayToHexString(iv.Concat(aes.EncryptBinInBinOut(Encoding.UTF8.GetBytes(content), key)).ToArray()), seed))
 
-        Dim page = Run(Signed("OneswipeNfc=9000&USERID=enr5&DATA=" & data, seed))
+        Dim page = nfc("A=sample&P=pw1&p1=123456&p2=654321")
         Assert.Contains("Content-Type: text/html", page)
         Assert.Contains("value=""enr5""", page)
         Assert.Contains("value=""pw1""", page)
         Assert.Contains("value=""123456""", page)
+        ' An application the control file does not name gets the error page.
+        page = nfc("A=other&P=pw1")
+        Assert.StartsWith("Content-Type: text/html", page)
+        Assert.Contains("Application other not found", page)
     End Sub
 
     <Fact>

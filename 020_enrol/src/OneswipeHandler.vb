@@ -906,11 +906,12 @@ send_response:
 
         If do_nfc Then
             If sError.Length > 0 Then
+                Dim sHeaders As String = query
                 query = nfctemplate_dir.getfile("error.htm", Nothing, "$")
                 If query Is Nothing OrElse query = "" Then
-                    query = sError
+                    query = sHeaders & sError
                 Else
-                    query = ReplaceVar(query, "$MESSAGE$", sError)
+                    query = sHeaders & ReplaceVar(query, "$MESSAGE$", sError)
                 End If
                 log.Add(AuditLog.MessageType.Warning, userid, "NFC Error: " + sError, AuditLog.AlertType.None)
             End If
