@@ -39,6 +39,8 @@ Partial Friend Class seldap
 
         ' Loads only the requested attribute into the cache before it is cleared and committed.
         objADObject.RefreshCache(Props)
+        ' Mono's directory client sends no change for Clear; an empty value removes the attribute.
+        objADObject.Properties(sProperty).Value = Nothing
         objADObject.Properties(sProperty).Clear()
         objADObject.CommitChanges()
         sErr = Err.Description
