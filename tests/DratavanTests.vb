@@ -188,6 +188,25 @@ Public Class DratavanTests
     End Sub
 
     <Fact>
+    Public Sub DesktopPasswordResetBySecretQuestionAndPasscode()
+        Dim dn = User("dvquest", admin.eMode.STATICPW)
+        ' the answers as enrolment stores them: slot 3 date and current slot, slot 4 question number and answer
+        Dim a = dir.Admin() : a.listuser(dn)
+        Dim ldap As seldap = Field(a, "seldap")
+        ldap.setonepropertymulti(dn, ldap.sLdapAttribute2, 3, Date.Now.ToString("ddMMyy") & "4", True)
+        ldap.setonepropertymulti(dn, ldap.sLdapAttribute2, 4, "1Paris", True)
+        File.AppendAllText(dir.InstallDir & "/server.ini", "Password_Use_Secret_Questions=True" & vbCrLf)
+        Try
+            Assert.Contains("PROMPT1:What is the name of your first school?", Run("FLAG=DESKTOP&VERSION=7.0&STATUS=RESETPASSWORD&USERID=dvquest"))
+            Assert.Contains("AUTH:REQUESTPASSWORD", Run("FLAG=DESKTOP&VERSION=7.0&STATUS=RESETPASSWORD2&USERID=dvquest&PROMPT1REPLY=paris&PASSCODE=1234Static123"))
+            ' the next reset asks the next question, which has no answer here
+            Assert.Contains("AUTH:DENIED", Run("FLAG=DESKTOP&VERSION=7.0&STATUS=RESETPASSWORD2&USERID=dvquest&PROMPT1REPLY=paris&PASSCODE=1234Static123"))
+        Finally
+            File.AppendAllText(dir.InstallDir & "/server.ini", "Password_Use_Secret_Questions=False" & vbCrLf)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MoveTakesTheDraftFilesWhenTheHashFits()
         Dim from = NewId(), [to] = NewId()
         File.WriteAllText(dir.DataDir & "/MESSAGES/" & from & "/BODY", "x")
