@@ -19,6 +19,7 @@ Public Class DratavanMailSink
 
     Public Sub Dispose() Implements IDisposable.Dispose
         sink.Kill()
+        If Directory.Exists(Dir) Then Directory.Delete(Dir, True)
     End Sub
 End Class
 
