@@ -1,0 +1,159 @@
+Imports System.IO
+Imports System.Net.Sockets
+Imports System.Windows.Forms
+Imports Microsoft.Win32
+Imports Xunit
+
+''' <summary>
+''' The report tool (lorvilinreport.exe, 004): its command line (the built exe under mono, and main in
+''' this process where a message box answers) and its window (Form1's own handlers), on the LorviLin
+''' test directory with users managed through lorvilin.admin.
+''' </summary>
+Public Class ReportToolTests
+    Implements IClassFixture(Of LorviLinDirectory), IDisposable
+    Private ReadOnly d As LorviLinDirectory
+    Private ReadOnly oldInstallDir As Object
+
+    Public Sub New(fixture As LorviLinDirectory)
+        d = fixture
+        ' The window finds its install through the registry.
+        Using k = Registry.LocalMachine.CreateSubKey("Software\LorviLin\Security Server")
+            oldInstallDir = k.GetValue("InstallDir")
+            k.SetValue("InstallDir", d.InstallDir & "/")
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each f In Application.OpenForms.OfType(Of lorvilin.Form1)().ToList()
+            f.Close()
+        Next
+        Using k = Registry.LocalMachine.CreateSubKey("Software\LorviLin\Security Server")
+            If oldInstallDir Is Nothing Then k.DeleteValue("InstallDir", False) Else k.SetValue("InstallDir", oldInstallDir)
+            k.Flush()
+        End Using
+    End Sub
+
+    ''' <summary>Runs lorvilinreport.exe under mono with the arguments, on the test install; returns its exit code.</summary>
+    Private Function RunReport(ParamArray args() As String) As Integer
+        Dim reg = d.InstallDir & "/registry"
+        Dim key = Path.Combine(reg, "LocalMachine/software/lorvilin/security server")
+        Directory.CreateDirectory(key)
+        File.WriteAllText(Path.Combine(key, "values.xml"), "<values><value name=""InstallDir"" type=""string"">" & d.InstallDir & "/</value></values>")
+        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "lorvilinreport.exe")
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args.Select(Function(a) """" & a & """"))) With {.UseShellExecute = False}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("MONO_REGISTRY_PATH") = reg
+        If String.IsNullOrEmpty(psi.EnvironmentVariables("DISPLAY")) Then psi.EnvironmentVariables("DISPLAY") = ":99"
+        Using p = Process.Start(psi)
+            Assert.True(p.WaitForExit(120000))
+            Return p.ExitCode
+        End Using
+    End Function
+
+    ''' <summary>Runs main in this process; returns the text of the usage dialog or message box it shows (closing it), or "".</summary>
+    Private Function MessageShownBy(ParamArray args() As String) As String
+        Dim shown = ""
+        Dim t As New Timer With {.Interval = 200}
+        AddHandler t.Tick, Sub()
+                               For Each open As Form In Application.OpenForms
+                                   If open.Modal Then
+                                       shown = If(TypeOf open Is lorvilin.Dialog_usage, CType(open, lorvilin.Dialog_usage).Label1.Text, Field(open, "msgbox_text"))
+                                       t.Stop()
+                                       open.Close()
+                                       Exit For
+                                   End If
+                               Next
+                           End Sub
+        t.Start()
+        lorvilin.main.Main(args)
+        t.Stop()
+        Return shown
+    End Function
+
+    ' ---------------- jobs ----------------
+
+    <Fact>
+    Public Sub AutoRunWritesReportOfAllDomainsToFile()
+        Dim dn = d.NewUser("rptfile")
+        Dim csv = Path.GetTempFileName()
+        Assert.Equal(0, RunReport("/auto", "/hidegui", "/report=1", "/file=" & csv))
+        Dim text = File.ReadAllText(csv)
+        Assert.StartsWith("Report: All_Managed_Users", text)
+        Assert.Contains("example.local,Test,User,rptfile,", text)
+    End Sub
+
+    <Fact>
+    Public Sub AutoRunMailsReportOfOneDomain()
+        Dim dn = d.NewUser("rptoff")
+        Assert.StartsWith("OK", d.Edit(dn, Sub(a) a.Enabled = lorvilin.admin.eEnabled.DISABLED))
+        Dim l As New TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Dim mail = d.InstallDir & "/mail"
+        Dim root = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(root, "Security.sln"))
+            root = Path.GetDirectoryName(root.TrimEnd("/"c))
+        Loop
+        Using sink = Process.Start("python3", Path.Combine(root, "stubs/smtp/smtpsink.py") & " --port " & port & " --dir " & mail)
+            Try
+                File.AppendAllText(d.InstallDir & "/server.ini", "MailHost=127.0.0.1:" & port & vbCrLf & "MailTimeout=10000" & vbCrLf)
+                Threading.Thread.Sleep(1000)
+                Assert.Equal(0, RunReport("/auto", "/hidegui", "/report=2", "/domain=example.local", "/email=boss@example.local"))
+                Dim sent = File.ReadAllText(Directory.GetFiles(mail).Single())
+                Assert.Contains("X-Rcpt-To: <boss@example.local>", sent)
+                Dim body = Text.Encoding.UTF8.GetString(Convert.FromBase64String(sent.Substring(sent.IndexOf(vbCrLf & vbCrLf))))
+                Assert.StartsWith("Report: Disabled_Users", body)
+                Assert.Contains(",rptoff,", body)
+            Finally
+                sink.Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WindowRunsCustomFilterReportForOneDomain()
+        d.NewUser("rptwin1")
+        d.NewUser("rptother")
+        Dim f As New lorvilin.Form1
+        f.Show()
+        Application.DoEvents()
+        f.RadioButton23.Checked = True
+        f.TextBox4.Text = "(uid=rptwin*)"
+        f.sDomain = "example.local"
+        f.sListToFile = Path.GetTempFileName()
+        Click(f, "button_run")
+        Dim text = File.ReadAllText(f.sListToFile)
+        f.Close()
+        Assert.StartsWith("Report: Custom", text)
+        Assert.Contains(",rptwin1,", text)
+        Assert.DoesNotContain("rptother", text)
+    End Sub
+
+    <Fact>
+    Public Sub UnknownArgumentShowsUsage()
+        Assert.StartsWith("Command line options:", MessageShownBy("/colour=red"))
+        Assert.StartsWith("Command line options:", MessageShownBy("/?"))
+    End Sub
+
+    ' ---------------- rules ----------------
+
+    <Fact>
+    Public Sub ReportNumbersSelectTheirReports()
+        Dim csv = Path.GetTempFileName()
+        For Each n In {"8=DayCode_Users", "23=SecurAccess Used Count", "24=Voice_Call_Users", "25=Authentication_Type"}
+            lorvilin.main.Main({"/auto", "/hidegui", "/report=" & n.Split("="c)(0), "/file=" & csv})
+            Assert.StartsWith("Report: " & n.Split("="c)(1), File.ReadAllText(csv))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AutoNeedsAValidReportAndAnOutput()
+        Dim csv = Path.Combine(d.InstallDir, "none.csv")
+        Assert.StartsWith("Incorrect use of the command line option /report", MessageShownBy("/auto", "/report=26", "/file=" & csv))
+        Assert.StartsWith("Incorrect use of the command line option /report", MessageShownBy("/auto", "/report=x", "/file=" & csv))
+        Assert.StartsWith("/report= is not set", MessageShownBy("/auto", "/file=" & csv))
+        Assert.StartsWith("/file or /email is not set", MessageShownBy("/auto", "/report=1"))
+        Assert.False(File.Exists(csv))
+    End Sub
+End Class
