@@ -2,26 +2,42 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>admin.exe's jobs, each as a CGI run on a copy of the sample install (LorviLinDirectory), logged in as a full admin.</summary>
+''' <summary>
+''' admin.exe's jobs (issue 4), each as a CGI run of the built program on a copy of the sample install
+''' (LorviLinDirectory), logged in as a full admin; then the rules its start rests on.
+''' The licence check stays in force: no key decrypts, and every page here runs behind it.
+''' </summary>
 Public Class AdminTests
     Implements IClassFixture(Of LorviLinDirectory)
 
     Private ReadOnly dir As LorviLinDirectory
     Private ReadOnly exe As String
     Private ReadOnly work As String
+    Private ReadOnly root As String
     Private Shared loggedIn As String
 
     Public Sub New(fixture As LorviLinDirectory)
         dir = fixture
-        Dim root = AppDomain.CurrentDomain.BaseDirectory
+        root = AppDomain.CurrentDomain.BaseDirectory
         Do Until File.Exists(Path.Combine(root, "Security.sln"))
             root = Path.GetDirectoryName(root.TrimEnd("/"c))
         Loop
-        exe = Path.Combine(root, "install/secadmin/admin.exe")
+        ' The program runs from its own folder of the install (the report worker is started from there).
         work = Path.Combine(dir.InstallDir, "secadmin")
-        Directory.CreateDirectory(work)
-        ' The portal's two-step login checks the PIN first, then asks for the passcode.
-        If Not File.ReadAllText(dir.InstallDir & "/server.ini").Contains("RealTimePINFirst=True") Then File.AppendAllText(dir.InstallDir & "/server.ini", "RealTimePINFirst=True" & vbCrLf)
+        exe = Path.Combine(work, "admin.exe")
+        If Not File.Exists(exe) Then
+            Directory.CreateDirectory(work)
+            For Each f In Directory.GetFiles(Path.Combine(root, "install/secadmin"))
+                File.Copy(f, Path.Combine(work, Path.GetFileName(f)), True)
+            Next
+            ' The portal's two-step login checks the PIN first; users are created on OpenLDAP.
+            SetIni("RealTimePINFirst", "True")
+            SetIni("OpenLdapUserEdit", "True")
+        End If
+    End Sub
+
+    Private Sub SetIni(key As String, value As String)
+        File.AppendAllText(dir.InstallDir & "/server.ini", vbCrLf & key & "=" & value & vbCrLf)
     End Sub
 
     Private Function Run(query As String, Optional body As String = "", Optional cookie As String = "") As String
@@ -29,14 +45,16 @@ Public Class AdminTests
     End Function
 
     ''' <summary>A managed user with the PIN 1234, a static passcode and the given admin role.</summary>
-    Private Sub AdminUser(id As String, role As lorvilin.admin.eAdmin)
+    Private Function AdminUser(id As String, role As lorvilin.admin.eAdmin) As String
         If dir.Admin().GetDn(id).StartsWith("ERR") Then dir.NewUser(id)
-        Assert.StartsWith("OK", dir.Edit(dir.Admin().GetDn(id), Sub(a)
-                                                                     a.Mode = lorvilin.admin.eMode.STATICPW
-                                                                     a.sPassword = "Static1234"
-                                                                     a.Admin = role
-                                                                 End Sub))
-    End Sub
+        Dim dn = dir.Admin().GetDn(id)
+        Assert.StartsWith("OK", dir.Edit(dn, Sub(a)
+                                                 a.Mode = lorvilin.admin.eMode.STATICPW
+                                                 a.sPassword = "Static1234"
+                                                 a.Admin = role
+                                             End Sub))
+        Return dn
+    End Function
 
     Private Shared Function CookieOf(page As String, name As String) As String
         Return Regex.Match(page, "Set-cookie: " & name & "=([^;]*);").Groups(1).Value
@@ -51,36 +69,223 @@ Public Class AdminTests
         Return Run("", "userid=" & id & "&SESSION=" & key & "&PASSCODE=" & passcode)
     End Function
 
-    ''' <summary>Logs in as a full admin once; returns the cookie header and sets the nonce to send.</summary>
-    Private Function Session(ByRef nonce As String) As String
-        If loggedIn Is Nothing Then
-            AdminUser("adm1", lorvilin.admin.eAdmin.FULL)
-            Dim page = LogIn("adm1", "Static1234")
-            loggedIn = "LorviLinAdmin=" & CookieOf(page, "LorviLinAdmin") & "; LorviLinNonce=" & CookieOf(page, "LorviLinNonce")
-        End If
-        nonce = Regex.Match(loggedIn, "LorviLinNonce=(\w*)").Groups(1).Value
-        Return loggedIn
+    Private Shared Function SessionOf(page As String) As String
+        Return "LorviLinAdmin=" & CookieOf(page, "LorviLinAdmin") & "; LorviLinNonce=" & CookieOf(page, "LorviLinNonce")
     End Function
 
-    ''' <summary>A logged-in request: the action and its fields, the nonce added.</summary>
-    Private Function Page(query As String, Optional body As String = "") As String
-        Dim nonce As String = ""
-        Dim cookie = Session(nonce)
-        Return Run(query & "&senonce=" & nonce, body, cookie)
+    ''' <summary>A logged-in request as the full admin: the action and its fields, the nonce added.</summary>
+    Private Function Page(query As String, Optional body As String = "", Optional extraCookie As String = "") As String
+        If loggedIn Is Nothing Then AdminUser("adm1", lorvilin.admin.eAdmin.FULL) : loggedIn = SessionOf(LogIn("adm1", "Static1234"))
+        Dim nonce = Regex.Match(loggedIn, "LorviLinNonce=(\w*)").Groups(1).Value
+        Return Run(query & "&senonce=" & nonce, body, loggedIn & If(extraCookie = "", "", "; " & extraCookie))
+    End Function
+
+    Private Function Ini() As String
+        Return File.ReadAllText(dir.InstallDir & "/server.ini")
+    End Function
+
+    Private Function LogFile() As String
+        Return File.ReadAllText(dir.DataDir & "/LOG/LOG")
     End Function
 
     <Fact>
-    Public Sub LoginPinThenPasscodeSetsSessionAndRedirectsByRole()
+    Public Sub LoginPinThenPasscodeThenLogout()
         AdminUser("adm2", lorvilin.admin.eAdmin.CONFIG)
         Dim page = LogIn("adm2", "Static1234")
         Assert.Contains("Set-cookie: LorviLinAdmin=adm2", page)
-        Assert.Matches("Location: .*action=config&senonce=" & CookieOf(page, "LorviLinNonce"), page)
+        Dim nonce = CookieOf(page, "LorviLinNonce")
+        Assert.Matches("Location: .*action=config&senonce=" & nonce, page)
         Assert.Contains("Access Denied", LogIn("adm2", "Wrong9999"))
+        Dim out = Run("action=LOGOUT&senonce=" & nonce, "", SessionOf(page))
+        Assert.Contains("Set-cookie: LorviLinAdmin= ; path=/secadmin ; expires", out)
     End Sub
 
     <Fact>
-    Public Sub Dashboard()
-        Dim p = Page("action=DASHBOARD")
-        Console.WriteLine(p)
+    Public Sub DashboardAndItsRefreshes()
+        Assert.Contains("<td class=""log-bg", Page("action=DASHBOARD"))
+        Assert.Matches("\{""stats"":"".*Static\+Code.*"", ""chart"": """, Page("action=getDashboardLoginStatsAsJSON"))
+        Assert.Contains("<td class=""log-bg", Page("action=GetDashboardLogHTML"))
+        Assert.Contains("Trial", Page("action=getDashboardGatewayHTML"))
+        Assert.Contains("Not Installed", Page("action=getDashboardServicesHTML"))
+        Assert.Matches("example.local.*success", Page("action=GetDomainStatus"))
+    End Sub
+
+    <Fact>
+    Public Sub ConfigSectionsAndUpdateconfSaveServerIni()
+        For Each s In {"LICENCE", "TOKENTYPES", "TMPCODE", "PIN", "MOBILE", "INTEGRATED", "LOCKOUT", "HELPDESK", "SECURMAIL", "MIGRATE", "DEPLOY", "LOGGING", "RESTAPI", "GUI", "EMAIL", "URL", "ICE", "SECURPASSWORD"}
+            Dim shown = Page("action=CONFIG&section=" & s)
+            Assert.Contains("Set-cookie: LorviLinAdmin=adm1", shown)
+            Assert.DoesNotContain("Unknown Action", shown)
+        Next
+        Dim out = Page("action=updateconf", "section=TOKENTYPES&domain=example.local&allowrealtime=True&passcodeprompt=Enter+code&DayCodeMax=150&softtokendisplayname=My+Token")
+        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=CONFIG&section=TOKENTYPES", out)
+        Assert.Contains("RealTimeCodes=True", Ini())
+        Assert.Contains("RealTimeChallenge=Enter code", Ini())
+        Assert.Contains("DayCodeMax=99", Ini())
+        Page("action=updateconf", "section=LOCKOUT&domain=example.local&MaxFailedLogin=7")
+        Page("action=updateconf", "section=EMAIL&domain=example.local&emailserver=127.0.0.1%3a2526&adminemail=admin%40example.local")
+        Assert.Contains("MailAdmin=admin@example.local", Ini())
+    End Sub
+
+    <Fact>
+    Public Sub LicenceKeyThatDoesNotDecryptIsRefused()
+        Dim out = Page("action=updateconf", "section=LICENCE&domain=example.local&License=" & New String("A"c, 43))
+        Dim message = CookieOf(out, "LorviLinMessage")
+        Assert.Contains("Error, Failed To Decrypt Licence", Page("action=CONFIG&section=LICENCE", "", "LorviLinMessage=" & message))
+        Assert.DoesNotContain("License=AAAA", Ini())
+    End Sub
+
+    <Fact>
+    Public Sub RestApiAddIPAndTestEmail()
+        Page("action=updateconf", "section=RESTAPI&domain=example.local&restapiAllow=True&IPAddress=10.1.2.3")
+        Assert.Contains("RESTEnabled=True", Ini())
+        Page("action=ADDIP&IPAddress=10.1.2.4*10.1.2.5")
+        Dim list = New lorvilin.AesCrypto().DecryptStrStr(File.ReadAllText(dir.DataDir & "/CONTROL/REST_LIST"), lorvilin.AppSettings.sKey, True)
+        Assert.Contains("10.1.2.3", list)
+        Assert.Contains("10.1.2.5", list)
+
+        Dim mail = Path.Combine(dir.InstallDir, "mail")
+        Using sink = Process.Start(New ProcessStartInfo("python3", $"""{root}/stubs/smtp/smtpsink.py"" --port 2527 --dir ""{mail}""") With {.UseShellExecute = False})
+            Threading.Thread.Sleep(800)
+            Dim out = Page("action=TESTEMAIL", "emailserver=127.0.0.1%3a2527&adminemail=admin%40example.local&emailtest=alice%40example.local")
+            sink.Kill()
+            Assert.Contains("Email Sent OK", out)
+        End Using
+        Assert.Contains("alice@example.local", File.ReadAllText(Directory.GetFiles(mail)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub SecurPasswordIceAndAlertPagesAndUpdates()
+        Assert.Contains("action=PASSWORD&", Page("action=PASSWORD"))
+        Page("action=SECURPASSWORDUPDATE", "domainname=example.local&SecurPasswordAllow=True&SecurPasswordMinLength=9&prompt1=Favourite+colour")
+        Assert.Contains("Password_MinLength=9", Ini())
+        Assert.Contains("Password_Attribute_Prompt=Favourite colour", Ini())
+        Assert.Contains("action=ICE&", Page("action=ICE"))
+        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=ICE", Page("action=SECURICEUPDATE", "iceenabled=True&icemessage1=ICE+on+%24PASSCODE%24&icemessage2=ICE+off"))
+        Assert.Equal("ICE on $PASSCODE$", File.ReadAllText(dir.DataDir & "/SMSTEMPLATE/smsice.txt"))
+        Assert.Contains("action=MENUALERT&", Page("action=MENUALERT"))
+        Page("action=ALERTUPDATE", "alertlicense=True&alertgatewaydown=True")
+        Assert.Contains("AlertGatewayDown=True", Ini())
+    End Sub
+
+    <Fact>
+    Public Sub UsersMenuSearchCreateAndForm()
+        AdminUser("adm1", lorvilin.admin.eAdmin.FULL)
+        AdminUser("adm3", lorvilin.admin.eAdmin.NONE)
+        Assert.Contains("action=MENUUSER&", Page("action=MENUUSER"))
+        Assert.Contains("ACTION=USER&DN=cn%3dadm1", Page("action=SEARCH", "DOMAIN=example.local&LOGIN=adm"))
+        Page("action=SEARCH", "DOMAIN=example.local&LOGIN=newuser1&FIRST=New&LAST=Person&btnSource=createuser")
+        Assert.Equal("cn=newuser1,dc=example,dc=local", dir.Admin().GetDn("newuser1"))
+        Dim form = Page("action=USER&DN=cn%3dadm1%2cdc%3dexample%2cdc%3dlocal&DOMAIN=1")
+        Assert.Contains("value=""447700900123""", form)
+    End Sub
+
+    <Fact>
+    Public Sub EditUserActions()
+        Dim dn = AdminUser("edit1", lorvilin.admin.eAdmin.NONE)
+        Dim fields = "CN=" & Uri.EscapeDataString(dn) & "&DOMAIN=1&Enabled=Enabled&Admin=None&MODE=STATICPW&Password=Static1234&Pin=1234&Mobile=07700900555&btnSource="
+        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=user&dn=", Page("action=EDITUSER", fields))
+        Assert.Equal("07700900555", dir.List(dn).sMobile)
+        For Each b In {"refresh", "failedreset", "randompin", "usercreatepin", "usercreatemobile"}
+            Assert.Contains("?action=user&dn=", Page("action=EDITUSER", fields & b))
+        Next
+        Assert.Contains("Can&#39;t resend static code", Page("action=EDITUSER", fields & "resendpasscode"))
+        Assert.Contains("Admin Mode Must Be Set To HelpDesk", Page("action=EDITUSER", fields & "helpdeskgroup"))
+    End Sub
+
+    <Fact>
+    Public Sub GroupsSearchListUpdateDelete()
+        Dim dn = AdminUser("hd9", lorvilin.admin.eAdmin.HELPDESK)
+        Dim fields = "CN=" & Uri.EscapeDataString(dn) & "&DOMAIN=1&Enabled=Enabled&Admin=HelpDesk&MODE=STATICPW&Password=Static1234&Pin=1234&Mobile=07700900556&btnSource="
+        Dim search = Page("action=EDITUSER", fields & "helpdeskgroup")
+        Dim group = "LorviLinGroup=" & CookieOf(search, "LorviLinGroup")
+        Assert.Contains("action%3dEDITUSER", group)
+        Assert.Contains("ACTION=GROUPUPDATE", Page("action=GROUPLIST", "DOMAIN=example.local&GROUP=Sec", group))
+        Assert.Contains("?action=user&dn=", Page("action=GROUPUPDATE", "DOMAIN=example.local&GROUP=Security+Users", group))
+        Assert.Contains("Access Limited to Users In Group Security Users", LogFile())
+        Page("action=GROUPLIST", "DOMAIN=example.local&btnSource=deletegroup", group)
+        Assert.Contains("Access Set To Allow Any Users In Any Groups", LogFile())
+    End Sub
+
+    <Fact>
+    Public Sub LogViewFilterRefreshAndDownload()
+        Page("action=DASHBOARD")
+        Dim view = Page("action=MENULOG", "Lines=5&Logfilter=Static&autorefresh=10")
+        Assert.Contains("Access Accepted with Static Code", view)
+        Assert.DoesNotContain("Created</td>", view)
+        Dim download = Page("action=MENULOG", "btnSource=DownloadLog")
+        Assert.Contains("Content-Disposition: attachment; filename=""LOG.csv""", download)
+        Assert.Contains(",Information,", download)
+    End Sub
+
+    <Fact>
+    Public Sub ReportsMenuEachTypeCsvAllDomainsAndAsync()
+        AdminUser("adm1", lorvilin.admin.eAdmin.FULL)
+        Assert.Contains("action=MENUREPORT&", Page("action=MENUREPORT"))
+        For Each t In [Enum].GetNames(GetType(lorvilin.report.eReportType)).Where(Function(n) n <> "Unknown" AndAlso Not n.Contains("XX"))
+            Assert.Contains("Report: ", Page("action=report&domain=example.local&report=" & t))
+        Next
+        Assert.Contains("Report: ", Page("action=report&domain=example.local&report=UsersAuthInLastXXDays&authdays=7"))
+        Dim csv = Page("action=report&domain=example.local&report=Full_Admin&download.x=1")
+        Assert.Contains("filename=""Report.csv""", csv)
+        Assert.Contains("example.local,Test,User,adm1", csv)
+        Assert.Contains("Report: Static_Users", Page("action=report&domain=All+Domains&report=Static_Users"))
+
+        SetIni("AdminReportingAjax", "True")
+        Try
+            Dim started = Page("action=report&domain=example.local&report=Static_Users")
+            Dim session = Directory.GetFiles(dir.DataDir & "/LOCALADMINTMP", "session*.txt").Select(Function(f) Regex.Match(f, "session(\d+)\.txt").Groups(1).Value).First(Function(s) s <> "" AndAlso started.Contains(s))
+            Dim progress = ""
+            For i = 1 To 60
+                progress = Page("action=reportprogress&sessionid=" & session)
+                If progress.Contains("OK http") Then Exit For
+                Threading.Thread.Sleep(500)
+            Next
+            Assert.Contains("OK http", progress)
+            Assert.Contains("Report: Static_Users", Page("action=report&sessionid=" & session & "&domain=example.local&report=Static_Users"))
+        Finally
+            SetIni("AdminReportingAjax", "False")
+        End Try
+    End Sub
+
+    ' The rules the start rests on.
+
+    <Fact>
+    Public Sub TamperedStolenOrExpiredCookieAsksForLoginAgain()
+        Page("action=DASHBOARD")
+        Dim good = Regex.Match(loggedIn, "LorviLinAdmin=([^;]*)").Groups(1).Value
+        Dim fields = Uri.UnescapeDataString(good).Split(":"c)
+        Dim nonce = Regex.Match(loggedIn, "LorviLinNonce=(\w*)").Groups(1).Value
+        Dim tampered = fields.ToArray() : tampered(3) = "ADMIN2"
+        Dim stale = fields.ToArray() : stale(2) = "01012020"
+        For Each c In {tampered, stale}
+            Dim page = Run("action=DASHBOARD&senonce=" & nonce, "", "LorviLinAdmin=" & Uri.EscapeDataString(String.Join(":", c)) & "; LorviLinNonce=" & nonce)
+            Assert.Contains("name=""userid""", page)
+            Assert.DoesNotContain("Access Accepted", page)
+        Next
+        Dim moved = RunCgi(exe, work, "action=DASHBOARD&senonce=" & nonce, "", loggedIn)
+        Assert.Contains("Access Accepted", moved)
+    End Sub
+
+    <Fact>
+    Public Sub RequestWithoutTheSessionNonceIsRefused()
+        Page("action=DASHBOARD")
+        Dim out = Run("action=DASHBOARD&senonce=0000", "", loggedIn)
+        Assert.Contains("Invalid Request", out)
+        Assert.DoesNotContain("Access Accepted", out)
+    End Sub
+
+    <Fact>
+    Public Sub UnknownActionIsAnError()
+        Assert.Contains("Unknown Action", Page("action=NOSUCHPAGE"))
+    End Sub
+
+    <Fact>
+    Public Sub HelpdeskAdminIsKeptOutOfConfig()
+        AdminUser("hd8", lorvilin.admin.eAdmin.HELPDESK)
+        Dim page = LogIn("hd8", "Static1234")
+        Assert.Contains("action=menuuser", page)
+        Dim out = Run("action=CONFIG&senonce=" & CookieOf(page, "LorviLinNonce"), "", SessionOf(page))
+        Assert.Contains("You do not have access to this menu", out)
     End Sub
 End Class

@@ -111,7 +111,6 @@ Partial Module Main
             ' The role field is the inverse of create_cookie: ADMIN, HELPDESKn, LOGn or CONFIG
             Dim sFields() As String = Split(sCookie, ":")
             sAdministrator = sFields(0)
-            sUserID = sAdministrator
             Select Case True
                 Case sFields(3) = "ADMIN"
                     bFullAdmin = True
