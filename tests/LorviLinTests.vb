@@ -275,6 +275,25 @@ Public Class LorviLinTests
     End Sub
 
     <Fact>
+    Public Sub DefaultLicenceRefusesTheEleventhUser()
+        Assert.Equal("OK", d.Admin().Init())
+        Dim ldap As New lorvilin.seldap
+        ldap.remoteldap("1")
+        Dim data As String = ldap.GetAdminData()
+        Dim saved As String = ldap.getoneproperty(ldap.sLdapAdminUser, ldap.sLdapAttribute)
+        ldap.sDN = ldap.sLdapAdminUser
+        ldap.setldap(Left(New lorvilin.AesCrypto().EncryptASCII7(data.Substring(0, 39) & "000010", ldap.sKey), 64))
+        Try
+            Dim a = d.Admin()
+            a.sUserID = "limittest" : a.sLastName = "Limit" : a.sMobile = "07700900124"
+            Assert.Equal("ERROR Maximum User License Exceeded", a.adduser())
+        Finally
+            ldap.sDN = ldap.sLdapAdminUser
+            ldap.setldap(saved)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DomainSettingsUseTheDomainNumberPrefix()
         Assert.Equal("OK", d.Admin().Init())
         lorvilin.EnvironmentConfig.getconfig("2")
