@@ -9,6 +9,7 @@ Public Class LorviLinDirectory
     Implements IDisposable
     Public ReadOnly InstallDir As String = Path.Combine(Path.GetTempPath(), "lorvilin-tests-" & Process.GetCurrentProcess().Id)
     Public ReadOnly DataDir As String = InstallDir & "/data"
+    Private ReadOnly LdapDir As String = Path.Combine(Path.GetTempPath(), "lorvilin-tests-ldap")
 
     Public Sub New()
         Dim root = AppDomain.CurrentDomain.BaseDirectory
@@ -16,7 +17,7 @@ Public Class LorviLinDirectory
             root = Path.GetDirectoryName(root.TrimEnd("/"c))
         Loop
         Dim psi As New ProcessStartInfo("sh", Path.Combine(root, "stubs/ldap/start.sh")) With {.UseShellExecute = False}
-        psi.EnvironmentVariables("LDAP_WORKDIR") = Path.Combine(Path.GetTempPath(), "lorvilin-tests-ldap")
+        psi.EnvironmentVariables("LDAP_WORKDIR") = LdapDir
         psi.EnvironmentVariables("LDAP_URL") = "ldap://127.0.0.1:3899/"
         Process.Start(psi).WaitForExit()
 
@@ -39,6 +40,7 @@ Public Class LorviLinDirectory
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Process.GetProcessById(CInt(File.ReadAllText(LdapDir & "/slapd.pid").Trim())).Kill()
         Directory.Delete(InstallDir, True)
         If Directory.Exists(InstallDir & "-nokey") Then Directory.Delete(InstallDir & "-nokey", True)
     End Sub
