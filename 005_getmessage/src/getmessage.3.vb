@@ -19,7 +19,7 @@ Partial Module getmessage
                 goGETMESS()
             End If
             sFileBuffer = getfile(sMessageDir + "\" + sOption(1) + "\CONTROL")
-            sFileBuffer = oCrypt.Decrypt(sFileBuffer, env.sKey())
+            sFileBuffer = oCrypt.Decrypt(sFileBuffer, env.sKey)
             FileLine = Split(sFileBuffer, Chr(13) + Chr(10))
             Dim sFrom As String = Mid(FileLine(5), InStr(FileLine(5), ":") + 1)
             Dim sTo As String = Mid(FileLine(2), InStr(FileLine(2), ":") + 1)
@@ -31,7 +31,7 @@ Partial Module getmessage
                 sSubject = Mid(FileLine(4), InStr(FileLine(4), ":") + 1)
             End If
             'BODY
-            lReturn = aes.DecryptFile(sMessageDir + "\" + sOption(1) + "\BODY", sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin", env.sKey())
+            lReturn = aes.DecryptFile(sMessageDir + "\" + sOption(1) + "\BODY", sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin", env.sKey)
             sBody = getfile(sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin")
             secommon.WipeFile(sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin")
 
@@ -48,7 +48,7 @@ Partial Module getmessage
                         sFileName = s
                     End If
                     mydebug.message("a", "goSaveEML.Decrypting " + sMessageDir + "\" + sOption(1) + "\" + sFileName)
-                    lReturn = aes.DecryptFile(sMessageDir + "\" + sOption(1) + "\" + sFileName, sMessageDir + "\" + sOption(1) + "\LORVILINTMPDIR\" + sFileName, env.sKey())
+                    lReturn = aes.DecryptFile(sMessageDir + "\" + sOption(1) + "\" + sFileName, sMessageDir + "\" + sOption(1) + "\LORVILINTMPDIR\" + sFileName, env.sKey)
                     Mail.Attachments.Add(New System.Net.Mail.Attachment(sMessageDir + "\" + sOption(1) + "\LORVILINTMPDIR\" + sFileName))
                 End If
                 s = Dir()
@@ -65,7 +65,7 @@ Partial Module getmessage
             mydebug.message("a", "goSaveEML.renaame " + s2 + " to Message.eml")
             System.IO.File.Move(sMessageDir + "\" + sOption(1) + "\LORVILINTMPDIR\EML\" + s2, sMessageDir + "\" + sOption(1) + "\MESSAGE.eml")
             Directory.Delete(sMessageDir + "\" + sOption(1) + "\LORVILINTMPDIR\EML")
-            goATTACTMENT("MESSAGE.eml")
+            goATTACTMENT("MESSAGE.eml", False)
             secommon.WipeDir(sMessageDir + "\" + sOption(1) + "\LORVILINTMPDIR")
         Else
             message_missing(sOption(1))
@@ -86,7 +86,7 @@ L0:
             If IO.File.Exists(sMessageDir + "\" + sOption(1) + "\CONTROL") Then
                 On Error GoTo L0
                 sFileBuffer = getfile(sMessageDir + "\" + sOption(1) + "\CONTROL")
-                sFileBuffer = oCrypt.Decrypt(sFileBuffer, env.sKey())
+                sFileBuffer = oCrypt.Decrypt(sFileBuffer, env.sKey)
                 FileLine = Split(sFileBuffer, Chr(13) + Chr(10))
                 sBody = "Date: " + Mid(FileLine(5), InStr(FileLine(5), ":") + 1) + Chr(13) + Chr(10)
                 sBody = sBody + "From: " + Mid(FileLine(2), InStr(FileLine(2), ":") + 1) + Chr(13) + Chr(10)
@@ -99,7 +99,7 @@ L0:
                 End If
                 sBody = sBody + "Subject: " + sSubject + Chr(13) + Chr(10)
                 'BODY
-                lReturn = aes.DecryptFile(sMessageDir + "\" + sOption(1) + "\BODY", sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin", env.sKey())
+                lReturn = aes.DecryptFile(sMessageDir + "\" + sOption(1) + "\BODY", sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin", env.sKey)
                 sBody2 = getfile(sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin")
                 secommon.WipeFile(sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin")
                 sBody = sBody + sBody2
@@ -148,7 +148,7 @@ L0:
         If CheckID(sOption(1)) Then
             If IO.File.Exists(sMessageDir + "\" + sOption(1) + "\CONTROL") Then
                 sFileBuffer = getfile(sMessageDir + "\" + sOption(1) + "\CONTROL")
-                sFileBuffer = oCrypt.Decrypt(sFileBuffer, env.sKey())
+                sFileBuffer = oCrypt.Decrypt(sFileBuffer, env.sKey)
                 FileLine = Split(sFileBuffer, Chr(13) + Chr(10))
                 sHTML = getfile(sHtmlDir + "\reply.htm")
                 sHTML = Replace(sHTML, "$MAILBOXID$", secommon.webdisplay(sMailBoxID))
@@ -176,12 +176,12 @@ L0:
                 If Left(sOption(2), 6) = "update" Then
                     mydebug.message("a", "goREPLY.file attach update detected")
 
-                    lReturn = aes.DecryptFile(env.sDirData + "\MESSAGES\" + sMessageIDReply + "\SUBJECT", env.sDirData + "\MESSAGES\" + sMessageIDReply + "\SUBJECTtmplorvilin", env.sKey())
+                    lReturn = aes.DecryptFile(env.sDirData + "\MESSAGES\" + sMessageIDReply + "\SUBJECT", env.sDirData + "\MESSAGES\" + sMessageIDReply + "\SUBJECTtmplorvilin", env.sKey)
                     sSubject = getfile(env.sDirData + "\MESSAGES\" + sMessageIDReply + "\SUBJECTtmplorvilin")
                     secommon.WipeFile(env.sDirData + "\MESSAGES\" + sMessageIDReply + "\SUBJECTtmplorvilin")
                     sHTML = Replace(sHTML, "$SUBJECT$", secommon.webdisplay(sSubject))
                     sBody = String.Empty
-                    lReturn = aes.DecryptFile(env.sDirData + "\MESSAGES\" + sMessageIDReply + "\BODY", env.sDirData + "\MESSAGES\" + sMessageIDReply + "\BODYtmplorvilin", env.sKey())
+                    lReturn = aes.DecryptFile(env.sDirData + "\MESSAGES\" + sMessageIDReply + "\BODY", env.sDirData + "\MESSAGES\" + sMessageIDReply + "\BODYtmplorvilin", env.sKey)
                     sBody = getfile(env.sDirData + "\MESSAGES\" + sMessageIDReply + "\BODYtmplorvilin")
                     secommon.WipeFile(env.sDirData + "\MESSAGES\" + sMessageIDReply + "\BODYtmplorvilin")
                     sHTML = Replace(sHTML, "$BODY$", CleanHTML(sBody))
@@ -212,7 +212,7 @@ L0:
                     sSubject = seBase64Decode(sSubject)
                     sHTML = Replace(sHTML, "$SUBJECT$", "Re: " + secommon.webdisplay(sSubject))
                     sBody = String.Empty
-                    lReturn = aes.DecryptFile(sMessageDir + "\" + sOption(1) + "\BODY", sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin", env.sKey())
+                    lReturn = aes.DecryptFile(sMessageDir + "\" + sOption(1) + "\BODY", sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin", env.sKey)
                     sBody = getfile(sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin")
                     secommon.WipeFile(sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin")
                     sHTML = Replace(sHTML, "$BODY$", CleanHTML(sBody))

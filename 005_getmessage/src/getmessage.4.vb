@@ -348,7 +348,7 @@ errorhandler:
 
 	Private Function IsMessageSubDir(ByVal sID As String) As Boolean
 		Try
-			Dim sBase As String = System.IO.Path.GetFullPath(env.sDirData & "\MESSAGES\").TrimEnd("\"c)
+			Dim sBase As String = System.IO.Path.GetFullPath(env.sDirData & "\MESSAGES\").TrimEnd("\"c, "/"c)
 			Dim sFull As String = System.IO.Path.GetFullPath(env.sDirData & "\MESSAGES\" & sID)
 			Return String.Equals(System.IO.Path.GetDirectoryName(sFull), sBase, StringComparison.OrdinalIgnoreCase)
 		Catch

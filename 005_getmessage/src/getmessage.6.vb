@@ -72,7 +72,7 @@ checkid_exit:
     Private Function IsIDInDir(ByVal sBaseDir As String, ByVal sID As String) As Boolean
         Try
             Dim sBase As String = Path.GetFullPath(sBaseDir & "\")
-            If Not sBase.EndsWith("\") Then sBase &= "\"
+            If Not sBase.EndsWith("\") AndAlso Not sBase.EndsWith("/") Then sBase &= "\"
             Dim sFull As String = Path.GetFullPath(sBaseDir & "\" & sID)
             If Not sFull.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then Return False
             Return sFull.IndexOfAny(New Char() {"\"c, "/"c}, sBase.Length) < 0
