@@ -76,6 +76,7 @@ Public Class EnrolTests
         Dim url = StartEnrolment(user, dn, seed, code)
         Dim full32 = lorvilin.softtoken.GetFullSeed(lorvilin.softtoken.GetSeedFromSoftTokenURL(url), code)
         Assert.Contains("RESULT:OK", Run(Signed(EnrolQuery(user, url, code), Nothing, full32)))
+        Assert.StartsWith("S", dir.Record(dn).Substring(17))
         Return seed
     End Function
 
@@ -85,6 +86,13 @@ Public Class EnrolTests
         Assert.Contains("RESULT:OK", Run(Signed("OneswipeOnline=8000&ACTION=REGISTER&USERID=" & user & "&PLATFORM=ANDROID:9&DATA=push-" & user, seed)))
         Return seed
     End Function
+
+    ''' <summary>A login that waits for the phone: 001's PushInit, as the login checks start it, from a remote address.</summary>
+    Private Sub PushLogin(dn As String, Optional remote As String = "")
+        Dim auth As New lorvilin.Authenticator(New lorvilin.EnvironmentConfig) With {.seldap = Ldap(dn), .UserDn = dn, .sRemoteID = remote}
+        auth.seldap.sDN = dn
+        Assert.True(auth.PushInit(dir.Record(dn).Substring(17)))
+    End Sub
 
     <Fact>
     Public Sub Enrol_StoresTheAppsSeedAndRefusesABadSignature()
@@ -123,9 +131,7 @@ Public Class EnrolTests
         Dim query = Signed("OneswipeOnline=8000&ACTION=GETPENDING&USERID=enr3", seed)
         Assert.Contains("MESSAGE:No+pending+authentications", Run(query))
 
-        Dim auth As New lorvilin.Authenticator(New lorvilin.EnvironmentConfig) With {.seldap = Ldap(dn), .UserDn = dn, .sRemoteID = "10.1.2.3"}
-        auth.seldap.sDN = dn
-        Assert.True(auth.PushInit(dir.Record(dn).Substring(17)))
+        PushLogin(dn, "10.1.2.3")
         Dim reply = Run(query)
         Assert.Matches("CHALLENGE:[0-9A-F]{32}", reply)
         Assert.Contains("login+attempt+from+10.1.2.3", reply)
@@ -135,9 +141,7 @@ Public Class EnrolTests
     Public Sub AcceptAndDeny_AnswerThePendingPushLogin()
         Dim dn As String = Nothing
         Dim seed = Registered("enr4", dn)
-        Dim auth As New lorvilin.Authenticator(New lorvilin.EnvironmentConfig) With {.seldap = Ldap(dn), .UserDn = dn}
-        auth.seldap.sDN = dn
-        auth.PushInit(dir.Record(dn).Substring(17))
+        PushLogin(dn)
         Dim challenge = Text.RegularExpressions.Regex.Match(Run(Signed("OneswipeOnline=8000&ACTION=GETPENDING&USERID=enr4", seed)), "CHALLENGE:(\w+)").Groups(1).Value
 
         Assert.Contains("RESULT:OK", Run(Signed("OneswipeOnline=8000&ACTION=ACCEPT&USERID=enr4&CHALLENGE=" & challenge & "&CHALLENGERESPONSE=S1%20H1", seed)))
@@ -180,7 +184,7 @@ Public Class EnrolTests
     End Sub
 
     <Fact>
-    Public Sub SignedRequestsOfAnotherSeedOrUnenrolledSeedsGetNothing()
+    Public Sub RequestsSignedWithAnotherSeedGetNothing()
         Dim dn As String = Nothing, seed As Byte() = Nothing, code As String = Nothing
         Dim url = StartEnrolment("enr7", dn, seed, code)
         ' An enrolment URL whose seed is not the one the user was given is refused.
@@ -188,10 +192,8 @@ Public Class EnrolTests
         Assert.Contains("RESULT:ERR Bad request", Run(Signed(EnrolQuery("enr7", otherUrl, code), Nothing, lorvilin.softtoken.GetFullSeed("AAAAAAAAAAAAA", code))))
 
         Registered("enr8", dn)
-        Dim auth As New lorvilin.Authenticator(New lorvilin.EnvironmentConfig) With {.seldap = Ldap(dn), .UserDn = dn}
-        auth.seldap.sDN = dn
-        auth.PushInit(dir.Record(dn).Substring(17))
-        Dim reply = Run(Signed("OneswipeOnline=8000&ACTION=GETPENDING&USERID=enr8", seed)) ' signed with enr7's seed
+        PushLogin(dn)
+        Dim reply = Run(Signed("OneswipeOnline=8000&ACTION=GETPENDING&USERID=enr8", seed)) ' enr7's seed
         Assert.DoesNotContain("CHALLENGE:", reply)
         Assert.Contains("MESSAGE:" & vbCrLf, reply)
     End Sub
