@@ -50,23 +50,29 @@ Public Class ReportToolTests
         End Using
     End Function
 
-    ''' <summary>Runs main in this process; returns the text of the usage dialog or message box it shows (closing it), or "".</summary>
-    Private Function MessageShownBy(ParamArray args() As String) As String
-        Dim shown = ""
+    ''' <summary>Runs the action on the next modal window (dialog or message box) as soon as it shows.</summary>
+    Private Sub OnNextModal(act As Action(Of Form))
         Dim t As New Timer With {.Interval = 200}
         AddHandler t.Tick, Sub()
                                For Each open As Form In Application.OpenForms
                                    If open.Modal Then
-                                       shown = If(TypeOf open Is lorvilin.Dialog_usage, CType(open, lorvilin.Dialog_usage).Label1.Text, Field(open, "msgbox_text"))
                                        t.Stop()
-                                       open.Close()
+                                       act(open)
                                        Exit For
                                    End If
                                Next
                            End Sub
         t.Start()
+    End Sub
+
+    ''' <summary>Runs main in this process; returns the text of the usage dialog or message box it shows (closing it), or "".</summary>
+    Private Function MessageShownBy(ParamArray args() As String) As String
+        Dim shown = ""
+        OnNextModal(Sub(open)
+                        shown = If(TypeOf open Is lorvilin.Dialog_usage, CType(open, lorvilin.Dialog_usage).Label1.Text, Field(open, "msgbox_text"))
+                        open.Close()
+                    End Sub)
         lorvilin.main.Main(args)
-        t.Stop()
         Return shown
     End Function
 
@@ -121,9 +127,10 @@ Public Class ReportToolTests
         f.RadioButton23.Checked = True
         f.TextBox4.Text = "(uid=rptwin*)"
         f.sDomain = "example.local"
-        f.sListToFile = Path.GetTempFileName()
+        f.SaveFileDialog1.FileName = Path.Combine(d.InstallDir, "window.csv")
+        OnNextModal(Sub(open) open.BeginInvoke(New MethodInvoker(AddressOf CType(open.AcceptButton, Button).PerformClick)))
         Click(f, "button_run")
-        Dim text = File.ReadAllText(f.sListToFile)
+        Dim text = File.ReadAllText(f.SaveFileDialog1.FileName)
         f.Close()
         Assert.StartsWith("Report: Custom", text)
         Assert.Contains(",rptwin1,", text)

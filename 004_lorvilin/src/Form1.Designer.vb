@@ -55,6 +55,7 @@ Partial Class Form1
         Me.button_run = New System.Windows.Forms.Button()
         Me.ProgressBar1 = New System.Windows.Forms.ProgressBar()
         Me.Label2 = New System.Windows.Forms.Label()
+        Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog()
         Me.SuspendLayout()
         '
         'RadioButton1
@@ -350,6 +351,11 @@ Partial Class Form1
         Me.Label2.TabIndex = 32
         Me.Label2.Text = ""
         '
+        'SaveFileDialog1
+        '
+        Me.SaveFileDialog1.DefaultExt = "csv"
+        Me.SaveFileDialog1.Filter = "CSV files (*.csv)|*.csv|All files (*.*)|*.*"
+        '
         'Form1
         '
         Me.AcceptButton = Me.button_run
@@ -430,4 +436,5 @@ Partial Class Form1
     Friend WithEvents button_run As System.Windows.Forms.Button
     Friend WithEvents ProgressBar1 As System.Windows.Forms.ProgressBar
     Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
 End Class

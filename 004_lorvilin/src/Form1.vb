@@ -4,7 +4,7 @@ Imports Microsoft.Win32
 ''' The report window. RadioButtonN picks report type N, TextBox1/TextBox3 hold the days of the two
 ''' "last XX days" reports, TextBox2 the LDAP base and TextBox4 the custom filter. button_run runs
 ''' the report on sDomain (every domain when empty) and writes its CSV to sListToFile and mails it
-''' to sMail, as main sets them from the command line.
+''' to sMail, as main sets them from the command line, else to the file the user picks.
 ''' </summary>
 Public Class Form1
     Dim env As New AppSettings
@@ -50,7 +50,10 @@ enderror:
             r.setdomain(sDomain)
             r.runreport(ri)
         End If
-        If sListToFile <> "" Then IO.File.WriteAllText(sListToFile, r.sReportOutput)
+        ' With no /file= or /email= given, the window asks where to save the report.
+        Dim sFile As String = sListToFile
+        If sFile = "" And sMail = "" AndAlso SaveFileDialog1.ShowDialog() = DialogResult.OK Then sFile = SaveFileDialog1.FileName
+        If sFile <> "" Then IO.File.WriteAllText(sFile, r.sReportOutput)
         If sMail <> "" Then Label2.Text = New secommon(New EnvironmentConfig).SendEmailMessage(AppSettings.sMailAdmin, sMail, "Report: " & r.ReportType.ToString, r.sReportOutput, Nothing, False)
         button_run.Enabled = True
         Exit Sub
