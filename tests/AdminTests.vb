@@ -116,6 +116,7 @@ Public Class AdminTests
             Dim shown = Page("action=CONFIG&section=" & s)
             Assert.Contains("Set-cookie: LorviLinAdmin=adm1", shown)
             Assert.DoesNotContain("Unknown Action", shown)
+            Assert.Contains("Location: http://127.0.0.1/secadmin/?action=CONFIG&section=" & s & "&", Page("action=updateconf", "section=" & s & "&domain=example.local"))
         Next
         Dim out = Page("action=updateconf", "section=TOKENTYPES&domain=example.local&allowrealtime=True&passcodeprompt=Enter+code&DayCodeMax=150&softtokendisplayname=My+Token")
         Assert.Contains("Location: http://127.0.0.1/secadmin/?action=CONFIG&section=TOKENTYPES", out)
