@@ -4,7 +4,7 @@ Public Class SkinnyAes
   ''' </summary>
   ''' <remarks></remarks>
 
-  Private ReadOnly mydebug As New webauth.mydebug
+  Private ReadOnly mydebug As New lorvilin.mydebug
   Private ReadOnly iv128(15) As Byte
   Private ReadOnly iv256() As Byte = {&H34, &H3F, &H12, &H1D, &H15, &H2D, &H11, &H84, &HB5, &H65, &H10, &HDA, &H4A, &HC0, &H2, &HF5}
   Private ReadOnly bUse256BitCrypto As Boolean = False
