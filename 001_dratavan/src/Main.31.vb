@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Web
-Imports System.Collections.Specialized
 
 Partial Module Main
     ''' <summary>
