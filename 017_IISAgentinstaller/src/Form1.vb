@@ -6,8 +6,8 @@ Imports LorviLin.IISAgent  'for admin
 Friend Class Form1
     Inherits System.Windows.Forms.Form
 
-    Dim mydebug As New IIS_Agent_installer.mydebug
-    Dim inifile As New IIS_Agent_installer.inifile
+    Dim mydebug As New lorvilin.mydebug
+    Dim inifile As New lorvilin.inifile
 
     Dim aes128 As New AesCipher(False, "UTF-8")
     Dim aes256 As New AesCipher(True, "UTF-8")
@@ -45,7 +45,7 @@ Friend Class Form1
 
         On Error GoTo Err_Handler
         Dim myID As String = "[" + Threading.Thread.CurrentThread.ManagedThreadId.ToString() + "]"
-        Dim mydebug As New IIS_Agent_installer.mydebug
+        Dim mydebug As New lorvilin.mydebug
 
         Dim str As String = ""
         Dim ix As Integer
@@ -185,8 +185,8 @@ Err_Handler:
         Application.DoEvents()
 
         Dim sr As New seradius
-        sr.bDebug = IIS_Agent_installer.mydebug.bDebug
-        sr.sDebugFile = IIS_Agent_installer.mydebug.sDebugFile
+        sr.bDebug = lorvilin.mydebug.bDebug
+        sr.sDebugFile = lorvilin.mydebug.sDebugFile
         sr.sEncoding = "ISO-8859-1"
 
         sr.sServerAddress = sServer
@@ -257,8 +257,8 @@ Err_Handler:
     Private Sub Form1_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
 
         On Error GoTo Err_Handler
-        IIS_Agent_installer.mydebug.bDebug = True
-        IIS_Agent_installer.mydebug.sDebugFile = "ms_server_agent_config.txt"
+        lorvilin.mydebug.bDebug = True
+        lorvilin.mydebug.sDebugFile = "ms_server_agent_config.txt"
         bStartup = True
         mydebug.message("a", "Form1_Load.Populating certificate dropdown...")
         CertificateDropdown.Items.Clear()
@@ -1086,7 +1086,7 @@ Err_Handler:
         LabelUpdateOK.Visible = False
         Dim oldserver1, oldport1, oldsecret1 As String
         Dim oldserver2, oldport2, oldsecret2 As String
-        IIS_Agent_installer.mydebug.bDebug = True
+        lorvilin.mydebug.bDebug = True
         oldserver1 = ""
         oldserver2 = ""
 
