@@ -9,7 +9,9 @@ Public Class LorviLinDirectory
     Implements IDisposable
     Public ReadOnly InstallDir As String = Path.Combine(Path.GetTempPath(), "lorvilin-tests-" & Process.GetCurrentProcess().Id)
     Public ReadOnly DataDir As String = InstallDir & "/data"
-    Private ReadOnly LdapDir As String = Path.Combine(Path.GetTempPath(), "lorvilin-tests-ldap")
+    ''' <summary>The port of the test slapd (TEST_LDAP_PORT lets two test runs on one machine keep apart).</summary>
+    Public Shared ReadOnly LdapPort As String = If(Environment.GetEnvironmentVariable("TEST_LDAP_PORT"), "3899")
+    Private ReadOnly LdapDir As String = Path.Combine(Path.GetTempPath(), "lorvilin-tests-ldap-" & LdapPort)
 
     Public Sub New()
         Dim root = AppDomain.CurrentDomain.BaseDirectory
@@ -18,7 +20,7 @@ Public Class LorviLinDirectory
         Loop
         Dim psi As New ProcessStartInfo("sh", Path.Combine(root, "stubs/ldap/start.sh")) With {.UseShellExecute = False}
         psi.EnvironmentVariables("LDAP_WORKDIR") = LdapDir
-        psi.EnvironmentVariables("LDAP_URL") = "ldap://127.0.0.1:3899/"
+        psi.EnvironmentVariables("LDAP_URL") = "ldap://127.0.0.1:" & LdapPort & "/"
         Process.Start(psi).WaitForExit()
 
         Directory.CreateDirectory(InstallDir)
@@ -35,7 +37,7 @@ Public Class LorviLinDirectory
         Dim local = File.ReadAllText(InstallDir & "/local.ini")
         File.WriteAllText(InstallDir & "/local.ini", Text.RegularExpressions.Regex.Replace(local, "DataDirectory=[^\r\n]*", "DataDirectory=" & DataDir))
         Dim server = File.ReadAllText(InstallDir & "/server.ini")
-        server = Text.RegularExpressions.Regex.Replace(server, "(LdapServer1|LdapActiveServer)=[^\r\n]*", "$1=127.0.0.1:3899")
+        server = Text.RegularExpressions.Regex.Replace(server, "(LdapServer1|LdapActiveServer)=[^\r\n]*", "$1=127.0.0.1:" & LdapPort)
         File.WriteAllText(InstallDir & "/server.ini", server & vbCrLf & "2PinLength=6" & vbCrLf)
     End Sub
 

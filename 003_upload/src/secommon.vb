@@ -1076,7 +1076,7 @@ e1:     If Err.Number <> 0 Then
     Public Function ToValidResourcePath(filepath As String) As String
         ' The trailing separator makes the prefix check below match only inside Resources itself,
         ' not a sibling folder such as Resources2.
-        Dim resourcesPath As String = Path.GetFullPath(Path.Combine(AppEnvironment.sDirData, "Resources\"))
+        Dim resourcesPath As String = Path.GetFullPath(Path.Combine(AppEnvironment.sDirData, "Resources" & Path.DirectorySeparatorChar))
         mydebug.message("a", "secommon.GetResource.Resources path = " & resourcesPath)
         Return ToSafeChildPathOf(filepath, resourcesPath, AppEnvironment.sDirData)
     End Function
