@@ -36,7 +36,7 @@ Friend Class Handler_Modem
 
     '##################################################################################
     Protected Overloads Sub debug(ByRef s As String)
-        debug("<MODEM>   " & s)
+        MyBase.debug("<MODEM>   " & s)
     End Sub
     '##################################################################################
     Protected Overrides Function do_readsetting(ByVal key As String, ByVal value As String) As Boolean

@@ -35,11 +35,11 @@ Friend Class Handler_Web
     Protected Overloads Sub debug(ByRef s As String)
         Select Case type
             Case HandlerType.WEB
-                debug("<WEB  >   " & s)
+                MyBase.debug("<WEB  >   " & s)
             Case HandlerType.VOICE
-                debug("<VOICE>   " & s)
+                MyBase.debug("<VOICE>   " & s)
             Case HandlerType.SMPP
-                debug("<SMPP >   " & s)
+                MyBase.debug("<SMPP >   " & s)
         End Select
     End Sub
 
