@@ -30,9 +30,6 @@ Public Class AdminTests
             For Each f In Directory.GetFiles(Path.Combine(root, "install/secadmin"))
                 File.Copy(f, Path.Combine(work, Path.GetFileName(f)), True)
             Next
-            ' The portal's two-step login checks the PIN first; users are created on OpenLDAP.
-            SetIni("RealTimePINFirst", "True")
-            SetIni("OpenLdapUserEdit", "True")
         End If
     End Sub
 
