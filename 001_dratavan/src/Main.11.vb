@@ -567,7 +567,7 @@ ErrorHandler:
             Dim sNasDir As String = System.IO.Path.GetFullPath(AppEnvironment.sDirData & "\RADIUS\NAS\")
             Dim sNasPath As String = System.IO.Path.GetFullPath(sNasDir & sNasFile)
             Dim sParent As String = System.IO.Path.GetDirectoryName(sNasPath)
-            If sParent IsNot Nothing AndAlso System.IO.Path.GetFileName(sNasPath) <> "" AndAlso String.Equals(sParent.TrimEnd("\"c), sNasDir.TrimEnd("\"c), StringComparison.OrdinalIgnoreCase) Then
+            If sParent IsNot Nothing AndAlso System.IO.Path.GetFileName(sNasPath) <> "" AndAlso String.Equals(sParent.TrimEnd("\"c, IO.Path.DirectorySeparatorChar), sNasDir.TrimEnd("\"c, IO.Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase) Then
                 Return sNasPath
             End If
         Catch

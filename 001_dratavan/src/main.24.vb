@@ -473,7 +473,7 @@ Private Function goDomains(Optional bFromWizard As Boolean = False) As String
             If sServer2 = "none" Then
                 sServer2 = ""
             End If
-            sSearchBase = CStr(dctConfigs(sLdapDomainNumber & "Base"))
+            sSearchBase = CStr(dctConfigs(sLdapDomainNumber & "LdapBase"))
             sAdminUser = CStr(dctConfigs(sLdapDomainNumber & "LdapAdminUser"))
             sAdminPass = _aesCipher.DecryptStrStr(CStr(dctConfigs(sLdapDomainNumber & "LdapAdminPassword")), AppEnvironment.sKey, True)
             bUseConnector = CBool(dctConfigs(sLdapDomainNumber & "LdapUseConnector"))
