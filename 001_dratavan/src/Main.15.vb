@@ -302,7 +302,7 @@ labard:
             Dim sFull As String = Path.GetFullPath(AppEnvironment.sDirData & "\MAILBOX\" & sID & "_CTL")
             ' Both sides are trimmed of the trailing "\", so "…\MAILBOX\" and "…\MAILBOX" compare
             ' equal. Case is ignored, as in Windows paths.
-            Return String.Equals(Path.GetDirectoryName(sFull).TrimEnd("\"c), sBase.TrimEnd("\"c), StringComparison.OrdinalIgnoreCase)
+            Return String.Equals(Path.GetDirectoryName(sFull).TrimEnd("\"c, Path.DirectorySeparatorChar), sBase.TrimEnd("\"c, Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase)
         Catch
             ' GetFullPath throws on invalid path characters. Such IDs are treated as outside the
             ' base.
