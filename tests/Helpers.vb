@@ -52,13 +52,14 @@ Public Module Cgi
     ''' Runs a built CGI program under mono as the web server does: the CGI variables in its environment,
     ''' the body on standard input, the given working directory; returns what it wrote (headers and page).
     ''' </summary>
-    Public Function RunCgi(exe As String, workDir As String, query As String, Optional body As String = "", Optional cookie As String = "", Optional method As String = "") As String
+    Public Function RunCgi(exe As String, workDir As String, query As String, Optional body As String = "", Optional cookie As String = "", Optional method As String = "", Optional contentType As String = "") As String
         Dim psi As New ProcessStartInfo("mono", """" & exe & """") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = workDir}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("REQUEST_METHOD") = If(method <> "", method, If(body = "", "GET", "POST"))
         psi.EnvironmentVariables("QUERY_STRING") = query
         psi.EnvironmentVariables("CONTENT_LENGTH") = body.Length.ToString()
         psi.EnvironmentVariables("HTTP_COOKIE") = cookie
+        psi.EnvironmentVariables("CONTENT_TYPE") = contentType
         psi.EnvironmentVariables("REMOTE_ADDR") = "127.0.0.1"
         psi.EnvironmentVariables("SERVER_NAME") = "127.0.0.1"
         Using p = Process.Start(psi)
