@@ -113,7 +113,7 @@ Public Class WebauthTests
     End Sub
 
     Private Function Login(body As String, Optional query As String = "") As String
-        Return RunCgi(s.Exe, Path.GetDirectoryName(s.Exe), query, body, "LorviLin4=ip=127.0.0.1&userid=alice&redirect=" & Back)
+        Return RunCgi(s.Exe, Path.GetDirectoryName(s.Exe), query, body, "LorviLin4=userid=alice&ip=127.0.0.1&redirect=" & Back)
     End Function
 
     <Fact>
@@ -218,6 +218,16 @@ Public Class WebauthTests
         Finally
             File.Move(s.Windir & "/seiis.db.x", s.Windir & "/seiis.db")
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub PinPasscodeFieldDomainsAndHostCheckShapeTheLogin()
+        Dim page = Login("USERID=alice&PINPASSCODE=1234111111")
+        Assert.Contains("Set-cookie:LorviLin=alice:", page)
+        Assert.Contains("1234<br>", page)
+        Assert.Contains("Set-cookie:LorviLin=alice%40example.local:", Login("USERID=alice&PIN=1234&PASSCODEONLY=222222&DOMAIN=example.local"))
+        Ini("DefaultDomain=example.local", "SkipHostCheck=False")
+        Assert.Matches("Set-cookie:LorviLin=alice%40example.local:\d{6}:\d{8}:127\.0\.0\.1:", Login("USERID=alice&PIN=1234&PASSCODEONLY=333333&DOMAIN=other"))
     End Sub
 
     <Fact>
