@@ -171,7 +171,7 @@ done:
 
         mydebug.message("a", "RDGatewayEnabled.Checking registry HKLM\SOFTWARE\Microsoft\Terminal Server Gateway\Authentication plug-ins")
         Dim sRet As String = runcmd(sInstallDir & "RemoteDesktopGateway\regread", """SOFTWARE\Microsoft\Terminal Server Gateway\Authentication plug-ins"" """" 0", "")
-        If Left(sRet, 10) = "LorviLin" Then
+        If Left(sRet, 8) = "LorviLin" Then
             Return True  'Lorvilin rdgateway plugin is loaded
         End If
         Return False

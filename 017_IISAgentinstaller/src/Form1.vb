@@ -1016,7 +1016,7 @@ Err_Handler:
             whatResult = whatDefault
         End If
 
-        If Microsoft.VisualBasic.Left(whatResult, 10) = "LorviLin" Then
+        If Microsoft.VisualBasic.Left(whatResult, 8) = "LorviLin" Then
             Return True
         End If
 
