@@ -688,7 +688,7 @@ enderror:
             If Strings.Left(seldap.sLdapType, 2) = "AD" Then
                 sFilter = sFilter & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)(!(" & seldap.sLdapMobileAttribute & "=*))(!(objectClass=computer))))"
             Else
-                sFilter = sFilter & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)(!(" & seldap.sLdapMobileAttribute & "=*))))"
+                sFilter = sFilter & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*))(!(" & seldap.sLdapMobileAttribute & "=*)))"
             End If
             sError2 = search(sFilter)
             TextBox2.Text = TextBox2.Text & sError2 & " with No Mobile Numbers, Listing Them" & vbCrLf
@@ -1612,7 +1612,7 @@ enderror:
             If Strings.Left(seldap.sLdapType, 2) = "AD" Then
                 sFilter = sFilter & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)(!(mail=*))(!(objectClass=computer))))"
             Else
-                sFilter = sFilter & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)(!(mail=*))))"
+                sFilter = sFilter & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*))(!(mail=*)))"
             End If
             sError2 = search(sFilter)
             TextBox2.Text = TextBox2.Text & sError2 & " with No Mobile Numbers, Listing Them" & vbCrLf
