@@ -109,6 +109,9 @@ Public Class AdminTests
 
     <Fact>
     Public Sub ConfigSectionsAndUpdateconfSaveServerIni()
+        ' A section posted without its fields saves them off: the other tests get the settings back.
+        Dim saved = Ini()
+        Try
         For Each s In {"LICENCE", "TOKENTYPES", "TMPCODE", "PIN", "MOBILE", "INTEGRATED", "LOCKOUT", "HELPDESK", "SECURMAIL", "MIGRATE", "DEPLOY", "LOGGING", "RESTAPI", "GUI", "EMAIL", "URL", "ICE", "SECURPASSWORD"}
             Dim shown = Page("action=CONFIG&section=" & s)
             Assert.Contains("Set-cookie: LorviLinAdmin=adm1", shown)
@@ -123,6 +126,9 @@ Public Class AdminTests
         Page("action=updateconf", "section=LOCKOUT&domain=example.local&MaxFailedLogin=7")
         Page("action=updateconf", "section=EMAIL&domain=example.local&emailserver=127.0.0.1%3a2526&adminemail=admin%40example.local")
         Assert.Contains("MailAdmin=admin@example.local", Ini())
+        Finally
+            File.WriteAllText(dir.InstallDir & "/server.ini", saved)
+        End Try
     End Sub
 
     <Fact>
