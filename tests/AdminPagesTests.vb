@@ -118,24 +118,39 @@ Public Class AdminPagesTests
     End Sub
 
     <Fact>
-    Public Sub TestRadiusAsksTheConfiguredServer()
-        Using peer As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
-            Dim port = CType(peer.Client.LocalEndPoint, IPEndPoint).Port
-            Page("action=updateconf", "section=MIGRATE&domain=example.local&RadiusServer1=127.0.0.1&RadiusPort1=" & port & "&RadiusSecret1=s3cret&Radiustimeout1=3")
-            ' a RADIUS peer on this machine: accepts raduser, answering with the response authenticator of the shared secret
-            Dim answer = Threading.Tasks.Task.Run(Sub()
-                                                      Dim from As IPEndPoint = Nothing
-                                                      Dim req = peer.Receive(from)
-                                                      Dim rep(19) As Byte
-                                                      rep(0) = If(Text.Encoding.ASCII.GetString(req).Contains("raduser"), 2, 3) : rep(1) = req(1) : rep(3) = 20
-                                                      Dim hash = System.Security.Cryptography.MD5.Create().ComputeHash(rep.Take(4).Concat(req.Skip(4).Take(16)).Concat(Text.Encoding.ASCII.GetBytes("s3cret")).ToArray())
-                                                      Array.Copy(hash, 0, rep, 4, 16)
-                                                      peer.Send(rep, 20, from)
-                                                  End Sub)
-            Assert.Contains("OK,Access Accepted", Page("action=TESTRADIUS", "server=1&userid=raduser&password=RadPass1"))
-            answer.Wait()
+    Public Sub TestRadiusAsksRadiusServiceWhichReadsTheNasFileWritten()
+        ' radius_service.exe (012) on this machine, run by mono-service with a registry of its own pointing at this install
+        Dim port As Integer
+        Using u As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0)) : port = CType(u.Client.LocalEndPoint, IPEndPoint).Port : End Using
+        For Each k In {"security server|<value name=""InstallDir"" type=""string"">" & dir.InstallDir & "/</value>", "radius server|<value name=""port"" type=""int"">" & port & "</value><value name=""loopbackonly"" type=""int"">1</value>"}
+            Directory.CreateDirectory(dir.InstallDir & "/reg/LocalMachine/software/lorvilin/" & k.Split("|"c)(0))
+            File.WriteAllText(dir.InstallDir & "/reg/LocalMachine/software/lorvilin/" & k.Split("|"c)(0) & "/values.xml", "<values>" & k.Split("|"c)(1) & "</values>")
+        Next
+        Dim psi As New ProcessStartInfo("mono-service", $"--no-daemon -l:{dir.InstallDir}/radius.lock -d:{root}/012_radius/src/bin/Debug radius_service.exe") With {.UseShellExecute = False}
+        psi.EnvironmentVariables("MONO_REGISTRY_PATH") = dir.InstallDir & "/reg"
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Page("action=radupdate", "btnSource=radnew&newipaddress=127.0.0.1")
+        Page("action=radupdate", "ipaddress=127.0.0.1&secret=testing123&Domain=example.local&allow=example.local")
+        Page("action=updateconf", "section=MIGRATE&domain=example.local&RadiusServer1=127.0.0.1&RadiusPort1=" & port & "&RadiusSecret1=testing123&Radiustimeout1=5")
+        Using service = Process.Start(psi)
+            Try
+                For i = 1 To 100 ' until the listener holds the port
+                    Try
+                        Using u As New UdpClient(New IPEndPoint(IPAddress.Loopback, port)) : End Using
+                        Threading.Thread.Sleep(200)
+                    Catch ex As SocketException
+                        Exit For
+                    End Try
+                Next
+                Assert.Contains("OK,Access Accepted", Page("action=TESTRADIUS", "server=1&userid=pgadm&password=1234Static1234"))
+                Assert.Contains("OK,Access Denied", Page("action=TESTRADIUS", "server=1&userid=pgadm&password=1234Wrong1234"))
+                Page("action=updateconf", "section=MIGRATE&domain=example.local&RadiusServer1=127.0.0.1&RadiusPort1=" & port & "&RadiusSecret1=other&Radiustimeout1=1")
+                Assert.Contains("ERR, Shared Secret Does Not Match The Server", Page("action=TESTRADIUS", "server=1&userid=pgadm&password=1234Static1234"))
+            Finally
+                service.Kill()
+            End Try
         End Using
-        Assert.Contains("ERR,", Page("action=TESTRADIUS", "server=1&userid=raduser&password=RadPass1"))
+        Assert.Contains("ERR,", Page("action=TESTRADIUS", "server=1&userid=pgadm&password=1234Static1234"))
         Assert.Contains("name=""userid"" value=""""", Page("action=TESTRADIUS"))
     End Sub
 
