@@ -28,13 +28,11 @@ Public Module Dialogs
 
     ''' <summary>Presses OK on the next modal file dialog as soon as it shows, keeping the name it was given.</summary>
     Public Sub AcceptNextDialog()
-        Dim ticks As Integer = 0
         Dim t As New Timer With {.Interval = 300}
         AddHandler t.Tick, Sub()
-                               ticks += 1
-                               If ticks > 20 Then t.Stop()
                                For Each open As Form In Application.OpenForms
                                    If open.Modal AndAlso open.AcceptButton IsNot Nothing Then
+                                       t.Stop()
                                        Dim ok = CType(open.AcceptButton, Button)
                                        open.BeginInvoke(New MethodInvoker(AddressOf ok.PerformClick))
                                        Exit For

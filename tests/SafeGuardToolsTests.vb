@@ -76,10 +76,12 @@ Public Class SafeGuardToolsTests
         Dim t As New Timer With {.Interval = 200}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms
-                                   shown = CStr(Field(f, "msgbox_text"))
-                                   t.Stop()
-                                   f.Close()
-                                   Exit For
+                                   If f.Modal Then
+                                       shown = CStr(Field(f, "msgbox_text"))
+                                       t.Stop()
+                                       f.Close()
+                                       Exit For
+                                   End If
                                Next
                            End Sub
         t.Start()
