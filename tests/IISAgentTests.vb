@@ -15,6 +15,8 @@ Public Class IISAgentTests
     Private ReadOnly repo As String
     Private ReadOnly said As New List(Of String)
     Private ReadOnly answer As New Timer With {.Interval = 200}
+    Private ReadOnly oldWindir As String = Environment.GetEnvironmentVariable("windir")
+    Private ReadOnly oldPath As String = Environment.GetEnvironmentVariable("PATH")
 
     Public Sub New()
         repo = Path.GetDirectoryName(New Uri(GetType(IISAgentTests).Assembly.CodeBase).LocalPath)
@@ -30,7 +32,9 @@ Public Class IISAgentTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         answer.Dispose()
-        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+        Environment.SetEnvironmentVariable("windir", oldWindir)
+        Environment.SetEnvironmentVariable("PATH", oldPath)
+        For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.GetType().Assembly Is GetType(IIS_Agent_installer.Form1).Assembly).ToList()
             f.Dispose()
         Next
         Directory.Delete(dest, True)
