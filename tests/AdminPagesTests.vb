@@ -158,10 +158,11 @@ Public Class AdminPagesTests
     Public Sub DomainsAddShowTestAndDelete()
         Dim admin = "CN%3DAdministrator%2CCN%3DUsers%2CDC%3Dexample%2CDC%3Dlocal"
         Dim server = "127.0.0.1:" & LorviLinDirectory.LdapPort
-        Assert.Contains("action=domains&DomainName=corp.local", Page("action=DOMAINUPDATE", "addoredit=add&domainname=corp.local&domaintype=OpenLdap&server1name=" & server & "&searchbase=DC%3Dexample%2CDC%3Dlocal&adminuser=" & admin & "&adminpassword=AdminPass1&adminpassword2=AdminPass1"))
+        Assert.Contains("action=domains&DomainName=corp.local", Page("action=DOMAINUPDATE", "addoredit=add&domainname=corp.local&domaintype=OpenLdap&netbiosname=CORP&server1name=" & server & "&searchbase=DC%3Dexample%2CDC%3Dlocal&adminuser=" & admin & "&adminpassword=AdminPass1&adminpassword2=AdminPass1"))
         Assert.Contains("LdapMultiDomain=1=example.local,2=corp.local", Ini())
         Assert.Contains("2LdapServer1=" & server, Ini())
         Assert.Contains("2LdapType=OpenLdap", Ini())
+        Assert.Contains("2LdapNetBios=CORP", Ini())
         Dim shown = Page("action=DOMAINS&domainname=corp.local")
         Assert.Contains("name=""delete-domains"" value=""2""", shown)
         Assert.Contains("name=""searchbase"" value=""DC=example,DC=local""", shown)

@@ -90,6 +90,7 @@ Friend Class domainadmin
             inifile.update("LdapUseConnector", bUseConnector, "")
             inifile.update("LdapServerHostAuth", sConnectorAuth, "")
             inifile.update("LdapPasscodeOnly", bLDSPasscodeOnly, "")
+            If sNetBiosName <> "" Then inifile.update("LdapNetBios", sNetBiosName, "")
             If sAdminUserID <> "" Then inifile.update("LdapAdminUser", sAdminUserID, "")
             If sAdminPassword <> "" Then inifile.update("LdapAdminPassword", _aesCipher.EncryptStrStr(sAdminPassword, AppEnvironment.sKey, True), "")
             inifile.iDomainNumber = 1
