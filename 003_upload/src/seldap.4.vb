@@ -318,7 +318,7 @@ Err_Renamed:
 
         mydebug.message("a", "seldap.getgroupdnthread.Group=" & sGroup, "")
 
-        Dim sQuery As String = "(&(objectClass=group) (&(cn=" & Replace(Replace(Replace(Replace(sGroup, "\", "\5c"), "*", "\2a"), "(", "\28"), ")", "\29") & ")))"
+        Dim sQuery As String = "(&(objectClass=group)(&(cn=" & Replace(Replace(Replace(Replace(sGroup, "\", "\5c"), "*", "\2a"), "(", "\28"), ")", "\29") & ")))"
         mydebug.message("a", "seldap.getgroupdnthread.LDAP Filter Query=" & sQuery, "")
 
         Dim sConnectString = ""
