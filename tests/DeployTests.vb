@@ -378,4 +378,33 @@ Public Class DeployTests
         Assert.Contains("Error, LDAP Connect Returned", f.TextBox2.Text)
         Assert.Contains("Found 0 Users", f.TextBox2.Text)
     End Sub
+
+    ''' <summary>On an ADAM directory an import line creates the user, and the unmanage button deletes it.</summary>
+    <Fact>
+    Public Sub AdamImportCreatesUsersAndDeleteRemovesThem()
+        Dim ini = d.InstallDir & "/server.ini"
+        Dim saved = File.ReadAllText(ini)
+        Try
+            Dim adam = Text.RegularExpressions.Regex.Replace(saved, "LdapType=[^\r\n]*", "LdapType=ADAM")
+            adam = Text.RegularExpressions.Regex.Replace(adam, "LdapUserIDAttribute=[^\r\n]*", "LdapUserIDAttribute=cn")
+            File.WriteAllText(ini, Text.RegularExpressions.Regex.Replace(adam, "LdapFilter=[^\r\n]*", "LdapFilter=objectClass=user"))
+            Dim list = NewFile()
+            File.WriteAllText(list, "dpadam1,07700901101,Ann,Adam,1234" & vbCrLf)
+            Dim f = Wizard("cn=dpadam*")
+            Assert.Equal("Delete selected users", f.Button9.Text)
+            Import(f, list)
+            Click(f, "Button3") : Click(f, "Button5")
+            Assert.Equal("", f.TextBox4.Text)
+            Click(f, "Button16")
+            Assert.Contains("Found 1 Users", f.TextBox2.Text)
+            AcceptNextDialog()
+            Click(f, "Button9")
+            Assert.Contains("Delete Users Completed", f.TextBox2.Text)
+            Click(f, "Button16")
+            Assert.Contains("Found 0 Users", f.TextBox2.Text)
+        Finally
+            File.WriteAllText(ini, saved)
+            d.Admin().Init()
+        End Try
+    End Sub
 End Class
