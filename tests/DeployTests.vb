@@ -10,20 +10,29 @@ Imports Xunit
 Public Class DeployTests
     Implements IClassFixture(Of LorviLinDirectory), IDisposable
     Private ReadOnly d As LorviLinDirectory
-    Private ReadOnly oldInstallDir As Object
 
+    Private ReadOnly installed As Object
+
+    ''' <summary>The wizard finds its install through the registry: pointed at the test install while a test runs.</summary>
     Public Sub New(fixture As LorviLinDirectory)
         d = fixture
-        ' The wizard finds its install through the registry.
         Using k = Registry.LocalMachine.CreateSubKey("Software\LorviLin\Security Server")
-            oldInstallDir = k.GetValue("InstallDir")
+            installed = k.GetValue("InstallDir")
+            If installed IsNot Nothing AndAlso Not Directory.Exists(installed) Then
+                ' left by an interrupted run: the sample install, as install/setup.sh sets it
+                Dim root = AppDomain.CurrentDomain.BaseDirectory
+                Do Until File.Exists(Path.Combine(root, "Security.sln"))
+                    root = Path.GetDirectoryName(root.TrimEnd("/"c))
+                Loop
+                installed = Path.Combine(root, "install") & "/"
+            End If
             k.SetValue("InstallDir", d.InstallDir & "/")
         End Using
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Using k = Registry.LocalMachine.CreateSubKey("Software\LorviLin\Security Server")
-            If oldInstallDir Is Nothing Then k.DeleteValue("InstallDir", False) Else k.SetValue("InstallDir", oldInstallDir)
+            If installed Is Nothing Then k.DeleteValue("InstallDir", False) Else k.SetValue("InstallDir", installed)
             k.Flush()
         End Using
     End Sub
