@@ -341,3 +341,31 @@ Public Class IISAgentTests
     End Sub
 
 End Class
+
+''' <summary>The config window's server test against radius_service.exe (the WebauthRadius fixture of WebauthTests.vb:
+''' its NAS 127.0.0.1 with secret testing123).</summary>
+Public Class IISAgentRadiusTests
+    Implements IClassFixture(Of WebauthRadius)
+
+    Private ReadOnly radius As WebauthRadius
+
+    Public Sub New(s As WebauthRadius)
+        radius = s
+    End Sub
+
+    <Fact>
+    Public Sub ServerTestNeedsTheServersSharedSecret()
+        Dim f As New IIS_Agent_installer.Form1
+        f.Show()
+        f.TextboxServer1.Text = "127.0.0.1"
+        f.TextboxPort1.Text = radius.Port.ToString()
+        f.TextboxSecret1.Text = "testing123"
+        Click(f, "TestButton1")
+        Assert.Equal("Server OK", f.Text3.Text)
+        f.TextboxSecret1.Text = "not-the-secret"
+        Click(f, "TestButton1")
+        Assert.Equal("Error, Shared Secret Does Not Match The Server", f.Text3.Text)
+        f.Dispose()
+    End Sub
+
+End Class
