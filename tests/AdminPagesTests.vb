@@ -19,10 +19,7 @@ Public Class AdminPagesTests
 
     Public Sub New(fixture As LorviLinDirectory, sink As DratavanMailSink)
         dir = fixture
-        root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "Security.sln"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
+        root = RepoRoot()
         work = Path.Combine(dir.InstallDir, "secadmin")
         exe = Path.Combine(work, "admin.exe")
         If Not File.Exists(exe) Then

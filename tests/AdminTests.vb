@@ -18,10 +18,7 @@ Public Class AdminTests
 
     Public Sub New(fixture As LorviLinDirectory)
         dir = fixture
-        root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "Security.sln"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
+        root = RepoRoot()
         ' The program runs from its own folder of the install (the report worker is started from there).
         work = Path.Combine(dir.InstallDir, "secadmin")
         exe = Path.Combine(work, "admin.exe")

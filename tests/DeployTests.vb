@@ -20,10 +20,7 @@ Public Class DeployTests
             installed = k.GetValue("InstallDir")
             If installed IsNot Nothing AndAlso Not Directory.Exists(installed) Then
                 ' left by an interrupted run: the sample install, as install/setup.sh sets it
-                Dim root = AppDomain.CurrentDomain.BaseDirectory
-                Do Until File.Exists(Path.Combine(root, "Security.sln"))
-                    root = Path.GetDirectoryName(root.TrimEnd("/"c))
-                Loop
+                Dim root = RepoRoot()
                 installed = Path.Combine(root, "install") & "/"
             End If
             k.SetValue("InstallDir", d.InstallDir & "/")

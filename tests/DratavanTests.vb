@@ -9,10 +9,7 @@ Public Class DratavanMailSink
     Private ReadOnly sink As Process
 
     Public Sub New()
-        Dim root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "Security.sln"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
+        Dim root = RepoRoot()
         sink = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"""{root}/stubs/smtp/smtpsink.py"" --port 2526 --dir ""{Dir}""") With {.UseShellExecute = False})
         Threading.Thread.Sleep(500)
     End Sub
@@ -34,10 +31,7 @@ Public Class DratavanTests
 
     Public Sub New(fixture As LorviLinDirectory, sink As DratavanMailSink)
         dir = fixture : mail = sink
-        Dim root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "Security.sln"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
+        Dim root = RepoRoot()
         exe = Path.Combine(root, "install/secctrl/dratavan.exe")
         work = Path.Combine(dir.InstallDir, "secctrl")
         Directory.CreateDirectory(work)

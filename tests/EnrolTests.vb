@@ -15,10 +15,7 @@ Public Class EnrolTests
 
     Public Sub New(fixture As LorviLinDirectory)
         dir = fixture
-        Dim root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "Security.sln"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
+        Dim root = RepoRoot()
         exe = Path.Combine(root, "install/secenrol/enrol.exe")
         work = Path.Combine(dir.InstallDir, "secenrol")
         Directory.CreateDirectory(work)

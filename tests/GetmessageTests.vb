@@ -14,10 +14,7 @@ Public Class GetmessageTests
 
     Public Sub New(fixture As LorviLinDirectory, sink As DratavanMailSink)
         dir = fixture : mail = sink
-        Dim root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "Security.sln"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
+        Dim root = RepoRoot()
         exe = Path.Combine(root, "install/secmail/getmessage.exe")
         drat = Path.Combine(root, "install/secctrl/dratavan.exe")
         work = Path.Combine(dir.InstallDir, "secmail")

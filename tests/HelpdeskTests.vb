@@ -11,10 +11,7 @@ Public Class HelpdeskTests
 
     Public Sub New(fixture As LorviLinDirectory)
         dir = fixture
-        Dim root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "Security.sln"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
+        Dim root = RepoRoot()
         exe = Path.Combine(root, "install/sechelpdesk/helpdesk.exe")
         work = Path.Combine(dir.InstallDir, "sechelpdesk")
         Directory.CreateDirectory(work)

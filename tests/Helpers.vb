@@ -70,3 +70,16 @@ Public Module Cgi
     End Function
 
 End Module
+
+Public Module Repository
+
+    ''' <summary>The checkout's root folder (where Security.sln stands), found from the test assembly's folder.</summary>
+    Public Function RepoRoot() As String
+        Dim root = AppDomain.CurrentDomain.BaseDirectory
+        Do Until IO.File.Exists(IO.Path.Combine(root, "Security.sln"))
+            root = IO.Path.GetDirectoryName(root.TrimEnd("/"c))
+        Loop
+        Return root
+    End Function
+
+End Module

@@ -14,10 +14,7 @@ Public Class LorviLinDirectory
     Private ReadOnly LdapDir As String = Path.Combine(Path.GetTempPath(), "lorvilin-tests-ldap-" & LdapPort)
 
     Public Sub New()
-        Dim root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "Security.sln"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
+        Dim root = RepoRoot()
         Dim psi As New ProcessStartInfo("sh", Path.Combine(root, "stubs/ldap/start.sh")) With {.UseShellExecute = False}
         psi.EnvironmentVariables("LDAP_WORKDIR") = LdapDir
         psi.EnvironmentVariables("LDAP_URL") = "ldap://127.0.0.1:" & LdapPort & "/"

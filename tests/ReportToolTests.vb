@@ -96,10 +96,7 @@ Public Class ReportToolTests
         Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
         l.Stop()
         Dim mail = d.InstallDir & "/mail"
-        Dim root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "Security.sln"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
+        Dim root = RepoRoot()
         Using sink = Process.Start("python3", Path.Combine(root, "stubs/smtp/smtpsink.py") & " --port " & port & " --dir " & mail)
             Try
                 File.AppendAllText(d.InstallDir & "/server.ini", "MailHost=127.0.0.1:" & port & vbCrLf & "MailTimeout=10000" & vbCrLf)

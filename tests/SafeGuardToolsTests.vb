@@ -15,14 +15,11 @@ Public Class SafeGuardToolsTests
         "<user name='bob' path='CN=bob,CN=Users,DC=example,DC=local'><computer name='PC2' path='CN=PC2' LastServerContact='2026-11-30T17:45:00'/>" &
         "<computer name='PC3' path='CN=PC3' LastServerContact='2026-12-01T08:00:00'/></user></safeguard>"
 
-    Private ReadOnly root As String = AppDomain.CurrentDomain.BaseDirectory
+    Private ReadOnly root As String = RepoRoot()
     Private ReadOnly storeFile As String = Path.GetTempFileName()
     Private ReadOnly install As String = Path.Combine(Path.GetTempPath(), "safeguard-tests-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
-        Do Until File.Exists(Path.Combine(root, "Security.sln"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
         File.WriteAllText(storeFile, Store)
     End Sub
 

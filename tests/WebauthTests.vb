@@ -19,8 +19,7 @@ Public Class WebauthRadius
     Private ReadOnly service As Process
 
     Public Sub New()
-        Root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(Root, "Security.sln")) : Root = Path.GetDirectoryName(Root.TrimEnd("/"c)) : Loop
+        Root = RepoRoot()
         Exe = Root & "/install/LorviLinAuth/webauth.exe"
         Directory.CreateDirectory(Windir)
         File.Copy(Root & "/install/windir/seiis.db", Windir & "/seiis.db", True)
