@@ -214,7 +214,7 @@ Public Class RadiusPeer
                         Dim auth = r.Skip(4).Take(16).ToArray()
                         Dim name = "", pw = ""
                         Dim i = 20
-                        While i + 1 < r.Length
+                        While i < r(2) * 256 + r(3)
                             Dim v = r.Skip(i + 2).Take(r(i + 1) - 2).ToArray()
                             If r(i) = 1 Then name = Encoding.ASCII.GetString(v)
                             If r(i) = 2 Then pw = Encoding.UTF8.GetString(Pap(v, secret, auth, True)).TrimEnd(Chr(0))

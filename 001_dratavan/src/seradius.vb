@@ -618,7 +618,7 @@ L0:
         '***************************************************************
         mydebug.message("a", "seradius.create.bytRadiusAttOther.Length=" & bytRadiusAttOther.Length)
         'calculate length
-        Dim sngPacketLen As Integer = intAttributesCountInBuffer + 20 + bytRadiusAttOther.Length
+        Dim sngPacketLen As Integer = intAttributesCountInBuffer + 20 + If(bytRadiusAttOther.Length > 1, bytRadiusAttOther.Length, 0)
         mydebug.message("a", "seradius.create.Length of return packet=" & sngPacketLen)
         ' Build the actual byte array and place in the length
         Dim bytPacket(sngPacketLen - 1) As Byte
