@@ -21,8 +21,7 @@ Public Class RadiusService
     Private service As Process
 
     Public Sub New()
-        Dim repo = Path.GetDirectoryName(New Uri(GetType(RadiusService).Assembly.CodeBase).LocalPath)
-        Do Until File.Exists(Path.Combine(repo, "Security.sln")) : repo = Path.GetDirectoryName(repo) : Loop
+        Dim repo = RepoRoot()
         install = Path.Combine(Root, "install") & "/"
         Data = install & "data"
         Directory.CreateDirectory(install)
