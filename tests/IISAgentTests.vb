@@ -355,6 +355,9 @@ Public Class IISAgentRadiusTests
 
     <Fact>
     Public Sub ServerTestNeedsTheServersSharedSecret()
+        ' The window rewrites %windir%\seiis.ini when it loads: the fixture's windir, not the sample install's.
+        Dim oldWindir = Environment.GetEnvironmentVariable("windir")
+        Environment.SetEnvironmentVariable("windir", radius.Windir)
         Dim f As New IIS_Agent_installer.Form1
         f.Show()
         f.TextboxServer1.Text = "127.0.0.1"
@@ -366,6 +369,7 @@ Public Class IISAgentRadiusTests
         Click(f, "TestButton1")
         Assert.Equal("Error, Shared Secret Does Not Match The Server", f.Text3.Text)
         f.Dispose()
+        Environment.SetEnvironmentVariable("windir", oldWindir)
     End Sub
 
 End Class
