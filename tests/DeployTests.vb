@@ -68,10 +68,10 @@ Public Class DeployTests
     End Function
 
     ''' <summary>
-    ''' Saves the next file dialog as the given new file: types its name and presses the OK button.
+    ''' Saves the file dialog that whileDoing opens as the given new file: types its name and presses the OK button.
     ''' The dialog opens in the desktop folder, which is pointed at an existing folder.
     ''' </summary>
-    Private Sub SaveNextDialogAs(file As String)
+    Private Sub SaveNextDialogAs(file As String, whileDoing As Action)
         Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Path.GetDirectoryName(file))
         Dim t As New Timer With {.Interval = 300}
         AddHandler t.Tick, Sub()
@@ -84,6 +84,11 @@ Public Class DeployTests
                                open.BeginInvoke(New MethodInvoker(AddressOf CType(open.AcceptButton, Button).PerformClick))
                            End Sub
         t.Start()
+        Try
+            whileDoing()
+        Finally
+            t.Dispose()
+        End Try
     End Sub
 
     Private Function AllControls(c As Control) As IEnumerable(Of Control)
@@ -173,8 +178,7 @@ Public Class DeployTests
         Assert.Equal("(uid=dpfind*)", f.TextBox3.Text)
         Assert.True(f.TextBox2.Text.Contains("Found 2 Users"), f.TextBox2.Text)
         Dim list = NewFile()
-        SaveNextDialogAs(list)
-        Click(f, "Button2")
+        SaveNextDialogAs(list, Sub() Click(f, "Button2"))
         Dim text = File.ReadAllText(list)
         Assert.Contains("dpfind1 (" & dn1 & ")", text)
         Assert.Contains("dpfind2 (", text)
@@ -189,13 +193,11 @@ Public Class DeployTests
         Click(f, "Button3")
         Assert.Contains("Found 1 Users With Mobile Numbers", f.TextBox2.Text)
         Dim missing = NewFile()
-        SaveNextDialogAs(missing)
-        Click(f, "Button4")
+        SaveNextDialogAs(missing, Sub() Click(f, "Button4"))
         Assert.Contains("dpmob2 (cn=dpmob2,cn=Users,dc=example,dc=local)", File.ReadAllText(missing))
         Assert.DoesNotContain("dpmob1", File.ReadAllText(missing))
         Dim found = NewFile()
-        SaveNextDialogAs(found)
-        Click(f, "Button13")
+        SaveNextDialogAs(found, Sub() Click(f, "Button13"))
         Assert.Contains("dpmob1 (", File.ReadAllText(found))
     End Sub
 
@@ -208,13 +210,11 @@ Public Class DeployTests
         Click(f, "Button11")
         Assert.Contains("Found 1 Users With Email Addesses", f.TextBox2.Text)
         Dim missing = NewFile()
-        SaveNextDialogAs(missing)
-        Click(f, "Button14")
+        SaveNextDialogAs(missing, Sub() Click(f, "Button14"))
         Assert.Contains("dpmail2 (", File.ReadAllText(missing))
         Assert.DoesNotContain("dpmail1", File.ReadAllText(missing))
         Dim found = NewFile()
-        SaveNextDialogAs(found)
-        Click(f, "Button15")
+        SaveNextDialogAs(found, Sub() Click(f, "Button15"))
         Assert.Contains("dpmail1 (", File.ReadAllText(found))
     End Sub
 
@@ -292,8 +292,7 @@ Public Class DeployTests
         Click(f, "Button3")
         Assert.Contains("Found 1 Users With Mobile Numbers", f.TextBox2.Text)
         Dim missing = NewFile()
-        SaveNextDialogAs(missing)
-        Click(f, "Button4")
+        SaveNextDialogAs(missing, Sub() Click(f, "Button4"))
         Assert.Contains("dpimp2 - Unknown Mobile Number" & vbCrLf & "dpnobody - Unknown User", File.ReadAllText(missing))
         Click(f, "Button5")
         Assert.Contains("Deployment Completed", f.TextBox2.Text)
@@ -317,8 +316,7 @@ Public Class DeployTests
         Click(f, "Button1") : Click(f, "Button3") : Click(f, "Button5")
         Click(f, "Button16")
         Assert.True(f.TextBox2.Text.Contains("Found 2 Users"), f.TextBox2.Text)
-        AcceptNextDialog()
-        Click(f, "Button9")
+        AcceptNextDialog(Sub() Click(f, "Button9"))
         Assert.Contains("Unmanage Users Completed", f.TextBox2.Text)
         Assert.False(Managed(dn))
         Click(f, "Button16")
@@ -369,8 +367,7 @@ Public Class DeployTests
         Click(f, "Button5")
         Assert.Contains("You can not deploy via SMS unless ""Send To Mobile"" is selected in step 1", f.TextBox4.Text)
         Dim failures = NewFile()
-        SaveNextDialogAs(failures)
-        Click(f, "Button12")
+        SaveNextDialogAs(failures, Sub() Click(f, "Button12"))
         Assert.Contains("Send To Mobile", File.ReadAllText(failures))
         Click(f, "Button7") : Click(f, "Button8")
         Assert.Equal("", f.TextBox2.Text & f.TextBox4.Text)
@@ -403,8 +400,7 @@ Public Class DeployTests
             Assert.Equal("", f.TextBox4.Text)
             Click(f, "Button16")
             Assert.Contains("Found 1 Users", f.TextBox2.Text)
-            AcceptNextDialog()
-            Click(f, "Button9")
+            AcceptNextDialog(Sub() Click(f, "Button9"))
             Assert.Contains("Delete Users Completed", f.TextBox2.Text)
             Click(f, "Button16")
             Assert.Contains("Found 0 Users", f.TextBox2.Text)

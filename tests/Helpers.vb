@@ -26,8 +26,11 @@ End Module
 
 Public Module Dialogs
 
-    ''' <summary>Presses OK on the next modal file dialog as soon as it shows, keeping the name it was given.</summary>
-    Public Sub AcceptNextDialog()
+    ''' <summary>
+    ''' Presses OK on the modal dialog that whileDoing opens, as soon as it shows (a file dialog keeps the name it was
+    ''' given); the watch ends with whileDoing, so it never answers another test's dialog.
+    ''' </summary>
+    Public Sub AcceptNextDialog(whileDoing As Action)
         Dim t As New Timer With {.Interval = 300}
         AddHandler t.Tick, Sub()
                                For Each open As Form In Application.OpenForms
@@ -40,6 +43,11 @@ Public Module Dialogs
                                Next
                            End Sub
         t.Start()
+        Try
+            whileDoing()
+        Finally
+            t.Dispose()
+        End Try
     End Sub
 
 End Module

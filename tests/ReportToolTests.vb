@@ -49,8 +49,8 @@ Public Class ReportToolTests
         End Using
     End Sub
 
-    ''' <summary>Runs the action on the next modal window (dialog or message box) as soon as it shows.</summary>
-    Private Sub OnNextModal(act As Action(Of Form))
+    ''' <summary>Runs the action on the modal window (dialog or message box) that whileDoing opens, as soon as it shows.</summary>
+    Private Sub OnNextModal(act As Action(Of Form), whileDoing As Action)
         Dim t As New Timer With {.Interval = 200}
         AddHandler t.Tick, Sub()
                                For Each open As Form In Application.OpenForms
@@ -62,6 +62,11 @@ Public Class ReportToolTests
                                Next
                            End Sub
         t.Start()
+        Try
+            whileDoing()
+        Finally
+            t.Dispose()
+        End Try
     End Sub
 
     ''' <summary>Runs main in this process; returns the text of the usage dialog or message box it shows (closing it), or "".</summary>
@@ -70,8 +75,7 @@ Public Class ReportToolTests
         OnNextModal(Sub(open)
                         shown = If(TypeOf open Is lorvilin.Dialog_usage, CType(open, lorvilin.Dialog_usage).Label1.Text, Field(open, "msgbox_text"))
                         open.Close()
-                    End Sub)
-        lorvilin.main.Main(args)
+                    End Sub, Sub() lorvilin.main.Main(args))
         Return shown
     End Function
 
@@ -124,8 +128,7 @@ Public Class ReportToolTests
         f.TextBox4.Text = "(uid=rptwin*)"
         f.sDomain = "example.local"
         f.SaveFileDialog1.FileName = Path.Combine(d.InstallDir, "window.csv")
-        OnNextModal(Sub(open) open.BeginInvoke(New MethodInvoker(AddressOf CType(open.AcceptButton, Button).PerformClick)))
-        Click(f, "button_run")
+        OnNextModal(Sub(open) open.BeginInvoke(New MethodInvoker(AddressOf CType(open.AcceptButton, Button).PerformClick)), Sub() Click(f, "button_run"))
         Dim text = File.ReadAllText(f.SaveFileDialog1.FileName)
         f.Close()
         Assert.StartsWith("Report: Custom", text)

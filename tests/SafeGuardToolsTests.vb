@@ -84,6 +84,7 @@ Public Class SafeGuardToolsTests
         t.Start()
         Environment.SetEnvironmentVariable("SAFEGUARD_STORE", storeFile)
         ConsoleApplication1.Module1.Main({})
+        t.Dispose()
         Return shown
     End Function
 

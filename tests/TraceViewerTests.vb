@@ -55,10 +55,8 @@ Public Class TraceViewerTests
         Dim target = System.IO.Path.Combine(System.IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".txt")
         f.SaveFileDialog1.FileName = target
         f.SaveFileDialog1.OverwritePrompt = False
-        AcceptNextDialog()
-        Click(f, "Button3")
-        AcceptNextDialog()
-        Click(f, "Button3")
+        AcceptNextDialog(Sub() Click(f, "Button3"))
+        AcceptNextDialog(Sub() Click(f, "Button3"))
         Assert.Equal(TraceText & TraceText, File.ReadAllText(target))
     End Sub
 
