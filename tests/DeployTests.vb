@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Windows.Forms
-Imports Microsoft.Win32
 Imports Xunit
 
 ''' <summary>
@@ -16,22 +15,11 @@ Public Class DeployTests
     ''' <summary>The wizard finds its install through the registry: pointed at the test install while a test runs.</summary>
     Public Sub New(fixture As LorviLinDirectory)
         d = fixture
-        Using k = Registry.LocalMachine.CreateSubKey("Software\LorviLin\Security Server")
-            installed = k.GetValue("InstallDir")
-            If installed IsNot Nothing AndAlso Not Directory.Exists(installed) Then
-                ' left by an interrupted run: the sample install, as install/setup.sh sets it
-                Dim root = RepoRoot()
-                installed = Path.Combine(root, "install") & "/"
-            End If
-            k.SetValue("InstallDir", d.InstallDir & "/")
-        End Using
+        installed = PointInstallDirAt(d.InstallDir)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Using k = Registry.LocalMachine.CreateSubKey("Software\LorviLin\Security Server")
-            If installed Is Nothing Then k.DeleteValue("InstallDir", False) Else k.SetValue("InstallDir", installed)
-            k.Flush()
-        End Using
+        PutInstallDirBack(installed)
     End Sub
 
     ''' <summary>A plain directory user, not managed yet.</summary>

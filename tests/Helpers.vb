@@ -91,3 +91,28 @@ Public Module Repository
     End Function
 
 End Module
+
+Public Module InstallRegistry
+
+    ''' <summary>
+    ''' Points HKLM\Software\LorviLin\Security Server\InstallDir (where the windows find their install) at dir;
+    ''' returns the value to put back (the sample install when the old value names a folder that is gone, as an
+    ''' interrupted run leaves it).
+    ''' </summary>
+    Public Function PointInstallDirAt(dir As String) As Object
+        Using k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\LorviLin\Security Server")
+            Dim old = k.GetValue("InstallDir")
+            If old IsNot Nothing AndAlso Not IO.Directory.Exists(old) Then old = IO.Path.Combine(RepoRoot(), "install") & "/"
+            k.SetValue("InstallDir", dir & "/")
+            Return old
+        End Using
+    End Function
+
+    Public Sub PutInstallDirBack(old As Object)
+        Using k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\LorviLin\Security Server")
+            If old Is Nothing Then k.DeleteValue("InstallDir", False) Else k.SetValue("InstallDir", old)
+            k.Flush()
+        End Using
+    End Sub
+
+End Module

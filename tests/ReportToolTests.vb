@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Windows.Forms
-Imports Microsoft.Win32
 Imports Xunit
 
 ''' <summary>
@@ -17,20 +16,14 @@ Public Class ReportToolTests
     Public Sub New(fixture As LorviLinDirectory)
         d = fixture
         ' The window finds its install through the registry.
-        Using k = Registry.LocalMachine.CreateSubKey("Software\LorviLin\Security Server")
-            oldInstallDir = k.GetValue("InstallDir")
-            k.SetValue("InstallDir", d.InstallDir & "/")
-        End Using
+        oldInstallDir = PointInstallDirAt(d.InstallDir)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each f In Application.OpenForms.OfType(Of lorvilin.Form1)().ToList()
             f.Close()
         Next
-        Using k = Registry.LocalMachine.CreateSubKey("Software\LorviLin\Security Server")
-            If oldInstallDir Is Nothing Then k.DeleteValue("InstallDir", False) Else k.SetValue("InstallDir", oldInstallDir)
-            k.Flush()
-        End Using
+        PutInstallDirBack(oldInstallDir)
     End Sub
 
     ''' <summary>Runs lorvilinreport.exe under mono with the arguments, on the test install, until it ends.</summary>
