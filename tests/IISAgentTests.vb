@@ -171,14 +171,28 @@ Public Class IISAgentTests
         Assert.Contains(vbCrLf & "URL=1/RDWeb/F", Ini())
         Assert.Contains(vbCrLf & "LogoffURL=logoff.aspx", Ini())
         Assert.Contains("RdpSign=False", Ini())
-        Assert.True(Window().CheckBoxRDWebProtect.Checked)
-
+        ' Unprotect in a newly opened window.
+        f = Window()
+        Assert.True(f.CheckBoxRDWebProtect.Checked)
         f.CheckBoxRDWebProtect.Checked = False
         Click(f, "ButtonRDUpdate")
         state = IisState()
         Assert.DoesNotContain("FILTER", state)
         Assert.DoesNotContain("MODULE", state)
         Assert.DoesNotContain("URL=1/RDWeb/F", Ini())
+    End Sub
+
+    <Fact>
+    Public Sub WindowTakesClicksAfterTheRestartDialog()
+        Dim f = Window()
+        f.TabControl1.SelectedTab = f.TabPage3
+        f.CheckBoxRDWebProtect.Checked = True
+        f.ButtonRDUpdate.PerformClick()
+        Assert.Contains("Restart IIS", said)
+        ' PerformClick, as a user's click, does nothing on a disabled window.
+        f.CheckBoxRDWebProtect.Checked = False
+        f.ButtonRDUpdate.PerformClick()
+        Assert.DoesNotContain("MODULE", IisState())
     End Sub
 
     <Fact>

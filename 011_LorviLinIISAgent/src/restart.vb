@@ -5,8 +5,8 @@ Friend Class restart
     Dim admin As New admin
     Friend bdebug As Boolean
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        ' Hide rather than Close keeps the form instance so it can be shown again.
-        Me.Hide()
+        ' Ending the dialog by its result (not Close) keeps the form instance so it can be shown again.
+        Me.DialogResult = Windows.Forms.DialogResult.Cancel
     End Sub
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
@@ -16,9 +16,9 @@ Friend Class restart
         mydebug.bDebug = bdebug
         mydebug.sDebugFile = "iismmc.txt"
         mydebug.message("a", "Button2.called")
-        ' The dialog hides after iisreset, and also after an error, since the handler resumes.
+        ' The dialog ends after iisreset, and also after an error, since the handler resumes.
         admin.runcmd("iisreset", "", True)
-        Me.Hide()
+        Me.DialogResult = Windows.Forms.DialogResult.OK
         Exit Sub
 err:
         mydebug.message("a", "env.---------- WARNING ERROR " & Err.Description)

@@ -943,6 +943,7 @@ Err_Handler:
                 If InStr(results, "LorviLinRDWebModule") > 0 Then
                     mydebug.message("a", "ButtonRDUpdate.UnProtecting " & TextBoxWebApp.Text)
                     iisadmin.sVirtualDir = "/" & TextBoxWebApp.Text
+                    iisadmin.sSiteName = TextBoxWebSite.Text
 
 
                     iisadmin.unprotect()
