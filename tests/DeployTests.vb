@@ -269,6 +269,21 @@ Public Class DeployTests
     End Sub
 
     <Fact>
+    Public Sub SmsDeploymentAfterAnEmailOneKeepsTheUsersMail()
+        Dim byMail = AddUser("dpseq1", mail:="dpseq1@example.local")
+        Dim bySms = AddUser("dpseq2", mobile:="07700901101")
+        Dim f = Wizard("uid=dpseq1")
+        Click(f, "Button1") : Click(f, "Button11") : Click(f, "Button6")
+        f.TextBox3.Text = "uid=dpseq2"
+        Click(f, "Button1") : Click(f, "Button3") : Click(f, "Button5")
+        Assert.True(Managed(bySms), f.TextBox4.Text)
+        Assert.NotEqual("dpseq1@example.local", d.List(bySms).sEmail)
+        For Each dn In {byMail, bySms}
+            d.Edit(dn, Sub(x) x.bUnManage = True)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ImportListFindsMobilesAndDeploysBySms()
         Dim dn1 = AddUser("dpimp1", mobile:="07700900801")
         Dim dn2 = AddUser("dpimp2")

@@ -927,8 +927,8 @@ NextUser1:
             End If
             bStop = False
             Dim result As DirectoryServices.SearchResult
-            ' Only sDN and sMobile change per user. Every other admin field keeps what was set
-            ' before the loop.
+            ' sDN and sMobile change per user, and no e-mail address of an earlier deployment is
+            ' carried over. Every other admin field keeps what was set before the loop.
             For Each result In Users
                 If Strings.Left(seldap.sLdapType, 2) = "AD" Then
                     admin.sDN = result.Properties("distinguishedname").Item(0)
@@ -938,6 +938,7 @@ NextUser1:
                 End If
                 mydebug.message("a", "Button5.###### Processing " & admin.sDN & " #########", "")
                 admin.sMobile = result.Properties(seldap.sLdapMobileAttribute).Item(0)
+                admin.sEmail = ""
                 sError = admin.edituser()
                 If Strings.Left(sError, 2) <> "OK" Then
                     TextBox4.Text = TextBox4.Text & "Error With User " & admin.sDN & vbCrLf & sError & vbCrLf
