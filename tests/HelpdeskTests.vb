@@ -128,7 +128,7 @@ Public Class HelpdeskTests
         Assert.Contains("falling sequence", Run("action=UPDATE&DOMAIN=1&MOBILE=447700900123&TMPCODE=987654&DAYS=2", cookie))
         Assert.Contains("all the same characters", Run("action=UPDATE&DOMAIN=1&MOBILE=447700900123&TMPCODE=777777&DAYS=2", cookie))
         Assert.Contains("higher than the maximum", Run("action=UPDATE&DOMAIN=1&MOBILE=447700900123&TMPCODE=583920&DAYS=6", cookie))
-        SetIni("Helpdesk_Allow_Pin", "True") : SetIni("PinUpper", "0") : SetIni("PinLower", "0")
+        SetIni("Helpdesk_Allow_Pin", "True")
         Try
             Assert.Contains("pin must be 4 long", Run("action=UPDATE&DOMAIN=1&MOBILE=447700900123&PIN=12345", cookie))
             Assert.Contains("raising sequence", Run("action=UPDATE&DOMAIN=1&MOBILE=447700900123&PIN=1234", cookie))
@@ -137,6 +137,8 @@ Public Class HelpdeskTests
         Finally
             SetIni("Helpdesk_Allow_Pin", "False")
         End Try
+        ' The new PIN logs in (the PIN is checked when the helpdesk does not set PINs itself).
+        Assert.Contains("Set-cookie:LorviLinHelpDesk=hd4", Run("userid=hd4&PASSWORD=8351&PASSCODE=Static1234&step=2"))
     End Sub
 
     <Fact>

@@ -167,8 +167,6 @@ Public Class EnvironmentConfig
         Next
         sPinSource = "LORVILIN"
         iPinLength = 4
-        iPinLower = 4
-        iPinUpper = 8
         iMaxFailedLogin = 3
         iTmpCodeMaxDays = 7
         sDays = "1"
