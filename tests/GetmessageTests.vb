@@ -105,6 +105,25 @@ Public Class GetmessageTests
     End Sub
 
     <Fact>
+    Public Sub AttachmentThroughTheWebServerLeavesNoPlainCopy()
+        Dim m = Store(files:={"report.txt=numbers"})
+        For Each f In Directory.GetFiles(Path.GetDirectoryName(exe))
+            File.Copy(f, Path.Combine(work, Path.GetFileName(f)), True)
+        Next
+        Using web As New WebServer(dir.InstallDir, 8089)
+            Dim login = web.Request("/secmail", "mailboxid=" & m.Mb & "&messageid=" & m.Id & "&action=getmess&passcode=Pw123456")
+            Assert.EndsWith(vbCrLf & vbCrLf & "numbers", web.Request("/secmail", "mailboxid=" & m.Mb & "&action=attachment&option1=" & m.Id & "&option2=report.txt", Cookies(login)))
+        End Using
+        ' The program wipes its decrypted copy after the reply.
+        Dim left = Function() Directory.GetFiles(dir.DataDir & "/MESSAGES/" & m.Id).Length
+        For i = 1 To 50
+            If left() = 3 Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.Equal(3, left())
+    End Sub
+
+    <Fact>
     Public Sub InboxListsTheMailboxMessages()
         Dim m = Store()
         Dim second = Store(rcpt:="gm" & n & "@partner.example")

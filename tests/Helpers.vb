@@ -116,3 +116,33 @@ Public Module InstallRegistry
     End Sub
 
 End Module
+
+''' <summary>The web server stand-in (stubs/web/start.sh, as the README starts it) serving a test's install on its own port.</summary>
+Public Class WebServer
+    Implements IDisposable
+    Private ReadOnly port As Integer
+
+    Public Sub New(install As String, port As Integer)
+        Me.port = port
+        IO.Directory.CreateDirectory(IO.Path.Combine(install, "sophos")) ' on the CGI programs' MONO_PATH
+        Dim psi As New ProcessStartInfo("bash", """" & IO.Path.Combine(RepoRoot(), "stubs/web/start.sh") & """") With {.UseShellExecute = False}
+        psi.EnvironmentVariables("SECURITY_INSTALL") = install
+        psi.EnvironmentVariables("SECURITY_PORT") = port.ToString()
+        Process.Start(psi).WaitForExit()
+    End Sub
+
+    ''' <summary>One request as a browser sends it (the page's query in the path, a form's fields in the body); the reply with its headers.</summary>
+    Public Function Request(pathAndQuery As String, Optional body As String = "", Optional cookie As String = "") As String
+        Using c As New Net.Sockets.TcpClient("127.0.0.1", port), s = c.GetStream()
+            Dim head = If(body = "", "GET ", "POST ") & pathAndQuery & " HTTP/1.0" & vbCrLf & "Host: 127.0.0.1" & vbCrLf & If(cookie = "", "", "Cookie: " & cookie & vbCrLf) &
+                If(body = "", "", "Content-Type: application/x-www-form-urlencoded" & vbCrLf & "Content-Length: " & body.Length & vbCrLf)
+            Dim bytes = Text.Encoding.UTF8.GetBytes(head & vbCrLf & body)
+            s.Write(bytes, 0, bytes.Length)
+            Return New IO.StreamReader(s).ReadToEnd()
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Process.GetProcessById(CInt(IO.File.ReadAllText("/tmp/security-lighttpd-" & port & ".pid").Trim())).Kill()
+    End Sub
+End Class
