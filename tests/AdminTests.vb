@@ -67,11 +67,14 @@ Public Class AdminTests
         Return "LorviLinAdmin=" & CookieOf(page, "LorviLinAdmin") & "; LorviLinNonce=" & CookieOf(page, "LorviLinNonce")
     End Function
 
-    ''' <summary>A logged-in request as the full admin: the action and its fields, the nonce added.</summary>
-    Private Function Page(query As String, Optional body As String = "", Optional extraCookie As String = "") As String
+    ''' <summary>
+    ''' A logged-in request of the full admin as a browser makes it: the page's own query in the URL and, for a form the
+    ''' page posts back to itself, the form's fields (its action among them) in the body; the nonce in both.
+    ''' </summary>
+    Private Function Page(query As String, Optional form As String = "", Optional extraCookie As String = "") As String
         If loggedIn Is Nothing Then AdminUser("adm1", lorvilin.admin.eAdmin.FULL) : loggedIn = SessionOf(LogIn("adm1", "Static1234"))
         Dim nonce = Regex.Match(loggedIn, "LorviLinNonce=(\w*)").Groups(1).Value
-        Return Run(query & "&senonce=" & nonce, body, loggedIn & If(extraCookie = "", "", "; " & extraCookie))
+        Return Run(query & "&senonce=" & nonce, If(form = "" OrElse form.Contains("senonce="), form, form & "&senonce=" & nonce), loggedIn & If(extraCookie = "", "", "; " & extraCookie))
     End Function
 
     Private Function Ini() As String
@@ -113,15 +116,15 @@ Public Class AdminTests
             Dim shown = Page("action=CONFIG&section=" & s)
             Assert.Contains("Set-cookie: LorviLinAdmin=adm1", shown)
             Assert.DoesNotContain("Unknown Action", shown)
-            Assert.Contains("Location: http://127.0.0.1/secadmin/?action=CONFIG&section=" & s & "&", Page("action=updateconf", "section=" & s & "&domain=example.local"))
+            Assert.Contains("Location: http://127.0.0.1/secadmin/?action=CONFIG&section=" & s & "&", Page("action=CONFIG&section=" & s, "action=UPDATECONF&section=" & s & "&domain=example.local"))
         Next
-        Dim out = Page("action=updateconf", "section=TOKENTYPES&domain=example.local&allowrealtime=True&passcodeprompt=Enter+code&DayCodeMax=150&softtokendisplayname=My+Token")
+        Dim out = Page("action=CONFIG&section=TOKENTYPES", "action=UPDATECONF&section=TOKENTYPES&domain=example.local&allowrealtime=True&passcodeprompt=Enter+code&DayCodeMax=150&softtokendisplayname=My+Token")
         Assert.Contains("Location: http://127.0.0.1/secadmin/?action=CONFIG&section=TOKENTYPES", out)
         Assert.Contains("RealTimeCodes=True", Ini())
         Assert.Contains("RealTimeChallenge=Enter code", Ini())
         Assert.Contains("DayCodeMax=99", Ini())
-        Page("action=updateconf", "section=LOCKOUT&domain=example.local&MaxFailedLogin=7")
-        Page("action=updateconf", "section=EMAIL&domain=example.local&emailserver=127.0.0.1%3a2526&adminemail=admin%40example.local")
+        Page("action=CONFIG&section=LOCKOUT", "action=UPDATECONF&section=LOCKOUT&domain=example.local&MaxFailedLogin=7")
+        Page("action=CONFIG&section=EMAIL", "action=UPDATECONF&section=EMAIL&domain=example.local&emailserver=127.0.0.1%3a2526&adminemail=admin%40example.local")
         Assert.Contains("MailAdmin=admin@example.local", Ini())
         Finally
             File.WriteAllText(dir.InstallDir & "/server.ini", saved)
@@ -130,7 +133,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub LicenceKeyThatDoesNotDecryptIsRefused()
-        Dim out = Page("action=updateconf", "section=LICENCE&domain=example.local&License=" & New String("A"c, 43))
+        Dim out = Page("action=CONFIG&section=LICENCE", "action=UPDATECONF&section=LICENCE&domain=example.local&License=" & New String("A"c, 43))
         Dim message = CookieOf(out, "LorviLinMessage")
         Assert.Contains("Error, Failed To Decrypt Licence", Page("action=CONFIG&section=LICENCE", "", "LorviLinMessage=" & message))
         Assert.DoesNotContain("License=AAAA", Ini())
@@ -138,7 +141,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub RestApiAddIPAndTestEmail()
-        Page("action=updateconf", "section=RESTAPI&domain=example.local&restapiAllow=True&IPAddress=10.1.2.3")
+        Page("action=CONFIG&section=RESTAPI", "action=UPDATECONF&section=RESTAPI&domain=example.local&restapiAllow=True&IPAddress=10.1.2.3")
         Assert.Contains("RESTEnabled=True", Ini())
         Page("action=ADDIP&IPAddress=10.1.2.4*10.1.2.5")
         Dim list = New lorvilin.AesCrypto().DecryptStrStr(File.ReadAllText(dir.DataDir & "/CONTROL/REST_LIST"), lorvilin.AppSettings.sKey, True)
@@ -148,7 +151,7 @@ Public Class AdminTests
         Dim mail = Path.Combine(dir.InstallDir, "mail")
         Using sink = Process.Start(New ProcessStartInfo("python3", $"""{root}/stubs/smtp/smtpsink.py"" --port 2527 --dir ""{mail}""") With {.UseShellExecute = False})
             Threading.Thread.Sleep(800)
-            Dim out = Page("action=TESTEMAIL", "emailserver=127.0.0.1%3a2527&adminemail=admin%40example.local&emailtest=alice%40example.local")
+            Dim out = Page("action=CONFIG&section=EMAIL", "action=TESTEMAIL&emailserver=127.0.0.1%3a2527&adminemail=admin%40example.local&emailtest=alice%40example.local")
             sink.Kill()
             Assert.Contains("Email Sent OK", out)
         End Using
@@ -158,14 +161,14 @@ Public Class AdminTests
     <Fact>
     Public Sub SecurPasswordIceAndAlertPagesAndUpdates()
         Assert.Contains("action=PASSWORD&", Page("action=PASSWORD"))
-        Page("action=SECURPASSWORDUPDATE", "domainname=example.local&SecurPasswordAllow=True&SecurPasswordMinLength=9&prompt1=Favourite+colour")
+        Page("action=PASSWORD", "action=SECURPASSWORDUPDATE&domainname=example.local&SecurPasswordAllow=True&SecurPasswordMinLength=9&prompt1=Favourite+colour")
         Assert.Contains("Password_MinLength=9", Ini())
         Assert.Contains("Password_Attribute_Prompt=Favourite colour", Ini())
         Assert.Contains("action=ICE&", Page("action=ICE"))
-        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=ICE", Page("action=SECURICEUPDATE", "iceenabled=True&icemessage1=ICE+on+%24PASSCODE%24&icemessage2=ICE+off"))
+        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=ICE", Page("action=ICE", "action=SECURICEUPDATE&iceenabled=True&icemessage1=ICE+on+%24PASSCODE%24&icemessage2=ICE+off"))
         Assert.Equal("ICE on $PASSCODE$", File.ReadAllText(dir.DataDir & "/SMSTEMPLATE/smsice.txt"))
         Assert.Contains("action=MENUALERT&", Page("action=MENUALERT"))
-        Page("action=ALERTUPDATE", "alertlicense=True&alertgatewaydown=True")
+        Page("action=MENUALERT", "action=ALERTUPDATE&alertlicense=True&alertgatewaydown=True")
         Assert.Contains("AlertGatewayDown=True", Ini())
     End Sub
 
@@ -174,8 +177,8 @@ Public Class AdminTests
         AdminUser("adm1", lorvilin.admin.eAdmin.FULL)
         AdminUser("adm3", lorvilin.admin.eAdmin.NONE)
         Assert.Contains("action=MENUUSER&", Page("action=MENUUSER"))
-        Assert.Contains("ACTION=USER&DN=cn%3dadm1", Page("action=SEARCH", "DOMAIN=example.local&LOGIN=adm"))
-        Page("action=SEARCH", "DOMAIN=example.local&LOGIN=newuser1&FIRST=New&LAST=Person&btnSource=createuser")
+        Assert.Contains("ACTION=USER&DN=cn%3dadm1", Page("action=MENUUSER", "action=SEARCH&DOMAIN=example.local&LOGIN=adm"))
+        Page("action=MENUUSER", "action=SEARCH&DOMAIN=example.local&LOGIN=newuser1&FIRST=New&LAST=Person&btnSource=createuser")
         Assert.Equal("cn=newuser1,dc=example,dc=local", dir.Admin().GetDn("newuser1"))
         Dim form = Page("action=USER&DN=cn%3dadm1%2cdc%3dexample%2cdc%3dlocal&DOMAIN=1")
         Assert.Contains("value=""447700900123""", form)
@@ -184,37 +187,39 @@ Public Class AdminTests
     <Fact>
     Public Sub EditUserActions()
         Dim dn = AdminUser("edit1", lorvilin.admin.eAdmin.NONE)
+        Dim userPage = "action=USER&DN=" & Uri.EscapeDataString(dn) & "&DOMAIN=1"
         Dim fields = "CN=" & Uri.EscapeDataString(dn) & "&DOMAIN=1&Enabled=Enabled&Admin=None&MODE=STATICPW&Password=Static1234&Pin=1234&Mobile=07700900555&btnSource="
-        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=user&dn=", Page("action=EDITUSER", fields))
+        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=user&dn=", Page(userPage, "action=EDITUSER&" & fields))
         Assert.Equal("07700900555", dir.List(dn).sMobile)
         For Each b In {"refresh", "failedreset", "randompin", "usercreatepin", "usercreatemobile"}
-            Assert.Contains("?action=user&dn=", Page("action=EDITUSER", fields & b))
+            Assert.Contains("?action=user&dn=", Page(userPage, "action=EDITUSER&" & fields & b))
         Next
-        Assert.Contains("Can&#39;t resend static code", Page("action=EDITUSER", fields & "resendpasscode"))
-        Assert.Contains("Admin Mode Must Be Set To HelpDesk", Page("action=EDITUSER", fields & "helpdeskgroup"))
+        Assert.Contains("Can&#39;t resend static code", Page(userPage, "action=EDITUSER&" & fields & "resendpasscode"))
+        Assert.Contains("Admin Mode Must Be Set To HelpDesk", Page(userPage, "action=EDITUSER&" & fields & "helpdeskgroup"))
     End Sub
 
     <Fact>
     Public Sub GroupsSearchListUpdateDelete()
         Dim dn = AdminUser("hd9", lorvilin.admin.eAdmin.HELPDESK)
+        Dim userPage = "action=USER&DN=" & Uri.EscapeDataString(dn) & "&DOMAIN=1"
         Dim fields = "CN=" & Uri.EscapeDataString(dn) & "&DOMAIN=1&Enabled=Enabled&Admin=HelpDesk&MODE=STATICPW&Password=Static1234&Pin=1234&Mobile=07700900556&btnSource="
-        Dim search = Page("action=EDITUSER", fields & "helpdeskgroup")
+        Dim search = Page(userPage, "action=EDITUSER&" & fields & "helpdeskgroup")
         Dim group = "LorviLinGroup=" & CookieOf(search, "LorviLinGroup")
         Assert.Contains("action%3dEDITUSER", group)
-        Assert.Contains("ACTION=GROUPUPDATE", Page("action=GROUPLIST", "DOMAIN=example.local&GROUP=Sec", group))
-        Assert.Contains("?action=user&dn=", Page("action=GROUPUPDATE", "DOMAIN=example.local&GROUP=Security+Users", group))
+        Assert.Contains("ACTION=GROUPUPDATE", Page(userPage, "action=GROUPLIST&DOMAIN=example.local&GROUP=Sec", group))
+        Assert.Contains("?action=user&dn=", Page("action=GROUPUPDATE&DOMAIN=example.local&GROUP=Security+Users", "", group))
         Assert.Contains("Access Limited to Users In Group Security Users", LogFile())
-        Page("action=GROUPLIST", "DOMAIN=example.local&btnSource=deletegroup", group)
+        Page(userPage, "action=GROUPLIST&DOMAIN=example.local&btnSource=deletegroup", group)
         Assert.Contains("Access Set To Allow Any Users In Any Groups", LogFile())
     End Sub
 
     <Fact>
     Public Sub LogViewFilterRefreshAndDownload()
         Page("action=DASHBOARD")
-        Dim view = Page("action=MENULOG", "Lines=5&Logfilter=Static&autorefresh=10")
+        Dim view = Page("action=MENULOG", "action=MENULOG&Lines=5&Logfilter=Static&autorefresh=10")
         Assert.Contains("Access Accepted with Static Code", view)
         Assert.DoesNotContain("Created</td>", view)
-        Dim download = Page("action=MENULOG", "btnSource=DownloadLog")
+        Dim download = Page("action=MENULOG", "action=MENULOG&btnSource=DownloadLog")
         Assert.Contains("Content-Disposition: attachment; filename=""LOG.csv""", download)
         Assert.Contains(",Information,", download)
     End Sub

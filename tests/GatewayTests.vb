@@ -52,10 +52,14 @@ Public Class GatewayTests
         Return session
     End Function
 
-    ''' <summary>A logged-in request: the action and its fields, the nonce added.</summary>
-    Protected Function Page(query As String, Optional body As String = "") As String
+    ''' <summary>
+    ''' A logged-in request as a browser makes it: the page's own query in the URL and, for a form the page posts back
+    ''' to itself, the form's fields (its action among them) in the body; the nonce in both.
+    ''' </summary>
+    Protected Function Page(query As String, Optional form As String = "") As String
         Dim cookie = LogIn()
-        Return Run(query & "&senonce=" & Regex.Match(cookie, "LorviLinNonce=(\w*)").Groups(1).Value, body, cookie)
+        Dim nonce = Regex.Match(cookie, "LorviLinNonce=(\w*)").Groups(1).Value
+        Return Run(query & "&senonce=" & nonce, If(form = "" OrElse form.Contains("senonce="), form, form & "&senonce=" & nonce), cookie)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -95,7 +99,7 @@ Public Class GatewayTests
 
     ''' <summary>TESTGATEWAY's JSON: the result and the log body, decoded.</summary>
     Private Function TestGateway(fields As String) As (Result As String, Body As String)
-        Dim out = Page("action=TESTGATEWAY", fields)
+        Dim out = Page("action=GATEWAYS", "action=TESTGATEWAY&" & fields)
         Dim m = Regex.Match(out, "\{""result"":""([^""]*)"", ""body"":""([^""]*)""\}")
         Assert.True(m.Success, out)
         Dim dec = Function(x As String) Uri.UnescapeDataString(x.Replace("+", " "))
@@ -131,9 +135,9 @@ Public Class GatewayTests
                             "smstype=modem&connection-type=serialusb&serialport=3&baudrate=9600&flowcontrol=rts&sendsimple=true",
                             "smstype=modem&connection-type=tcpip&modem-hostname=127.0.0.1&modem-port=2323",
                             "smstype=mailsms&address-format=%23MOBILENUMBER%23%40sms.example.local"}
-            Assert.Matches("Location: .*action=gateways&gateway=\w+&type=s&", Page("action=GATEWAYUPDATE", "type=s&addgateway=true&" & fields))
+            Assert.Matches("Location: .*action=gateways&gateway=\w+&type=s&", Page("action=GATEWAYS", "action=GATEWAYUPDATE&type=s&addgateway=true&" & fields))
         Next
-        Assert.Contains("Location: ", Page("action=GATEWAYUPDATE", "type=v&addgateway=true&voice-template=httpvoice_control.txt&voiceuserid=u3&voicepassword=p3&restrict-country=33"))
+        Assert.Contains("Location: ", Page("action=GATEWAYS", "action=GATEWAYUPDATE&type=v&addgateway=true&voice-template=httpvoice_control.txt&voiceuserid=u3&voicepassword=p3&restrict-country=33"))
         Dim ini = GatewayIni()
         For Each expected In {"GatewayName=HTTP_SMS", "GatewayType=WEB", "GatewayDomain=example.local", "GatewayCountryCode=44,49", "GatewayUserID=u1",
                               "GatewayName=SMPP_SMSC", "GatewayType=SMPP", "GatewayName=Modem_COM3", "CommPort=3", "FlowControl=rts",
@@ -142,11 +146,11 @@ Public Class GatewayTests
             Assert.Contains(expected, ini)
         Next
         ' An update replaces the gateway in its place; a form with a missing field saves nothing.
-        Page("action=GATEWAYUPDATE", "type=s&gateway=" & GuidOf("SMPP_SMSC") & "&smstype=smpp&smpp-template=smpp_control.txt&smppuserid=u9&smpppassword=p9&restrict-country=1")
+        Page("action=GATEWAYS", "action=GATEWAYUPDATE&type=s&gateway=" & GuidOf("SMPP_SMSC") & "&smstype=smpp&smpp-template=smpp_control.txt&smppuserid=u9&smpppassword=p9&restrict-country=1")
         Assert.Matches("GatewayName=SMPP_SMSC\r\n\d+GatewayType=SMPP\r\n\d+GatewayDomain=\r\n\d+GatewayCountryCode=1\r", GatewayIni())
         Assert.Contains("GatewayUserID=u9", GatewayIni())
         Dim before = GatewayIni()
-        Dim refused = Page("action=GATEWAYUPDATE", "type=s&addgateway=true&smstype=smpp&smppuserid=u2&smpppassword=p2")
+        Dim refused = Page("action=GATEWAYS", "action=GATEWAYUPDATE&type=s&addgateway=true&smstype=smpp&smppuserid=u2&smpppassword=p2")
         Assert.DoesNotContain("Location: ", refused)
         Assert.Contains("<option value=""smpp"" selected>", refused)
         Assert.Equal(before, GatewayIni())
@@ -155,13 +159,13 @@ Public Class GatewayTests
     <Fact>
     Public Sub ProxyUpdateNeedsAPortForEachAddress()
         FreshGatewayIni()
-        Page("action=GATEWAYPROXYUPDATE", "proxyaddress1=proxy.example.local&proxyport1=3128&proxyaddress2=10.0.0.9&proxyport2=8080&proxyuserid=pu&proxypassword=pp")
+        Page("action=GATEWAYS", "action=GATEWAYPROXYUPDATE&proxyaddress1=proxy.example.local&proxyport1=3128&proxyaddress2=10.0.0.9&proxyport2=8080&proxyuserid=pu&proxypassword=pp")
         Assert.Contains("Proxy=proxy.example.local:3128" & vbCrLf & "Proxy2=10.0.0.9:8080" & vbCrLf & "ProxyUserID=pu", GatewayIni())
         Assert.Contains("value=""proxy.example.local""", Page("action=GATEWAYS"))
-        Page("action=GATEWAYPROXYUPDATE", "proxyaddress1=other.example.local")
-        Page("action=GATEWAYPROXYUPDATE", "proxyaddress1=other.example.local&proxyport1=1&proxyuserid=pu")
+        Page("action=GATEWAYS", "action=GATEWAYPROXYUPDATE&proxyaddress1=other.example.local")
+        Page("action=GATEWAYS", "action=GATEWAYPROXYUPDATE&proxyaddress1=other.example.local&proxyport1=1&proxyuserid=pu")
         Assert.Contains("Proxy=proxy.example.local:3128", GatewayIni())
-        Page("action=GATEWAYPROXYUPDATE", "")
+        Page("action=GATEWAYS", "action=GATEWAYPROXYUPDATE")
         Assert.DoesNotContain(vbLf & "Proxy=", GatewayIni())
     End Sub
 
@@ -169,14 +173,14 @@ Public Class GatewayTests
     Public Sub SelectedGatewaysAreReorderedDisabledEnabledAndDeleted()
         FreshGatewayIni()
         Dim aql = GuidOf("AQL_Trial"), cm = GuidOf("CM_Trial"), voice = GuidOf("AQL_Voip_Trial")
-        Assert.Contains("Location: ", Page("action=GATEWAYREORDER", "sms-order=" & cm & "," & aql))
+        Assert.Contains("Location: ", Page("action=GATEWAYS", "action=GATEWAYREORDER&sms-order=" & cm & "," & aql))
         Assert.Matches("2GatewayName=CM_Trial[\s\S]*3GatewayName=AQL_Trial", GatewayIni())
-        Page("action=DISABLESELECTEDGATEWAYS", "selectedgateways=s-" & cm & ",v-" & voice)
+        Page("action=GATEWAYS", "action=DISABLESELECTEDGATEWAYS&selectedgateways=s-" & cm & ",v-" & voice)
         Assert.Matches("2GatewayEnabled=False[\s\S]*3GatewayEnabled=True[\s\S]*4GatewayEnabled=False", GatewayIni())
-        Page("action=ENABLESELECTEDGATEWAYS", "selectedgateways=s-" & GuidOf("CM_Trial"))
+        Page("action=GATEWAYS", "action=ENABLESELECTEDGATEWAYS&selectedgateways=s-" & GuidOf("CM_Trial"))
         Assert.Contains("2GatewayEnabled=True", GatewayIni())
         ' The wizard's forms come back to the wizard.
-        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=wizard&section=gateways&", Page("action=DELETESELECTEDGATEWAYS", "fromwizard=true&selectedgateways=s-" & GuidOf("AQL_Trial") & ",v-" & GuidOf("AQL_Voip_Trial")))
+        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=wizard&section=gateways&", Page("action=GATEWAYS", "action=DELETESELECTEDGATEWAYS&fromwizard=true&selectedgateways=s-" & GuidOf("AQL_Trial") & ",v-" & GuidOf("AQL_Voip_Trial")))
         Assert.DoesNotContain("AQL", GatewayIni())
         Assert.Contains("GatewayList=1,2" & vbCrLf, GatewayIni())
     End Sub
@@ -193,10 +197,10 @@ Public Class GatewayTests
 
     <Fact>
     Public Sub UpdateCountryCodeSavesLocalIni()
-        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=wizard&section=gateways&", Page("action=UPDATECOUNTRYCODE", "countrycode=49&fromwizard=true"))
+        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=wizard&section=gateways&", Page("action=GATEWAYS", "action=UPDATECOUNTRYCODE&countrycode=49&fromwizard=true"))
         Assert.Contains("CountryCode=49", File.ReadAllText(dir.InstallDir & "/local.ini"))
         Assert.Contains("name=""countrycode"" value=""49""", Page("action=GATEWAYS"))
-        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=gateways&", Page("action=UPDATECOUNTRYCODE", "countrycode="))
+        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=gateways&", Page("action=GATEWAYS", "action=UPDATECOUNTRYCODE&countrycode="))
         Assert.Contains("CountryCode=49", File.ReadAllText(dir.InstallDir & "/local.ini"))
     End Sub
 
@@ -253,14 +257,14 @@ Public Class GatewayTests
     <Fact>
     Public Sub TestGatewayPrioritiesFollowCountryDomainAndOrder()
         FreshGatewayIni()
-        Page("action=GATEWAYUPDATE", "type=s&addgateway=true&smstype=mailsms&address-format=%23MOBILENUMBER%23%40sms.example.local&restrict-domain=other.local")
-        Page("action=GATEWAYREORDER", "sms-order=" & GuidOf("CM_Trial") & "," & GuidOf("AQL_Trial") & "," & GuidOf("MailSMS@sms.example.local"))
+        Page("action=GATEWAYS", "action=GATEWAYUPDATE&type=s&addgateway=true&smstype=mailsms&address-format=%23MOBILENUMBER%23%40sms.example.local&restrict-domain=other.local")
+        Page("action=GATEWAYS", "action=GATEWAYREORDER&sms-order=" & GuidOf("CM_Trial") & "," & GuidOf("AQL_Trial") & "," & GuidOf("MailSMS@sms.example.local"))
         ' AQL_Trial serves the country codes 1, 44 and 971 only; MailSMS only users of other.local.
-        Assert.Contains("""Tried"":[""CM_Trial"",""AQL_Trial""],""NotTried"":[""MailSMS@sms.example.local""]", Page("action=TESTGATEWAYPRIORITIES", "requesttype=sms&domain=example.local&countrycode=447700900001"))
-        Assert.Contains("""Tried"":[""CM_Trial"",""MailSMS@sms.example.local""],""NotTried"":[""AQL_Trial""]", Page("action=TESTGATEWAYPRIORITIES", "requesttype=sms&domain=other.local&countrycode=3312345"))
-        Page("action=DISABLESELECTEDGATEWAYS", "selectedgateways=v-" & GuidOf("AQL_Voip_Trial"))
-        Assert.Contains("""Tried"":[""No gateways for this request""],""NotTried"":[""AQL_Voip_Trial""]", Page("action=TESTGATEWAYPRIORITIES", "requesttype=voice&domain=example.local&countrycode=44"))
-        Assert.Contains("""Status"":""error"",""Message"":""Error: No Country Code specified""", Page("action=TESTGATEWAYPRIORITIES", "requesttype=sms&domain=example.local"))
+        Assert.Contains("""Tried"":[""CM_Trial"",""AQL_Trial""],""NotTried"":[""MailSMS@sms.example.local""]", Page("action=GATEWAYS", "action=TESTGATEWAYPRIORITIES&requesttype=sms&domain=example.local&countrycode=447700900001"))
+        Assert.Contains("""Tried"":[""CM_Trial"",""MailSMS@sms.example.local""],""NotTried"":[""AQL_Trial""]", Page("action=GATEWAYS", "action=TESTGATEWAYPRIORITIES&requesttype=sms&domain=other.local&countrycode=3312345"))
+        Page("action=GATEWAYS", "action=DISABLESELECTEDGATEWAYS&selectedgateways=v-" & GuidOf("AQL_Voip_Trial"))
+        Assert.Contains("""Tried"":[""No gateways for this request""],""NotTried"":[""AQL_Voip_Trial""]", Page("action=GATEWAYS", "action=TESTGATEWAYPRIORITIES&requesttype=voice&domain=example.local&countrycode=44"))
+        Assert.Contains("""Status"":""error"",""Message"":""Error: No Country Code specified""", Page("action=GATEWAYS", "action=TESTGATEWAYPRIORITIES&requesttype=sms&domain=example.local"))
     End Sub
 
 End Class

@@ -51,7 +51,8 @@ Partial Module Main
             Exit Sub
         End If
 
-        ' POST body: a form (added to the query) or a multipart upload (its fields join nvQuery)
+        ' POST body: a form or a multipart upload; its fields win over the same fields of the query
+        ' (a form posted back to its own page sends the page's query too), and sQueryString is the result
         Dim postdata As String = ""
         Dim iLen As Integer = Val(Environ("CONTENT_LENGTH"))
         Dim body(iLen - 1) As Byte
@@ -69,9 +70,10 @@ Partial Module Main
             postdata = System.Text.Encoding.GetEncoding(AppEnvironment.sStringEncoding).GetString(body, 0, iRead)
         End If
         bPost = (iRead > 0)
-        If postdata <> "" Then sQueryString = If(sQueryString = "", postdata, sQueryString & "&" & postdata)
         nvQuery = HttpUtility.ParseQueryString(sQueryString)
-        If multipartform IsNot Nothing Then nvQuery.Add(multipartform.Parameters)
+        Dim nvPost As Specialized.NameValueCollection = If(multipartform IsNot Nothing, multipartform.Parameters, HttpUtility.ParseQueryString(postdata))
+        For Each sKey As String In nvPost.AllKeys : nvQuery(sKey) = nvPost(sKey) : Next
+        sQueryString = nvQuery.ToString()
         sAction = UCase(nvQuery("action"))
         If sAction = "" Then sAction = "NONE"
         mydebug.message("a", "main.Action=" & sAction, "")
