@@ -98,6 +98,15 @@ Public Class AdminTests
     End Sub
 
     <Fact>
+    Public Sub RetryFromTheAccessDeniedPageAfterAWrongPin()
+        AdminUser("adm4", lorvilin.admin.eAdmin.FULL)
+        Run("", "userid=adm4&step=1")
+        Dim denied = Run("", "userid=adm4&PASSWORD=9999")
+        Assert.Contains("Access Denied", denied)
+        Assert.Contains("name=""PASSWORD""", Run("", FormOf(denied, "name=""step""")))
+    End Sub
+
+    <Fact>
     Public Sub DashboardAndItsRefreshes()
         Assert.Contains("<td class=""log-bg", Page("action=DASHBOARD"))
         Assert.Matches("\{""stats"":"".*Static\+Code.*"", ""chart"": """, Page("action=getDashboardLoginStatsAsJSON"))

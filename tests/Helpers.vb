@@ -1,4 +1,6 @@
+Imports System.Net
 Imports System.Reflection
+Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
 
 ' The tests share one directory, one sample install and the library's Shared settings: run them one at a time.
@@ -75,6 +77,39 @@ Public Module Cgi
             p.WaitForExit(60000)
             Return output
         End Using
+    End Function
+
+    ''' <summary>
+    ''' What a browser posts for the first form of the page that holds the given text: each named input with its value (a
+    ''' checkbox or radio only when checked, no buttons), the selected option of each select, each textarea; URL-encoded.
+    ''' Each change "name=value" replaces that field (or adds it).
+    ''' </summary>
+    Public Function FormOf(page As String, holding As String, ParamArray changes As String()) As String
+        Dim form = Regex.Matches(page, "<form.*?</form>", RegexOptions.Singleline).Cast(Of Match).First(Function(f) f.Value.Contains(holding)).Value
+        Dim fields As New List(Of String())
+        For Each m As Match In Regex.Matches(form, "<input\b([^>]*)>|<(select|textarea)\b([^>]*)>(.*?)</\2>", RegexOptions.Singleline)
+            Dim attrs = m.Groups(1).Value & m.Groups(3).Value
+            Dim type = Regex.Match(attrs, "type=""?(\w+)").Groups(1).Value.ToLower()
+            Dim value = Regex.Match(attrs, "value=(?:""([^""]*)""|([^\s>]+))")
+            Dim v = If(value.Success, value.Groups(1).Value & value.Groups(2).Value, If(type = "checkbox" OrElse type = "radio", "on", ""))
+            If m.Groups(2).Value = "textarea" Then v = m.Groups(4).Value
+            If m.Groups(2).Value = "select" Then
+                Dim options = Regex.Matches(m.Groups(4).Value, "<option([^>]*)>([^<]*)").Cast(Of Match)
+                Dim o = If(options.FirstOrDefault(Function(x) x.Groups(1).Value.Contains("selected")), options.FirstOrDefault())
+                Dim ov = Regex.Match(If(o?.Groups(1).Value, ""), "value=""([^""]*)""")
+                v = If(ov.Success, ov.Groups(1).Value, If(o?.Groups(2).Value, ""))
+            End If
+            Dim name = Regex.Match(attrs, "name=""?([^""\s>/]+)").Groups(1).Value
+            If name = "" OrElse Regex.IsMatch(attrs, "\bdisabled\b") OrElse {"submit", "button", "image", "file"}.Contains(type) OrElse
+               ({"checkbox", "radio"}.Contains(type) AndAlso Not Regex.IsMatch(attrs, "\bchecked\b")) Then Continue For
+            fields.Add({name, WebUtility.HtmlDecode(v)})
+        Next
+        For Each c In changes
+            Dim n = c.Split("="c)(0)
+            fields.RemoveAll(Function(f) f(0) = n)
+            fields.Add({n, c.Substring(n.Length + 1)})
+        Next
+        Return String.Join("&", fields.Select(Function(f) Uri.EscapeDataString(f(0)) & "=" & Uri.EscapeDataString(f(1))))
     End Function
 
 End Module
