@@ -132,7 +132,8 @@ Public Class AdminTests
         Assert.Contains("RealTimeCodes=True", Ini())
         Assert.Contains("RealTimeChallenge=Enter code", Ini())
         Assert.Contains("DayCodeMax=99", Ini())
-        Page("action=CONFIG&section=LOCKOUT", "action=UPDATECONF&section=LOCKOUT&domain=example.local&MaxFailedLogin=7")
+        Page("action=CONFIG&section=LOCKOUT", FormOf(Page("action=CONFIG&section=LOCKOUT"), "UPDATECONF", "MAXFAILEDLOGINS=7"))
+        Assert.Contains("name=""MAXFAILEDLOGINS"" value=""7""", Page("action=CONFIG&section=LOCKOUT"))
         Page("action=CONFIG&section=EMAIL", "action=UPDATECONF&section=EMAIL&domain=example.local&emailserver=127.0.0.1%3a2526&adminemail=admin%40example.local")
         Assert.Contains("MailAdmin=admin@example.local", Ini())
         Finally

@@ -557,7 +557,7 @@ Partial Module Main
                 TryUpdateConfigVariableAndINI(EnvironmentConfig.sPassword_Attribute3_Prompt, "Password_Attribute3_Prompt", "prompt3", False, False)
                 TryUpdateConfigVariableAndINI(EnvironmentConfig.sPassword_Attribute, "Password_Attribute", "Attribute1", False, False)
                 TryUpdateConfigVariableAndINI(EnvironmentConfig.sPassword_Attribute2, "Password_Attribute2", "Attribute2", False, False)
-                TryUpdateConfigVariableAndINI(EnvironmentConfig.sPassword_Attribute3, "Password_Attribute3", "Atrribute3", False, False)
+                TryUpdateConfigVariableAndINI(EnvironmentConfig.sPassword_Attribute3, "Password_Attribute3", "Attribute3", False, False)
                 TryUpdateConfigVariableAndINI(EnvironmentConfig.bPassword_Enabled, "Password_Enabled", "SecurPasswordAllow", False, False)
                 TryUpdateConfigVariable(EnvironmentConfig.bPassword_Complexity_Lower, "SecurPasswordLower", False)
                 TryUpdateConfigVariable(EnvironmentConfig.bPassword_Complexity_Upper, "SecurPasswordUpper", False)

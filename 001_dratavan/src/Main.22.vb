@@ -367,6 +367,7 @@ Partial Module Main
 
         sTemplateHTML = secommon.SafeHTMLReplace(sTemplateHTML, "$VOICEUSERID$", "")
         sTemplateHTML = secommon.SafeHTMLReplace(sTemplateHTML, "$VOICEPASSWORD$", "")
+        sTemplateHTML = secommon.SafeHTMLReplace(sTemplateHTML, "$VOICEADDITIONALAUTH$", "")
         sTemplateHTML = secommon.SafeHTMLReplace(sTemplateHTML, "$VOICEUSEPROXY$", "checked")
         sTemplateHTML = secommon.SafeHTMLReplace(sTemplateHTML, "$VOICECOUNTRIES$", "")
 

@@ -538,6 +538,11 @@ Private Function goDomains(Optional bFromWizard As Boolean = False) As String
             Else
                 sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$USESSL2$", "")
             End If
+            ' An existing domain has no AD LDS set-up values: those fields start empty, as for a new one
+            sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$ADAMREPLICATESERVER$", "")
+            sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$LOCALADMINUSER$", "")
+            sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$LOCALADMINPASSWORD$", "")
+            sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$LOCALADMINPASSWORD2$", "")
 
 
         Else
