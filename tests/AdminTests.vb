@@ -209,6 +209,13 @@ Public Class AdminTests
     End Sub
 
     <Fact>
+    Public Sub FailedCountResetFromTheUserFormKeepsThePin()
+        Dim userPage = "action=USER&DN=" & Uri.EscapeDataString(AdminUser("edit2", lorvilin.admin.eAdmin.NONE)) & "&DOMAIN=1"
+        Assert.Contains("?action=user&dn=", Page(userPage, FormOf(Page(userPage), "EDITUSER", "btnSource=failedreset")))
+        Assert.Contains("name=""SESSION""", Run("", "userid=edit2&PASSWORD=1234"))
+    End Sub
+
+    <Fact>
     Public Sub GroupsSearchListUpdateDelete()
         Dim dn = AdminUser("hd9", lorvilin.admin.eAdmin.HELPDESK)
         Dim userPage = "action=USER&DN=" & Uri.EscapeDataString(dn) & "&DOMAIN=1"
