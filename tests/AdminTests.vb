@@ -249,9 +249,10 @@ Public Class AdminTests
             Assert.Contains("Report: ", Page("action=report&domain=example.local&report=" & t))
         Next
         Assert.Contains("Report: ", Page("action=report&domain=example.local&report=UsersAuthInLastXXDays&authdays=7"))
-        Dim csv = Page("action=report&domain=example.local&report=Full_Admin&download.x=1")
+        Dim csv = Page("action=MENUREPORT", "action=REPORT&DOMAIN=example.local&report=Full_Admin&download.x=1")
         Assert.Contains("filename=""Report.csv""", csv)
         Assert.Contains("example.local,Test,User,adm1", csv)
+        Assert.DoesNotContain("<", csv.Split({vbCrLf & vbCrLf}, 2, StringSplitOptions.None)(1))
         Assert.Contains("Report: Static_Users", Page("action=report&domain=All+Domains&report=Static_Users"))
 
         SetIni("AdminReportingAjax", "True")

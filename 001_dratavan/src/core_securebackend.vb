@@ -436,9 +436,9 @@ Public Class reportajax
 
         'replace the charts tag with the charts html
         charts = r.Charts
-        If charts IsNot Nothing Then
-            ' The placeholder is added only when there are charts. Otherwise the Replace below
-            ' finds nothing to change.
+        If charts IsNot Nothing AndAlso Not bDownloadReport Then
+            ' The placeholder is added only when there are charts and the report is shown; a
+            ' download holds the report alone. Otherwise the Replace below finds nothing to change.
             sContent &= "<div id=""chartsContainer"" class=""row"">$CHARTS$</div>"
 
         End If
