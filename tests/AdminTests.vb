@@ -142,6 +142,13 @@ Public Class AdminTests
     End Sub
 
     <Fact>
+    Public Sub WizardEmailStepPostsFromItsPageAndLeadsToTheUrlStep()
+        Dim out = Page("action=wizard&section=email", FormOf(Page("action=wizard&section=email"), "UPDATECONF", "adminemail=wizard@example.local"))
+        Assert.Contains("Location: http://127.0.0.1/secadmin/?action=wizard&section=url&", out)
+        Assert.Contains("MailAdmin=wizard@example.local", Ini())
+    End Sub
+
+    <Fact>
     Public Sub LicenceKeyThatDoesNotDecryptIsRefused()
         Dim out = Page("action=CONFIG&section=LICENCE", "action=UPDATECONF&section=LICENCE&domain=example.local&License=" & New String("A"c, 43))
         Dim message = CookieOf(out, "LorviLinMessage")

@@ -264,8 +264,9 @@ L1:
                 Case "gateways"
                     sContent = goGateways(Nothing, True)
                 Case Else
+                    ' goCONFIG gives the bare section; the step's form posts it to updateconf, which moves on
                     nvQuery("section") = UCase(sSection)
-                    sContent = goCONFIG(True)
+                    sContent = "<form method=""post"" action=""""><input type=""hidden"" name=""senonce"" value=""$SENONCE$""><input type=""hidden"" name=""action"" value=""UPDATECONF""><input type=""hidden"" name=""fromwizard"" value=""true"">" & goCONFIG(True) & "<input type=""submit"" value=""Next""></form>"
             End Select
         End If
         PageHtml = secommon.GetMultiDomainTemplate(sTemplate, "wizard.html", sAdministrator)
