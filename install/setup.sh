@@ -13,7 +13,7 @@ INSTALL=$(cd "$(dirname "$0")" && pwd)
 DATA="$INSTALL/data"
 sed -i "s#^DataDirectory=.*\$#DataDirectory=$DATA\r#" "$INSTALL/local.ini"
 sed -i "s#^WebTemplateDir=.*\$#WebTemplateDir=$DATA/WEBAUTHTEMPLATE\r#" "$INSTALL/windir/seiis.ini"
-for d in SMSREQ LOG BACKUP MESSAGES MAILBOX GATEWAYRESPONCE SMSGATEWAY_TMP LOCALADMINTMP \
+for d in SMSREQ LOG BACKUP MESSAGES MAILBOX GATEWAYRESPONCE SMSGATEWAY_TMP LOCALADMINTMP CONTROL/ICE \
          RADIUS/NAS CONNECTOROUT CONNECTORIN SENDERS Billing; do mkdir -p "$DATA/$d"; done
 
 if [ -n "$MONO_REGISTRY_PATH" ]; then LM="$MONO_REGISTRY_PATH/LocalMachine"; else LM=/etc/mono/registry/LocalMachine; fi
