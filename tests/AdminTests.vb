@@ -283,9 +283,9 @@ Public Class AdminTests
     Public Sub ReportThroughTheWebServerOverAFewHundredUsers()
         Dim seed = AdminUser("adm1", lorvilin.admin.eAdmin.FULL)
         ' Entries that carry the managed record of the seed user, as many as a mid-sized directory holds.
-        Dim record = String.Join(vbLf, Ldap("ldapsearch", "-LLL -o ldif-wrap=no -b """ & seed & """ carLicense employeeType", "").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Skip(1))
+        Dim record = String.Join(vbLf, dir.Ldap("ldapsearch", "-LLL -o ldif-wrap=no -b """ & seed & """ carLicense employeeType", "").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Skip(1))
         Dim ids = Enumerable.Range(1, 400).Select(Function(i) "rpt" & i).ToList()
-        Ldap("ldapadd", "", String.Join(vbLf & vbLf, ids.Select(Function(u) "dn: cn=" & u & ",cn=Users,dc=example,dc=local" & vbLf & "objectClass: inetOrgPerson" & vbLf & "cn: " & u & vbLf & "sn: Test" & vbLf & "uid: " & u & vbLf & record)) & vbLf)
+        dir.Ldap("ldapadd", "", String.Join(vbLf & vbLf, ids.Select(Function(u) "dn: cn=" & u & ",cn=Users,dc=example,dc=local" & vbLf & "objectClass: inetOrgPerson" & vbLf & "cn: " & u & vbLf & "sn: Test" & vbLf & "uid: " & u & vbLf & record)) & vbLf)
         Try
             Page("action=DASHBOARD")
             Using web As New WebServer(dir.InstallDir, 8089)
@@ -293,20 +293,9 @@ Public Class AdminTests
                 Assert.Contains(">rpt400<", web.Request("/secadmin/?action=report&domain=example.local&report=All_Managed_Users&senonce=" & nonce, "", loggedIn))
             End Using
         Finally
-            Ldap("ldapdelete", "", String.Join(vbLf, ids.Select(Function(u) "cn=" & u & ",cn=Users,dc=example,dc=local")) & vbLf)
+            dir.Ldap("ldapdelete", "", String.Join(vbLf, ids.Select(Function(u) "cn=" & u & ",cn=Users,dc=example,dc=local")) & vbLf)
         End Try
     End Sub
-
-    ''' <summary>Runs an OpenLDAP tool against the test directory as its administrator, with the input on standard input.</summary>
-    Private Function Ldap(tool As String, args As String, input As String) As String
-        Dim psi As New ProcessStartInfo(tool, "-x -H ldap://127.0.0.1:" & LorviLinDirectory.LdapPort & "/ -D CN=Administrator,CN=Users,DC=example,DC=local -w AdminPass1 " & args) With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-        Using p = Process.Start(psi)
-            p.StandardInput.Write(input) : p.StandardInput.Close()
-            Dim text = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Return text
-        End Using
-    End Function
 
     ' The rules the start rests on.
 

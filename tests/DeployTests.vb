@@ -27,10 +27,7 @@ Public Class DeployTests
         Dim dn = "cn=" & id & ",cn=Users,dc=example,dc=local"
         Dim ldif = "dn: " & dn & vbLf & "objectClass: inetOrgPerson" & vbLf & "cn: " & id & vbLf & "sn: " & id & vbLf & "uid: " & id & vbLf &
             If(mobile <> "", "mobile: " & mobile & vbLf, "") & If(mail <> "", "mail: " & mail & vbLf, "")
-        Dim psi As New ProcessStartInfo("ldapadd", "-x -H ldap://127.0.0.1:" & LorviLinDirectory.LdapPort & "/ -D CN=Administrator,CN=Users,DC=example,DC=local -w AdminPass1") With {.UseShellExecute = False, .RedirectStandardInput = True}
-        Using p = Process.Start(psi)
-            p.StandardInput.Write(ldif) : p.StandardInput.Close() : p.WaitForExit()
-        End Using
+        d.Ldap("ldapadd", "", ldif)
         Return dn
     End Function
 

@@ -78,6 +78,17 @@ Public Class LorviLinDirectory
         Return a.edituser()
     End Function
 
+    ''' <summary>Runs an OpenLDAP tool against the test directory as its administrator, with the input on standard input.</summary>
+    Public Function Ldap(tool As String, args As String, input As String) As String
+        Dim psi As New ProcessStartInfo(tool, "-x -H ldap://127.0.0.1:" & LorviLinDirectory.LdapPort & "/ -D CN=Administrator,CN=Users,DC=example,DC=local -w AdminPass1 " & args) With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Using p = Process.Start(psi)
+            p.StandardInput.Write(input) : p.StandardInput.Close()
+            Dim text = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return text
+        End Using
+    End Function
+
     Public Function List(dn As String) As lorvilin.admin
         Dim a = Admin()
         Assert.Equal("OK", a.listuser(dn))
