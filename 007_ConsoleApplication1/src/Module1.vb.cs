@@ -1,5 +1,6 @@
 namespace ConsoleApplication1 {
     using System;
+    using System.Collections.Generic;
     using System.IO;
     using System.Runtime.CompilerServices;
     using System.Security.Cryptography.X509Certificates;
@@ -181,8 +182,8 @@ namespace ConsoleApplication1 {
                     strReturn = ("ERROR getting user certificate from Sophos server, " + this.sError);
                     return strReturn;
                 }
-                // asBytes keeps the value returned last, so after the loop it holds the last
-                // certificate. That certificate is the one detached and deleted below.
+                // Every certificate found is collected; all of them are detached and deleted below.
+                List<string> certIDs = new List<string>();
                 for (index = 0; (index < iCertificatesAmount); index = (index + 1)) {
                     string CertificateStr = Conversions.ToString(asBytes);
                     // The VB by-reference convention is emulated: each value is copied into a
@@ -199,6 +200,7 @@ namespace ConsoleApplication1 {
                     // cleared, so a second call on the same instance appends to the earlier
                     // values.
                     this.sCertID = Conversions.ToString(Operators.AddObject(this.sCertID, Operators.ConcatenateObject(asBytes, "\r\n")));
+                    certIDs.Add(Conversions.ToString(asBytes));
                     string certificate = Conversions.ToString(asBytes);
                     CertificateStr = Conversions.ToString(certstate);
                     string availableKeys = Conversions.ToString(iAvailableKeys);
@@ -212,22 +214,24 @@ namespace ConsoleApplication1 {
                 // The enumeration is finalized before detach and delete, so the listing is closed
                 // before the user's certificates change. Its result is not checked.
                 resp = ((int)(myCertificates.GetCertOfUserFinalize()));
-                resp = ((int)(myCertificates.DetachCertFromUser(pathName, Conversions.ToString(asBytes))));
-                if ((resp != 0)) {
-                    resp = ((int)(this.Scripting.GetLastError(ref this.sError)));
-                    strReturn = ("ERROR detaching certificate from user in Sophos server, " + this.sError);
-                    return strReturn;
-                }
-                // Deletion follows detachment; the certificate is removed from the user before it
-                // is removed from the database.
-                resp = ((int)(myCertificates.DeleteCertFromDB(Conversions.ToString(asBytes))));
-                if ((resp != 0)) {
-                    resp = ((int)(this.Scripting.GetLastError(ref this.sError)));
-                    strReturn = ("ERROR deleting certificate in Sophos server, " + this.sError);
-                    return strReturn;
+                foreach (string certID in certIDs) {
+                    resp = ((int)(myCertificates.DetachCertFromUser(pathName, certID)));
+                    if ((resp != 0)) {
+                        resp = ((int)(this.Scripting.GetLastError(ref this.sError)));
+                        strReturn = ("ERROR detaching certificate from user in Sophos server, " + this.sError);
+                        return strReturn;
+                    }
+                    // Deletion follows detachment; the certificate is removed from the user before it
+                    // is removed from the database.
+                    resp = ((int)(myCertificates.DeleteCertFromDB(certID)));
+                    if ((resp != 0)) {
+                        resp = ((int)(this.Scripting.GetLastError(ref this.sError)));
+                        strReturn = ("ERROR deleting certificate in Sophos server, " + this.sError);
+                        return strReturn;
+                    }
                 }
                 // A new certificate protected by the given password is created only after the old
-                // one is gone. A failure here leaves the user without a certificate.
+                // ones are gone. A failure here leaves the user without a certificate.
                 resp = ((int)(myCertificates.CreateAndAssignCertForUser(pathName, sPassword)));
                 if ((resp != 0)) {
                     resp = ((int)(this.Scripting.GetLastError(ref this.sError)));
