@@ -56,6 +56,17 @@ Public Class SafeGuardToolsTests
     End Sub
 
     <Fact>
+    Public Sub SetSophosPasswordReplacesEveryCertificateAndGivesOneToAUserWithNone()
+        Dim store = XDocument.Load(storeFile)
+        store.Descendants("user").First().Add(New XElement("certificate", New XAttribute("id", "c2"), New XAttribute("password", "older")))
+        store.Save(storeFile)
+        Assert.Equal("OK", SetSophosPassword(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("alice")), "new", "SO1", "SO1Pass1"))
+        Assert.Equal("new", CertificatePassword())
+        Assert.Equal("OK", SetSophosPassword(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("bob")), "bobs", "SO1", "SO1Pass1"))
+        Assert.Equal("bobs", XDocument.Load(storeFile).Descendants("user").Last().Element("certificate").@password)
+    End Sub
+
+    <Fact>
     Public Sub SetSophosPasswordWithTooFewArgumentsAnswersItsUsage()
         Assert.StartsWith("Error Usage: setsophospassword", SetSophosPassword("a", "b", "c"))
     End Sub
