@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports Xunit
 
-''' <summary>The AD FS adapter (006) as the example host drives it (stubs/adfs/host: pipeline load, begin with the user's
+''' <summary>The AD FS adapter (LorviLinADFS) as the example host drives it (stubs/adfs/host: pipeline load, begin with the user's
 ''' claim, each form posted back with the passcode typed), against radius_service.exe on 127.0.0.1 (WebauthRadius).</summary>
 Public Class AdfsTests
     Implements IClassFixture(Of WebauthRadius)
@@ -22,7 +22,7 @@ Public Class AdfsTests
         File.WriteAllText(s.DataDir & "/RADIUS/NAS/127.0.0.1", New lorvilin.scrypt().Encrypt("testing123" & vbCrLf & pin & vbCrLf & String.Join(vbCrLf, lines) & vbCrLf, s.Key))
     End Sub
 
-    ''' <summary>SharedSecret256_n as 006 reads it: the NAS secret under the key its own pipeline load derives.</summary>
+    ''' <summary>SharedSecret256_n as LorviLinADFS reads it: the NAS secret under the key its own pipeline load derives.</summary>
     Private Function Secret(plain As String) As String
         Dim adapter As New LorviLin.LorviLinAuthenticationAdapter
         adapter.OnAuthenticationPipelineLoad(Nothing)

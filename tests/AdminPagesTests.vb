@@ -122,14 +122,14 @@ Public Class AdminPagesTests
 
     <Fact>
     Public Sub TestRadiusAsksRadiusServiceWhichReadsTheNasFileWritten()
-        ' radius_service.exe (012) on this machine, run by mono-service with a registry of its own pointing at this install
+        ' radius_service.exe (radius) on this machine, run by mono-service with a registry of its own pointing at this install
         Dim port As Integer
         Using u As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0)) : port = CType(u.Client.LocalEndPoint, IPEndPoint).Port : End Using
         For Each k In {"security server|<value name=""InstallDir"" type=""string"">" & dir.InstallDir & "/</value>", "radius server|<value name=""port"" type=""int"">" & port & "</value><value name=""loopbackonly"" type=""int"">1</value>"}
             Directory.CreateDirectory(dir.InstallDir & "/reg/LocalMachine/software/lorvilin/" & k.Split("|"c)(0))
             File.WriteAllText(dir.InstallDir & "/reg/LocalMachine/software/lorvilin/" & k.Split("|"c)(0) & "/values.xml", "<values>" & k.Split("|"c)(1) & "</values>")
         Next
-        Dim psi As New ProcessStartInfo("mono-service", $"--no-daemon -l:{dir.InstallDir}/radius.lock -d:{root}/012_radius/src/bin/Debug radius_service.exe") With {.UseShellExecute = False}
+        Dim psi As New ProcessStartInfo("mono-service", $"--no-daemon -l:{dir.InstallDir}/radius.lock -d:{root}/radius/src/bin/Debug radius_service.exe") With {.UseShellExecute = False}
         psi.EnvironmentVariables("MONO_REGISTRY_PATH") = dir.InstallDir & "/reg"
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         Page("action=RADIUS", "action=radupdate&btnSource=radnew&newipaddress=127.0.0.1")

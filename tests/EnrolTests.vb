@@ -3,7 +3,7 @@ Imports System.Text
 Imports Xunit
 
 ''' <summary>
-''' enrol.exe (020): the soft-token phone app's requests (OneswipeOnline= / OneswipeNfc=), each a CGI run on a
+''' enrol.exe (enrol): the soft-token phone app's requests (OneswipeOnline= / OneswipeNfc=), each a CGI run on a
 ''' copy of the sample install, for users the admin API manages, signed as the app signs them.
 ''' </summary>
 Public Class EnrolTests
@@ -84,7 +84,7 @@ Public Class EnrolTests
         Return seed
     End Function
 
-    ''' <summary>A login that waits for the phone: 001's PushInit, as the login checks start it, from a remote address.</summary>
+    ''' <summary>A login that waits for the phone: admin's PushInit, as the login checks start it, from a remote address.</summary>
     Private Sub PushLogin(dn As String, Optional remote As String = "")
         Dim auth As New lorvilin.Authenticator(New lorvilin.EnvironmentConfig) With {.seldap = Ldap(dn), .UserDn = dn, .sRemoteID = remote}
         auth.seldap.sDN = dn

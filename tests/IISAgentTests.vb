@@ -3,8 +3,8 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Windows.Forms
 Imports Xunit
 
-''' <summary>The IIS agent: the config window (017) through its own handlers, the uninstaller (015) from its
-''' command line and the LorviLin.IISAgent library (011) it drives, against the IIS tool stand-ins
+''' <summary>The IIS agent: the config window (IISAgentinstaller) through its own handlers, the uninstaller (IISAgentuninstaller) from its
+''' command line and the LorviLin.IISAgent library (LorviLinIISAgent) it drives, against the IIS tool stand-ins
 ''' (stubs/iis, laid out by its setup.sh in a scratch folder as the README does).</summary>
 Public Class IISAgentTests
     Implements IDisposable
@@ -90,7 +90,7 @@ Public Class IISAgentTests
         Return New LorviLin.IISAgent.admin With {.sSiteName = site, .sVirtualDir = dir}
     End Function
 
-    ' ---- 017 the config window ----
+    ' ---- IISAgentinstaller the config window ----
 
     <Fact>
     Public Sub InstallRunMergesTheOldSettingsAndCreatesTheKeyFile()
@@ -261,7 +261,7 @@ Public Class IISAgentTests
         Assert.Equal("Error restarting ADFS Service", r.Label1.Text)
     End Sub
 
-    ' ---- 015 the uninstaller ----
+    ' ---- IISAgentuninstaller the uninstaller ----
 
     <Fact>
     Public Sub UninstallerUpgradeRunOnlyBacksUpTheSettings()
@@ -282,7 +282,7 @@ Public Class IISAgentTests
         Assert.Contains("APPCMD.exe list module LorviLinRDWebModule", Commands())
     End Sub
 
-    ' ---- 011 the library's rules ----
+    ' ---- LorviLinIISAgent the library's rules ----
 
     <Fact>
     Public Sub ProtectWritesOneEntryPerDirAndChildrenInheritIt()

@@ -7,7 +7,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>radius_service.exe (012) run by mono-service, with a registry of its own (port, InstallDir), a copy of
+''' <summary>radius_service.exe (radius) run by mono-service, with a registry of its own (port, InstallDir), a copy of
 ''' the sample install and a directory of its own (stubs/ldap on 127.0.0.1:3898).</summary>
 Public Class RadiusService
     Implements IDisposable
@@ -40,7 +40,7 @@ Public Class RadiusService
         Using u As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0)) : Port = CType(u.Client.LocalEndPoint, IPEndPoint).Port : End Using
         RegKey("security server", $"<value name=""InstallDir"" type=""string"">{install}</value>")
         RegKey("radius server", $"<value name=""port"" type=""int"">{Port}</value><value name=""loopbackonly"" type=""int"">1</value>")
-        bin = repo & "/012_radius/src/bin/Debug"
+        bin = repo & "/radius/src/bin/Debug"
         Start()
     End Sub
 

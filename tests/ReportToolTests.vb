@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 Imports Xunit
 
 ''' <summary>
-''' The report tool (lorvilinreport.exe, 004): its command line (the built exe under mono, and main in
+''' The report tool (lorvilinreport.exe, lorvilinreport): its command line (the built exe under mono, and main in
 ''' this process where a message box answers) and its window (Form1's own handlers), on the LorviLin
 ''' test directory with users managed through lorvilin.admin.
 ''' </summary>

@@ -129,7 +129,7 @@ Public Class SafeGuardToolsTests
         Next
         Ldap("ldapmodify", ldif)
         Try
-            Dim output = Run("mono", """" & Path.Combine(root, "022_updatelastsync/src/bin/Debug/updatelastsync.exe") & """ " & args, registry:=install & "/registry")
+            Dim output = Run("mono", """" & Path.Combine(root, "updatelastsync/src/bin/Debug/updatelastsync.exe") & """ " & args, registry:=install & "/registry")
             records = Ldap("ldapsearch", "", "-LLL -b CN=Users,DC=example,DC=local (carLicense=*) employeeType")
             Return output
         Finally

@@ -34,7 +34,7 @@ Public Class WebauthRadius
             Directory.CreateDirectory(d)
             File.WriteAllText(d & "/values.xml", "<values>" & k.Split("|"c)(1) & "</values>")
         Next
-        Dim psi As New ProcessStartInfo("mono-service", $"--no-daemon -l:{InstallDir}-reg/lock -d:{Root}/012_radius/src/bin/Debug radius_service.exe") With {.UseShellExecute = False}
+        Dim psi As New ProcessStartInfo("mono-service", $"--no-daemon -l:{InstallDir}-reg/lock -d:{Root}/radius/src/bin/Debug radius_service.exe") With {.UseShellExecute = False}
         psi.EnvironmentVariables("MONO_REGISTRY_PATH") = InstallDir & "-reg"
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         service = Process.Start(psi)

@@ -1,6 +1,6 @@
 ' Stand-in for the AD FS host types (Microsoft.IdentityServer.Web.Authentication.External) that an
 ' external authentication provider implements and is called with. They ship only with AD FS on Windows;
-' this holds just the members 006 LorviLinADFS uses. The example host in host/ drives an adapter through them.
+' this holds just the members LorviLinADFS uses. The example host in host/ drives an adapter through them.
 Imports System.Net
 Imports System.Security.Claims
 
@@ -46,7 +46,7 @@ Namespace Microsoft.IdentityServer.Web.Authentication.External
         ReadOnly Property Properties As Dictionary(Of String, Object)
     End Interface
 
-    ''' <summary>The provider's configuration as registered with the host (006 reads its own seiis.ini instead).</summary>
+    ''' <summary>The provider's configuration as registered with the host (LorviLinADFS reads its own seiis.ini instead).</summary>
     Public Interface IAuthenticationMethodConfigData
     End Interface
 

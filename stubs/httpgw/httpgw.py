@@ -1,7 +1,7 @@
 #!/usr/bin/env python3
 """HTTP gateway stand-in: a plain local web server for the web (HTTP) SMS and voice gateway
-templates (001 Handler_Web, install/data/WEBSMSTEMPLATE) and the phone-push web service
-(001 Handler_Push, Google Cloud Messaging style, install/data/PUSH). It appends every request
+templates (admin Handler_Web, install/data/WEBSMSTEMPLATE) and the phone-push web service
+(admin Handler_Push, Google Cloud Messaging style, install/data/PUSH). It appends every request
 it receives (method, path, query, content type, body) as one JSON line to the output file.
 
 SMS/voice (any form or query request): answers "ERR: authentication failed" when --user or

@@ -1,5 +1,5 @@
 #!/usr/bin/env python3
-# Stand-in for the IIS / Windows tools the IIS agent (011 library, 015 uninstaller, 017 config window) runs:
+# Stand-in for the IIS / Windows tools the IIS agent (LorviLinIISAgent library, IISAgentuninstaller uninstaller, IISAgentinstaller config window) runs:
 # APPCMD.exe, iisreset, powershell (AD FS provider cmdlets), cscript (RD Gateway plug-in scripts), regsvr32,
 # gacutil, iissetup.exe, regread and InetMgr.exe. One script, called by the name of the link that runs it
 # (setup.sh makes the links where the code looks). Each call is appended to $windir/iis-commands.log.

@@ -1,5 +1,5 @@
 #!/bin/sh
-# Sets up the IIS agent's surroundings in DEST (a scratch folder) for 011/015/017, with the stand-ins of
+# Sets up the IIS agent's surroundings in DEST (a scratch folder) for LorviLinIISAgent/IISAgentuninstaller/IISAgentinstaller, with the stand-ins of
 # stubs/iis placed where the code runs them:
 #   DEST/windir   %windir%: seiis.ini (a copy of install/windir/seiis.ini plus IIS7AdminPath and webauthPath of
 #                 the agent folder), system32\inetsrv\APPCMD.exe and InetMgr.exe, inetsrv\config (IIS state:
@@ -30,6 +30,6 @@ cp -p "$STUBS/IIS7Admin/"*.bat "$A/IIS7Admin/"; cp -p "$STUBS/INSTALL/"*.bat "$A
 : > "$A/IIS7Admin/enablesitetmp.bat"; : > "$A/IIS7Admin/disablesitetmp.bat"; chmod +x "$A/IIS7Admin/"*.bat
 cp -r "$ROOT/install/data/WEBAUTHTEMPLATE" "$A/"
 for p in auth accessdenied passcodeok; do cp "$ROOT/install/data/WEBAUTHTEMPLATE/$p.htm" "$A/SAMPLES/RemoteDesktop2012R2/"; done
-# The AD FS adapter (006): its build when there is one, else an empty file of that name for gacutil.
-for d in ADFS ADFS/2012; do cp "$ROOT/006_LorviLin/src/bin/Debug/LorviLinADFS.dll" "$A/$d/" 2>/dev/null || : > "$A/$d/LorviLinADFS.dll"; done
+# The AD FS adapter (LorviLinADFS): its build when there is one, else an empty file of that name for gacutil.
+for d in ADFS ADFS/2012; do cp "$ROOT/LorviLinADFS/src/bin/Debug/LorviLinADFS.dll" "$A/$d/" 2>/dev/null || : > "$A/$d/LorviLinADFS.dll"; done
 echo "export MONO_IOMAP=all windir=$W PATH=$DEST/bin:\$PATH"

@@ -1,5 +1,5 @@
 #!/usr/bin/env python3
-"""GSM modem stand-in for the SMS gateway of type modem (001 Handler_Modem): answers the Hayes AT
+"""GSM modem stand-in for the SMS gateway of type modem (admin Handler_Modem): answers the Hayes AT
 exchange the handler makes (AT, ATE0, AT+CMEE, ATI, AT+CPIN?/=, AT+CSQ, AT+CREG?, AT+CMGF,
 AT+CMGS in text or PDU mode) over TCP: type MODEMIP connects to it directly, type MODEM through
 the SerialNET stand-in with SERIALNET_DEVICE=tcp:127.0.0.1:<port>. Every command line it

@@ -1,5 +1,5 @@
 ' Stand-in for the SafeGuard scripting API (Utimaco.SafeGuard.AdministrationConsole.Scripting) that
-' 007 setsophospassword, 009 testlogin and 022 updatelastsync call. Only the members they call.
+' setsophospassword, testlogin and updatelastsync call. Only the members they call.
 ' It keeps its officers, users, their computers (inventory values such as LastServerContact) and
 ' certificates in one XML file: %SAFEGUARD_STORE%, else safeguard.xml in the working directory
 ' (the callers start the tools in InstallDir\sophos):

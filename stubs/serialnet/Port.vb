@@ -1,5 +1,5 @@
 ' Stand-in for the third-party SerialNET component (SerialNET.Port, SerialNET.License and its
-' Parity/StopBits/Handshake enums) that 001 Handler_Modem drives a GSM modem with. Only the members
+' Parity/StopBits/Handshake enums) that admin Handler_Modem drives a GSM modem with. Only the members
 ' the handler calls, on the framework's System.IO.Ports.SerialPort: COM<n> is /dev/ttyS<n-1> here,
 ' or the device named by the SERIALNET_DEVICE environment variable; SERIALNET_DEVICE=tcp:<host>:<port>
 ' makes the line a TCP connection instead (to the modem stand-in stubs/modem/modem.py: Mono cannot

@@ -1,6 +1,6 @@
 #!/usr/bin/env python3
 """SMSC stand-in: a small SMPP 3.4 server on 127.0.0.1 for the SMS gateway of type smpp
-(001 smpp.vb through the 018 SMPP library). It answers bind_transceiver/transmitter/receiver,
+(admin smpp.vb through the FENDANIX.SMS SMPP library). It answers bind_transceiver/transmitter/receiver,
 submit_sm, enquire_link and unbind with real PDUs (generic_nack for anything else) and appends
 every message it accepts, concatenated parts joined, as one JSON line to the output file.
 
