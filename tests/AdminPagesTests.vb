@@ -6,7 +6,7 @@ Imports Xunit
 Imports lorvilin
 
 ''' <summary>
-''' admin.exe's other pages (issue 5): RADIUS clients, domains and customers, services, NFC apps,
+''' admin.exe's other pages: RADIUS clients, domains and customers, services, NFC apps,
 ''' secure-mail mailboxes and senders, resources; each as CGI runs of the built program on a copy of
 ''' the sample install (LorviLinDirectory), logged in as in AdminTests; then the rules they rest on.
 ''' </summary>

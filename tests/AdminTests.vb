@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
-''' admin.exe's jobs (issue 4), each as a CGI run of the built program on a copy of the sample install
+''' admin.exe's jobs, each as a CGI run of the built program on a copy of the sample install
 ''' (LorviLinDirectory), logged in as a full admin; then the rules its start rests on.
 ''' The licence check stays in force: no key decrypts, and every page here runs behind it.
 ''' </summary>

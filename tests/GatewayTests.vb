@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
-''' admin.exe's gateway pages (issue 6), each as a CGI run of the built program on a copy of the sample
+''' admin.exe's gateway pages, each as a CGI run of the built program on a copy of the sample
 ''' install (LorviLinDirectory), logged in as a full admin; test sends go to the stand-ins in stubs/.
 ''' </summary>
 Public Class GatewayTests
