@@ -58,54 +58,54 @@ Module Web
         tmp = Split(sConfigDB, vbCrLf)
         For Each sLine In tmp
             If (Left(sLine, 1) <> "#" And Left(sLine, 1) <> "[" And sLine <> "" And (InStr(sLine, "=")) <> 0) Then
-                Dim tmp2 As String = Left(sLine, InStr(sLine, "=") - 1)
-                Dim tmp3 As String = Mid(sLine, InStr(sLine, "=") + 1)
+                Dim sSetting As String = Left(sLine, InStr(sLine, "=") - 1)
+                Dim sSettingValue As String = Mid(sLine, InStr(sLine, "=") + 1)
 
-                Select Case tmp2
+                Select Case sSetting
                     Case "Version"
-                        Version = tmp3
+                        Version = sSettingValue
                     Case "WebTemplateDir"
-                        sHtmlDir = tmp3
+                        sHtmlDir = sSettingValue
                     Case "SecurityServer1"
-                        SecurityServer1 = tmp3
+                        SecurityServer1 = sSettingValue
                     Case "SecurityServer2"
-                        SecurityServer2 = tmp3
+                        SecurityServer2 = sSettingValue
                     Case "ServerTimeout"
-                        ServerTimeout = CDbl(tmp3)
+                        ServerTimeout = CDbl(sSettingValue)
                     Case "ServerRetry"
-                        ServerRetry = CShort(tmp3)
+                        ServerRetry = CShort(sSettingValue)
                     Case "Dratavan_URI"
-                        Dratavan_URI = tmp3
+                        Dratavan_URI = sSettingValue
                     Case "Webauth_Debug"
-                        mydebug.bDebug = CBool(tmp3)
+                        mydebug.bDebug = CBool(sSettingValue)
                     Case "Allow_http"
-                        allow_http = tmp3
+                        allow_http = sSettingValue
                     Case "passpin"
-                        passpin = CBool(tmp3)
+                        passpin = CBool(sSettingValue)
                     Case "DefaultDomain"
-                        sDefaultDomain = tmp3
+                        sDefaultDomain = sSettingValue
                     Case "RedirectHttp"
-                        RedirectHttp = CBool(tmp3)
+                        RedirectHttp = CBool(sSettingValue)
                     Case "SharedSecret1"
-                        sEncryptedSharedSecret1 = tmp3
+                        sEncryptedSharedSecret1 = sSettingValue
                     Case "SharedSecret2"
-                        sEncryptedSharedSecret2 = tmp3
+                        sEncryptedSharedSecret2 = sSettingValue
                     Case "RadiusPort1"
-                        RadiusPort1 = CInt(tmp3)
+                        RadiusPort1 = CInt(sSettingValue)
                     Case "RadiusPort2"
-                        RadiusPort2 = CInt(tmp3)
+                        RadiusPort2 = CInt(sSettingValue)
                     Case "FingerPrint"
-                        bFingerPrint = CBool(tmp3)
+                        bFingerPrint = CBool(sSettingValue)
                     Case "SkipHostCheck"
-                        bSkipHostCheck = CBool(tmp3)
+                        bSkipHostCheck = CBool(sSettingValue)
                     Case "UserIDMustNotInclude"
-                        sUserIDMustNotInclude = tmp3
+                        sUserIDMustNotInclude = sSettingValue
                     Case "CookieDomain"
-                        sCookieDomain = tmp3
+                        sCookieDomain = sSettingValue
                     Case "RadiusStringEncoding"
-                        sRadiusStringEncoding = tmp3
+                        sRadiusStringEncoding = sSettingValue
                     Case "CookieExcludeHttpOnly"
-                        bCookieExcludeHttpOnly = CBool(tmp3)
+                        bCookieExcludeHttpOnly = CBool(sSettingValue)
 
                 End Select
             End If
@@ -295,17 +295,17 @@ Module Web
 
                 sAuthType = Mid(sIncomingAuth, InStr(sIncomingAuth, " ") + 1)
                 Dim bucket As Byte() = Convert.FromBase64String(sAuthType)
-                Dim SortOfDecodedSomething As String = System.Text.Encoding.ASCII.GetString(bucket)
-                mydebug.message("a", "Decoded Logon Data=", SortOfDecodedSomething)
+                Dim sDecodedLogon As String = System.Text.Encoding.ASCII.GetString(bucket)
+                mydebug.message("a", "Decoded Logon Data=", sDecodedLogon)
 
-                If InStr(SortOfDecodedSomething, ":") = 0 Then
+                If InStr(sDecodedLogon, ":") = 0 Then
                     mydebug.message("a", "Failed To decode UserID & Passcode, No : found", "")
                     senderr("Failed To decode UserID & Passcode From Authorization Header")
                     GoTo finish
                 End If
 
-                sUserID = Left(SortOfDecodedSomething, InStr(SortOfDecodedSomething, ":") - 1)
-                passcode = Mid(SortOfDecodedSomething, InStr(SortOfDecodedSomething, ":") + 1)
+                sUserID = Left(sDecodedLogon, InStr(sDecodedLogon, ":") - 1)
+                passcode = Mid(sDecodedLogon, InStr(sDecodedLogon, ":") + 1)
                 GoTo processuser
             End If
 
@@ -382,14 +382,14 @@ Module Web
         End If
 
         bGET = True
-        Dim tmp4() As String
-        Dim sTMP2 As String
+        Dim sPostFields() As String
+        Dim sPostField As String
 
-        tmp4 = Split(sPostData, "&")
+        sPostFields = Split(sPostData, "&")
 
-        For Each sTMP2 In tmp4
+        For Each sPostField In sPostFields
             mydebug.message("a", "Processing query loop start...", "")
-            Dim parts() As String = sTMP2.Split("=")
+            Dim parts() As String = sPostField.Split("=")
             Dim field As String = parts(0)
             Dim value As String = IIf(parts.Length > 1, parts(1), String.Empty)
             value = seURLDecode(value)
@@ -1074,17 +1074,17 @@ errhandle:
                                ByRef value As String) As String
 
         Dim safe As Boolean = True
-        Dim qwe As String = Nothing
+        Dim sResult As String = Nothing
         If safe Then
             Dim val As String = value
             val = Replace(val, """", "&quot;")
             val = Replace(val, "<", "&lt;")
             val = Replace(val, ">", "&gt;")
-            qwe = Replace(str, name, val)
+            sResult = Replace(str, name, val)
         Else
-            qwe = Replace(str, name, value)
+            sResult = Replace(str, name, value)
         End If
-        Return qwe
+        Return sResult
 
     End Function
 
