@@ -749,7 +749,7 @@ ErrorHandler:
         Console.Write(sSend)
     End Sub
 
-    Public Function sendauthcode(ByRef sMobile As String, ByRef sSender As String, ByRef sMessageid As String, ByRef sSMTP As String, ByRef sMailboxID As String, ByRef sFlag As String, ByRef bLast2 As Boolean, ByRef sMailSubject As String) As String
+    Public Function sendauthcode(ByRef sMobile As String, ByRef sSender As String, ByRef sMessageid As String, ByRef sSMTP As String, ByRef sMailboxID As String, ByRef sFlag As String, ByRef bLastRecipient As Boolean, ByRef sMailSubject As String) As String
         On Error GoTo ErrorHandler
 
         Dim sAuthCode As String
@@ -787,7 +787,7 @@ ErrorHandler:
         sRequest = sRequest & "MESSAGEID " & sMessageid & vbCrLf
         sRequest = sRequest & "RECIPIENT_SMTP " & sSMTP & vbCrLf
         sRequest = sRequest & "RECIPIENT_MAILBOXID " & sMailboxID & vbCrLf
-        sRequest = sRequest & "LAST_RECIPIENT " & bLast2 & vbCrLf
+        sRequest = sRequest & "LAST_RECIPIENT " & bLastRecipient & vbCrLf
         sRequest = sRequest & "SUBJECT " & sMailSubject & vbCrLf
         sStatus = secommon.writesmsid(sRequest)
         If sStatus = "ERROR" Then
@@ -2608,25 +2608,25 @@ ErrorHandler:
         End If
 
         ' Set the new offline date
-        Dim objThirtyminutes3 As DateTime = DateTime.UtcNow
-        Dim sMonth As String = objThirtyminutes3.Month
+        Dim tNow As DateTime = DateTime.UtcNow
+        Dim sMonth As String = tNow.Month
         If Len(sMonth) = 1 Then
             sMonth = "0" & sMonth
         End If
-        Dim sDay As String = objThirtyminutes3.Day
+        Dim sDay As String = tNow.Day
         If Len(sDay) = 1 Then
             sDay = "0" & sDay
         End If
-        Dim sHour As String = objThirtyminutes3.Hour
+        Dim sHour As String = tNow.Hour
         If Len(sHour) = 1 Then
             sHour = "0" & sHour
         End If
-        Dim sMinute As String = objThirtyminutes3.Minute
+        Dim sMinute As String = tNow.Minute
         If Len(sMinute) = 1 Then
             sMinute = "0" & sMinute
         End If
 
-        Dim sNewOfflineDate As String = sDay & sMonth & Right(objThirtyminutes3.Year, 2) & sHour & sMinute
+        Dim sNewOfflineDate As String = sDay & sMonth & Right(tNow.Year, 2) & sHour & sMinute
 
         Dim sNewOffline As String = sNewOfflineDate & sDate
         ' Now save to LDAP database without updating the online code

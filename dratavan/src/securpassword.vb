@@ -722,13 +722,13 @@ ErrorHandler:
             a = Split(sLorviLin, ":")
             uid = a(0)
             If UBound(a) = 5 Then
-                Dim n1 As DateTime = DateTime.Now
-                mydebug.message("a", "securpassword.Check_cookie.Current Time=" & n1.ToString)
-                Dim n2 As New DateTime(CInt(a(2).Substring(4, 4)), CInt(a(2).Substring(2, 2)), CInt(a(2).Substring(0, 2)), CInt(a(1).Substring(0, 2)), CInt(a(1).Substring(2, 2)), CInt(a(1).Substring(4, 2)))
-                mydebug.message("a", "securpassword.Check_cookie.Cookie Time=" & n2.ToString)
-                Dim n3 As DateTime = n2.AddMinutes(iInactive)
-                mydebug.message("a", "securpassword.Check_cookie.Cookie Time Plus Timeout=" & n3.ToString)
-                If DateTime.Compare(n1, n3) < 0 Then
+                Dim tCurrentDateTime As DateTime = DateTime.Now
+                mydebug.message("a", "securpassword.Check_cookie.Current Time=" & tCurrentDateTime.ToString)
+                Dim tCookieDateTime As New DateTime(CInt(a(2).Substring(4, 4)), CInt(a(2).Substring(2, 2)), CInt(a(2).Substring(0, 2)), CInt(a(1).Substring(0, 2)), CInt(a(1).Substring(2, 2)), CInt(a(1).Substring(4, 2)))
+                mydebug.message("a", "securpassword.Check_cookie.Cookie Time=" & tCookieDateTime.ToString)
+                Dim tOffsetDateTime As DateTime = tCookieDateTime.AddMinutes(iInactive)
+                mydebug.message("a", "securpassword.Check_cookie.Cookie Time Plus Timeout=" & tOffsetDateTime.ToString)
+                If DateTime.Compare(tCurrentDateTime, tOffsetDateTime) < 0 Then
                     mydebug.message("a", "securpassword.Check_cookie.Session cookie hasn't timed out")
                     ' it is still in the inactve timeout
                     mydebug.message("a", "securpassword.Check_cookie.Data to ReHash=" & a(0) & ":" & a(1) & ":" & a(2) & ":" & a(3) & ":" & a(4))
