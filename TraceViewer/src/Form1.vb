@@ -24,7 +24,7 @@ Public Class Form1
     Private Sub dofilter()
         Dim sFiltered As String = ""
         Dim arrLog() As String
-        Dim strong As String
+        Dim sLogLine As String
         Dim counter As Long
 
         ' Lines are tested only when this condition holds. Otherwise the loaded trace is shown
@@ -35,58 +35,58 @@ Public Class Form1
             Application.DoEvents()
             ' Only CR LF pairs split lines, so a file with bare LF endings stays one line.
             arrLog = Split(sTrace, vbCrLf)
-            For Each strong In arrLog
+            For Each sLogLine In arrLog
                 Dim bAdd As Boolean = True
 
 
                 ' InStr returns 1 when the search text is empty, so an empty search box keeps
                 ' every line. Lowering both sides makes the search ignore case.
-                If InStr(strong.ToLower, TextBoxSearch.Text.ToLower) = 0 Then
+                If InStr(sLogLine.ToLower, TextBoxSearch.Text.ToLower) = 0 Then
                     bAdd = False
                 End If
                 If Not TextBoxThread.Text = "" Then
                     ' The brackets make the thread match exact: "7" matches "[7]" but not "[17]".
-                    If InStr(strong, "[" & TextBoxThread.Text & "]") = 0 Then
+                    If InStr(sLogLine, "[" & TextBoxThread.Text & "]") = 0 Then
                         bAdd = False
                     End If
                 End If
                 If CheckBoxenv.Checked = False Then
-                    If InStr(strong, "env.getconfig") > 0 Then
+                    If InStr(sLogLine, "env.getconfig") > 0 Then
                         bAdd = False
                     End If
                 End If
                 If CheckBoxenvm.Checked = False Then
-                    If InStr(strong, "envm.getconfig") > 0 Then
+                    If InStr(sLogLine, "envm.getconfig") > 0 Then
                         bAdd = False
                     End If
                 End If
                 If CheckBoxseldap.Checked = False Then
-                    If InStr(strong, "seldap.") > 0 Then
+                    If InStr(sLogLine, "seldap.") > 0 Then
                         ' Lines with seldap.remoteldap are left to the seldap.remoteldap box.
-                        If InStr(strong, "seldap.remoteldap") = 0 Then
+                        If InStr(sLogLine, "seldap.remoteldap") = 0 Then
                             bAdd = False
                         End If
                     End If
                 End If
                 If CheckBoxseldapremote.Checked = False Then
-                    If InStr(strong, "seldap.remoteldap") > 0 Then
+                    If InStr(sLogLine, "seldap.remoteldap") > 0 Then
                         bAdd = False
                     End If
                 End If
                 If CheckBoxlicense.Checked = False Then
-                    If InStr(strong, "license.") > 0 Then
+                    If InStr(sLogLine, "license.") > 0 Then
                         bAdd = False
                     End If
                 End If
                 If CheckBoxAES.Checked = False Then
-                    If InStr(strong, "aes.") > 0 Then
+                    If InStr(sLogLine, "aes.") > 0 Then
                         bAdd = False
                     End If
                 End If
 
 
                 If bAdd = True Then
-                    sFiltered = sFiltered & strong & vbCrLf
+                    sFiltered = sFiltered & sLogLine & vbCrLf
                 End If
                 counter += 1
                 ' Every 1000 lines, a dot is appended and messages are pumped so the window keeps
