@@ -247,10 +247,10 @@ enderror:
             ' instead.
             If ComboBox1.SelectedItem <> env.sLdapPrimaryDomain Then
                 mydebug.message("a", "search.Remote Domain " & ComboBox1.SelectedItem, "")
-                Dim skey2 As String
-                skey2 = domainnumber(ComboBox1.SelectedItem)
-                seldap.remoteldap(skey2)
-                envm.getconfig(skey2)
+                Dim sDomainNumber As String
+                sDomainNumber = domainnumber(ComboBox1.SelectedItem)
+                seldap.remoteldap(sDomainNumber)
+                envm.getconfig(sDomainNumber)
                 admin.sDomainNumber = seldap.sDomainNumber
             Else
                 seldap.remoteldap("1")
@@ -326,10 +326,10 @@ enderror:
         '
         If ComboBox1.SelectedItem <> env.sLdapPrimaryDomain Then
             mydebug.message("a", "search.Remote Domain " & ComboBox1.SelectedItem, "")
-            Dim skey2 As String
-            skey2 = domainnumber(ComboBox1.SelectedItem)
-            seldap.remoteldap(skey2)
-            envm.getconfig(skey2)
+            Dim sDomainNumber As String
+            sDomainNumber = domainnumber(ComboBox1.SelectedItem)
+            seldap.remoteldap(sDomainNumber)
+            envm.getconfig(sDomainNumber)
             admin.sDomainNumber = seldap.sDomainNumber
         Else
             seldap.remoteldap("1")
@@ -1364,11 +1364,11 @@ enderror:
             mydebug.message("a", "Button11.Found " & iCountTripCount & " email addreses from import list", "")
             If ComboBox1.SelectedItem <> env.sLdapPrimaryDomain Then
                 mydebug.message("a", "search.Remote Domain " & ComboBox1.SelectedItem, "")
-                Dim skey2 As String
-                skey2 = domainnumber(ComboBox1.SelectedItem)
+                Dim sDomainNumber As String
+                sDomainNumber = domainnumber(ComboBox1.SelectedItem)
                 ' For a remote domain only seldap is switched here, and envm keeps its current
                 ' settings.
-                seldap.remoteldap(skey2)
+                seldap.remoteldap(sDomainNumber)
                 admin.sDomainNumber = seldap.sDomainNumber
             Else
                 seldap.remoteldap("1")
@@ -1711,9 +1711,9 @@ enderror:
         Dim sFilter As String
         If ComboBox1.SelectedItem <> env.sLdapPrimaryDomain Then
             mydebug.message("a", "search.Remote Domain " & ComboBox1.SelectedItem, "")
-            Dim skey2 As String
-            skey2 = domainnumber(ComboBox1.SelectedItem)
-            seldap.remoteldap(skey2)
+            Dim sDomainNumber As String
+            sDomainNumber = domainnumber(ComboBox1.SelectedItem)
+            seldap.remoteldap(sDomainNumber)
             ' For a remote domain envm is not reloaded here; search reloads it.
             admin.sDomainNumber = seldap.sDomainNumber
         Else
@@ -1768,10 +1768,10 @@ enderror:
         Dim sFilter As String
         If ComboBox1.SelectedItem <> env.sLdapPrimaryDomain Then
             mydebug.message("a", "findmanagedusers.Remote Domain " & ComboBox1.SelectedItem, "")
-            Dim skey2 As String
-            skey2 = domainnumber(ComboBox1.SelectedItem)
-            seldap.remoteldap(skey2)
-            envm.getconfig(skey2)
+            Dim sDomainNumber As String
+            sDomainNumber = domainnumber(ComboBox1.SelectedItem)
+            seldap.remoteldap(sDomainNumber)
+            envm.getconfig(sDomainNumber)
             admin.sDomainNumber = seldap.sDomainNumber
         Else
             seldap.remoteldap("1")
@@ -1893,10 +1893,10 @@ enderror:
         On Error GoTo enderror
         If ComboBox1.SelectedItem <> env.sLdapPrimaryDomain Then
             mydebug.message("a", "combobox1.Remote Domain " & ComboBox1.SelectedItem, "")
-            Dim skey2 As String
-            skey2 = domainnumber(ComboBox1.SelectedItem)
-            seldap.remoteldap(skey2)
-            envm.getconfig(skey2)
+            Dim sDomainNumber As String
+            sDomainNumber = domainnumber(ComboBox1.SelectedItem)
+            seldap.remoteldap(sDomainNumber)
+            envm.getconfig(sDomainNumber)
             admin.sDomainNumber = seldap.sDomainNumber
         Else
             seldap.remoteldap("1")
