@@ -614,25 +614,25 @@ NextServer:
                 End If
 
             End If
-            Dim UserData2 As String = ""
+            Dim EncryptedUserData As String = ""
             On Error Resume Next
             If seldap.sLdapAttribute2 = seldap.sLdapAttribute Then
                 seldap.getonepropertymulti(UserDN, seldap.sLdapAttribute, 7, False)
-                UserData2 = seldap.LDAPValue
+                EncryptedUserData = seldap.LDAPValue
             Else
-                UserData2 = oResult.Properties.Item(seldap.sLdapAttribute).Item(0)
+                EncryptedUserData = oResult.Properties.Item(seldap.sLdapAttribute).Item(0)
             End If
             On Error GoTo Err_
-            If UserData2 = "" Then
+            If EncryptedUserData = "" Then
                 mydebug.message("a", "report.runreport.no ldap user data found, skipping this user")
                 GoTo Next_
             End If
-            mydebug.message("a", "report.runreport.encrypted user data=" & UserData2)
+            mydebug.message("a", "report.runreport.encrypted user data=" & EncryptedUserData)
 
             If env.bSAASEnabled = True Then
-                UserData = aes.DecryptASCII7(UserData2, seldap.sKey)
+                UserData = aes.DecryptASCII7(EncryptedUserData, seldap.sKey)
             Else
-                UserData = aes.DecryptASCII7(UserData2, env.sKey)
+                UserData = aes.DecryptASCII7(EncryptedUserData, env.sKey)
             End If
 
             mydebug.message("a", "report.runreport.LDAP User Data=" & UserData)
@@ -1405,17 +1405,17 @@ Err_:
                     If s1 <> "" Then
                         Dim sDom As String = Left(s1, InStr(s1, "=") - 1)
                         Dim indoms() As String
-                        Dim sDom2 As String
-                        Dim inDoms2 As Boolean = False
+                        Dim sReportedDom As String
+                        Dim bAlreadyReported As Boolean = False
                         indoms = Split(sDomList, ",")
-                        For Each sDom2 In indoms
-                            If sDom2 = sDom Then
-                                inDoms2 = True
+                        For Each sReportedDom In indoms
+                            If sReportedDom = sDom Then
+                                bAlreadyReported = True
                                 Exit For
                             End If
                         Next
 
-                        If inDoms2 = False Then
+                        If bAlreadyReported = False Then
                             seldap.remoteldap(sDom)
                             runreport(ri)
                             sDomList = sDomList & sDom & ","
