@@ -896,7 +896,7 @@ ErrorHandler:
         s = Replace(s, "$USERID$", sUserID)
         ' redundant, we get to this routine by sending an SE_RESET_USERID meaning there is a userid of some sort
         ' leave it here though for the time being
-        If CStr(sUserID) = "" Then
+        If sUserID = "" Then
             sUserID = seldap.getoneproperty(sDN, "cn")
         End If
         sLDAPTo = seldap.getoneproperty(sDN, seldap.sLdapMailAttribute)
