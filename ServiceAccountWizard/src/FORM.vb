@@ -22,8 +22,7 @@ Public Class FORM
             If Not resultAd Is Nothing Then
                 Dim path As DirectoryEntry = resultAd.GetDirectoryEntry()
                 If Not path Is Nothing Then
-                    Dim distinguishedName As String = path.Properties("distinguishedName").Value
-                    Return distinguishedName
+                    Return path.Properties("distinguishedName").Value
                 End If
             End If
         Catch ex As System.Exception
