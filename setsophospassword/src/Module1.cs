@@ -27,13 +27,13 @@ namespace ConsoleApplication1 {
                     Console.Write("Error Usage: setsophospassword UserCN(Base64Encoded) Password SophosAdminUser SophosAdminPassword (optional SophosDomain)");
                     return;
                 }
-                string desStr;
+                string sUserID;
                 sophos mysophos = new sophos();
                 
                 // The user name arrives Base64-encoded so that names with spaces or shell-special
                 // characters survive the command line; the bytes are read as UTF-8. Invalid Base64
                 // throws and is reported by the catch below.
-                desStr = new System.Text.UTF8Encoding().GetString( System.Convert.FromBase64String(args[0]) );
+                sUserID = new System.Text.UTF8Encoding().GetString( System.Convert.FromBase64String(args[0]) );
 
                 string sPassword = args[1];
                 mysophos.sSophosAdminUser = args[2];
@@ -46,7 +46,7 @@ namespace ConsoleApplication1 {
                 else {
                     mysophos.sDomain = "";
                 }
-                string retval = mysophos.SetPassword(desStr, sPassword);
+                string retval = mysophos.SetPassword(sUserID, sPassword);
                 Console.Write(retval);
                 // The VB error state is checked after the output is written, so an error text can
                 // follow the result on the same line.
