@@ -43,8 +43,8 @@ Module Module1
         Dim iErrNumber As Integer
         Dim sErrDescription As String
 
-        Dim sSearchString As String
-        Dim sLdapConnectTime As String
+        Dim sRecordTail As String
+        Dim sHour As String
         Dim sMobileToken As String
         Dim sLdapserver As String
         Dim sLdapServer1 As String
@@ -63,8 +63,8 @@ Module Module1
         Dim sCurrentLastSyncTime As String
         Dim sNewLastSyncTime As String
         Dim sNewOfflineIniFileRecord As String
-        Dim sNewMTimeText As String
-        Dim sNewDeviceText As String
+        Dim sMonth As String
+        Dim sDay As String
         Dim sParentDN As String  'pathname
         Dim adsMachine
         Dim sThisUser As String
@@ -411,24 +411,24 @@ last0:
                         GoTo next0
                     End If
                     mydebug.message("a", sTitle & "updatelastsync.Main.Last Server Contact Time=" & dTokenLasttime.ToString)
-                    ' These four variables hold the month, day, hour and minute here, whatever
-                    ' their names say.
-                    sNewMTimeText = CType(dTokenLasttime.Month, String)
-                    If Len(sNewMTimeText) = 1 Then sNewMTimeText = "0" & sNewMTimeText
-                    sNewDeviceText = CType(dTokenLasttime.Day, String)
-                    If Len(sNewDeviceText) = 1 Then sNewDeviceText = "0" & sNewDeviceText
-                    sLdapConnectTime = CType(dTokenLasttime.Hour, String)
-                    If Len(sLdapConnectTime) = 1 Then sLdapConnectTime = "0" & sLdapConnectTime
+                    ' These four variables hold the month, day, hour and minute here;
+                    ' sNewLastSyncTime holds the minute until the stamp below is built.
+                    sMonth = CType(dTokenLasttime.Month, String)
+                    If Len(sMonth) = 1 Then sMonth = "0" & sMonth
+                    sDay = CType(dTokenLasttime.Day, String)
+                    If Len(sDay) = 1 Then sDay = "0" & sDay
+                    sHour = CType(dTokenLasttime.Hour, String)
+                    If Len(sHour) = 1 Then sHour = "0" & sHour
                     sNewLastSyncTime = CType(dTokenLasttime.Minute, String)
                     If Len(sNewLastSyncTime) = 1 Then sNewLastSyncTime = "0" & sNewLastSyncTime
 
                     ' Builds a 10-character DDMMYYhhmm stamp from day, month, last two year
                     ' digits, hour and minute. Day 7, month 3, 9:05 gives "0703YY0905". The
                     ' padding above keeps every part at two digits.
-                    sNewLastSyncTime = sNewDeviceText & sNewMTimeText & Right(CType(dTokenLasttime.Year, String), 2) & sLdapConnectTime & sNewLastSyncTime
+                    sNewLastSyncTime = sDay & sMonth & Right(CType(dTokenLasttime.Year, String), 2) & sHour & sNewLastSyncTime
 
                     sCurrentLastSyncTime = ""
-                    sSearchString = ""
+                    sRecordTail = ""
 
                     sResults = seldap.gettwopropertymulti(sParentDN, seldap.sLdapAttribute2, 0, False, 1, True)
 
@@ -442,19 +442,19 @@ last0:
                     If sCurrentLastSyncTime = "" Then
                         ' The stored record is a 10-character sync stamp followed by other data.
                         ' With no record, ten zeros stand in for that tail.
-                        sSearchString = "0000000000"
+                        sRecordTail = "0000000000"
                     Else
                         ' Keeps everything from character 11 onward, so only the leading stamp is
                         ' replaced.
-                        sSearchString = Mid(sCurrentLastSyncTime, 11)
+                        sRecordTail = Mid(sCurrentLastSyncTime, 11)
                     End If
-                    mydebug.message("a", sTitle & "updatelastsync.Main.Existing date=" & sSearchString)
+                    mydebug.message("a", sTitle & "updatelastsync.Main.Existing date=" & sRecordTail)
 
                     ' The directory is written only when the stored record differs from the new
                     ' stamp.
                     If sCurrentLastSyncTime <> sNewLastSyncTime Then
                         'update time
-                        sNewOfflineIniFileRecord = sNewLastSyncTime & sSearchString
+                        sNewOfflineIniFileRecord = sNewLastSyncTime & sRecordTail
                         mydebug.message("a", sTitle & "updatelastsync.Main.New Offline Date Info=" & sNewOfflineIniFileRecord)
 
                         seldap.setonepropertymulti(sParentDN, seldap.sLdapAttribute2, 0, sNewOfflineIniFileRecord, False)
@@ -489,15 +489,15 @@ Errorhandler:
         Dim sReturnValue
         Dim iError As Integer
         Dim sRetMessage As String
-        Dim sLogText As String
+        Dim sTitle As String
 
-        sLogText = "[" & Thread.CurrentThread.ManagedThreadId.ToString() & "]"
+        sTitle = "[" & Thread.CurrentThread.ManagedThreadId.ToString() & "]"
         sRetMessage = ""
 
         iError = ScriptingDirectory.GetOneObject(argument, startpfad, Filter, sReturnValue, adsType)
         If iError Then
             iError = Scripting.GetLastError(sRetMessage)
-            mydebug.message("a", sLogText & "updatelastsync.getObjectsADPfad.ERROR searching userid in Sophos Server, " & sRetMessage)
+            mydebug.message("a", sTitle & "updatelastsync.getObjectsADPfad.ERROR searching userid in Sophos Server, " & sRetMessage)
             getObjectsADPfad = ""
             Exit Function
         Else
@@ -506,7 +506,7 @@ Errorhandler:
 
 error_handler:
         If Err.Number() <> 0 Then
-            mydebug.message("a", sLogText & "updatelastsync.getObjectsADPfad.---------- WARNING ERROR " & Err.Description)
+            mydebug.message("a", sTitle & "updatelastsync.getObjectsADPfad.---------- WARNING ERROR " & Err.Description)
             Resume Next
         End If
 

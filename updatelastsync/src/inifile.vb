@@ -20,20 +20,20 @@ Class inifile
         ' An error is logged and execution continues with the statement after the one that failed.
         ' It is not passed to the caller.
         On Error GoTo bad
-        Dim sLogFile As String = "["
-        Dim sThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
+        Dim sTitle As String = "["
+        Dim iThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
         ' The prefix is the managed thread id in brackets, for example "[7]", so interleaved log
         ' lines can be told apart.
-        sLogFile = String.Concat(sLogFile, sThreadID.ToString, "]")
+        sTitle = String.Concat(sTitle, iThreadID.ToString, "]")
         Dim objReader As New StreamReader(sInifile)
-        mydebug.message("a", sLogFile & "inifile.beginMultiUpdate.opening file " & sInifile)
+        mydebug.message("a", sTitle & "inifile.beginMultiUpdate.opening file " & sInifile)
         sMultiUpdateBuffer = objReader.ReadToEnd()
         objReader.Close()
         bMultiUpdate = True
         Exit Sub
 bad:
         If Err.Number <> 0 Then
-            mydebug.message("a", sLogFile & "inifile.beginMultiUpdate.---------- WARNING ERROR " & Err.Description)
+            mydebug.message("a", sTitle & "inifile.beginMultiUpdate.---------- WARNING ERROR " & Err.Description)
             Resume Next
         Else
         End If
@@ -41,14 +41,14 @@ bad:
 
     Public Sub endMultiUpdate()
         On Error GoTo bad
-        Dim sLogFile As String = "["
-        Dim sThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
-        sLogFile = String.Concat(sLogFile, sThreadID.ToString, "]")
+        Dim sTitle As String = "["
+        Dim iThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
+        sTitle = String.Concat(sTitle, iThreadID.ToString, "]")
         ' This class sets bChanged but never clears it, so any earlier change allows this write.
         ' delete, add_domain and delete_domain write the file directly, and the buffer written
         ' here replaces whatever they wrote during the batch.
         If bChanged Then
-            mydebug.message("a", sLogFile & "inifile.endMultiUpdate.writing file")
+            mydebug.message("a", sTitle & "inifile.endMultiUpdate.writing file")
             If sMultiUpdateBuffer <> "" Then
                 Dim objWriter As New StreamWriter(sInifile)
                 objWriter.Write(sMultiUpdateBuffer)
@@ -60,7 +60,7 @@ bad:
         Exit Sub
 bad:
         If Err.Number <> 0 Then
-            mydebug.message("a", sLogFile & "inifile.endMultiUpdate.---------- WARNING ERROR " & Err.Description)
+            mydebug.message("a", sTitle & "inifile.endMultiUpdate.---------- WARNING ERROR " & Err.Description)
             Resume Next
         Else
         End If
@@ -68,22 +68,22 @@ bad:
     End Sub
     Public Sub update(ByVal sKeyName As String, ByVal sValue As String, Optional ByVal sSection As String = "")
         On Error GoTo bad
-        Dim sLogFile As String = "["
-        Dim sThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
-        sLogFile = String.Concat(sLogFile, sThreadID.ToString, "]")
+        Dim sTitle As String = "["
+        Dim iThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
+        sTitle = String.Concat(sTitle, iThreadID.ToString, "]")
         If sKeyName = "" Then
-            mydebug.message("a", sLogFile & "inifile.update.no key name set exiting")
+            mydebug.message("a", sTitle & "inifile.update.no key name set exiting")
             Exit Sub
         End If
         Dim sFileContents As String
         ' During a batch the file is not read again, so each update builds on the buffered result
         ' of the previous one.
         If bMultiUpdate Then 'we have read the whole file already into a buffer
-            mydebug.message("a", sLogFile & "inifile.update.using multi update buffer")
+            mydebug.message("a", sTitle & "inifile.update.using multi update buffer")
             sFileContents = sMultiUpdateBuffer
         Else
             Dim objReader As New StreamReader(sInifile)
-            mydebug.message("a", sLogFile & "inifile.update.opening file " & sInifile)
+            mydebug.message("a", sTitle & "inifile.update.opening file " & sInifile)
             sFileContents = objReader.ReadToEnd()
             objReader.Close()
         End If
@@ -92,12 +92,12 @@ bad:
         If sInifile.EndsWith("server.ini") Then
             'some text that will only be in a server.ini file
             If InStr(sFileContents, "Version=") = 0 Then
-                mydebug.message("a", sLogFile & "inifile.update.############### Error Reading " & sInifile & " no Version= string found, Aborting This Update! #################")
+                mydebug.message("a", sTitle & "inifile.update.############### Error Reading " & sInifile & " no Version= string found, Aborting This Update! #################")
                 Exit Sub
             End If
         Else
             If Me.iDomainNumber <> 1 Then
-                mydebug.message("a", sLogFile & "inifile.update.this is not server.ini so setting domain to 1 as multi-domain is not supported")
+                mydebug.message("a", sTitle & "inifile.update.this is not server.ini so setting domain to 1 as multi-domain is not supported")
                 ' This reset stays on the instance, so later calls also use domain 1.
                 Me.iDomainNumber = 1
             End If
@@ -142,10 +142,10 @@ bad:
             ' i still holds the index where the first loop exited. The second loop only runs when
             ' the first found nothing, so it cannot move i away from that match.
             Dim sExistingValue As String = Mid(aArray(i), InStr(aArray(i), "=") + 1)
-            mydebug.message("a", sLogFile & "inifile.update.Existing Value=" & sExistingValue)
+            mydebug.message("a", sTitle & "inifile.update.Existing Value=" & sExistingValue)
             If sExistingValue <> sValue Then
                 aArray(i) = sDomainPrefix & sKeyName & "=" & sValue
-                mydebug.message("a", sLogFile & "inifile.update.Updating " & sInifile & " with " & sDomainPrefix & sKeyName & "=" & sValue)
+                mydebug.message("a", sTitle & "inifile.update.Updating " & sInifile & " with " & sDomainPrefix & sKeyName & "=" & sValue)
                 sNewFileContents = Join(aArray, vbCrLf)
 
                 bWeMustUpdateTheFile = True
@@ -153,11 +153,11 @@ bad:
         ElseIf bKeyNameFound Then
             'We must append a new line to the end of the existing key name insting
             aArray(i) = aArray(i) & vbCrLf & sDomainPrefix & sKeyName & "=" & sValue
-            mydebug.message("a", sLogFile & "inifile.update.Updating " & sInifile & " with " & sDomainPrefix & sKeyName & "=" & sValue)
+            mydebug.message("a", sTitle & "inifile.update.Updating " & sInifile & " with " & sDomainPrefix & sKeyName & "=" & sValue)
             sNewFileContents = Join(aArray, vbCrLf)
             bWeMustUpdateTheFile = True
         Else
-            mydebug.message("a", sLogFile & "inifile.update.Appending " & sInifile & " with " & sDomainPrefix & sKeyName & "=" & sValue)
+            mydebug.message("a", sTitle & "inifile.update.Appending " & sInifile & " with " & sDomainPrefix & sKeyName & "=" & sValue)
             If sSection = "" Then
                 sNewFileContents = sFileContents & vbCrLf & sDomainPrefix & sKeyName & "=" & sValue
             Else
@@ -169,13 +169,13 @@ bad:
         End If
         If bMultiUpdate Then
             If bWeMustUpdateTheFile Then
-                mydebug.message("a", sLogFile & "inifile.update.storing multi update buffer")
+                mydebug.message("a", sTitle & "inifile.update.storing multi update buffer")
                 sMultiUpdateBuffer = sNewFileContents
                 bChanged = True
             End If
         Else
             If bWeMustUpdateTheFile Then
-                mydebug.message("a", sLogFile & "inifile.update.writing file")
+                mydebug.message("a", sTitle & "inifile.update.writing file")
                 Dim objWriter As New StreamWriter(sInifile)
                 objWriter.Write(sNewFileContents)
                 objWriter.Close()
@@ -185,7 +185,7 @@ bad:
         Exit Sub
 bad:
         If Err.Number <> 0 Then
-            mydebug.message("a", sLogFile & "inifile.update.---------- WARNING ERROR " & Err.Description)
+            mydebug.message("a", sTitle & "inifile.update.---------- WARNING ERROR " & Err.Description)
             Resume Next
         Else
         End If
@@ -193,9 +193,9 @@ bad:
 
     Public Sub delete(ByVal sKeyName As String)
         On Error GoTo bad
-        Dim sLogFile As String = "["
-        Dim sThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
-        sLogFile = String.Concat(sLogFile, sThreadID.ToString, "]")
+        Dim sTitle As String = "["
+        Dim iThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
+        sTitle = String.Concat(sTitle, iThreadID.ToString, "]")
         Dim bFound As Boolean
         Dim aArray() As String
         Dim objReader As StreamReader
@@ -208,12 +208,12 @@ bad:
             sDomainPrefix = iDomainNumber
         End If
         If sKeyName = "" Then
-            mydebug.message("a", sLogFile & "inifile.delete.no key name set exiting")
+            mydebug.message("a", sTitle & "inifile.delete.no key name set exiting")
             Exit Sub
         End If
         sNewFileContents = ""
         objReader = New StreamReader(sInifile)
-        mydebug.message("a", sLogFile & "inifile.delete.opening file " & sInifile)
+        mydebug.message("a", sTitle & "inifile.delete.opening file " & sInifile)
         sFileContents = objReader.ReadToEnd()
         objReader.Close()
         aArray = Split(sFileContents, vbCrLf)
@@ -228,7 +228,7 @@ bad:
             End If
         Next x
         If bFound Then
-            mydebug.message("a", sLogFile & "inifile.delete.Deleting " & aArray(x) & " From " & sInifile)
+            mydebug.message("a", sTitle & "inifile.delete.Deleting " & aArray(x) & " From " & sInifile)
             aArray(x) = ""
             sNewFileContents = Join(aArray, vbCrLf)
             ' Blanking a line next to an empty line would leave two empty lines. Collapsing three
@@ -244,7 +244,7 @@ bad:
         Exit Sub
 bad:
         If Err.Number <> 0 Then
-            mydebug.message("a", sLogFile & "inifile.delete.---------- WARNING ERROR " & Err.Description)
+            mydebug.message("a", sTitle & "inifile.delete.---------- WARNING ERROR " & Err.Description)
             Resume Next
         Else
         End If
@@ -252,17 +252,17 @@ bad:
 
     Public Sub add_domain(ByVal sDomainNumber As String)
         On Error GoTo bad
-        Dim sLogFile As String = "["
-        Dim sThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
-        sLogFile = String.Concat(sLogFile, sThreadID.ToString, "]")
+        Dim sTitle As String = "["
+        Dim iThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
+        sTitle = String.Concat(sTitle, iThreadID.ToString, "]")
         Dim objReader As New StreamReader(sInifile)
-        mydebug.message("a", sLogFile & "inifile.add_domain.opening file " & sInifile)
+        mydebug.message("a", sTitle & "inifile.add_domain.opening file " & sInifile)
         Dim sFileContents As String = objReader.ReadToEnd()
         objReader.Close()
         If sInifile.EndsWith("server.ini") Then
             'some text that will only be in a server.ini file
             If InStr(sFileContents, "Version=") = 0 Then
-                mydebug.message("a", sLogFile & "inifile.add_domain.############### Error Reading " & sInifile & " no Version= string found, Aborting This Update! #################")
+                mydebug.message("a", sTitle & "inifile.add_domain.############### Error Reading " & sInifile & " no Version= string found, Aborting This Update! #################")
                 Exit Sub
             End If
         Else
@@ -271,7 +271,7 @@ bad:
         ' by "2PinSource=", so a match on the very first line is not detected.
         If InStr(sFileContents, vbCrLf & sDomainNumber & "PinSource=") > 0 Then
             'Domain already exists
-            mydebug.message("a", sLogFile & "inifile.dd_domain.This domain already exists ignoring")
+            mydebug.message("a", sTitle & "inifile.dd_domain.This domain already exists ignoring")
             Exit Sub
         End If
         Dim aArray() As String = Split(sFileContents, vbCrLf)
@@ -320,24 +320,24 @@ bad:
         Exit Sub
 bad:
         If Err.Number <> 0 Then
-            mydebug.message("a", sLogFile & "inifile.add_domain.---------- WARNING ERROR " & Err.Description)
+            mydebug.message("a", sTitle & "inifile.add_domain.---------- WARNING ERROR " & Err.Description)
             Resume Next
         Else
         End If
     End Sub
     Public Sub delete_domain(ByVal sDomainNumber As String)
         On Error GoTo bad
-        Dim sLogFile As String = "["
-        Dim sThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
-        sLogFile = String.Concat(sLogFile, sThreadID.ToString, "]")
+        Dim sTitle As String = "["
+        Dim iThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
+        sTitle = String.Concat(sTitle, iThreadID.ToString, "]")
         Dim objReader As New StreamReader(sInifile)
-        mydebug.message("a", sLogFile & "inifile.delete_domain.opening file " & sInifile)
+        mydebug.message("a", sTitle & "inifile.delete_domain.opening file " & sInifile)
         Dim sFileContents As String = objReader.ReadToEnd()
         objReader.Close()
         If sInifile.EndsWith("server.ini") Then
             'some text that will only be in a server.ini file
             If InStr(sFileContents, "Version=") = 0 Then
-                mydebug.message("a", sLogFile & "inifile.delete_domain.############### Error Reading " & sInifile & " no Version= string found, Aborting This Update! #################")
+                mydebug.message("a", sTitle & "inifile.delete_domain.############### Error Reading " & sInifile & " no Version= string found, Aborting This Update! #################")
                 Exit Sub
             End If
         End If
@@ -386,7 +386,7 @@ bad:
         Exit Sub
 bad:
         If Err.Number <> 0 Then
-            mydebug.message("a", sLogFile & "inifile.delete_domain.---------- WARNING ERROR " & Err.Description)
+            mydebug.message("a", sTitle & "inifile.delete_domain.---------- WARNING ERROR " & Err.Description)
             Resume Next
         Else
         End If
