@@ -136,9 +136,9 @@ Public Class mydebug
                     EncodedPwdData = Sha.ComputeHash(EncodedPwdData)
                     ' SHA-256 gives 32 bytes, which become 64 hex characters once the dashes are
                     ' removed. The password itself is never written.
-                    Dim pwd As String = System.BitConverter.ToString(EncodedPwdData).Replace("-", "")
+                    Dim sPasswordHash As String = System.BitConverter.ToString(EncodedPwdData).Replace("-", "")
 
-                    sMessage += "(Password of Length " & sPassword.Length & " Removed. Password Hash: " & pwd & ")"
+                    sMessage += "(Password of Length " & sPassword.Length & " Removed. Password Hash: " & sPasswordHash & ")"
                 Catch ex As Exception
                 End Try
             End If

@@ -348,7 +348,7 @@ LocalError:
 
         inifile.sInifile = AppEnvironment.sInstallDirFromEnv & "server.ini"
 
-        Dim data1 As Object
+        Dim oExistingDataBin As Object
         Dim type As System.DirectoryServices.AuthenticationTypes = getauthenticationtype()
         mydebug.message("a", "seldap.getlargethread.Auth Type=" & type.ToString(), "")
 
@@ -358,31 +358,31 @@ LocalError:
         ' On error, oReturn keeps the error text and bTryNextServer stays unchanged. It is cleared
         ' only after a successful read.
         If Left(oReturn, 3) = "ERR" Then Exit Sub
-        data1 = LDAPValue
+        oExistingDataBin = LDAPValue
         LDAPValue = ""
         Dim i As Short
         Dim iextra As Short = 0
         If iLocation1 = 1 Then iextra = 13
         If Left(sLdapType, 2) = "AD" Then
-            Dim sData(UBound(data1)) As String
+            Dim sData(UBound(oExistingDataBin)) As String
             Dim sLocation(12) As String
             For i = 0 To 12
                 sLocation(i) = ""
             Next
-            For i = 0 To UBound(data1)
+            For i = 0 To UBound(oExistingDataBin)
                 mydebug.message("a", "seldap.getlargethread.reading value " & i, "")
-                sData(i) = e.GetString(data1(i))
+                sData(i) = e.GetString(oExistingDataBin(i))
                 mydebug.message("a", "seldap.getlargethread.Existing Data At " & i & "=" & sData(i), "")
-                Dim slocation1 As String
+                Dim sLetter As String
                 If sData(i).StartsWith("SE") Then
-                    slocation1 = sData(i).Substring(2, 1)
-                    If Char.IsLower(slocation1) = True Then
+                    sLetter = sData(i).Substring(2, 1)
+                    If Char.IsLower(sLetter) = True Then
                         ' For example, 'c' at location 0 gives 99 - 97 = 2, and 'p' at location 1
                         ' gives 112 - 110 = 2. Letters of the other location give an index outside
                         ' 0–12. The resulting error is logged and this assignment is skipped by
                         ' Resume Next.
-                        Dim ivalue As Integer = (Asc(slocation1) - (97 + iextra))
-                        mydebug.message("a", "seldap.getlargethread.Extracted location: char:" & slocation1 & " value:" & ivalue.ToString, "")
+                        Dim ivalue As Integer = (Asc(sLetter) - (97 + iextra))
+                        mydebug.message("a", "seldap.getlargethread.Extracted location: char:" & sLetter & " value:" & ivalue.ToString, "")
 
                         sLocation(ivalue) = sData(i).Substring(3)
 
@@ -401,9 +401,9 @@ LocalError:
 
             'if eDirectory and property teletexTerminalIdentifier cast to string
             If sLdapType = "eDirectory" And sProperty = "teletexTerminalIdentifier" Then
-                sValue = e.GetString(data1)
+                sValue = e.GetString(oExistingDataBin)
             Else
-                sValue = data1
+                sValue = oExistingDataBin
             End If
 
             mydebug.message("a", "seldap.setonepropertymulti.Existing Data=" & sValue, "")
@@ -415,17 +415,17 @@ LocalError:
                 Dim sLine() As String = Split(sValue, sSeperator)
                 'parse elements into array
 
-                Dim s1 As String
+                Dim sEntry As String
                 Dim iElement As Integer = 0
-                Dim i2 As Short = 0
+                Dim iLetter As Short = 0
                 ' The outer letter loop makes the output follow letter order, not stored order.
-                For i2 = 0 To 12
-                    For Each s1 In sLine
-                        If s1 <> "" Then
-                            mydebug.message("a", "seldap.getlargethread.checking " & s1, "")
-                            If Left(s1, 3) = "SE" & Chr(i2 + 97 + iextra) Then
-                                mydebug.message("a", "seldap.getlargethread.Found " & s1, "")
-                                LDAPValue = LDAPValue & Mid(s1, 4)
+                For iLetter = 0 To 12
+                    For Each sEntry In sLine
+                        If sEntry <> "" Then
+                            mydebug.message("a", "seldap.getlargethread.checking " & sEntry, "")
+                            If Left(sEntry, 3) = "SE" & Chr(iLetter + 97 + iextra) Then
+                                mydebug.message("a", "seldap.getlargethread.Found " & sEntry, "")
+                                LDAPValue = LDAPValue & Mid(sEntry, 4)
                             End If
                             iElement = iElement + 1
                         End If

@@ -35,8 +35,8 @@ WARNING:
         Dim iauthtype As System.DirectoryServices.AuthenticationTypes
         iauthtype = getauthenticationtype()
         mydebug.message("a", "seldap.gettwopropertymultithread.Auth Type=" & iauthtype.ToString())
-        Dim MyString1 As String
-        Dim MyString2 As String
+        Dim sSlot1 As String
+        Dim sSlot2 As String
         Dim iCount As Int16
         ' On an "ERR" result the worker exits early. That error text becomes the return value, and
         ' bTryNextServer is left as it was.
@@ -48,34 +48,34 @@ WARNING:
 
         ' The raw attribute value is saved here before LDAPValue is cleared and reused for slot
         ' 1's result. A slot that is never found therefore comes back as "".
-        Dim aTemp As Object = LDAPValue
+        Dim oExistingDataBin As Object = LDAPValue
         LDAPValue = ""
         LDAPValue2 = ""
         ' A slot number is stored as one character. 0-9 stay digits, and 10 and above map through
         ' Chr(n + 55), so 10 -> "A" and 15 -> "F".
-        MyString1 = iLocation1
+        sSlot1 = iLocation1
         If iLocation1 > 9 Then
-            MyString1 = Chr(iLocation1 + 55)
+            sSlot1 = Chr(iLocation1 + 55)
         End If
-        MyString2 = iLocation2
+        sSlot2 = iLocation2
         If iLocation2 > 9 Then
-            MyString2 = Chr(iLocation2 + 55)
+            sSlot2 = Chr(iLocation2 + 55)
         End If
         ' AD keeps each slot as a separate binary value of a multi-valued attribute. Each value is
         ' encoded text of the form "SE" + slot character + data.
         If Left(sLdapType, 2) = "AD" Then
-            Dim aTemp2(UBound(aTemp)) As String
-            For iCount = 0 To UBound(aTemp)
+            Dim aExistingData(UBound(oExistingDataBin)) As String
+            For iCount = 0 To UBound(oExistingDataBin)
                 mydebug.message("a", "seldap.gettwopropertymultithread.reading value " & iCount)
-                aTemp2(iCount) = aEncoder.GetString(aTemp(iCount))
-                mydebug.message("a", "seldap.gettwopropertymultithread.Existing Data At " & iCount & "=" & aTemp2(iCount))
-                If Left(aTemp2(iCount), 2) = "SE" Then
+                aExistingData(iCount) = aEncoder.GetString(oExistingDataBin(iCount))
+                mydebug.message("a", "seldap.gettwopropertymultithread.Existing Data At " & iCount & "=" & aExistingData(iCount))
+                If Left(aExistingData(iCount), 2) = "SE" Then
                     ' The character at index 2 is the slot. Mid(..., 4) below is 1-based, so the
                     ' data starts right after it; for "SE3abc" the data is "abc".
-                    Dim sLocation As String = aTemp2(iCount).Substring(2, 1)
-                    If sLocation = MyString1 Then
-                        mydebug.message("a", "seldap.gettwopropertymultithread.ExistingData at SE" & sLocation & " Found " & aTemp2(iCount))
-                        LDAPValue = Mid(aTemp2(iCount), 4)
+                    Dim sLocation As String = aExistingData(iCount).Substring(2, 1)
+                    If sLocation = sSlot1 Then
+                        mydebug.message("a", "seldap.gettwopropertymultithread.ExistingData at SE" & sLocation & " Found " & aExistingData(iCount))
+                        LDAPValue = Mid(aExistingData(iCount), 4)
                         If bDecrypt1 Then
                             ' Empty slot data is returned as "" without decrypting. The delimited
                             ' branch below decrypts without this check.
@@ -89,9 +89,9 @@ WARNING:
                     End If
                     ' This is not an ElseIf. If both locations are equal, both outputs receive the
                     ' same slot.
-                    If sLocation = MyString2 Then
-                        mydebug.message("a", "seldap.gettwopropertymultithread.ExistingData at SE" & sLocation & " Found " & aTemp2(iCount))
-                        LDAPValue2 = Mid(aTemp2(iCount), 4)
+                    If sLocation = sSlot2 Then
+                        mydebug.message("a", "seldap.gettwopropertymultithread.ExistingData at SE" & sLocation & " Found " & aExistingData(iCount))
+                        LDAPValue2 = Mid(aExistingData(iCount), 4)
                         If bDecrypt2 Then
                             If LDAPValue2 <> "" Then
                                 LDAPValue2 = _cipher.DecryptISO88591(LDAPValue2, sKey)
@@ -106,7 +106,7 @@ WARNING:
         Else
             ' Other servers hold all slots in one string value, each slot followed by the
             ' delimiter: "#" by default, "," for OpenLDAP. For example, "SE1x#SE2y#".
-            Dim sTemp3 As String
+            Dim sExistingData As String
             Dim sDelimiter As String = "#"
             If sLdapType = "OpenLDAP" Then
                 sDelimiter = ","
@@ -114,32 +114,32 @@ WARNING:
             ' On eDirectory this attribute is read as bytes and must be decoded with the same
             ' encoding used when writing.
             If sLdapType = "eDirectory" And sProperty = "teletexTerminalIdentifier" Then
-                sTemp3 = aEncoder.GetString(aTemp)
+                sExistingData = aEncoder.GetString(oExistingDataBin)
             Else
-                sTemp3 = aTemp
+                sExistingData = oExistingDataBin
 
             End If
-            mydebug.message("a", "seldap.setonepropertymulti.Existing Data=" & sTemp3)
+            mydebug.message("a", "seldap.setonepropertymulti.Existing Data=" & sExistingData)
             ' Without a leading "SE" and at least one delimiter, the value is not parsed, and both
             ' outputs stay "".
-            If Left(sTemp3, 2) = "SE" And InStr(sTemp3, sDelimiter) > 0 Then
-                Dim aTemp2() As String = Split(sTemp3, sDelimiter)
+            If Left(sExistingData, 2) = "SE" And InStr(sExistingData, sDelimiter) > 0 Then
+                Dim aExistingData() As String = Split(sExistingData, sDelimiter)
 
-                For Each sTemp As String In aTemp2
-                    If sTemp <> "" Then
-                        mydebug.message("a", "seldap.setonepropertymulti.checking " & sTemp)
+                For Each sEntry As String In aExistingData
+                    If sEntry <> "" Then
+                        mydebug.message("a", "seldap.setonepropertymulti.checking " & sEntry)
                         ' If a slot appears more than once, the last occurrence wins.
-                        If Left(sTemp, 3) = "SE" & MyString1 Then
-                            mydebug.message("a", "seldap.setonepropertymulti.Found " & sTemp)
-                            LDAPValue = Mid(sTemp, 4)
+                        If Left(sEntry, 3) = "SE" & sSlot1 Then
+                            mydebug.message("a", "seldap.setonepropertymulti.Found " & sEntry)
+                            LDAPValue = Mid(sEntry, 4)
                             If bDecrypt1 Then
                                 LDAPValue = _cipher.DecryptISO88591(LDAPValue, sKey)
                                 mydebug.message("a", "seldap.getonepropertymultithread.Decrypted Data=", "********")
                             End If
                         End If
-                        If Left(sTemp, 3) = "SE" & MyString2 Then
-                            mydebug.message("a", "seldap.setonepropertymulti.Found " & sTemp)
-                            LDAPValue2 = Mid(sTemp, 4)
+                        If Left(sEntry, 3) = "SE" & sSlot2 Then
+                            mydebug.message("a", "seldap.setonepropertymulti.Found " & sEntry)
+                            LDAPValue2 = Mid(sEntry, 4)
                             If bDecrypt2 Then
                                 LDAPValue2 = _cipher.DecryptISO88591(LDAPValue2, sKey)
                                 mydebug.message("a", "seldap.getonepropertymultithread.Decrypted Data=", "********")
@@ -170,7 +170,7 @@ WARNING:
         Dim aEncoder As System.Text.Encoding = System.Text.Encoding.GetEncoding(sStringEncoding)
         mydebug.message("a", "seldap.settwopropertymulti.Location " & iLocation1 & " Data To Update=", "********")
         mydebug.message("a", "seldap.settwopropertymulti.Location " & iLocation2 & " Data To Update=", "********")
-        Dim aTemp
+        Dim oExistingDataBin
         Dim iCount As Int16
         Dim bUpdated1 As Boolean = False
         Dim bUpdated2 As Boolean = False
@@ -185,38 +185,38 @@ WARNING:
             settwopropertymulti = oReturn
             Exit Function
         End If
-        aTemp = LDAPValue
+        oExistingDataBin = LDAPValue
         LDAPValue = ""
         LDAPValue2 = ""
-        Dim sMyString1 As String
-        Dim sMyString2 As String
-        sMyString1 = iLocation1
+        Dim sSlot1 As String
+        Dim sSlot2 As String
+        sSlot1 = iLocation1
         If iLocation1 > 9 Then
-            sMyString1 = Chr(iLocation1 + 55)
+            sSlot1 = Chr(iLocation1 + 55)
         End If
-        sMyString2 = iLocation2
+        sSlot2 = iLocation2
         If iLocation2 > 9 Then
-            sMyString2 = Chr(iLocation2 + 55)
+            sSlot2 = Chr(iLocation2 + 55)
         End If
         Dim sEncryptedData1 As String
         Dim sEncryptedData2 As String
         If bEncrypt1 Then
-            sEncryptedData1 = "SE" & sMyString1 & _cipher.EncryptISO88591(sData1, sKey)
+            sEncryptedData1 = "SE" & sSlot1 & _cipher.EncryptISO88591(sData1, sKey)
             ' Only the text before the first CRLF of the encrypted output is stored.
             If InStr(sEncryptedData1, vbCrLf) > 0 Then
                 sEncryptedData1 = Left(sEncryptedData1, InStr(sEncryptedData1, vbCrLf) - 1)
             End If
         Else
             ' Unencrypted data is stored as given, behind the "SE" + slot prefix.
-            sEncryptedData1 = "SE" & sMyString1 & sData1
+            sEncryptedData1 = "SE" & sSlot1 & sData1
         End If
         If bEncrypt2 Then
-            sEncryptedData2 = "SE" & sMyString2 & _cipher.EncryptISO88591(sData2, sKey)
+            sEncryptedData2 = "SE" & sSlot2 & _cipher.EncryptISO88591(sData2, sKey)
             If InStr(sEncryptedData2, vbCrLf) > 0 Then
                 sEncryptedData2 = Left(sEncryptedData2, InStr(sEncryptedData2, vbCrLf) - 1)
             End If
         Else
-            sEncryptedData2 = "SE" & sMyString2 & sData2
+            sEncryptedData2 = "SE" & sSlot2 & sData2
         End If
         If Left(sLdapType, 2) = "AD" Then
             mydebug.message("a", "seldap.settwopropertymulti.Binding to LDAP with LDAP://" & sLdapActiveServer & "/" & sDN & " With Admin User " & sLdapAdminUser & " and password ", "********")
@@ -238,17 +238,17 @@ WARNING:
                     On Error Resume Next
 
                     If Err.Number = 0 Then
-                        aValues(iCount) = aEncoder.GetString(aTemp(iCount))
+                        aValues(iCount) = aEncoder.GetString(oExistingDataBin(iCount))
                         mydebug.message("a", "seldap.settwopropertymulti.Existing Data at " & iCount & "=" & aValues(iCount))
 
                         If Left(aValues(iCount), 2) = "SE" Then
                             Dim sLocation As String = aValues(iCount).Substring(2, 1)
-                            If sLocation = sMyString1 Then
+                            If sLocation = sSlot1 Then
                                 aValues(iCount) = sEncryptedData1
                                 mydebug.message("a", "seldap.settwopropertymulti.ExistingData at SE" & sLocation & " Updated To ", "********")
                                 bUpdated1 = True
                             End If
-                            If sLocation = sMyString2 Then
+                            If sLocation = sSlot2 Then
                                 aValues(iCount) = sEncryptedData2
                                 mydebug.message("a", "seldap.settwopropertymulti.ExistingData at SE" & sLocation & " Updated To ", "********")
                                 bUpdated2 = True
@@ -312,56 +312,56 @@ WARNING:
 
             On Error Resume Next
             uEntry.CommitChanges()
-            Dim sTemp1 As String = Err.Description
-            Dim sTemp2 As Integer = Err.Number
-            If sTemp2 Then
+            Dim sErrDescription As String = Err.Description
+            Dim iErrNumber As Integer = Err.Number
+            If iErrNumber Then
                 ' Only these two error codes are reported as the server not responding and logged
                 ' as a warning. Any other commit error is logged as fatal.
-                If sTemp2 = -2147016646 Or sTemp2 = -2147016689 Then
+                If iErrNumber = -2147016646 Or iErrNumber = -2147016689 Then
                     mydebug.message("a", "seldap.settwopropertymulti.LDAP Server failed to respond")
                     settwopropertymulti = "ERR,Error Writing To LDAP, LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber)
                     log.Add(AuditLog.MessageType.Warning, sUserID, "Error Writing To LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber))
                     Exit Function
                 Else
-                    mydebug.message("a", "seldap.settwopropertymulti.LDAP Error " & sTemp1 & " " & sTemp2)
-                    settwopropertymulti = "ERR, Error writing to LDAP, " & sTemp1
-                    log.Add(AuditLog.MessageType.Fatal, sUserID, "Error writing to ldap " & sTemp1)
+                    mydebug.message("a", "seldap.settwopropertymulti.LDAP Error " & sErrDescription & " " & iErrNumber)
+                    settwopropertymulti = "ERR, Error writing to LDAP, " & sErrDescription
+                    log.Add(AuditLog.MessageType.Fatal, sUserID, "Error writing to ldap " & sErrDescription)
                     Exit Function
                 End If
             End If
             On Error GoTo WARNING
         Else
-            Dim sTemp3 As String
+            Dim sExistingData As String
             Dim sDelimiter As String = "#"
             If sLdapType = "OpenLDAP" Then
                 sDelimiter = ","
             End If
             If sLdapType = "eDirectory" And sProperty = "teletexTerminalIdentifier" Then
-                sTemp3 = aEncoder.GetString(aTemp)
+                sExistingData = aEncoder.GetString(oExistingDataBin)
             Else
-                sTemp3 = aTemp
+                sExistingData = oExistingDataBin
 
             End If
-            mydebug.message("a", "seldap.setonepropertymulti.Existing Data=" & sTemp3)
+            mydebug.message("a", "seldap.setonepropertymulti.Existing Data=" & sExistingData)
             Dim sNewData As String
             ' If the existing value does not match the slot format, it is discarded. The new value
             ' then holds only the two slots.
-            If Left(sTemp3, 2) = "SE" And InStr(sTemp3, sDelimiter) > 0 Then
-                Dim aTemp2() As String = Split(sTemp3, sDelimiter)
+            If Left(sExistingData, 2) = "SE" And InStr(sExistingData, sDelimiter) > 0 Then
+                Dim aExistingData() As String = Split(sExistingData, sDelimiter)
 
                 ' The last piece is skipped because it is the empty text after the trailing
                 ' delimiter.
-                For iCount = 0 To UBound(aTemp2) - 1
-                    If aTemp2(iCount) <> "" Then
-                        mydebug.message("a", "seldap.setonepropertymulti.checking " & aTemp2(iCount))
-                        If Left(aTemp2(iCount), 3) = "SE" & sMyString1 Then
-                            mydebug.message("a", "seldap.setonepropertymulti.Found " & aTemp2(iCount) & " Changing To " & sEncryptedData1)
-                            aTemp2(iCount) = sEncryptedData1
+                For iCount = 0 To UBound(aExistingData) - 1
+                    If aExistingData(iCount) <> "" Then
+                        mydebug.message("a", "seldap.setonepropertymulti.checking " & aExistingData(iCount))
+                        If Left(aExistingData(iCount), 3) = "SE" & sSlot1 Then
+                            mydebug.message("a", "seldap.setonepropertymulti.Found " & aExistingData(iCount) & " Changing To " & sEncryptedData1)
+                            aExistingData(iCount) = sEncryptedData1
                             bUpdated1 = True
                         End If
-                        If Left(aTemp2(iCount), 3) = "SE" & sMyString2 Then
-                            mydebug.message("a", "seldap.setonepropertymulti.Found " & aTemp2(iCount) & " Changing To " & sEncryptedData2)
-                            aTemp2(iCount) = sEncryptedData2
+                        If Left(aExistingData(iCount), 3) = "SE" & sSlot2 Then
+                            mydebug.message("a", "seldap.setonepropertymulti.Found " & aExistingData(iCount) & " Changing To " & sEncryptedData2)
+                            aExistingData(iCount) = sEncryptedData2
                             bUpdated2 = True
                         End If
                     End If
@@ -370,15 +370,15 @@ WARNING:
                 ' ["SE1x","SE2y",""] joins to "SE1x#SE2y#", and a missing slot is appended after
                 ' it with its own delimiter.
                 If bUpdated1 And bUpdated2 Then
-                    sNewData = Join(aTemp2, sDelimiter)
+                    sNewData = Join(aExistingData, sDelimiter)
                 ElseIf bUpdated1 Then
-                    sNewData = Join(aTemp2, sDelimiter) & sEncryptedData2 & sDelimiter
+                    sNewData = Join(aExistingData, sDelimiter) & sEncryptedData2 & sDelimiter
                 ElseIf bUpdated2 Then
-                    sNewData = Join(aTemp2, sDelimiter) & sEncryptedData1 & sDelimiter
+                    sNewData = Join(aExistingData, sDelimiter) & sEncryptedData1 & sDelimiter
                 Else
                     ' With neither slot found, both are appended to the existing text, which
                     ' already ends with a delimiter unless the last slot lacks one.
-                    sNewData = sTemp3 & sEncryptedData1 & sDelimiter & sEncryptedData2 & sDelimiter
+                    sNewData = sExistingData & sEncryptedData1 & sDelimiter & sEncryptedData2 & sDelimiter
                 End If
             Else
                 sNewData = sEncryptedData1 & sDelimiter & sEncryptedData2 & sDelimiter
@@ -394,20 +394,20 @@ WARNING:
             uEntry.RefreshCache(rProperties)
             uEntry.Properties(sProperty).Value = sNewData
             uEntry.CommitChanges()
-            Dim sTemp1 As String = Err.Description
-            Dim sTemp2 As Integer = Err.Number
-            If sTemp2 Then
+            Dim sErrDescription As String = Err.Description
+            Dim iErrNumber As Integer = Err.Number
+            If iErrNumber Then
                 ' These two codes count as no response, which is logged with the LDAPTimeout
                 ' alert. Any other error is logged as fatal.
-                If sTemp2 = -2147016646 Or sTemp2 = -2147016689 Then
+                If iErrNumber = -2147016646 Or iErrNumber = -2147016689 Then
                     mydebug.message("a", "seldap.settwopropertymulti.LDAP Server failed to respond")
                     settwopropertymulti = "ERR,Error Writing To LDAP, LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber)
                     log.Add(AuditLog.MessageType.Warning, sUserID, "Error Writing To LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber), AuditLog.AlertType.LDAPTimeout)
                     Exit Function
                 Else
-                    mydebug.message("a", "seldap.settwopropertymulti.LDAP Error " & sTemp1 & " " & sTemp2)
-                    settwopropertymulti = "ERR, Error writing to LDAP, " & sTemp1
-                    log.Add(AuditLog.MessageType.Fatal, sUserID, "Error writing to ldap " & sTemp1)
+                    mydebug.message("a", "seldap.settwopropertymulti.LDAP Error " & sErrDescription & " " & iErrNumber)
+                    settwopropertymulti = "ERR, Error writing to LDAP, " & sErrDescription
+                    log.Add(AuditLog.MessageType.Fatal, sUserID, "Error writing to ldap " & sErrDescription)
                     Exit Function
                 End If
             End If

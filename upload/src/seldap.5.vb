@@ -205,7 +205,7 @@ L0:
         Dim ds As DirectorySearcher
         Dim searchresults As SearchResultCollection
         Dim searchresult As SearchResult
-        Dim iCount, iC As Integer
+        Dim iCount, iErrNumber As Integer
         Dim sLogin, sFirstname, sSurname, newDN As String
         Dim authError As String
         Dim s As Short
@@ -266,10 +266,10 @@ L0:
         On Error Resume Next
         searchresults = ds.FindAll
         authError = Err.Description
-        iC = Err.Number
+        iErrNumber = Err.Number
 
         If Err.Number <> 0 Then 'handle errors
-            Select Case iC
+            Select Case iErrNumber
                 Case -2147016646, -2147016689 '-2147016646 is a real error that requires the web server to be restarted - 2147016689 means the LDAP server is not operational
                     mydebug.message("a", _
                                             "seldap.searchldapuserthread.LDAP Server failed to respond")
@@ -282,7 +282,7 @@ L0:
                     bTryNextServer = True
                 Case Else
                     mydebug.message("a", _
-                                        "seldap.searchldapuserthread.LDAP Error " + authError + " " & iC)
+                                        "seldap.searchldapuserthread.LDAP Error " + authError + " " & iErrNumber)
                     log.Add(AuditLog.MessageType.Warning, sUserID, "Error getting data from LDAP " + authError, AuditLog.AlertType.None)
                     sReturn = "ERR, LDAP Connect Returned " + authError
                     bTryNextServer = False
@@ -397,7 +397,7 @@ L0:
         Dim iCount, i As Integer
         Dim sgroup, sGroupNEW As String
         Dim authError As String
-        Dim iC As Integer
+        Dim iErrNumber As Integer
         If Left(sLdapChangePasswordOnNextLogin, 3) = "Mac" Then
             sLdapBase = "cn=groups," & sLdapBase
         End If
@@ -445,10 +445,10 @@ L0:
         On Error Resume Next
         searchresults = ds.FindAll
         authError = Err.Description
-        iC = Err.Number
+        iErrNumber = Err.Number
         If Err.Number <> 0 Then
 
-            Select Case iC
+            Select Case iErrNumber
                 Case -2147016646, -2147016689 '-2147016646 is a real error that requires the web server to be restarted - 2147016689 means the LDAP server is not operational
                     mydebug.message("a", _
                                             "seldap.searchldapgroupthread.LDAP Server failed to respond")
@@ -461,7 +461,7 @@ L0:
                     Exit Sub
                 Case Else
                     mydebug.message("a", _
-                                        "seldap.searchldapgroupthread.LDAP Error " + authError + " " & iC)
+                                        "seldap.searchldapgroupthread.LDAP Error " + authError + " " & iErrNumber)
                     log.Add(AuditLog.MessageType.Warning, sUserID, "Error getting data from LDAP " + authError, AuditLog.AlertType.None)
                     sReturn = "ERR, LDAP Connect Returned " + authError
                     bTryNextServer = False

@@ -70,8 +70,8 @@ mysuberror:
         On Error GoTo mysuberror
         Dim sData As String
         Dim sCode As String
-        Dim ltn As String
-        Dim LERRNUM As Integer
+        Dim sErrDescription As String
+        Dim iErrNumber As Integer
 
 
 #Region "Vb6 execution"
@@ -102,10 +102,10 @@ mysuberror:
 
             dirEntry.Invoke("ChangePassword", New Object() {sPassword, sPassword2})
             dirEntry.CommitChanges()
-            ltn = Err.Description
-            LERRNUM = Err.Number
-            If LERRNUM <> 0 Then
-                If LERRNUM = -2147016646 Or LERRNUM = -2147016689 Then
+            sErrDescription = Err.Description
+            iErrNumber = Err.Number
+            If iErrNumber <> 0 Then
+                If iErrNumber = -2147016646 Or iErrNumber = -2147016689 Then
                     mydebug.message("a", "seldap.changeuserpasswordthread.Error, no LDAP server(s) responded")
                     sData = "Error, no LDAP server(s) responded"
                 Else
@@ -113,8 +113,8 @@ mysuberror:
                         mydebug.message("a", "seldap.changeuserpasswordthread.Error, password does not meet Windows password requirements, try using a password that has not been used before")
                         sData = "Error, password does not meet Windows password requirements, try using a password that has not been used before"
                     Else
-                        mydebug.message("a", "seldap.changeuserpasswordthread.Error changing password " & ltn)
-                        sData = "Error changing password " & ltn
+                        mydebug.message("a", "seldap.changeuserpasswordthread.Error changing password " & sErrDescription)
+                        sData = "Error changing password " & sErrDescription
                     End If
                 End If
             Else

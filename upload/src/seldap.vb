@@ -260,15 +260,15 @@ oops:
 
         LDAPValue = ""
 
-        Dim mystring As String
+        Dim sSlot As String
 
-        mystring = CStr(iLocation1)
+        sSlot = CStr(iLocation1)
 
         ' Slot tags are one character: 0 to 9 as digits, 10 and up as letters, e.g. 10 -> Chr(65)
         ' "A", 15 -> "F".
         If iLocation1 > 9 Then
 
-            mystring = Chr(iLocation1 + 55)
+            sSlot = Chr(iLocation1 + 55)
 
         End If
 
@@ -294,7 +294,7 @@ oops:
                 ' value wins.
                 If Left(sExistingDataArray(i), 2) = "SE" Then
 
-                    If sExistingDataArray(i).Substring(2, 1) = mystring Then
+                    If sExistingDataArray(i).Substring(2, 1) = sSlot Then
 
                         mydebug.message("a", "seldap.getonepropertymultithread.ExistingData at SE" & sExistingDataArray(i).Substring(2, 1) & " Found " & sExistingDataArray(i), "")
 
@@ -352,7 +352,7 @@ oops:
 
                         mydebug.message("a", "seldap.getonepropertymultithread.checking " & element, "")
 
-                        If Left(element, 3) = "SE" & mystring Then
+                        If Left(element, 3) = "SE" & sSlot Then
 
                             mydebug.message("a", "seldap.getonepropertymultithread.Found " & element, "")
 
@@ -436,23 +436,23 @@ oops:
 
         LDAPValue = ""
 
-        Dim mystring As String
+        Dim sSlot As String
 
-        mystring = CStr(iLocation1)
+        sSlot = CStr(iLocation1)
 
         If iLocation1 > 9 Then
 
-            mystring = Chr(iLocation1 + 55)
+            sSlot = Chr(iLocation1 + 55)
 
         End If
 
-        mydebug.message("a", "seldap.setonepropertymulti.sLocation1=" & mystring, "")
+        mydebug.message("a", "seldap.setonepropertymulti.sLocation1=" & sSlot, "")
 
         Dim sNewEntry As String
 
         If bEncrypt Then
 
-            sNewEntry = "SE" & mystring & _cipher.EncryptISO88591(sData1, sKey)
+            sNewEntry = "SE" & sSlot & _cipher.EncryptISO88591(sData1, sKey)
 
             ' Only the text before the first CRLF in the cipher output is kept, so the stored
             ' entry never holds a line break.
@@ -464,7 +464,7 @@ oops:
 
         Else
 
-            sNewEntry = "SE" & mystring & sData1
+            sNewEntry = "SE" & sSlot & sData1
 
         End If
 
@@ -514,7 +514,7 @@ oops:
 
                             sCurrentLoc = sExistingDataArray(i).Substring(2, 1)
 
-                            If sCurrentLoc = mystring Then
+                            If sCurrentLoc = sSlot Then
 
                                 sExistingDataArray(i) = sNewEntry
 
@@ -657,7 +657,7 @@ oops:
 
                         mydebug.message("a", "seldap.setonepropertymulti.checking " & myDataArray(ix), "")
 
-                        If Left(myDataArray(ix), 3) = "SE" & mystring Then
+                        If Left(myDataArray(ix), 3) = "SE" & sSlot Then
 
                             mydebug.message("a", "seldap.setonepropertymulti.Found " & myDataArray(ix) & " Changing To " & sNewEntry, "")
                             myDataArray(ix) = sNewEntry
