@@ -416,15 +416,13 @@ localerror:
     Function EncryptBinInBinOut(ByVal abData As Byte() _
                                 , ByVal sKey As String _
                                 ) As Byte()
-        Dim abEncryptedData() As Byte = EncryptBinInBinOutCommon(abData, sKey, True, True)
-        Return abEncryptedData
+        Return EncryptBinInBinOutCommon(abData, sKey, True, True)
     End Function
 
     Function DecryptBinInBinOut(ByVal abData As Byte() _
                                 , ByVal sKey As String _
                                 ) As Byte()
-        Dim abObjectToDecrpt As Byte() = DecryptBinInBinOutCommon(abData, sKey, True, True, True)
-        Return abObjectToDecrpt
+        Return DecryptBinInBinOutCommon(abData, sKey, True, True, True)
     End Function
 
     Function EncryptOfflineSeed(ByVal abData As Byte() _
