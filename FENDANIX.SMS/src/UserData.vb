@@ -85,16 +85,16 @@ Public Class UserData
     ''' </summary>
     Public Shared Widening Operator CType(ByVal d As UserData) As Byte()
         ' total length of UDH
-        Dim udhLen As New SmppBuffer()
+        Dim udhBuf As New SmppBuffer()
         For Each udh As UserDataHeader In d.Headers
             ' type
             ' length
             ' data
-            udhLen += SmppBuffer.BytesToSmppBuffer(CType(udh, Byte()))
+            udhBuf += SmppBuffer.BytesToSmppBuffer(CType(udh, Byte()))
         Next
         ' A header length byte is always written, 0 when there are no headers. For example, no
         ' headers and 3 text bytes give 4 bytes.
-        Dim buf As SmppBuffer = SmppBuffer.ByteToSmppBuffer(Convert.ToByte(udhLen.Length)) + udhLen + SmppBuffer.BytesToSmppBuffer(d.ShortMessage)
+        Dim buf As SmppBuffer = SmppBuffer.ByteToSmppBuffer(Convert.ToByte(udhBuf.Length)) + udhBuf + SmppBuffer.BytesToSmppBuffer(d.ShortMessage)
         Return buf.Buffer
     End Operator
 
