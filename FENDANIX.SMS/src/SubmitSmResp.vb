@@ -112,8 +112,7 @@ Public Class SubmitSmResp
         Dim offset As Integer = 0
         Dim buff As New SmppBuffer(data)
         ' Returns Nothing when the data cannot be parsed.
-        Dim res As SubmitSmResp = Parse(buff, offset)
-        Return res
+        Return Parse(buff, offset)
     End Function
 
     'serialization
