@@ -118,7 +118,7 @@ Class AuthClass
         End If
 
         Dim sResult As String
-        Dim sResult1 As Byte()
+        Dim bytReply As Byte()
 
         sResult = Parse(Data, iByteLength)
 
@@ -401,7 +401,7 @@ groupOK:
                 mydebug.message("a", "radauth.Existing Attributes Updated To " & sAttLines)
             End If
             mydebug.message("a", "radauth.Sending Access-Accept")
-            sResult1 = response(2)
+            bytReply = response(2)
             GoTo Responcegiven
         End If
         If Left(sResponce, 10) = "OK,SESSION" Then		'two step
@@ -426,7 +426,7 @@ groupOK:
             End If
             sNewSessionKey = Mid(sResponce, 12)
             mydebug.message("a", "radauth.Sending Access-Challenge")
-            sResult1 = response(11)
+            bytReply = response(11)
             GoTo Responcegiven
         End If
         If Left(sResponce, 30) = "ERR,Both SMS Gateways Are Down" Then
@@ -436,27 +436,27 @@ groupOK:
 
 NoAuth:
         mydebug.message("a", "radauth.Sending Access-Reject")
-        sResult1 = response(3)
+        bytReply = response(3)
 Responcegiven:
         Dim sHexData1 As String = ""
         Dim j1 As Integer
-        For j1 = LBound(sResult1) To UBound(sResult1)
-            sHexData1 = sHexData1 + Hex(sResult1(j1)) & " "
+        For j1 = LBound(bytReply) To UBound(bytReply)
+            sHexData1 = sHexData1 + Hex(bytReply(j1)) & " "
         Next j1
         mydebug.message("a", "radauth.Data To send=" & sHexData1)
 
         If bPipeData = False Then
             mydebug.message("a", "radauth.sending reply to " & sender.Address.ToString & ":" & sender.Port.ToString)
-            sglobalsocket.SendTo(sResult1, sender)
+            sglobalsocket.SendTo(bytReply, sender)
         Else
-            Dim bytData As Byte() = New Byte((sResult1.Length + 35)) {}
+            Dim bytData As Byte() = New Byte((bytReply.Length + 35)) {}
             Dim iCounter As Integer = 0
             Do
                 bytData(iCounter) = bytGUID(iCounter)
                 iCounter = iCounter + 1
             Loop While iCounter <= 35
-            For iCounter2 As Integer = 0 To (sResult1.Length - 1)
-                bytData(iCounter2 + 36) = sResult1(iCounter2)
+            For iCounter2 As Integer = 0 To (bytReply.Length - 1)
+                bytData(iCounter2 + 36) = bytReply(iCounter2)
             Next iCounter2
 
             Dim iNumOfRead As Integer
@@ -1443,25 +1443,25 @@ WWARNINGERROR:
         Dim PassForm(LenSharedsecret) As Byte
         Dim Md5Provider As MD5CryptoServiceProvider = New MD5CryptoServiceProvider()
         PassForm = System.Text.Encoding.UTF8.GetBytes(sSharedSecret)
-        Dim sHashedData(19 + BytDataPos + LenSharedsecret) As Byte
+        Dim bytToHash(19 + BytDataPos + LenSharedsecret) As Byte
         Dim i As Int32
         For i = 0 To 19 + BytDataPos + LenSharedsecret		'We are working from byte zero here
             If i < 4 Then
-                sHashedData(i) = BytP(i)
+                bytToHash(i) = BytP(i)
             ElseIf i < 20 Then
-                sHashedData(i) = bytAuthenticator(i - 4)
+                bytToHash(i) = bytAuthenticator(i - 4)
             ElseIf i < 20 + BytDataPos Then
-                sHashedData(i) = BytData(i - 20)
+                bytToHash(i) = BytData(i - 20)
             Else
-                sHashedData(i) = PassForm(i - (20 + BytDataPos))
+                bytToHash(i) = PassForm(i - (20 + BytDataPos))
             End If
         Next i
 
-        Dim sHashedData2() As Byte = Md5Provider.ComputeHash(sHashedData)
+        Dim bytHash() As Byte = Md5Provider.ComputeHash(bytToHash)
 
         si = ""
-        For i = 0 To UBound(sHashedData2)
-            si = si + Hex(sHashedData2(i)) & " "
+        For i = 0 To UBound(bytHash)
+            si = si + Hex(bytHash(i)) & " "
         Next i
         mydebug.message("a", "response.Hex Hashed Data =" & si)
 
@@ -1469,7 +1469,7 @@ WWARNINGERROR:
         Md5Provider.Clear()
 
         For i = 4 To 19
-            BytP(i) = sHashedData2(i - 4)
+            BytP(i) = bytHash(i - 4)
         Next i
         si = ""
         For i = 20 To 19 + BytDataPos
