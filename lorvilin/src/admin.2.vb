@@ -38,7 +38,7 @@ Partial Public Class admin
         End If
 
         Dim sLDAPUSerDetail As String
-        Dim jm As String
+        Dim sMaskedPin As String
 
         mydebug.message("a", "listuser.looking up first and last name " & DistinguishedName)
         sFirstName = seldap.getoneproperty(DistinguishedName, "givenName")
@@ -294,14 +294,14 @@ Partial Public Class admin
             sPin = "User Create"
         Else
 
-            jm = ""
+            sMaskedPin = ""
             For iLoop = 2 To 9
                 If sLDAPUSerDetail2.Substring(iLoop, 1) <> "#" Then
-                    jm = jm & "*"
+                    sMaskedPin = sMaskedPin & "*"
                 End If
             Next
-            mydebug.message("a", "listuser.Replacing PIN with " & jm)
-            sPin = jm
+            mydebug.message("a", "listuser.Replacing PIN with " & sMaskedPin)
+            sPin = sMaskedPin
         End If
         mydebug.message("a", "listuser.PIN=" & sPin)
 
