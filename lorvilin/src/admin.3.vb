@@ -945,7 +945,7 @@ loop1:
                     Return "ERROR, Soft Token Failed To Sync"
                 End If
             Else
-                If Enabled = 0 Then
+                If Enabled = eEnabled.DISABLED Then
                     mydebug.message("a", "edituser.User is disabled, setting warning message", "")
                     sWarning = "Warning User is Disabled"
                 End If
@@ -958,7 +958,7 @@ loop1:
                 ' States 0, 3 and 5 are the disabled ones. Re-enabling a user whose mode sends
                 ' codes clears the old codes. All such modes except voice call also get a resend.
                 If (Left(sUserData, 1) = 0) Or (Left(sUserData, 1) = 3) Or (Left(sUserData, 1) = 5) Then
-                    If Not (Enabled = 0) Then
+                    If Not (Enabled = eEnabled.DISABLED) Then
                         If Not Mode = eMode.STATICPW Then
                             If Not Mode = eMode.TemporaryPassword Then
                                 If Not Mode = eMode.SOFTTOKEN Then
@@ -1415,7 +1415,7 @@ loop1:
 
                     ' Codes already sent to the old number are dropped and resent. Three-code and
                     ' day-code blocks keep their prefix letter.
-                    If Mode = 0 Then
+                    If Mode = eMode.ONETIME Then
                         sPasscode = "##################"
                         mydebug.message("a", "nullpasscodes.deleting existing passcode data", "")
                         bResend = True
@@ -1484,7 +1484,7 @@ loop1:
                     mydebug.message("a", "edituser.email address changed to " & sEmail, "")
                     ' For an email change, Mode 0 and day-code blocks are cleared and resent;
                     ' other blocks are kept.
-                    If Mode = 0 Then
+                    If Mode = eMode.ONETIME Then
                         sPasscode = "##################"
                         mydebug.message("a", "nullpasscodes.deleting existing passcode data", "")
                         bResend = True
@@ -2057,7 +2057,7 @@ loop1:
                     If Enabled = eEnabled.ENABLED Then
                         If bResend = False Then
                             If envm.bMSPasswordUpdate = True Then
-                                If Not Mode = 0 Then
+                                If Not Mode = eMode.ONETIME Then
                                     mydebug.message("a", "edituser.Current Passcode=(hidden)", "")
                                     sSetUserPassword = sStoredPin & sExistingPasscode
                                     bResend = True
@@ -2170,7 +2170,7 @@ loop1:
 
         If bResend = True And Enabled <> eEnabled.DISABLED Then
 
-            If Mode = 0 Then
+            If Mode = eMode.ONETIME Then
                 mydebug.message("a", "edituser.Processing onetime passcode request", "")
 
                 ' An ICE user is not sent anything. Only the last six characters are filled, and
@@ -2452,7 +2452,7 @@ loop1:
 
         ' Disabling overrides earlier OK text. A notice is emailed when configured and an address
         ' is known.
-        If Enabled = 0 Then
+        If Enabled = eEnabled.DISABLED Then
             edituser = "OK User Disabled"
             If AppSettings.bNotifyUserAdminDisabled Then
 
