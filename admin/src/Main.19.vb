@@ -387,9 +387,9 @@ eh:
 
         appsStr += "</ul>"
         sNFC = sNFC.Replace("$APPS$", appsStr)
-        Dim sNFCestak As String
-        sNFCestak = GetTemplate("nfc", True)
-        sNFC = sNFCestak.Replace("$CONTENT$", sNFC)
+        Dim sNFCTemplate As String
+        sNFCTemplate = GetTemplate("nfc", True)
+        sNFC = sNFCTemplate.Replace("$CONTENT$", sNFC)
         sNFC = secommon.SafeHTMLReplace(sNFC, "$ADMINURL$", sAdminURL)
         If (sNFC = "ERROR") Then Exit Sub
         send_data(sNFC, "")
@@ -518,9 +518,9 @@ eh:
         sNFC = secommon.SafeHTMLReplace(sNFC, "$APPURL$", sAppURL)
         sNFC = secommon.SafeHTMLReplace(sNFC, "$WEBAUTHURL$", sWebAuthURL)
 
-        Dim sNFCestak As String
-        sNFCestak = GetTemplate("nfc", True)
-        sNFC = sNFCestak.Replace("$CONTENT$", sNFC)
+        Dim sNFCTemplate As String
+        sNFCTemplate = GetTemplate("nfc", True)
+        sNFC = sNFCTemplate.Replace("$CONTENT$", sNFC)
 
         If (sNFC = "ERROR") Then Exit Sub
         send_data(sNFC, "")

@@ -405,7 +405,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Dim sCookie As String
         sCookie = ""
-        Dim sUTEXT As String
+        Dim sCookieData As String
         Dim dDateTime As DateTime = DateTime.Now()
         Dim sHourDate As String
         sHourDate = dDateTime.Hour
@@ -448,21 +448,21 @@ ErrorHandler:
             End If
         End If
 
-        sUTEXT = sUserID & ":" & sTimeDate & ":" & sDateDate & ":" & sAdminStatus & ":" & sRemote_IP & ":" & AppEnvironment.sAdminDataEnc
-        mydebug.message("a", "create_cookie.Cookie Data =" & sUTEXT, "")
+        sCookieData = sUserID & ":" & sTimeDate & ":" & sDateDate & ":" & sAdminStatus & ":" & sRemote_IP & ":" & AppEnvironment.sAdminDataEnc
+        mydebug.message("a", "create_cookie.Cookie Data =" & sCookieData, "")
 
         'to add a integrity to the cookie and to seal it we create a signature
-        Dim sTUTXT2 As String
-        sTUTXT2 = oCrypt.HashSha1(sUTEXT & AppEnvironment.sKey)
+        Dim sCookieHash As String
+        sCookieHash = oCrypt.HashSha1(sCookieData & AppEnvironment.sKey)
         'add the hash to the cookie and URL encode it
-        Dim sTUTXT1 As String
-        sTUTXT1 = seURLEncode(sUTEXT & ":" & sTUTXT2)
+        Dim sCookieValue As String
+        sCookieValue = seURLEncode(sCookieData & ":" & sCookieHash)
         If (Environ("HTTPS") = "off") Then
             sSecure = ""
         Else
             sSecure = " secure"
         End If
-        sCookie = "LorviLinAdmin=" & sTUTXT1 & "; path=/secadmin; HttpOnly; " & sSecure
+        sCookie = "LorviLinAdmin=" & sCookieValue & "; path=/secadmin; HttpOnly; " & sSecure
         mydebug.message("a", "create_cookie.Cookie created", "")
         Console.Write("Set-cookie: " & sCookie & vbCrLf)
 
