@@ -25,7 +25,7 @@ Partial Module Main
         On Error GoTo WarningMessage
         mydebug.message("a", "StopService Called", "")
         Dim sService As String = ""
-        Dim satReturn As String = ""
+        Dim sStopped As String = ""
 
         If Not IsNullOrBlank(nvQuery, "service") Then
             sService = nvQuery.Item("service")
@@ -45,8 +45,8 @@ Partial Module Main
 
             End Select
             objService.StopService()
-            satReturn = objService.IsStopped
-            If satReturn Then
+            sStopped = objService.IsStopped
+            If sStopped Then
                 send_ajax_data("service stopped")
             Else
                 send_ajax_data("Error: Could not stop service")
@@ -73,7 +73,7 @@ WarningMessage:
         On Error GoTo WarningMessage
         mydebug.message("a", "StartService Called", "")
         Dim sService As String = ""
-        Dim satReturn As Boolean = False
+        Dim bNotStarted As Boolean = False
         Dim upImagePath As String = "<span class=""se-indicator success icon-checkmark""></span>"
         Dim dnImagePath As String = "<span class=""se-indicator failed icon-cross""></span>"
 
@@ -106,7 +106,7 @@ WarningMessage:
                     objService = Services.websms
             End Select
 
-            ' A service that is already running is left alone, and satReturn stays False, so the
+            ' A service that is already running is left alone, and bNotStarted stays False, so the
             ' reply is "Service Started".
             If Not objService.IsStarted Then
                 If Not objService.IsInstalled Then
@@ -114,11 +114,11 @@ WarningMessage:
                 Else
                     objService.StartService()
                 End If
-                ' satReturn holds failure, not success: True means the service is still not
+                ' bNotStarted holds failure, not success: True means the service is still not
                 ' running after the attempt.
-                satReturn = Not objService.IsStarted
+                bNotStarted = Not objService.IsStarted
             End If
-            If Not satReturn Then
+            If Not bNotStarted Then
                 send_ajax_data(upImagePath & "Service Started")
             Else
                 send_ajax_data(dnImagePath & "Error: Could not start service")
@@ -144,7 +144,7 @@ WarningMessage:
         On Error GoTo WarningMessage
         mydebug.message("a", "RestartService Called", "")
         Dim sService As String = ""
-        Dim satReturn As Boolean = False
+        Dim bNotStarted As Boolean = False
         Dim upImagePath As String = "<span class=""se-indicator success icon-checkmark""></span>"
         Dim dnImagePath As String = "<span class=""se-indicator failed icon-cross""></span>"
 
@@ -190,8 +190,8 @@ WarningMessage:
                 objService.StopService()
             End If
             objService.StartService()
-            satReturn = Not objService.IsStarted
-            If Not satReturn Then
+            bNotStarted = Not objService.IsStarted
+            If Not bNotStarted Then
                 ' ProperCase capitalises the service name, for example "radius" gives "Radius
                 ' Service Restarted".
                 getDashboardServicesHTML(True, StrConv(sService, VbStrConv.ProperCase) & " Service Restarted")
