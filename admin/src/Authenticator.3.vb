@@ -393,7 +393,7 @@ Partial Friend Class Authenticator
 
             'bu ldap disabling is taken act in updateuser2
             If sUserData.Substring(0, 1) = 2 Then
-                sUserData = CInt(5) & Mid(sUserData, 2)
+                sUserData = 5 & Mid(sUserData, 2)
             Else
                 sUserData = 0 & Mid(sUserData, 2)
             End If

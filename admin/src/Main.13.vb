@@ -55,13 +55,13 @@ Partial Module Main
         sDelAtts = ""
         ListOfAttributesToDelete = New List(Of String)
         If Not IsNullOrBlank(nvQuery, "selected-nas") Then
-            sDelAtts = CStr(nvQuery("selected-nas"))
+            sDelAtts = nvQuery("selected-nas")
         End If
         mydebug.message("a", "goRADIUSDELATTRIBUTES.sDelAtts = " & sDelAtts)
 
         ' Each selected item uses "/" where the stored key has ",", because the list itself is
         ' comma-separated. For example "26/3076-26" becomes "26,3076-26".
-        ListOfAttributesToDelete = CStr(nvQuery("selected-nas")).Split(","c).ToList()
+        ListOfAttributesToDelete = nvQuery("selected-nas").Split(","c).ToList()
         For lLineCount = 0 To ListOfAttributesToDelete.Count - 1
             ListOfAttributesToDelete(lLineCount) = ListOfAttributesToDelete(lLineCount).Replace("/", ",")
         Next

@@ -243,7 +243,7 @@ Partial Module Main
             ' nothing is saved. A non-empty sErrorMessage from domainadmin replaces the validation
             ' message.
             If bHasErrors = True OrElse dacustomers.UpdateDomainSettings(sDomainNumber) = False Then
-                If dacustomers.sErrorMessage <> "" Then sMessage = dacustomers.sErrorMessage.ToString
+                If dacustomers.sErrorMessage <> "" Then sMessage = dacustomers.sErrorMessage
                 mydebug.message("a", "goCustomerUpdate.---------- WARNING ERROR " & sMessage)
 
                 Dim sDomainList As String = ""

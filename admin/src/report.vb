@@ -871,7 +871,7 @@ retry_runreport:
                     Else
                         sStatus = "ICE"
                     End If
-                    sReportOutput += sDomainName2 & "," & sFirstName & "," & sSurname & "," & sLogin & "," & sUserEMail & "," & sline & "," & sLastEventType & "," & sDepartment2 & "," & sLocation2 & "," & sStatus.ToString & vbCrLf
+                    sReportOutput += sDomainName2 & "," & sFirstName & "," & sSurname & "," & sLogin & "," & sUserEMail & "," & sline & "," & sLastEventType & "," & sDepartment2 & "," & sLocation2 & "," & sStatus & vbCrLf
                     HtmlOutput += "<tr><td>" & HttpUtility.HtmlEncode(sDomainName2) & "</td>"
                     HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</td>"
                     HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</td>"
