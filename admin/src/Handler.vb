@@ -94,7 +94,7 @@ Friend MustInherit Class Handler
     ''' Errors are logged and execution resumes at the next statement, so a handler may come back
     ''' partly configured. Unknown types return Nothing.
     ''' </summary>
-    Public Shared Function Create(ByVal index As String, Optional ByVal push_phone_type As softtoken.PhoneType = 0) As Handler
+    Public Shared Function Create(ByVal index As String, Optional ByVal push_phone_type As softtoken.PhoneType = softtoken.PhoneType.None) As Handler
         On Error GoTo catch_
         GatewayConfig.shared_debug("----Create: begin: " & index.ToString & " -----------------------------------------", "Handler")
 

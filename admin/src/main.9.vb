@@ -358,9 +358,9 @@ Partial Module Main
             End If
 
             PageHtml = secommon.SafeHTMLReplace(PageHtml, "$PIN$", admin.sPin)
-            ' Only SendMode 1 selects the second method. Every other value, including unset,
+            ' Only SendMode Email selects the second method. Every other value, including unset,
             ' selects the first.
-            If admin.SendMode = 1 Then
+            If admin.SendMode = lorvilin.admin.eSendMode.Email Then
                 PageHtml = secommon.SafeHTMLReplace(PageHtml, "$METHOD1$", "")
                 PageHtml = secommon.SafeHTMLReplace(PageHtml, "$METHOD2$", "checked")
             Else
