@@ -1472,8 +1472,7 @@ errorhandler:
             Dim Unicodebytes() As Byte = UnicodeEnc.GetBytes(strVal)
             Dim bytes() As Byte = Text.Encoding.Convert(UTF8Enc, UnicodeEnc, Unicodebytes)
 
-            Dim HexString = ByteArrayToString(bytes)
-            Return HexString
+            Return ByteArrayToString(bytes)
 
         End Function
 

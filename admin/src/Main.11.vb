@@ -518,8 +518,7 @@ ErrorHandler:
 
     Private Function GetRadiusFilesForSAAS(DomainNumber As String) As String()
 
-        Dim Files As String() = System.IO.Directory.GetFiles(AppEnvironment.sDirData & "\RADIUS\NAS\").Where(Function(x) HasTrustGroupDomain(x, DomainNumber)).ToArray()
-        Return Files
+        Return System.IO.Directory.GetFiles(AppEnvironment.sDirData & "\RADIUS\NAS\").Where(Function(x) HasTrustGroupDomain(x, DomainNumber)).ToArray()
 
     End Function
 

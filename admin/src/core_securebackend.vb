@@ -181,8 +181,7 @@ Public Class reportajax
     Private sCookieNonce As String = ""
 
     Public Function GetFilename() As String
-        Dim sPath As String = AppEnvironment.sDirData & "\LOCALADMINTMP\session" & sSessionID & ".txt"
-        Return sPath
+        Return AppEnvironment.sDirData & "\LOCALADMINTMP\session" & sSessionID & ".txt"
     End Function
     Public Function GetLockFilename() As String
         Return GetFilename() & ".lock"

@@ -240,8 +240,7 @@ eH:
         RootBytes(8) = CodeBytes(3)
         RootBytes(9) = CodeBytes(4)
 
-        Dim sFullSeed As String = secommon.Base32Encode(RootBytes)
-        Return sFullSeed
+        Return secommon.Base32Encode(RootBytes)
     End Function
 
     Friend Function enrolcode(sEnrolCode As String) As String
