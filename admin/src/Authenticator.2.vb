@@ -11,7 +11,7 @@ Partial Friend Class Authenticator
         mydebug.message("a", "auth.auth.Called", "")
         Dim c_ok As Boolean = False
         Dim bUpdateUser As Boolean = False
-        Dim bPasscodeToLock As String = ""
+        Dim sPasscodeToLock As String = ""
         Dim bSendPasscode As Boolean = True
         Dim p_nopush As Boolean = False
         Dim p_nfconly As Boolean = False
@@ -770,7 +770,7 @@ checkpasscode:
                                 End If
                                 bUpdateUser = True
                                 bSendPasscode = False
-                                bPasscodeToLock = sPasscode_nopin
+                                sPasscodeToLock = sPasscode_nopin
                             Else
                                 mydebug.message("a", "auth.auth.One Time Passcode Expired", "")
                                 log.Add(AuditLog.MessageType.AccessDeniad, sUserIDFQ, "One Time Passcode Expired From ClientIP=" & sRemoteIPAddress & " RemoteID=" & sRemoteID, AuditLog.AlertType.None)
@@ -873,7 +873,7 @@ checkpasscode:
                                         End If
                                         bUpdateUser = True
                                         bSendPasscode = False
-                                        bPasscodeToLock = sPasscode_nopin
+                                        sPasscodeToLock = sPasscode_nopin
                                     Else
                                         mydebug.message("a", "auth.auth.One Time Passcode Expired", "")
                                         log.Add(AuditLog.MessageType.AccessDeniad, sUserIDFQ, "One Time Passcode Expired From ClientIP=" & sRemoteIPAddress & " RemoteID=" & sRemoteID, AuditLog.AlertType.None)
@@ -1259,7 +1259,7 @@ softtokenok:
             ElseIf Left(sLdapPasscodes, 1) = "M" Then
                 If bUseTwoStepAuthentication = False Or bAccessAccepted = True Then
                     log.Add(AuditLog.MessageType.PasscodeOK, sUserIDFQ, "Access Accepted with One Time Passcode (Three Codes) From ClientIP=" & sRemoteIPAddress & " RemoteID=" & sRemoteID, AuditLog.AlertType.None)
-                    bPasscodeToLock = sPasscode_nopin
+                    sPasscodeToLock = sPasscode_nopin
                     mydebug.message("a", "auth.auth.sPasscodeToLock=********", "")
                 Else
                     logpin()
@@ -1270,7 +1270,7 @@ softtokenok:
                 If bUseTwoStepAuthentication = False Or bAccessAccepted = True Then
                     log.Add(AuditLog.MessageType.PasscodeOK, sUserIDFQ, "Access Accepted with One Time Passcode From ClientIP=" & sRemoteIPAddress & " RemoteID=" & sRemoteID, AuditLog.AlertType.None)
 
-                    bPasscodeToLock = sPasscode_nopin
+                    sPasscodeToLock = sPasscode_nopin
                     mydebug.message("a", "auth.auth.sPasscodeToLock=********", "")
                 Else
                     logpin()
@@ -1371,7 +1371,7 @@ endauth:
         If bUpdateUser = True Then
 
             sResultAuth = ""
-            sResultAuth = updateuser(sUserData, c_ok, bSendPasscode, sMobile, bPasscodeToLock)
+            sResultAuth = updateuser(sUserData, c_ok, bSendPasscode, sMobile, sPasscodeToLock)
             If Left(sResultAuth, 4) = "ERR," Then
                 sStatus = sResultAuth
             End If

@@ -417,7 +417,7 @@ L0:
         On Error GoTo L0
 
         Dim sTime As String
-        Dim SecondsSince2000 As Long
+        Dim lDaysSince2000 As Long
         Dim sDays As String
         Dim dtNow As Date = Date.UtcNow
 
@@ -435,19 +435,19 @@ L0:
 
 
         Dim dtx As Date = Date.UtcNow
-        Dim sStart As DateTime = New Date(630822816000000000)
-        ' Although the variable is named SecondsSince2000, DateDiff with DateInterval.Day makes it
-        ' a count of whole days since the ticks value above.
-        SecondsSince2000 = DateDiff(DateInterval.Day, sStart, dtx)
+        Dim dStart As DateTime = New Date(630822816000000000)
+        ' DateDiff with DateInterval.Day makes it a count of whole days since the ticks value
+        ' above.
+        lDaysSince2000 = DateDiff(DateInterval.Day, dStart, dtx)
 
-        mydebug.message("getdatetime.Number Of Days sense 1/1/2000= " & SecondsSince2000)
+        mydebug.message("getdatetime.Number Of Days sense 1/1/2000= " & lDaysSince2000)
 
         ' Day counts from 1000 to 9999 are padded to five digits. Together with HHMMSS this gives
         ' eleven digits, for example 8500 days at 14:23:05 gives "08500142305".
-        If SecondsSince2000 < 10000 Then
-            sDays = "0" & CStr(SecondsSince2000)
+        If lDaysSince2000 < 10000 Then
+            sDays = "0" & CStr(lDaysSince2000)
         Else
-            sDays = CStr(SecondsSince2000)
+            sDays = CStr(lDaysSince2000)
         End If
 
         mydebug.message("getdatetime.Date=" & sDays)
