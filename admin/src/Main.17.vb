@@ -980,9 +980,9 @@ Partial Module Main
             PageHtml = secommon.SafeHTMLReplace(PageHtml, "$LABEL1$", "")
             PageHtml = secommon.SafeHTMLReplace(PageHtml, "$GROUPLIST$", "")
 
-            Dim sUserCount As Integer = 0
+            Dim iUserCount As Integer = 0
             Dim objUserCount = GetUserCountForGroup(sDomainCheck, sGroupCheck)
-            sUserCount = objUserCount.Count
+            iUserCount = objUserCount.Count
 
             If objUserCount.UnmanagedCount > 0 Then
                 PageHtml = secommon.SafeHTMLReplace(PageHtml, "$UNMANAGEUSERS$", " and Unmanage " & objUserCount.UnmanagedCount & " Users")
@@ -992,7 +992,7 @@ Partial Module Main
 
             PageHtml = secommon.SafeHTMLReplace(PageHtml, "$STATUS$", sStatusConstant)
             PageHtml = secommon.SafeHTMLReplace(PageHtml, "$GROUP$", sGroupCheck)
-            PageHtml = secommon.SafeHTMLReplace(PageHtml, "$USERSTODEPLOY$", sUserCount)
+            PageHtml = secommon.SafeHTMLReplace(PageHtml, "$USERSTODEPLOY$", iUserCount)
             ' The hidden field carries "domain@group" into the next post, where the group is cut
             ' out after the first "@". A domain value that contains "@" would therefore move the
             ' split. Both parts go through webdisplay, and the whole input is markup, hence the

@@ -310,14 +310,14 @@ Public Class gatewayadmin
         ' "1" is the fixed Email entry written below. Each non-push handler adds the next number,
         ' so three SMS or voice handlers give "1,2,3,4".
         Dim sItems As String = "1"
-        Dim sIndex As Int32 = 1
+        Dim iIndex As Int32 = 1
         For Each h As Handler In hl
             ' Push handlers are left out of GatewayList. Because they come last, stopping here
             ' leaves the numbering of the other handlers unbroken.
             If h.type = Handler.HandlerType.PUSH Then Exit For
             mydebug.message("gatewayadmin.WriteGatewayIni: - " + h.guid + " " + h.desc)
-            sItems += "," + (sIndex + 1).ToString()
-            sIndex = sIndex + 1
+            sItems += "," + (iIndex + 1).ToString()
+            iIndex = iIndex + 1
         Next
 
         mydebug.message("gatewayadmin.WriteGatewayIni: gatewaylist: " + sItems)
@@ -349,9 +349,9 @@ Public Class gatewayadmin
 
         ' Numbering starts at 2 because 1 is taken by Email. This matches the numbers listed in
         ' GatewayList.
-        sIndex = 2
+        iIndex = 2
         For Each h As Handler In hl
-            mydebug.message(("gatewayadmin.WriteGatewayIni: handler " + sIndex.ToString() + "..."))
+            mydebug.message(("gatewayadmin.WriteGatewayIni: handler " + iIndex.ToString() + "..."))
 
             Dim id As String
             ' Push handlers get the id 1000 plus phone_type instead of a sequence number. For
@@ -360,16 +360,16 @@ Public Class gatewayadmin
                 Dim p As Handler_Push = h
                 id = (1000 + p.phone_type).ToString()
             Else
-                id = sIndex.ToString()
+                id = iIndex.ToString()
             End If
 
             s += "# " & id & ". " & h.desc & vbCrLf
 
-            mydebug.message("gatewayadmin.WriteGatewayIni: yielding to handler " + sIndex.ToString() + "...")
+            mydebug.message("gatewayadmin.WriteGatewayIni: yielding to handler " + iIndex.ToString() + "...")
             h.writeconfig(s, id, bForceInit)
             s += vbCrLf
 
-            sIndex = sIndex + 1
+            iIndex = iIndex + 1
 
         Next
 

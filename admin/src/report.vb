@@ -163,7 +163,7 @@ Error_Handler:
         Dim iError As Integer
         Dim sPassword As String
         Dim sLastEventType As String
-        Dim sLastEventInt As Long
+        Dim lLastEventInt As Long
         Dim sline As String
         Dim bMail As Boolean
         Dim bMobile As Boolean
@@ -790,17 +790,17 @@ retry_runreport:
             Dim iDaysFromEpoch As Long = DateDiff(DateInterval.Day, mydate_epoch, mydate_now)
             mydebug.message("a", "runreport.Number Of Days sense 1/1/2000=" & iDaysFromEpoch, "")
             If sDecrypt.Substring(12, 5) <> "#####" Then
-                sLastEventInt = CLng(sDecrypt.Substring(12, 5))
-                mydebug.message("a", "runreport.Last login from user data=" & sLastEventInt, "")
+                lLastEventInt = CLng(sDecrypt.Substring(12, 5))
+                mydebug.message("a", "runreport.Last login from user data=" & lLastEventInt, "")
 
-                If sLastEventInt = 0 Then sLastEventType = "Waiting for user to enrol"
-                If sLastEventInt = 1 Then sLastEventType = "Waiting for user to enrol their mobile number"
-                If sLastEventInt = 2 Then sLastEventType = "Waiting for user to enrol for a soft token"
-                If sLastEventInt = 3 Then sLastEventType = "Waiting for user to enrol for a voice call phone number"
-                If sLastEventInt > 3 Then
-                    If sLastEventInt < iDaysFromEpoch - iDays + 1 Then
+                If lLastEventInt = 0 Then sLastEventType = "Waiting for user to enrol"
+                If lLastEventInt = 1 Then sLastEventType = "Waiting for user to enrol their mobile number"
+                If lLastEventInt = 2 Then sLastEventType = "Waiting for user to enrol for a soft token"
+                If lLastEventInt = 3 Then sLastEventType = "Waiting for user to enrol for a voice call phone number"
+                If lLastEventInt > 3 Then
+                    If lLastEventInt < iDaysFromEpoch - iDays + 1 Then
                         mydebug.message("a", "runreport.listing this user", "")
-                        sLastEventType = "User last logged in " & mydate_epoch.AddDays(sLastEventInt).ToString("dd MMM yyyy")
+                        sLastEventType = "User last logged in " & mydate_epoch.AddDays(lLastEventInt).ToString("dd MMM yyyy")
                     End If
                 End If
             Else
@@ -1096,13 +1096,13 @@ transfer1:
 
                 Case eReportType.UsersNotAuthInLastXXDays
                     If sDecrypt.Substring(12, 5) <> "#####" Then
-                        sLastEventInt = CLng(sDecrypt.Substring(12, 5))
-                        mydebug.message("a", "runreport.Last login from user data=" & sLastEventInt, "")
+                        lLastEventInt = CLng(sDecrypt.Substring(12, 5))
+                        mydebug.message("a", "runreport.Last login from user data=" & lLastEventInt, "")
 
-                        If sLastEventInt > 3 Then
-                            If sLastEventInt < iDaysFromEpoch - iDays + 1 Then
+                        If lLastEventInt > 3 Then
+                            If lLastEventInt < iDaysFromEpoch - iDays + 1 Then
                                 mydebug.message("a", "runreport.listing this user", "")
-                                sLastEventType = "User last logged in " & mydate_epoch.AddDays(sLastEventInt).ToString("dd MMMM yyyy")
+                                sLastEventType = "User last logged in " & mydate_epoch.AddDays(lLastEventInt).ToString("dd MMMM yyyy")
                                 bNeverAuthenticated = True
                             End If
                         End If
@@ -1146,12 +1146,12 @@ transfer1:
 
                 Case eReportType.UsersAuthInLastXXDays
                     If sDecrypt.Substring(12, 5) <> "#####" Then
-                        sLastEventInt = CLng(sDecrypt.Substring(12, 5))
-                        mydebug.message("a", "runreport.Last login from user data=" & sLastEventInt, "")
+                        lLastEventInt = CLng(sDecrypt.Substring(12, 5))
+                        mydebug.message("a", "runreport.Last login from user data=" & lLastEventInt, "")
 
-                        If sLastEventInt > iDaysFromEpoch - iDays Then
+                        If lLastEventInt > iDaysFromEpoch - iDays Then
                             mydebug.message("a", "runreport.listing this user", "")
-                            sLastEventType = "User last logged in " & mydate_epoch.AddDays(sLastEventInt).ToString("dd MMMM yyyy")
+                            sLastEventType = "User last logged in " & mydate_epoch.AddDays(lLastEventInt).ToString("dd MMMM yyyy")
                             bNeverAuthenticated = True
                         End If
                     Else
@@ -1233,14 +1233,14 @@ transfer:
 
                     sLastEventType = ""
                     If sDecrypt.Substring(12, 5) <> "#####" Then
-                        sLastEventInt = CLng(sDecrypt.Substring(12, 5))
-                        mydebug.message("a", "runreport.Last login from user data=" & sLastEventInt, "")
+                        lLastEventInt = CLng(sDecrypt.Substring(12, 5))
+                        mydebug.message("a", "runreport.Last login from user data=" & lLastEventInt, "")
 
 
-                        If sLastEventInt = 0 Then sLastEventType = "Waiting for user to enrol" : bNeverAuthenticated = True
-                        If sLastEventInt = 1 Then sLastEventType = "Waiting for user to enrol their mobile number" : bNeverAuthenticated = True
-                        If sLastEventInt = 2 Then sLastEventType = "Waiting for user to enrol for a soft token" : bNeverAuthenticated = True
-                        If sLastEventInt = 3 Then sLastEventType = "Waiting for user to enrol for a voice call phone number" : bNeverAuthenticated = True
+                        If lLastEventInt = 0 Then sLastEventType = "Waiting for user to enrol" : bNeverAuthenticated = True
+                        If lLastEventInt = 1 Then sLastEventType = "Waiting for user to enrol their mobile number" : bNeverAuthenticated = True
+                        If lLastEventInt = 2 Then sLastEventType = "Waiting for user to enrol for a soft token" : bNeverAuthenticated = True
+                        If lLastEventInt = 3 Then sLastEventType = "Waiting for user to enrol for a voice call phone number" : bNeverAuthenticated = True
 
                     End If
                     If bNeverAuthenticated = True Then
