@@ -1210,18 +1210,18 @@ errorhandler:
                         ' prefix data with HTTP status code?
                         UpdateReturnDataWithStatus(sReturnData, webclient.sStatus)
 
-                        ' sMatched True means the send failed. A ReturnSendOK beginning with '!'
+                        ' bSendFailed is True when the send failed. A ReturnSendOK beginning with '!'
                         ' is inverted, so the rest of it is a failure marker: "!error" fails any
                         ' response containing "error". Without '!', the response fails when it
                         ' lacks ReturnSendOK. Both checks ignore case.
-                        Dim sMatched As Boolean = True
+                        Dim bSendFailed As Boolean = True
                         If Left(sReturnSendOK, 1) = "!" Then
-                            sMatched = (InStr(sReturnData.ToLower(), Mid(sReturnSendOK.ToLower(), 2)) > 0)
+                            bSendFailed = (InStr(sReturnData.ToLower(), Mid(sReturnSendOK.ToLower(), 2)) > 0)
                         Else
-                            sMatched = (InStr(sReturnData.ToLower(), sReturnSendOK.ToLower()) <= 0)
+                            bSendFailed = (InStr(sReturnData.ToLower(), sReturnSendOK.ToLower()) <= 0)
                         End If
 
-                        If sMatched Then
+                        If bSendFailed Then
                             Dim sStatus1App As String
                             Dim sStatus1 As String
                             ' Checked in this order, each only when its pattern is non-empty: auth

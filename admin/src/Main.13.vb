@@ -149,7 +149,7 @@ Err_Handler:
         Dim objEncoding As System.Text.Encoding
         Dim srReader As StreamReader
         Dim sTemp As String
-        Dim sEven_or_Odd As Boolean
+        Dim bEven_or_Odd As Boolean
         Dim sBGColor1 As String
         Dim sBGcolor2 As String
         Dim sTranslationEntry As String
@@ -223,12 +223,12 @@ Err_Handler:
                 sTranslatedUserid = Mid(sTranslated(3), InStr(sTranslated(3), "=") + 1)
                 sTranslationEntry = secommon.SafeHTMLReplace(sTranslationEntry, "$USERID$", sTranslatedUserid)
                 sTranslationEntry = secommon.SafeHTMLReplace(sTranslationEntry, "$MESSAGE$", sTranslated(4))
-                ' sEven_or_Odd starts False, so the first row shown gets log-bgeven.
-                If sEven_or_Odd Then
-                    sEven_or_Odd = False
+                ' bEven_or_Odd starts False, so the first row shown gets log-bgeven.
+                If bEven_or_Odd Then
+                    bEven_or_Odd = False
                     sTranslationEntry = secommon.SafeHTMLReplace(sTranslationEntry, "$BGCOLOR$", sBGcolor2)
                 Else
-                    sEven_or_Odd = True
+                    bEven_or_Odd = True
                     sTranslationEntry = secommon.SafeHTMLReplace(sTranslationEntry, "$BGCOLOR$", sBGColor1)
                 End If
 
