@@ -608,7 +608,7 @@ ErrorExit:
 
         Dim reply As String
         Dim s As String
-        Dim s3 As String = "ERR Unknown"
+        Dim sResult As String = "ERR Unknown"
 
         debug("do_init: begin")
 
@@ -624,8 +624,8 @@ ErrorExit:
         setlock("LOCKED BY INIT")
 
         debug("do_init: Initializing stream...")
-        If (Not open(s3)) Then
-            s = "do_init: Failed: " & s3
+        If (Not open(sResult)) Then
+            s = "do_init: Failed: " & sResult
             debug(s)
         Else
             ' Ctrl-Z followed by CR LF ends any message entry the modem may still be waiting on,
@@ -643,7 +643,7 @@ ErrorExit:
                 reply = read()
                 If reply Is Nothing Then
                     debug("do_init: Modem Timed Out Again!")
-                    s3 = "Modem Not Responding!"
+                    sResult = "Modem Not Responding!"
                     GoTo ErrorExit
                 Else
                     s = "do_init: Modem returned " & reply
@@ -660,9 +660,9 @@ ErrorExit:
                             ' The advice names the setting that most likely caused the failure on
                             ' each connection type.
                             If Me.type = HandlerType.MODEMIP Then
-                                s3 = "Modem Failed To Return An OK, check ip/port are correct."
+                                sResult = "Modem Failed To Return An OK, check ip/port are correct."
                             Else
-                                s3 = "Modem Failed To Return An OK, check baud rate setting are correct."
+                                sResult = "Modem Failed To Return An OK, check baud rate setting are correct."
                             End If
                             GoTo ErrorExit
                         End If
@@ -680,9 +680,9 @@ ErrorExit:
                     If reply Is Nothing OrElse InStr(reply, "OK") = 0 Then
                         debug("do_init: Modem Failed To Return An OK")
                         If Me.type = HandlerType.MODEMIP Then
-                            s3 = "Modem Failed To Return An OK, check ip/port are correct."
+                            sResult = "Modem Failed To Return An OK, check ip/port are correct."
                         Else
-                            s3 = "Modem Failed To Return An OK, check baud rate setting are correct."
+                            sResult = "Modem Failed To Return An OK, check baud rate setting are correct."
                         End If
                         GoTo ErrorExit
                     End If
@@ -706,8 +706,8 @@ ErrorExit:
             debug(s)
 
             '---- sim pin and network connected now
-            s3 = common_connect()
-            If s3 IsNot Nothing Then GoTo ErrorExit
+            sResult = common_connect()
+            If sResult IsNot Nothing Then GoTo ErrorExit
 
             'set pdu or text
             If bPDU = True Then
@@ -723,12 +723,12 @@ ErrorExit:
 
             If reply.Contains("OK") = False Then
                 debug("do_init: This Modem dosn't support Sending SMS Messages (AT+CMGF)!")
-                s3 = "This Modem dosn't support Sending SMS Messages, change for one that supports the hayes command AT+CMGF"
+                sResult = "This Modem dosn't support Sending SMS Messages, change for one that supports the hayes command AT+CMGF"
                 GoTo ErrorExit
             End If
 
             'ok we are in
-            s3 = "OK"
+            sResult = "OK"
             ' The attempt counter is reset only after a full successful init.
             init_attempts = 0
             If (bConfig) Then
@@ -771,8 +771,8 @@ ErrorExit:
 ErrorExit:
         debug("do_init: Init failed")
         ' The "UPDATERESULT:" entry carries the same result text as the fatal entry.
-        writelog(AuditLog.MessageType.Fatal, "System", s3, True)
-        writelog(AuditLog.MessageType.Success, "", "UPDATERESULT:" & s3, True)
+        writelog(AuditLog.MessageType.Fatal, "System", sResult, True)
+        writelog(AuditLog.MessageType.Success, "", "UPDATERESULT:" & sResult, True)
         close()
 ' Both success and failure reach here, so the lock taken at the start is always cleared.
 CleanUp:
@@ -781,7 +781,7 @@ CleanUp:
         clearlock()
 
         debug("do_init: end")
-        Return s3
+        Return sResult
 
 
 ErrorHandler:
@@ -801,7 +801,7 @@ ErrorHandler:
 
         On Error GoTo ErrorHandler
 
-        Dim s3 As String = "UNKNOWN"
+        Dim sResult As String = "UNKNOWN"
         Dim s As String
 
         Dim reply As String
@@ -834,11 +834,11 @@ ErrorHandler:
             debug("do_send: bComPortDisconnect true: reconnecting...")
             debug("do_send: Initializing stream...")
 
-            If Not open(s3) Then
-                s = "do_send: Failed: " & s3
+            If Not open(sResult) Then
+                s = "do_send: Failed: " & sResult
                 debug(s)
-                writelog(AuditLog.MessageType.Warning, request.sUserID, "No response from modem: " & s3, True)
-                s3 = "INIT"
+                writelog(AuditLog.MessageType.Warning, request.sUserID, "No response from modem: " & sResult, True)
+                sResult = "INIT"
                 GoTo ErrorExit
             End If
 
@@ -849,8 +849,8 @@ ErrorHandler:
             reply = read()
 
             'sim checks...
-            s3 = common_connect()
-            If s3 IsNot Nothing Then GoTo ErrorExit
+            sResult = common_connect()
+            If sResult IsNot Nothing Then GoTo ErrorExit
         Else
             debug("do_send: bComPortDisconnect false")
         End If
@@ -887,7 +887,7 @@ ErrorHandler:
             debug("do_send: modem timeout")
             writelog(AuditLog.MessageType.Warning, request.sUserID, "No response from modem" &
                      IIf((reply.Length > 0), ": " & reply, ""), True)
-            s3 = "INIT"
+            sResult = "INIT"
             GoTo ErrorExit
         End If
 
@@ -900,43 +900,43 @@ ErrorHandler:
             close()
             ' Logged as a warning against the user, and "INIT" is returned to the caller.
             writelog(AuditLog.MessageType.Warning, request.sUserID, "Modem failed to return OK after selecting PDU mode, Re-initialising Modem", True)
-            s3 = "INIT"
+            sResult = "INIT"
             GoTo ErrorExit
         End If
 
         '------------------
 
-        Dim s5 As String = ""
+        Dim sPDU As String = ""
         Dim slen As String
 
         If (bPDU = True) And Not request.bSimple Then 'Send pdu
             Dim pdu As New PduBuilder
             pdu.bRealTimeCodes = request.bRealTimeCodes
-            s5 = pdu.create(request.sDestination, request.sMessage)
-            s = "do_send: PDU=" + s5
+            sPDU = pdu.create(request.sDestination, request.sMessage)
+            s = "do_send: PDU=" + sPDU
             debug(s)
 
             ' The PDU is a hex string of two characters per octet. The length given to AT+CMGS is
             ' one octet less than the whole PDU, so 40 hex characters give 19.
-            slen = ((s5.Length / 2) - 1)
+            slen = ((sPDU.Length / 2) - 1)
             s = "do_send: PDU Length=" & slen
             debug(s)
 
             write("AT+CMGS=" & slen & Chr(13))
             iLen = Len("AT+CMGS=" & slen & Chr(13))
         Else 'Send text
-            Dim s10 As String = request.sDestination
+            Dim sDestination As String = request.sDestination
 
             'Do we need to turn this to plus format
             If (bPlus) Then
-                If (s10.StartsWith("+") = False) Then
-                    s10 = ("+" & s10)
+                If (sDestination.StartsWith("+") = False) Then
+                    sDestination = ("+" & sDestination)
                 End If
             End If
 
             ' In text mode the number is sent in double quotes.
-            write("AT+CMGS=" & Chr(34) & s10 & Chr(34) & Chr(13))
-            iLen = Len("AT+CMGS=" & Chr(34) & s10 & Chr(34) & Chr(13))
+            write("AT+CMGS=" & Chr(34) & sDestination & Chr(34) & Chr(13))
+            iLen = Len("AT+CMGS=" & Chr(34) & sDestination & Chr(34) & Chr(13))
         End If
         Threading.Thread.CurrentThread.Sleep(500)
 
@@ -962,7 +962,7 @@ ErrorHandler:
             debug("do_send: modem timeout")
             writelog(AuditLog.MessageType.Warning, request.sUserID, "No response from modem" &
                      IIf((reply.Length > 0), ": " & reply, ""), True)
-            s3 = "INIT"
+            sResult = "INIT"
             GoTo ErrorExit
         End If
 
@@ -970,21 +970,21 @@ ErrorHandler:
         If reply.Contains("ERROR") Then
             ' An error at the prompt stage is logged with its code or text before giving up.
             log_modem_error(reply, request.sUserID)
-            s3 = "INIT"
+            sResult = "INIT"
             GoTo ErrorExit
         End If
 
         If (InStr(reply, ">") = False) Then
             debug("do_send: Modem failed to return > after sending the first part of the message, Re-initialising modem")
             writelog(AuditLog.MessageType.Warning, request.sUserID, "Modem failed to return > after sending the first part of the message, Re-initialising Modem", True)
-            s3 = "INIT"
+            sResult = "INIT"
             GoTo ErrorExit
         End If
 
         If (bPDU = True) And (request.bSimple = False) Then 'Send pdu
             debug("do_send: Sending PDU")
             ' Ctrl-Z ends the body and tells the modem to send. A PDU additionally gets CR LF.
-            write(s5 & Chr(26) & Chr(13) & Chr(10))
+            write(sPDU & Chr(26) & Chr(13) & Chr(10))
         Else 'Send text
             s = "do_send: Sending Message " & request.sMessage
             debug(s)
@@ -1013,13 +1013,13 @@ ErrorHandler:
             debug("do_send: modem timeout")
             writelog(AuditLog.MessageType.Warning, request.sUserID, "No response from modem" &
                      IIf((reply.Length > 0), ": " & reply, ""), True)
-            s3 = "INIT"
+            sResult = "INIT"
             GoTo ErrorExit
         End If
 
         If (reply.Contains("ERROR")) Then
             log_modem_error(reply, request.sUserID)
-            s3 = "INIT"
+            sResult = "INIT"
             GoTo ErrorExit
         End If
 
@@ -1046,7 +1046,7 @@ ErrorExit:
     If (AppEnvironment.bComPortDisconnect) Then
         debug("do_send:     bComPortDisconnect true: closing connection...")
             close()
-        ElseIf s3 = "INIT" Then
+        ElseIf sResult = "INIT" Then
             debug("do_send:     bComPortDisconnect false: falling back to INIT, so closing connection...")
             close()
         Else
@@ -1055,7 +1055,7 @@ ErrorExit:
         End If
 
     clearlock()
-    Return s3
+    Return sResult
 
 ErrorHandler:
         If Err.Number Then
