@@ -885,7 +885,7 @@ errorhandler:
             Dim sMessageIn As String = request.sMessage
             Dim sSender As String = request.sSender
             Dim sDest As String = request.sDestination
-            Dim sReplaceExistinSMS As Boolean = request.bReplaceExistingSMS
+            Dim bReplaceExisting As Boolean = request.bReplaceExistingSMS
             Dim sMessageID As String = request.sMessageID
             Dim bFlash As Boolean = request.bRealTimeCodes
             Dim bVoiceCall As Boolean = request.bVoiceCall
@@ -1076,7 +1076,7 @@ errorhandler:
                         smpp.bRealTimeCodes = bFlash 'surpress timer: appends the replacement text to the sms message currently used for real time codes
                         ' Overwrite is only requested for non-flash messages, so a real-time code
                         ' never replaces an earlier SMS.
-                        If (sReplaceExistinSMS = True And bFlash = False) Then
+                        If (bReplaceExisting = True And bFlash = False) Then
                             smpp.bMessageOverwrite = True
                         Else
                             smpp.bMessageOverwrite = False
@@ -1138,7 +1138,7 @@ errorhandler:
                 vars("10DIGITID") = pr
                 vars("PROCESS") = request.sProcess
 
-                If sReplaceExistinSMS = True And bFlash = False Then
+                If bReplaceExisting = True And bFlash = False Then
                     vars("OVERWRITE") = sOverWriteTrue
                 Else
                     vars("OVERWRITE") = sOverWriteFalse
