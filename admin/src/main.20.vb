@@ -385,8 +385,8 @@ eh:
             End If
             _file.Write(String.Format(">{0}", cr))
 
-            For Each snaode As HtmlAgilityPack.HtmlNode In _node.ChildNodes
-                WriteNode(_file, snaode, _indentLevel + 1)
+            For Each childNode As HtmlAgilityPack.HtmlNode In _node.ChildNodes
+                WriteNode(_file, childNode, _indentLevel + 1)
             Next
             For i As Integer = 0 To _indentLevel - 1
                 _file.Write(ind)
