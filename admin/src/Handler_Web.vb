@@ -885,7 +885,7 @@ errorhandler:
             Dim sMessageIn As String = request.sMessage
             Dim sSender As String = request.sSender
             Dim sDest As String = request.sDestination
-            Dim sReplaceExistinSMS As Boolean = request.bReplaceExistingSMS
+            Dim bReplaceExisting As Boolean = request.bReplaceExistingSMS
             Dim sMessageID As String = request.sMessageID
             Dim bFlash As Boolean = request.bRealTimeCodes
             Dim bVoiceCall As Boolean = request.bVoiceCall
@@ -1076,7 +1076,7 @@ errorhandler:
                         smpp.bRealTimeCodes = bFlash 'surpress timer: appends the replacement text to the sms message currently used for real time codes
                         ' Overwrite is only requested for non-flash messages, so a real-time code
                         ' never replaces an earlier SMS.
-                        If (sReplaceExistinSMS = True And bFlash = False) Then
+                        If (bReplaceExisting = True And bFlash = False) Then
                             smpp.bMessageOverwrite = True
                         Else
                             smpp.bMessageOverwrite = False
@@ -1138,7 +1138,7 @@ errorhandler:
                 vars("10DIGITID") = pr
                 vars("PROCESS") = request.sProcess
 
-                If sReplaceExistinSMS = True And bFlash = False Then
+                If bReplaceExisting = True And bFlash = False Then
                     vars("OVERWRITE") = sOverWriteTrue
                 Else
                     vars("OVERWRITE") = sOverWriteFalse
@@ -1210,18 +1210,18 @@ errorhandler:
                         ' prefix data with HTTP status code?
                         UpdateReturnDataWithStatus(sReturnData, webclient.sStatus)
 
-                        ' sMatched True means the send failed. A ReturnSendOK beginning with '!'
+                        ' bSendFailed is True when the send failed. A ReturnSendOK beginning with '!'
                         ' is inverted, so the rest of it is a failure marker: "!error" fails any
                         ' response containing "error". Without '!', the response fails when it
                         ' lacks ReturnSendOK. Both checks ignore case.
-                        Dim sMatched As Boolean = True
+                        Dim bSendFailed As Boolean = True
                         If Left(sReturnSendOK, 1) = "!" Then
-                            sMatched = (InStr(sReturnData.ToLower(), Mid(sReturnSendOK.ToLower(), 2)) > 0)
+                            bSendFailed = (InStr(sReturnData.ToLower(), Mid(sReturnSendOK.ToLower(), 2)) > 0)
                         Else
-                            sMatched = (InStr(sReturnData.ToLower(), sReturnSendOK.ToLower()) <= 0)
+                            bSendFailed = (InStr(sReturnData.ToLower(), sReturnSendOK.ToLower()) <= 0)
                         End If
 
-                        If sMatched Then
+                        If bSendFailed Then
                             Dim sStatus1App As String
                             Dim sStatus1 As String
                             ' Checked in this order, each only when its pattern is non-empty: auth
@@ -1472,8 +1472,7 @@ errorhandler:
             Dim Unicodebytes() As Byte = UnicodeEnc.GetBytes(strVal)
             Dim bytes() As Byte = Text.Encoding.Convert(UTF8Enc, UnicodeEnc, Unicodebytes)
 
-            Dim HexString = ByteArrayToString(bytes)
-            Return HexString
+            Return ByteArrayToString(bytes)
 
         End Function
 
