@@ -620,7 +620,7 @@ err:
         Dim sResult As String = "ERROR, Unknown error"
 
         Dim mail As System.Net.Mail.MailMessage
-        Dim Smtp As SmtpClientEx
+        Dim Smtp As System.Net.Mail.SmtpClient
         mydebug.message("a", "secommon.SendEmailMessage.Mail Host=" & env.sMailHost)
         mydebug.message("a", "secommon.SendEmailMessage.Mail Timeout=" & env.sMailTimeout)
         mydebug.message("a", "secommon.SendEmailMessage.Mail UserID=" & env.sMailUserID)
@@ -652,7 +652,7 @@ err:
         End If
 
         mail = New System.Net.Mail.MailMessage
-        Smtp = New SmtpClientEx
+        Smtp = New System.Net.Mail.SmtpClient
 
         ' Returning from inside this Try still runs Finally, so the message is disposed on the
         ' early recipient error too.

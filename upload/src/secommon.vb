@@ -854,7 +854,7 @@ e1:     If Err.Number <> 0 Then
 
         ' Send the email
         Dim mail As MailMessage = New MailMessage()
-        Dim client = New SmtpClientEx()
+        Dim client = New SmtpClient()
 
         Try
             ' Set the from address      
