@@ -128,20 +128,20 @@ err:
             Next
         End If
 
-        Dim bNotFound As Boolean = False
+        Dim bWeMustUpdateTheFile As Boolean = False
         If bKey_exists Then
             ' The value is everything after the first "=", so values may themselves contain "=".
             Dim sValueOld As String = Mid(sArg(i), InStr(sArg(i), "=") + 1)
             mydebug.message("a", sMoniker & "inifile.update.Existing Value=" & sValueOld)
 
-            ' An unchanged value leaves bNotFound false, so nothing is written and bChanged keeps
+            ' An unchanged value leaves bWeMustUpdateTheFile false, so nothing is written and bChanged keeps
             ' its state.
             If sValueOld <> sValue Then
                 sArg(i) = sDomainNumber & sKeyName & "=" & sValue
                 mydebug.message("a", sMoniker & "inifile.update.Updating " & sInifile & " with " & sDomainNumber & sKeyName & "=" & sValue)
                 sWrite = Join(sArg, vbNewLine)
 
-                bNotFound = True
+                bWeMustUpdateTheFile = True
             End If
         ElseIf bhashed_key_exists Then
             '--add the updated line after the matching line
@@ -149,7 +149,7 @@ err:
             mydebug.message("a", sMoniker & "inifile.update.Updating " & sInifile & " with " & sDomainNumber & sKeyName & "=" & sValue)
             sWrite = Join(sArg, vbNewLine)
 
-            bNotFound = True
+            bWeMustUpdateTheFile = True
         Else
             '--fall through means its not in the file at all append it to a special section or make new section if not found
             mydebug.message("a", sMoniker & "inifile.update.Appending " & sInifile & " with " & sDomainNumber & sKeyName & "=" & sValue)
@@ -162,12 +162,12 @@ err:
                 sWrite = Replace(sString, "[" & sSection & "]", "[" & sSection & "]" & vbNewLine & sDomainNumber & sKeyName & "=" & sValue)
             End If
 
-            bNotFound = True
+            bWeMustUpdateTheFile = True
         End If
 
         ' In multi-update mode only the buffer changes. The file is written in endMultiUpdate.
         If bMultiUpdate Then
-            If bNotFound Then
+            If bWeMustUpdateTheFile Then
                 mydebug.message("a", sMoniker & "inifile.update.storing multi update buffer")
                 sMultiUpdateBuffer = sWrite
                 bChanged = True
@@ -175,7 +175,7 @@ err:
             Exit Sub
         End If
 
-        If bNotFound Then
+        If bWeMustUpdateTheFile Then
             mydebug.message("a", sMoniker & "inifile.update.writing file")
             Dim sw As New StreamWriter(sInifile)
             sw.Write(sWrite)
