@@ -117,6 +117,7 @@ Public Class AuditLog
             ' and ReleaseMutex must run on the thread that acquired it.
             If logmutex IsNot Nothing Then
                 logmutex.ReleaseMutex()
+                logmutex.Dispose()
             End If
         End Try
     End Sub
@@ -163,8 +164,8 @@ Public Class AuditLog
         message = Replace(message, ",", " ")
 
         'Remove any CRLF's from UserID and Message
-        UserID = Replace(UserID, Chr(13) & Chr(10), " ")
-        message = Replace(message, Chr(13) & Chr(10), " ")
+        UserID = Replace(Replace(Replace(UserID, Chr(13) & Chr(10), " "), Chr(13), " "), Chr(10), " ")
+        message = Replace(Replace(Replace(message, Chr(13) & Chr(10), " "), Chr(13), " "), Chr(10), " ")
 
         Select Case MessageType
             Case AuditLog.MessageType.Success
@@ -222,6 +223,7 @@ Public Class AuditLog
             ' under their own source.
             EventLog1.Source = "LorviLin " & CallingProcess
             EventLog1.WriteEntry("UserID=" & UserID & " " & message, eMT)
+            EventLog1.Dispose()
         End If
 
         Dim hostname As String = Dns.GetHostName
@@ -323,7 +325,7 @@ L0:
 L0:
         If (Err.Number) Then
             mydebug.message("a", "sendmail.---------- WARNING ERROR " & Err.Description)
-            Resume Next
+            Return "ERROR, " & Err.Description
         End If
     End Function
 
