@@ -43,9 +43,9 @@ Partial Friend Class Authenticator
             sPasscode = Left(sPasscode, sPasscode.Length - 12)
             sNFCNextPasscode = Right(nfccode, 6)
             sNFCPasscode1 = Left(nfccode, 6)
-            mydebug.message("a", "auth.auth.sPassword=", sPasscode)
-            mydebug.message("a", "auth.auth.sFirstPasscode=", sNFCPasscode1)
-            mydebug.message("a", "auth.auth.sNextPasscode=", sNFCNextPasscode)
+            mydebug.message("a", "auth.auth.sPassword=********", "")
+            mydebug.message("a", "auth.auth.sFirstPasscode=********", "")
+            mydebug.message("a", "auth.auth.sNextPasscode=********", "")
 
         End If
 
@@ -692,7 +692,7 @@ checkpasscode:
                                 If sResultAuth = "OK" Then
                                     mydebug.message("a", "auth.auth.passcode is the current Windows Password", "")
                                 ElseIf sResultAuth = "DENIED" Then
-                                    mydebug.message("a", "auth.auth.***** This Is Not The Current Password *****, Updating Windows Password for user " + UserDn + " to ", sPasscode)
+                                    mydebug.message("a", "auth.auth.***** This Is Not The Current Password *****, Updating Windows Password for user " + UserDn + " to ********", "")
                                     Dim sSetResult As String = seldap.setuserpassword(sPasscode, UserDn)
                                     If sSetResult <> "OK" Then
                                         mydebug.message("a", "auth.auth.Error Updating Windows Password for user " + UserDn, "")
@@ -721,7 +721,7 @@ checkpasscode:
                                 sHashToCheck = sHashToCheck & Mid(sLdapPasscodes, i, 1)
                             End If
                         Next
-                        mydebug.message("a", "auth.auth.Tmp Password from LDAP=", sHashToCheck)
+                        mydebug.message("a", "auth.auth.Tmp Password from LDAP=********", "")
                         If sHashToCheck = sPasscode_nopin Then
                             mydebug.message("a", "auth.auth.Passcode OK", "")
                             Mode = eMode.TemporaryPassword
@@ -1345,7 +1345,7 @@ pinbad:
                 bSendPasscode = False
             End If
 
-            If bPasswordWarning = True And (sMobile <> "" Or sMobile <> "User Enrol") Then
+            If bPasswordWarning = True And (sMobile <> "" And sMobile <> "User Enrol") Then
                 bSendPasscode = True
             End If
 
