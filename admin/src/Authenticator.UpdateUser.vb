@@ -12,12 +12,12 @@ Partial Friend Class Authenticator
 
 
         On Error GoTo Whoops
-        mydebug.message("a", "auth.updateuser.sPCodeToLock=" & sPCodeToLock)
+        mydebug.message("a", "auth.updateuser.sPCodeToLock set")
         mydebug.message("a", "auth.updateuser.sMobile=" & sMobile)
 
         iFailedAuth = CInt(Left(Mid(sUserData, 11), 1))
         sLdapPasscodes = Mid(sUserData, 18)
-        mydebug.message("a", "auth.updateuser.LDAP Passcodes=" & sLdapPasscodes)
+        mydebug.message("a", "auth.updateuser.LDAP Passcodes read")
         ReDim sPcodes(3)
         If sLdapPasscodes.Substring(0, 1) = "S" Then
             If softtoken.sPasscodes = "" Then
@@ -47,9 +47,9 @@ Partial Friend Class Authenticator
                 End If
             End If
         End If
-        mydebug.message("a", "auth.updateuser.sPcode1=" & sPcodes(1))
-        mydebug.message("a", "auth.updateuser.sPcode2=" & sPcodes(2))
-        mydebug.message("a", "auth.updateuser.sPcode3=" & sPcodes(3))
+        mydebug.message("a", "auth.updateuser.sPcode1 read")
+        mydebug.message("a", "auth.updateuser.sPcode2 read")
+        mydebug.message("a", "auth.updateuser.sPcode3 read")
 
         If bAuthOK Then
 
@@ -161,7 +161,7 @@ Partial Friend Class Authenticator
                     sPcodes(1) = "R#####" : sPcodes(2) = "######" : sPcodes(3) = "######"
                 Else
                     If sLdapPasscodes.Substring(0, 1) = "V" Then
-                        sPcodes(1) = "V#####" : sPcodes(2) = "######" : sPcodes(3) = "######" & sLdapPasscodes.Substring(17, 1)
+                        sPcodes(1) = "V#####" : sPcodes(2) = "######" : sPcodes(3) = "######" & sLdapPasscodes.Substring(18, 1)
                     Else
                         If sLdapPasscodes.Substring(0, 1) = "S" Then
                             If softtoken.sPasscodes = "" Then
@@ -175,14 +175,14 @@ Partial Friend Class Authenticator
                             If sLdapPasscodes.Substring(0, 1) = "M" Then
                                 For iloop = 1 To 3
                                     If sPcodes(iloop) = sPCodeToLock Then
-                                        mydebug.message("a", "auth.updateuser.Replacing Passcode " & iloop & " (" & sPcodes(iloop) & ")")
+                                        mydebug.message("a", "auth.updateuser.Replacing Passcode " & iloop)
                                         sPcodes(iloop) = oCrypt.Random(6)
                                     End If
                                 Next
                             Else
                                 For iloop = 1 To 3
                                     If sPcodes(iloop) = sPCodeToLock Then
-                                        mydebug.message("a", "auth.updateuser.Deleting Passcode " & iloop & " (" & sPcodes(iloop) & ")")
+                                        mydebug.message("a", "auth.updateuser.Deleting Passcode " & iloop)
                                         If AppEnvironment.b3OneTimeCodes Then
                                             sPcodes(iloop) = oCrypt.Random(6)
                                         Else
@@ -210,7 +210,7 @@ Partial Friend Class Authenticator
                 sPcodes(2) = "######"
                 sPcodes(3) = "######" & sLdapPasscodes.Substring(18, 1)
             End If
-            mydebug.message("a", "auth.updateuser.passcodes reset to " & sPcodes(1) & sPcodes(2) & sPcodes(3))
+            mydebug.message("a", "auth.updateuser.passcodes reset")
 
             'failed auth
             If (sLdapPasscodes.Substring(0, 1) = "R" And bRealTimePostChallenge) Or (bUseTwoStepAuthentication And bRealTimePostChallenge) _
@@ -295,12 +295,12 @@ Partial Friend Class Authenticator
 
                         If sPcodes(2) = "######" Then
                             sPcodes(2) = oCrypt.Random(6)
-                            mydebug.message("a", "auth.updateuser.Passcode 2 updated to " & sPcodes(2))
+                            mydebug.message("a", "auth.updateuser.Passcode 2 updated")
                         End If
 
                         If sPcodes(1) = "######" Then
                             sPcodes(1) = oCrypt.Random(6)
-                            mydebug.message("a", "auth.updateuser.Passcode 3 updated to " & sPcodes(1))
+                            mydebug.message("a", "auth.updateuser.Passcode 3 updated")
                         End If
 
                     End If
@@ -309,12 +309,12 @@ Partial Friend Class Authenticator
 
                     If sPcodes(2) = "######" Then
                         sPcodes(2) = oCrypt.Random(6)
-                        mydebug.message("a", "auth.updateuser.Passcode 2 updated to " & sPcodes(2))
+                        mydebug.message("a", "auth.updateuser.Passcode 2 updated")
                     End If
 
                     If sPcodes(1) = "######" Then
                         sPcodes(1) = oCrypt.Random(6)
-                        mydebug.message("a", "auth.updateuser.Passcode 3 updated to " & sPcodes(1))
+                        mydebug.message("a", "auth.updateuser.Passcode 3 updated")
                     End If
 
                 End If
@@ -355,7 +355,7 @@ Partial Friend Class Authenticator
                         End If
 
                     End If
-                    mydebug.message("a", "auth.updateuser.New LDAP Passcodes=" & sNew)
+                    mydebug.message("a", "auth.updateuser.New LDAP Passcodes set")
 
                     sUserData = Left(sUserData, 17) & sNew
                 End If
@@ -372,7 +372,7 @@ Partial Friend Class Authenticator
             End If
 
 
-            mydebug.message("a", "auth.updateuser.New LDAP Passcodes=" & sNew)
+            mydebug.message("a", "auth.updateuser.New LDAP Passcodes set")
 
             sUserData = Left(sUserData, 17) & sNew
         End If
@@ -404,6 +404,7 @@ Partial Friend Class Authenticator
             End If
 
         End If
+        If iFailedAuth > 9 Then iFailedAuth = 9
         mydebug.message("a", "auth.updateuser.Updating Failed Auth Count to " & iFailedAuth)
         sNew = Left(sUserData, 10) : sUserData = sNew & iFailedAuth & Mid(sUserData, 12)
 
@@ -411,12 +412,12 @@ Partial Friend Class Authenticator
         'Encryption of the passcode store
 
         ''Store in LDAP
-        mydebug.message("a", "auth.updateuser.Updating LDAP with " & sUserData)
+        mydebug.message("a", "auth.updateuser.Updating LDAP")
 
         If sLdapPasscodes.Substring(0, 1) = "R" Or bUseTwoStepAuthentication Or bNextTokenRequied Then
             'ccreating sessionkey
             sUserLdapData = sUserData.Substring(17, 18)
-            mydebug.message("a", "auth.updateuser.passcode data to hash with sKey=" & sUserLdapData)
+            mydebug.message("a", "auth.updateuser.passcode data to hash with sKey")
             sNewSessionKey = "SE" & oCrypt.HashSha1(sUserLdapData & seldap.sKey)
             mydebug.message("a", "auth.updateuser.SessionKey=" & sNewSessionKey)
         End If
@@ -435,7 +436,7 @@ Partial Friend Class Authenticator
 Whoops:
         If Err.Number <> 0 Then
             mydebug.message("a", "auth.updateuser.---------- WARNING ERROR " & Err.Description)
-            Resume Next
+            Return "ERR," & Err.Description
         End If
     End Function
 
