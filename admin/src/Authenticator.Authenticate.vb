@@ -88,7 +88,8 @@ Partial Friend Class Authenticator
         End If
         mydebug.message("a", "auth.auth.bICEEnabled=" & bIceEnabled, "")
 
-        Me.seldap.sUserID = sUserID
+        ' getusersdomain hands a domain\user ID to seldap without its domain part.
+        If InStr(sUserID, "\") = 0 Then Me.seldap.sUserID = sUserID
         sUserData = Me.seldap.getldapuser
         Me.envm.getconfig(sDomainNumber)
         If sPinSource = "" Then sPinSource = Me.envm.sPinSource

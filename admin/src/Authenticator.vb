@@ -191,6 +191,7 @@ Partial Friend Class Authenticator
                                         seldap.remoteldap(sDomainNumber)
                                         sLdapType = seldap.sLdapType
                                     End If
+                                    seldap.sUserID = sUserID
                                     bDomainMatched = True
                                     Exit For
                                 End If
