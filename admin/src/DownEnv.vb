@@ -215,7 +215,7 @@ Class web
             sPostData = sData
             mydebug.message("a", "web.send.Posting The Following ", sPostData)
 
-            Dim objUTFEncoding As New System.Text.ASCIIEncoding
+            Dim objUTFEncoding As New System.Text.UTF8Encoding
             Dim RequestBytes() As Byte = objUTFEncoding.GetBytes(sPostData)
 
             ' Set the content length of the string being posted
@@ -365,7 +365,8 @@ Class web
 Halt:
         If Err.Number Then
             mydebug.message("a", "web.send.---------- WARNING ERROR " & Err.Description & Err.Number, "")
-            Resume Next
+            sStatus = "0"
+            send = Err.Description
         End If
         Exit Function
     End Function
