@@ -793,8 +793,7 @@ catch_:
         debug("queue_submit:     begin")
         Dim res As String = "Unknown Error"
         Try
-            request.queue_id = queue_next_id
-            queue_next_id += 1
+            request.queue_id = Interlocked.Increment(queue_next_id) - 1
 
             debug("queue_submit: adding request to queue_in: (" & request.sProcess & ":" & request.queue_id.ToString & ")")
 
