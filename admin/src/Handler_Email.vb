@@ -129,6 +129,8 @@ Friend Class Handler_Email : Inherits Handler
                     'valid international number
                     Dim sValidNumber As String = "0" & request.sDestination.Substring(AppEnvironment.sCountryCode.Length)
                     recipient = Me.sAddressTemplate.Replace("#MOBILENUMBERLOCAL#", sValidNumber)
+                Else
+                    recipient = Me.sAddressTemplate.Replace("#MOBILENUMBERLOCAL#", request.sDestination)
                 End If
             End If
 
@@ -141,7 +143,7 @@ Friend Class Handler_Email : Inherits Handler
             If (request.sRecipient Is Nothing = True OrElse request.sRecipient.Length = 0) Then
                 recipient = request.sDestination
             Else
-                recipient = request.sRecipient
+                recipient = request.sDestination
             End If
 
         End If
@@ -213,7 +215,7 @@ Friend Class Handler_Email : Inherits Handler
         If (sTemp <> "OK") Then
             Me.debug("emailpasscode.------- Error Sending eMail ------- " & sTemp & " -----------")
             Me.writelog(AuditLog.MessageType.Warning, request.sUserID, "Error Sending eMail " & sTemp, True)
-            emailpasscode = "sReturn"
+            emailpasscode = sTemp
         Else
             Me.debug("emailpasscode.------- Notification eMail Sent OK -------")
             emailpasscode = "OK"
@@ -222,7 +224,7 @@ Friend Class Handler_Email : Inherits Handler
 endsub:
         If (Err.Number <> 0) Then
             Me.debug("emailpasscode.---------- WARNING ERROR " & Err.Description)
-            Resume Next
+            emailpasscode = "ERR " & Err.Description
         End If
     End Function
 
