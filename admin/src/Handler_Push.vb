@@ -63,6 +63,10 @@ Friend Class Handler_Push
                 '
                 push_dir = datadir.GetDataDir("PUSH")
 
+                If TypeOf push_service Is IDisposable Then
+                    DirectCast(push_service, IDisposable).Dispose()
+                End If
+
                 Select Case phone_type
                     Case softtoken.PhoneType.None
                         mydebug.message("a", "push.Init() creating generic push object", "")
@@ -143,9 +147,9 @@ Friend Class Handler_Push
 
                 Dim msg As String = request.sPushMessage
                 If msg IsNot Nothing AndAlso msg.Length > 0 Then
-                    ' Any "+" still left after URL-decoding is turned into a space.
-                    msg = secommon.seURLDecode(msg)
+                    ' A "+" is turned into a space before URL-decoding.
                     msg = msg.Replace("+", " ")
+                    msg = secommon.seURLDecode(msg)
                     replacements("MESSAGE") = msg
                 Else
                     ' With no push message in the request, the default MESSAGE text from
@@ -769,9 +773,9 @@ Friend Class Handler_Push
 
                             debug("Init: authenticating ssl stream...")
 
-                            ' SslProtocols.Default allows SSL 3.0 and TLS 1.0. The last argument
-                            ' turns off the certificate revocation check.
-                            _sslstream.AuthenticateAsClient(_control("server"), certificate_list, SslProtocols.Default, False)
+                            ' TLS 1.2 is required. The last argument turns on the certificate
+                            ' revocation check.
+                            _sslstream.AuthenticateAsClient(_control("server"), certificate_list, SslProtocols.Tls12, True)
                             _sslstream.ReadTimeout = Timeout.Infinite
 
                             verbose.Invoke("secure stream created")
@@ -922,10 +926,10 @@ Friend Class Handler_Push
                             fs.Write(Convert.ToByte(0))
                             fs.Write(Convert.ToByte(user.Length))
                             fs.Write(user)
-                            fs.Write(Convert.ToByte(0))
-                            ' As in the binary frame, the payload length is one byte after a zero
-                            ' high byte. Payloads over 255 bytes throw, and Send returns "INIT".
-                            fs.Write(Convert.ToByte(_send_bytes.Length))
+                            fs.Write(Convert.ToByte((_send_bytes.Length >> 8) And &HFF))
+                            ' As in the binary frame, the payload length is written big-endian,
+                            ' high byte first.
+                            fs.Write(Convert.ToByte(_send_bytes.Length And &HFF))
                             fs.Write(_send_bytes)
 
                         Case "binary"
@@ -953,11 +957,10 @@ Friend Class Handler_Push
                             fs.Write(user)
 
                             fs.Write(Convert.ToByte(2))
-                            fs.Write(Convert.ToByte(0))
-                            ' The item length is written as a zero high byte plus one low byte.
-                            ' Convert.ToByte throws OverflowException for a payload over 255
-                            ' bytes, and the outer Catch then turns that into "INIT".
-                            fs.Write(Convert.ToByte(_send_bytes.Length))
+                            fs.Write(Convert.ToByte((_send_bytes.Length >> 8) And &HFF))
+                            ' The item length is written big-endian as a high byte plus a low
+                            ' byte.
+                            fs.Write(Convert.ToByte(_send_bytes.Length And &HFF))
                             fs.Write(_send_bytes)
 
                             fs.Write(Convert.ToByte(3))
