@@ -351,12 +351,13 @@ Partial Module Main
             End If
             admin.bTempUser = bTempUser
 
-            Dim iStartMonth As Integer = DateTime.ParseExact(sTempUserStartMonth, "MMM", CultureInfo.InvariantCulture).Month
+            Dim iStartMonth As Integer = 0
 
             'now for temp user dates
             If bUnMan = False Then
                 If admin.bTempUser = True Then
                     On Error Resume Next
+                    iStartMonth = DateTime.ParseExact(sTempUserStartMonth, "MMM", CultureInfo.InvariantCulture).Month
                     Dim dtTempUserStartDate As DateTime = New DateTime(sTempUserStartYear, iStartMonth, sTempUserStartDay, sTempUserStartHour, 0, 0)
                     If Err.Number Then
                         bProceed = False
@@ -364,10 +365,8 @@ Partial Module Main
                     Else
                         admin.dTempUserStartDate = dtTempUserStartDate
                     End If
-                    On Error GoTo Err
-                    Dim iEndMonth As Integer = DateTime.ParseExact(sTempUserEndMonth, "MMM", CultureInfo.InvariantCulture).Month
-
                     On Error Resume Next
+                    Dim iEndMonth As Integer = DateTime.ParseExact(sTempUserEndMonth, "MMM", CultureInfo.InvariantCulture).Month
                     Dim dtTempUserEndDate As DateTime = New DateTime(sTempUserEndYear, iEndMonth, sTempUserEndDay, sTempUserEndHour, 0, 0)
                     If Err.Number Then
                         bProceed = False
@@ -552,7 +551,8 @@ Err:
                 Senderror("Access Denied, unable to verify your access to this user", False)
                 Exit Sub
             End If
-            Resume Next
+            Senderror("Error Updating User, Check Log File For Details", False)
+            Exit Sub
         End If
     End Sub
 
