@@ -363,7 +363,7 @@ ErrorHandler:
             If nvCookie("action").ToLower = "radupdate" Then
                 bRadius = True
             Else
-                If nvCookie("action").ToLower = "updateconf" Or nvCookie("btnsource").ToLower = "deploy" Then
+                If nvCookie("action").ToLower = "updateconf" OrElse (IsNullOrBlank(nvCookie, "btnsource") = False AndAlso nvCookie("btnsource").ToLower = "deploy") Then
                     bConfig = True
                 Else
                     'If this not defined then were coming from Helpdesk
@@ -427,7 +427,7 @@ ErrorHandler:
                     If CountOut.UnmanagedCount > 0 Then
                         sUnmanaged = " and Unmanage " & CountOut.UnmanagedCount & " Users"
                     End If
-                    Dim sreturn As String = "<span>Group <strong>" & sGroup & "</strong> Selected, This Will Deploy " & CountOut.Count & " Users" & sUnmanaged & "<br/>Press Update To Confirm</span><input id=""DeployCheck"" type=""hidden"" name=""DeployCheck"" value=""" & admin.sDomainNumber & "@" & sGroup & """/>"
+                    Dim sreturn As String = "<span>Group <strong>" & HttpUtility.HtmlEncode(sGroup) & "</strong> Selected, This Will Deploy " & CountOut.Count & " Users" & sUnmanaged & "<br/>Press Update To Confirm</span><input id=""DeployCheck"" type=""hidden"" name=""DeployCheck"" value=""" & admin.sDomainNumber & "@" & HttpUtility.HtmlEncode(sGroup) & """/>"
                     Call send_ajax_data(sreturn)
                 End If
 
