@@ -143,8 +143,8 @@ Partial Module Main
 				iAttNumber = 0
 				oSettings.sPassback = ""
 				bGroupNest = False
-				bGroupAuthNest = False
-				bTrustGroupNest = False
+				oSettings.bGroupToAuthenticateNested = False
+				oSettings.bTrustGroupNest = False
 
 				oSettings.sGroupToAuthenticate = ""
 				oSettings.sGroupToTrust = ""
@@ -155,8 +155,8 @@ Partial Module Main
 				oSettings.sNASName = ""
 				sRadiusIP = sNewIP
 				oSettings.sPassbackPrefix = ""
-				sPassbackSep = ""
-				sPassbackFilter = ""
+				oSettings.sPassbackSep = ""
+				oSettings.sPassbackFilter = ""
 			End If
 
 		End If
@@ -170,11 +170,11 @@ Partial Module Main
 			End If
 		End If
 
-		If bTrustGroupNest Then
+		If oSettings.bTrustGroupNest Then
 			sNotice = "Warning, Nested Groups May Significantly Reduce Performance"
 			sMessage = sNotice
 		End If
-		If bGroupAuthNest Then
+		If oSettings.bGroupToAuthenticateNested Then
 			sNotice = "Warning, Nested Groups May Significantly Reduce Performance"
 			sMessage = sNotice
 		End If
@@ -210,7 +210,7 @@ Partial Module Main
 			If oSettings.sAllowedDomains = "" And bUnSelectAllDomains = False And bRadNew = False Then
 				sMessage = "Error: You must select at least one domain"
 			Else
-				If bUnSelectAllDomains = False And InStr(oSettings.sAllowedDomains, oSettings.sDomain) = 0 And oSettings.sDomain <> "Search" AndAlso bRadNew = False Then
+				If bUnSelectAllDomains = False And InStr("," & oSettings.sAllowedDomains, "," & oSettings.sDomain & ",") = 0 And oSettings.sDomain <> "Search" AndAlso bRadNew = False Then
 					sMessage = "Error: The default domain must be allowed"
 				Else
 					If sVendorID <> "" And InStr(sVendorID, "-") = 0 Then
@@ -220,11 +220,13 @@ Partial Module Main
 
 						On Error Resume Next
 						Dim sInfo As String = getfile(AppEnvironment.sDirData & "\RADIUS\NAS\" & sRadiusIP)
+						Dim bNasMissing As Boolean = (Err.Number <> 0)
+						Err.Clear()
 
 						Dim sNewNas As String
 						Dim sOtherAttributes As String
 
-						If Err.Number <> 0 AndAlso bRadUpdateCopy = False Then	'file not found the first time create it new
+						If bNasMissing AndAlso bRadUpdateCopy = False Then	'file not found the first time create it new
 							mydebug.message("a", "goRADUPDATE.Creating new NAS file", "")
 							sOtherAttributes = ""
 						Else
@@ -289,9 +291,16 @@ Partial Module Main
 						If bRadUpdateCopy = True Then sRadiusIP = sNewIP
 						Dim hFile As Int32 = FreeFile()
 
-						FileOpen(hFile, AppEnvironment.sDirData & "\RADIUS\NAS\" & sRadiusIP, OpenMode.Output)
-						PrintLine(hFile, sENCFileString)
-						FileClose(hFile)
+						If sRadiusIP.IndexOfAny(New Char() {"\"c, "/"c, ":"c}) >= 0 OrElse sRadiusIP.Contains("..") Then
+							sMessage = "Error: This does not appear to be a valid IPv4 address"
+						ElseIf Err.Number <> 0 Then
+							sMessage = "Error: Unable to prepare the RADIUS client settings"
+						Else
+							FileOpen(hFile, AppEnvironment.sDirData & "\RADIUS\NAS\" & sRadiusIP, OpenMode.Output)
+							PrintLine(hFile, sENCFileString)
+							FileClose(hFile)
+							If Err.Number <> 0 Then sMessage = "Error: Unable to save the RADIUS client settings"
+						End If
 
 						Dim sNASNumber As String = domainnumber(oSettings.sDomain)
 						If sNASNumber = "" Then sNASNumber = 1
@@ -302,6 +311,7 @@ Partial Module Main
 						If envm.bOneSwipeAllowOnLine = True Then
 							If sNotice <> "" Then sNotice = sNotice & "<br/>"
 							sNotice = sNotice & " OneSwipe Push enabled, set RADIUS client timeout to " & envm.iOneSwipeOnlineTimeout + 10 & " seconds"
+							If Not sMessage.ToLower.StartsWith("err") Then sMessage = sNotice
 						End If
 
 					End If
@@ -343,6 +353,10 @@ Err_Handler:
 
 		If Not (IsNullOrBlank(nvQuery, "ipaddress")) Then
 			sOldIP = nvQuery("ipaddress")
+			If sOldIP.IndexOfAny(New Char() {"\"c, "/"c, ":"c}) >= 0 OrElse sOldIP.Contains("..") Then
+				sMessage = "Error: Existing client appears to be invalid"
+				bErrored = True
+			End If
 		Else
 			sMessage = "Error: No existing client chosen to copy"
 			bErrored = True
@@ -362,9 +376,11 @@ Err_Handler:
 			Dim sInfo As String = getfile(AppEnvironment.sDirData & "\RADIUS\NAS\" & sOldIP)
 			Dim hFile As Int32 = FreeFile()
 
-			FileOpen(hFile, AppEnvironment.sDirData & "\RADIUS\NAS\" & sNewIP, OpenMode.Output)
-			PrintLine(hFile, sInfo)
-			FileClose(hFile)
+			If bErrored = False Then
+				FileOpen(hFile, AppEnvironment.sDirData & "\RADIUS\NAS\" & sNewIP, OpenMode.Output)
+				PrintLine(hFile, sInfo)
+				FileClose(hFile)
+			End If
 
 		End If
 		Dim sRedirectScript As String = ""
@@ -380,6 +396,8 @@ Err_Handler:
 Err_Handler:
 		If Err.Number <> 0 Then
 			mydebug.message("a", "goRadiusCopy.---------- WARNING ERROR " & Err.Description, "")
+			sMessage = "Error: Unable to copy the RADIUS client"
+			bErrored = True
 			Resume Next
 		End If
 	End Sub
