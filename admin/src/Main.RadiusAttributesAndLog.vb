@@ -61,7 +61,7 @@ Partial Module Main
 
         ' Each selected item uses "/" where the stored key has ",", because the list itself is
         ' comma-separated. For example "26/3076-26" becomes "26,3076-26".
-        ListOfAttributesToDelete = nvQuery("selected-nas").Split(","c).ToList()
+        ListOfAttributesToDelete = sDelAtts.Split(","c).ToList()
         For lLineCount = 0 To ListOfAttributesToDelete.Count - 1
             ListOfAttributesToDelete(lLineCount) = ListOfAttributesToDelete(lLineCount).Replace("/", ",")
         Next
@@ -135,11 +135,12 @@ Partial Module Main
         Exit Sub
 Err_Handler:
 
-        ' Resume Next logs the error and continues with the following statement, so later steps
-        ' still run after a failed one.
+        ' The error is logged and the sub stops, so a failed step does not go on to rewrite the
+        ' NAS file.
         If Err.Number <> 0 Then
             mydebug.message("a", "goRADIUSADDATTRIBUTE.---------- WARNING ERROR " & Err.Description)
-            Resume Next
+            Senderror("Unable to delete RADIUS attributes", False)
+            Exit Sub
         End If
     End Sub
 
@@ -399,7 +400,10 @@ Err_Handler:
                     Next
                 End If
                 Dim dOldestLogDate As DateTime
-                DateTime.TryParse(sLogFileContents.Substring(0, sLogFileContents.IndexOf(",")), dOldestLogDate)
+                Dim iFirstComma As Integer = sLogFileContents.IndexOf(",")
+                If iFirstComma >= 0 Then
+                    DateTime.TryParse(sLogFileContents.Substring(0, iFirstComma), dOldestLogDate)
+                End If
                 mydebug.message("a", "getLoginStats.Oldest date in active log file = " & dOldestLogDate.ToString)
 
                 Dim lStartNumbering As Integer = 1
@@ -539,9 +543,9 @@ Err_Handler:
         'write headers
         Console.Write("Content-Type: octet-stream" & vbCrLf)
         Console.Write("Content-Disposition: attachment; filename=""" & "LOG.csv" & """" & vbCrLf)
-        Console.Write("Content-Length: " & Len(PageHtml) & vbCrLf & vbCrLf)
-
         objEncoding = System.Text.Encoding.GetEncoding(AppEnvironment.sStringEncoding)
+        Console.Write("Content-Length: " & (objEncoding.GetByteCount(If(PageHtml, "")) + objEncoding.GetPreamble().Length) & vbCrLf & vbCrLf)
+
         textWriter = New System.IO.StreamWriter(Console.OpenStandardOutput(), objEncoding)
         textWriter.Write(PageHtml)
         textWriter.Close()
@@ -625,7 +629,7 @@ Err_Handler:
             If sSecret = "" Then
                 sSecret = sConfFileSplit(0)
             End If
-            mydebug.message("a", "goRADIUSADDATTRIBUTE.Secret=" & sSecret)
+            mydebug.message("a", "goRADIUSADDATTRIBUTE.Secret read from NAS file")
 
             'write secret & consts. for attributes
             sTemp = sTemp & "ATTRIBUTE=" & iAttnumber & "," & sVendorID & "," & iType & "," & sValue & vbCrLf
