@@ -113,6 +113,8 @@ Partial Module Main
         sTemp = GetTemplate("securmail", True)
         PageHtml = sTemp.Replace("$CONTENT$", PageHtml)
 
+        PageHtml = secommon.SafeHTMLReplace(PageHtml, "$HELPSECTION$", "SecurMail-a")
+
         send_data(PageHtml)
         Exit Sub
 vbErrorHandler:
@@ -273,7 +275,7 @@ vbErrorHandler:
         encata = getfile(AppEnvironment.sDirData & "\MAILBOX\" & MailboxId & "_CTL")
 
         Tdata = oCrypt.Decrypt(encata, AppEnvironment.sKey)
-        mydebug.message("a", "goRECPSHOW.MailboxID file=" & Tdata)
+        mydebug.message("a", "goRECPSHOW.MailboxID file read, length=" & Len(Tdata))
         Tfield = Split(Tdata, vbCrLf)
         PageHtml = secommon.GetMultiDomainTemplate(sTemplate, "recpshow.html", sAdministrator)
         PageHtml = secommon.SafeHTMLReplace(PageHtml, "$MAILBOXID$", MailboxId)
