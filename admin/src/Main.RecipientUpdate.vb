@@ -102,8 +102,8 @@ Partial Module Main
                 Dim sInputFile, sMessageList As String
                 sInputFile = getfile(sCTLFile)
                 sDecryptedFile = oCrypt.Decrypt(sInputFile, AppEnvironment.sKey)
-                mydebug.message("a", "goRECPUPDATE.MailboxID file=" & sDecryptedFile, "")
                 Dim MailID() As String = Split(sDecryptedFile, vbCrLf)
+                mydebug.message("a", "goRECPUPDATE.MailboxID file=" & MaskedCTL(MailID), "")
                 sRecipient = MailID(0).Substring(14)
                 mydebug.message("a", "goRECPUPDATE.email=" & sRecipient, "")
                 oMessage.sRecipient = sRecipient
@@ -128,9 +128,8 @@ Partial Module Main
             Dim sMailBoxIDListArray() As String = Split(sMailBoxIDList, vbCrLf)
             Dim sNewMailboxidList As String = ""
             For Each line In sMailBoxIDListArray
-                ' Any line that contains the ID anywhere in it is dropped, not only an exact
-                ' match.
-                If Not line.Contains(sMailboxID) Then
+                ' Only the line whose ID (after "address=") equals the ID exactly is dropped.
+                If Mid(line, InStr(line, "=") + 1) <> sMailboxID Then
                     sNewMailboxidList = sNewMailboxidList & line & vbCrLf
                 End If
             Next
@@ -156,8 +155,8 @@ Partial Module Main
         sCTLFile = AppEnvironment.sDirData & "\MAILBOX\" & sMailboxID & "_CTL"
         sDecryptedFile = getfile(sCTLFile)
         sEncryptedFile = oCrypt.Decrypt(sDecryptedFile, AppEnvironment.sKey)
-        mydebug.message("a", "goRECPUPDATE.MailboxID file:" & vbCrLf & sEncryptedFile, "")
         MailID = Split(sEncryptedFile, vbCrLf)
+        mydebug.message("a", "goRECPUPDATE.MailboxID file:" & vbCrLf & MaskedCTL(MailID), "")
         ' Mid is 1-based, so Mid(s, 15) is the same as Substring(14) and skips the 14-character
         ' label.
         sRecipient = Mid(MailID(0), 15)
@@ -278,7 +277,7 @@ Partial Module Main
         MailID(3) = "FAILED_AUTH " & sFailed
 
         sEncryptedFile = Join(MailID, vbCrLf)
-        mydebug.message("a", "goRECPUPDATE.New MAILBOXID file:" & vbCrLf & sEncryptedFile, "")
+        mydebug.message("a", "goRECPUPDATE.New MAILBOXID file:" & vbCrLf & MaskedCTL(MailID), "")
         sDecryptedFile = oCrypt.Encrypt(sEncryptedFile, AppEnvironment.sKey)
         Dim writer As New StreamWriter(AppEnvironment.sDirData & "\MAILBOX\" & sMailboxID & "_CTL")
         writer.Write(sDecryptedFile)
@@ -296,6 +295,14 @@ labard:
             Resume Next
         End If
     End Sub
+    Private Function MaskedCTL(ByVal sLines() As String) As String
+        Dim sCopy() As String = CType(sLines.Clone(), String())
+        ' The AUTHCODE line is shown with its value replaced by asterisks.
+        If sCopy.Length > 2 AndAlso sCopy(2).Length > 9 Then
+            sCopy(2) = sCopy(2).Substring(0, 9) & New String("*"c, sCopy(2).Length - 9)
+        End If
+        Return Join(sCopy, vbCrLf)
+    End Function
     Private Function IsMailboxFileInBase(ByVal sID As String) As Boolean
         Try
             Dim sBase As String = Path.GetFullPath(AppEnvironment.sDirData & "\MAILBOX\")
