@@ -114,7 +114,7 @@ Partial Module Main
                 EnvironmentConfig.bPrivateMobileGUI = True
                 EnvironmentConfig.bOffLineAdminGUI = False
                 AppEnvironment.bRadiusAttribGUI = False
-                bRecipientAdminGUI = False
+                AppEnvironment.bRecipientAdminGUI = False
             Case "HELPDESK"
                 EnvironmentConfig.bHelpdesk_Allow_Mobile = False
                 EnvironmentConfig.bHelpdesk_Enabled = False
@@ -550,7 +550,6 @@ Partial Module Main
             Case "SECURPASSWORD"
                 TryUpdateConfigVariableAndINI(EnvironmentConfig.iPassword_Expiry_Notice, "Password_Expiry_Notice", "SecurPasswordDays", False, False)
                 TryUpdateConfigVariableAndINI(EnvironmentConfig.iPassword_MinLength, "Password_MinLength", "SecurPasswordMinLength", False, False)
-                TryUpdateConfigVariableAndINI(EnvironmentConfig.iPassword_Age, "Password_MinLength", "SecurPasswordMinLength", False, False)
                 TryUpdateConfigVariableAndINI(EnvironmentConfig.iPassword_Age, "Password_Age", "SecurPasswordAge", False, False)
                 TryUpdateConfigVariableAndINI(EnvironmentConfig.sPassword_Attribute_Prompt, "Password_Attribute_Prompt", "prompt1", False, False)
                 TryUpdateConfigVariableAndINI(EnvironmentConfig.sPassword_Attribute2_Prompt, "Password_Attribute2_Prompt", "prompt2", False, False)
@@ -955,9 +954,8 @@ Partial Module Main
                         currentIP = line.Split("="c).First()
                         If (sEnteredIPsList.Contains(currentIP)) Then
                             sEnteredIPsList.Remove(currentIP)
+                            If Not bFound Then sAuthKey = line.Split("="c).Last()
                             bFound = True
-                            sAuthKey = line.Split("="c).Last()
-                            Exit For
                         End If
                     Next
 
@@ -1083,9 +1081,8 @@ Partial Module Main
             oProcess.StartInfo.FileName = sExePath
             oProcess.StartInfo.Arguments = args
             mydebug.message("a", "goUPDATECONF.Starting process " & sExePath & " " & AppEnvironment.sSophosAdminUser, "")
-            ' Start errors are caught inline so the admin sees the reason in the message. Return
-            ' then leaves straight away, so the leave block, the batch end and the redirect do not
-            ' run.
+            ' Start errors are caught inline so the admin sees the reason in the message. The
+            ' method then jumps to leave, so the batch end and the redirect still run.
             On Error Resume Next
             oProcess.Start()
 
@@ -1094,12 +1091,17 @@ Partial Module Main
                 On Error GoTo errorhandler
                 mydebug.message("a", "goUPDATECONF.Error starting testlogin.exe error message=" & sError, "")
                 sMessage = "Error, starting testlogin.exe error message=" & sError
-                Return
+                GoTo leave
             End If
             On Error GoTo errorhandler
-            ' The wait is capped at 10 seconds, but ReadToEnd below still blocks until the process
-            ' closes its output. Any output other than "OK" is shown to the admin word for word.
-            oProcess.WaitForExit(10000)
+            ' The wait is capped at 10 seconds; a process still running then is stopped. Any
+            ' output other than "OK" is shown to the admin word for word.
+            If Not oProcess.WaitForExit(10000) Then
+                oProcess.Kill()
+                oProcess.Close()
+                sMessage = "Error, testlogin.exe did not finish within 10 seconds"
+                GoTo leave
+            End If
 
             ' Use a StreamReader to extract infor from StandardOutput'
             Dim outputReader As StreamReader = oProcess.StandardOutput
