@@ -160,7 +160,11 @@ Partial Module Main
                     Dim fs As New StreamWriter(sFileUpdateUSERCOUNT, True)
                     fs.Write("1")
                     fs.Close()
-                    sMessage = "OK recount user started, logout after 5 minutes to update"
+                    If fs IsNot Nothing Then
+                        sMessage = "OK recount user started, logout after 5 minutes to update"
+                    Else
+                        sMessage = "ERROR, recount user could not be started, check the control folder"
+                    End If
                 End If
 
 
@@ -254,7 +258,7 @@ Partial Module Main
                 ' Otherwise the whole file is decrypted with AppEnvironment.sKey and read as one
                 ' "address=label" entry per line.
                 If Not My.Computer.FileSystem.FileExists(AppEnvironment.sDirData & "\CONTROL\REST_LIST") Then
-                    File.Create(AppEnvironment.sDirData & "\CONTROL\REST_LIST")
+                    File.Create(AppEnvironment.sDirData & "\CONTROL\REST_LIST").Close()
                 Else
                     Dim sFileBuffer = getfile(AppEnvironment.sDirData & "\CONTROL\REST_LIST")
                     mydebug.message("a", "REST: ListIP: Opening file buffer to: " & AppEnvironment.sDirData & "\CONTROL\REST_LIST", "")
@@ -959,7 +963,7 @@ Partial Module Main
         Dim sGroupd3 As String = ""
         For Each sGroupd2 In aGroupsD2
             If sGroupd2 = "" = False Then
-                sGroupd3 += sGroupd2
+                sGroupd3 += sTemplateGroup
 
                 sGroupd3 = secommon.SafeHTMLReplace(sGroupd3, "$DOMAINNUMBER$", sDomainNumber)
                 sGroupd3 = secommon.SafeHTMLReplace(sGroupd3, "$GROUP$", sGroupd2)
