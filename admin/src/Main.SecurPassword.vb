@@ -43,7 +43,7 @@ Partial Module Main
             If seldap.LDAPValue IsNot Nothing Then
                 Dim aMembers(UBound(seldap.LDAPValue, 1)) As Object
                 Dim sMember As String = ""
-                For Each sMember In aMembers
+                For Each sMember In seldap.LDAPValue
                     mydebug.message("a", "goCONFIG.found user " & sMember, "")
                     ' Every entry ends with vbCrLf, which the InStr lookups later rely on when
                     ' they search for the user ID followed by vbCrLf.
@@ -86,7 +86,7 @@ Partial Module Main
         sResult = ""
         sFilter = "(&(objectClass=" & sObjectClass & ")"
         If seldap.sLdapType = "AD" Then
-            sFilter = sFilter & "(mail=*)" & sGroupFilter & "(!(" & seldap.sLdapAttribute & "=*)(!(objectClass=computer))))"
+            sFilter = sFilter & "(mail=*)" & sGroupFilter & "(!(" & seldap.sLdapAttribute & "=*))(!(objectClass=computer)))"
         ElseIf Left(seldap.sLdapChangePasswordOnNextLogin, 3) = "Mac" Then
             ' There is no group term here; group membership is applied afterwards by matching user
             ' IDs.
@@ -108,7 +108,7 @@ Partial Module Main
             ' and this function has no error handler.
             For Each oResult In Users
                 sUserID = CStr(oResult.Properties(seldap.sLdapUserIDAttribute)(0))
-                If InStr(sGroupMembers, sUserID & vbCrLf) > 0 Then lManaged += 1
+                If InStr(vbCrLf & sGroupMembers, vbCrLf & sUserID & vbCrLf) > 0 Then lManaged += 1
             Next
         Else
             lManaged = Users.Count
@@ -133,7 +133,7 @@ Partial Module Main
                 mydebug.message("a", "groupdeploy.manually checking if these users are a member of " & Group, "")
                 For Each oUnmanaged As SearchResult In Users
                     Dim sUnmanagedID As String = CStr(oUnmanaged.Properties(seldap.sLdapUserIDAttribute)(0))
-                    If InStr(sGroupMembers, sUnmanagedID & vbCrLf) > 0 Then lUnmanaged += 1
+                    If InStr(vbCrLf & sGroupMembers, vbCrLf & sUnmanagedID & vbCrLf) = 0 Then lUnmanaged += 1
                 Next
             Else
                 lUnmanaged = Users.Count
@@ -460,6 +460,9 @@ err_handler:
         If Not IsNullOrBlank(nvQuery, "domainname") Then
             DomainName = nvQuery.Item("domainname")
         End If
+        If bHelpDeskAdmin And env.bSAASEnabled Then
+            DomainName = Mid(sAdministrator, InStr(sAdministrator, "@") + 1)
+        End If
 
 
         mydebug.message("a", "goSecurPasswordUpdate.Domain=" & DomainName, "")
@@ -485,7 +488,6 @@ err_handler:
         With envm
             TryUpdateConfigVariableAndINI(.iPassword_Expiry_Notice, "Password_Expiry_Notice", "SecurPasswordDays", False, False)
             TryUpdateConfigVariableAndINI(.iPassword_MinLength, "Password_MinLength", "SecurPasswordMinLength", False, False)
-            TryUpdateConfigVariableAndINI(.iPassword_Age, "Password_MinLength", "SecurPasswordMinLength", False, False)
             TryUpdateConfigVariableAndINI(.iPassword_Age, "Password_Age", "SecurPasswordAge", False, False)
             TryUpdateConfigVariableAndINI(.sPassword_Attribute_Prompt, "Password_Attribute_Prompt", "prompt1", True, True)
             TryUpdateConfigVariableAndINI(.sPassword_Attribute2_Prompt, "Password_Attribute2_Prompt", "prompt2", True, True)
