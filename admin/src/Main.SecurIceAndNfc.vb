@@ -216,7 +216,7 @@ eh:
         End If
 
 
-        sMessage = "OK"
+        If Left(sMessage, 5) <> "Error" Then sMessage = "OK"
         Dim today As Date
         Dim datFrom As Date = New Date(2000, 1, 1)
 
@@ -351,6 +351,7 @@ nice:
 eh:
         If (Err.Number <> 0) Then
             mydebug.message("a", "goSecurICEUpdate.---------- WARNING ERROR " + Err.Description, "")
+            sMessage = "Error, " & Err.Description
             Resume Next
         End If
 
@@ -427,12 +428,12 @@ eh:
                 mydebug.message("a", "goNFCEditComplete.Error saving nfc control file", "")
                 sMessage = "Error: Error saving NFC control file"
             End If
-            Dim completeURL = sAdminURL & "?action=nfc&senonce=" & sCookieNonce
-            mydebug.message("a", "goNFCReorder.sending " & completeURL & " as redirect location", "")
-
-            send_data("", completeURL)
-
         End If
+        Dim completeURL = sAdminURL & "?action=nfc&senonce=" & sCookieNonce
+        mydebug.message("a", "goNFCReorder.sending " & completeURL & " as redirect location", "")
+
+        send_data("", completeURL)
+
         Exit Sub
 
 eh:
