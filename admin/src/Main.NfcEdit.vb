@@ -22,6 +22,7 @@ Partial Module Main
         Dim bShowPage As Boolean = False
         Dim sFileData As String = ""
         Dim bEncounteredError As Boolean = False
+        Dim bSavingApp As Boolean = False
 
         sFileData = secommon.GetMultiDomainTemplate(sTemplate, "nfc\nfcadd.html", sAdministrator)
 
@@ -140,9 +141,11 @@ Partial Module Main
                         fName = sName & " (" & i.ToString & ")"
                         i = i + 1
                     End While
+                    bSavingApp = True
                     File.WriteAllBytes(fPath & fName & fExt, multipartform.Files(0).FileContents)
                     sIcon = fName & fExt
                 End If
+                bSavingApp = False
 
                 If sAppType = "new" Then
                     If Not IsNullOrBlank(nvQuery, "ExistingTemplateName") Then
@@ -195,6 +198,7 @@ Partial Module Main
                 End If
         End Select
 SkipProcessing:
+        bSavingApp = False
 
         If bEncounteredError = True Then
             If sAppType = "new" Then
@@ -261,6 +265,12 @@ SkipProcessing:
 eTrap:
         If Err.Number Then
             mydebug.message("a", "goNFCAdd.---------- WARNING ERROR " & Err.Description, "")
+            If bSavingApp Then
+                bSavingApp = False
+                sMessage = "Error: Error saving icon file"
+                bEncounteredError = True
+                Resume SkipProcessing
+            End If
             Resume Next
         End If
     End Sub
@@ -378,6 +388,10 @@ eTrap:
                     oAppNewData = a
                 End If
             Next
+            If oAppNewData.name <> sAppToEdit Then
+                sMessage = "Error: App to edit was not found"
+                GoTo Form
+            End If
         Else
             sMessage = "Error: No app specified to edit"
             GoTo Form
@@ -385,6 +399,12 @@ eTrap:
 
         If Not IsNullOrBlank(nvQuery, "AppName") Then
             sAppName = seURLDecode(nvQuery("AppName"))
+            For Each a As datadir.NFCTEMPLATE.NfcApplication In appsinfile
+                If a.name = sAppName AndAlso a.name <> oAppNewData.name Then
+                    sMessage = "Error: An app with this name already exists"
+                    GoTo Form
+                End If
+            Next
         Else
             sMessage = "Error: No app name specified"
             GoTo Form
