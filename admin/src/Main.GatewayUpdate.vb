@@ -51,6 +51,9 @@ Partial Module Main
                 'error need a port
                 sMessage = "Error: Please enter a port for Proxy Server 1"
                 bErrors = True
+            ElseIf Not Integer.TryParse(sProxyPort1, Nothing) Then
+                sMessage = "Error: Please enter a numeric port for Proxy Server 1"
+                bErrors = True
             End If
         End If
 
@@ -62,6 +65,9 @@ Partial Module Main
             If String.IsNullOrWhiteSpace(sProxyPort2) Then
                 'error need a port
                 sMessage = "Error: Please enter a port for Proxy Server 2"
+                bErrors = True
+            ElseIf Not Integer.TryParse(sProxyPort2, Nothing) Then
+                sMessage = "Error: Please enter a numeric port for Proxy Server 2"
                 bErrors = True
             End If
         End If
@@ -405,7 +411,7 @@ eh:
         Dim sLoc As String = ""
         If bFromWizard = True Then
             'redirect
-            sLoc = sAdminURL & "?action=wizard&section=gateways&gateway=" & Gateway.guid & "&type=" & sGatewayType & "&senonce=" & sCookieNonce
+            sLoc = sAdminURL & "?action=wizard&section=gateways&gateway=" & If(Gateway Is Nothing, sGateway, Gateway.guid) & "&type=" & sGatewayType & "&senonce=" & sCookieNonce
 
             mydebug.message("a", "goGatewayUpdate.sending " & sLoc & " as redirect location", "")
             send_data("", sLoc)
@@ -413,7 +419,7 @@ eh:
         End If
 
         'redirect
-        sLoc = sAdminURL & "?action=gateways&gateway=" & Gateway.guid & "&type=" & sGatewayType & "&senonce=" & sCookieNonce
+        sLoc = sAdminURL & "?action=gateways&gateway=" & If(Gateway Is Nothing, sGateway, Gateway.guid) & "&type=" & sGatewayType & "&senonce=" & sCookieNonce
 
         mydebug.message("a", "goGatewayUpdate.sending " & sLoc & " as redirect location", "")
         send_data("", sLoc)
@@ -809,6 +815,10 @@ eh:
 
             Case Else
         End Select
+        If Gateway Is Nothing AndAlso bError = False Then
+            sJsonOut = "{""result"":""Error: unexpected input"", ""body"":""No Gateway to test found""}"
+            bError = True
+        End If
         If bError = False Then
             mydebug.message("a", "TestGateway.bTrial = " & bTrial, "")
             ' Any trial_licence set from blank credentials is replaced by the module's bTrial for
@@ -824,6 +834,8 @@ eh:
 
             'format json string and append all messages
             sJsonOut = "{""result"":""" & seURLEncode(GatewayConfig.logtest_result) & """, ""body"":""" & seURLEncode(GatewayConfig.logtest_body) & """}"
+        ElseIf String.IsNullOrEmpty(sJsonOut) Then
+            sJsonOut = "{""result"":""Error: unexpected input"", ""body"":""" & seURLEncode(sMessage) & """}"
         End If
 
         send_ajax_data(sJsonOut)
