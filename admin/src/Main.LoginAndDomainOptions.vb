@@ -102,7 +102,7 @@ PROC_22:
 
             For Each sTmp In sPostArr
 
-                If sTmp = "" Or sTmp = " " Then
+                If sTmp = "" Or sTmp = " " Or InStr(sTmp, "=") = 0 Then
                     Continue For
                 End If
                 ' Field names are case-sensitive: "userid" and "step" are lower case, while
