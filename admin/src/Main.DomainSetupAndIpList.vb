@@ -345,7 +345,7 @@ Error_Handler:
 
         ' A missing list file is created empty and the table is left empty.
         If Not My.Computer.FileSystem.FileExists(AppEnvironment.sDirData & "\CONTROL\REST_LIST") Then
-            File.Create(AppEnvironment.sDirData & "\CONTROL\REST_LIST")
+            File.Create(AppEnvironment.sDirData & "\CONTROL\REST_LIST").Close()
         Else
             Dim sFile As String
             sFile = getfile(AppEnvironment.sDirData & "\CONTROL\REST_LIST")
@@ -477,9 +477,9 @@ ErrorHandler:
 
             For Each lineItem As String In strArrayValue
                 For Each lineNew As Object In newList
-                    ' An entered address is not added when it contains the address part of any
-                    ' stored line.
-                    If lineItem.Contains(lineNew) Then
+                    ' An entered address is not added when it equals an address in the address
+                    ' part of any stored line.
+                    If Array.IndexOf(Split(lineNew, "*"), lineItem) >= 0 Then
                         AppendFlag = True
                     End If
 
