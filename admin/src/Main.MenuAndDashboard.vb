@@ -333,7 +333,7 @@ oops:
         sBuffer = getfile(sPath)
 
         sNas = oCrypt.Decrypt(sBuffer, AppEnvironment.sKey)
-        mydebug.message("a", "getnasname.sNas =  " & sNas, "")
+        mydebug.message("a", "getnasname.read client file for " & sIPAddress, "")
 
         aLines = Split(sNas, vbCrLf)
 
