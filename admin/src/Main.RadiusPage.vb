@@ -169,7 +169,7 @@ Partial Module Main
                         sAttributeType = "LDAP Number"
                 End Select
 
-                sAllAttributes = sAllAttributes & "<tr><td><div class=""checkbox""><label><input type=""checkbox"" name=""selected-nas"" value=""" & lineParts(0) & "/" & lineParts(1) & """/><span></span></label></div></td><td height=24>" & lineParts(0) & "</TD><TD height=24>" & lineParts(1) & "</TD><TD height=24>" & sAttributeType & "</TD><TD height=24>" & lineParts(3) & "</TD></TR>"
+                sAllAttributes = sAllAttributes & "<tr><td><div class=""checkbox""><label><input type=""checkbox"" name=""selected-nas"" value=""" & System.Net.WebUtility.HtmlEncode(lineParts(0) & "/" & lineParts(1)) & """/><span></span></label></div></td><td height=24>" & System.Net.WebUtility.HtmlEncode(lineParts(0)) & "</TD><TD height=24>" & System.Net.WebUtility.HtmlEncode(lineParts(1)) & "</TD><TD height=24>" & sAttributeType & "</TD><TD height=24>" & System.Net.WebUtility.HtmlEncode(lineParts(3)) & "</TD></TR>"
             End If
         Next
 
@@ -314,7 +314,7 @@ Partial Module Main
         End If
         If Key Is Nothing = False Then
             mydebug.message("a", "goRADIUSGET.Reading radius port", "")
-            sPort = Key.GetValue("port", 0)
+            sPort = Key.GetValue("port", "")
             If String.IsNullOrWhiteSpace(sPort) Then
                 sPort = "1812"
             End If
@@ -343,6 +343,7 @@ Partial Module Main
             If bFipsEnabled = True Then
                 sMessage &= "<br />" & "Error: Registry key HKEY_LOCAL_MACHINE" & vbCrLf & "SYSTEM\CurrentControlSet\Control\Lsa\FipsAlgorithmPolicy\Enabled is set to 1. Radius service will not work until it is set to 0."
             End If
+            Key.Close()
         End If
 
         mydebug.message("a", "goRADIUSGET.Checking for Microsoft NPS...", "")
