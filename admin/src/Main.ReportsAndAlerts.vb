@@ -38,10 +38,10 @@ Partial Module Main
                 mydebug.message("a", "goREPORT.Not using ajax", "")
                 sData = reportajax.workerthread()
                 If reportajax.bDownloadReport Then
-                    Console.Write("Content-Type: octet-stream" & vbCrLf)
-                    Console.Write("Content-Disposition: attachment; filename=""Report.csv""" & vbCrLf)
-                    Console.Write("Content-Length: " & Len(sData) & vbCrLf & vbCrLf)
                     Dim textEncoding As Encoding = Encoding.GetEncoding(AppEnvironment.sStringEncoding)
+                    Console.Write("Content-Type: application/octet-stream" & vbCrLf)
+                    Console.Write("Content-Disposition: attachment; filename=""Report.csv""" & vbCrLf)
+                    Console.Write("Content-Length: " & (textEncoding.GetPreamble().Length + textEncoding.GetByteCount(sData)) & vbCrLf & vbCrLf)
                     Dim writer As New StreamWriter(Console.OpenStandardOutput(), textEncoding)
                     writer.Write(sData)
                     writer.Close()
@@ -74,7 +74,7 @@ error_handler:
         mydebug.message("a", "goREPORTPROGRESS.Session:" & reportajax.sSessionID, "")
         sData = reportajax.ReadSessionFile()
         If sData.StartsWith("OK ") Then
-            Dim sReportURL As String = sAdminURL & "?action=report&domain=" & reportajax.sDomainName & "&report=" & reportajax.sReportName & "&ldapbase=" & reportajax.sLdapBase & "&customfilter=" & reportajax.sCustomFilter & "&sessionid=" & reportajax.sSessionID & "&senonce=" & sCookieNonce
+            Dim sReportURL As String = sAdminURL & "?action=report&domain=" & reportajax.sDomainName & "&report=" & reportajax.sReportName & "&ldapbase=" & reportajax.sLdapBase & "&custom=" & reportajax.sCustomFilter & "&sessionid=" & reportajax.sSessionID & "&senonce=" & sCookieNonce
             mydebug.message("a", "goREPORTPROGRESS.sending " & sReportURL & " as redirect location", "")
             send_data("OK " & sReportURL, "")
         Else
