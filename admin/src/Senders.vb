@@ -46,7 +46,7 @@ Public Class Senders
         For i = 0 To aLines.GetUpperBound(0)
             sLine = aLines(i)
             If InStr(sLine, "@") <> 0 Then
-                If sLine.StartsWith(Sender) Then
+                If sLine.StartsWith(Sender & ",") Then
                     aLines(i) = ""
                     mydebug.message("a", "Delete.deleting sender " & Sender)
                     bFound = True
@@ -77,6 +77,10 @@ Public Class Senders
         Dim oSWs As New StreamWriter(sDataDir & "\CONTROL\SENDERS")
         oSWs.Write(sEncrypt)
         oSWs.Close()
+        If oSWs Is Nothing Then
+            Delete = "ERR, Could not write SENDERS file"
+            Exit Function
+        End If
         bFound = True
         Delete = "OK"
         Exit Function
@@ -113,7 +117,7 @@ eh:
         For i = 0 To aLines.GetUpperBound(0)
             sLine = aLines(i)
             If InStr(sLine, "@") <> 0 Then
-                If sLine.StartsWith(Sender) Then
+                If sLine.StartsWith(Sender & ",") Then
                     ' The whole line becomes "Sender,ENABLED", so the lowercased argument replaces
                     ' whatever followed the matched prefix.
                     aLines(i) = Sender & ",ENABLED"
@@ -141,6 +145,10 @@ eh:
         Dim oSWs As New StreamWriter(sDataDir & "\CONTROL\SENDERS")
         oSWs.Write(sEncrypt)
         oSWs.Close()
+        If oSWs Is Nothing Then
+            Enable = "ERR, Could not write SENDERS file"
+            Exit Function
+        End If
         Enable = "OK"
         Exit Function
 eh:
@@ -176,7 +184,7 @@ eh:
         For i = 0 To aLines.GetUpperBound(0)
             sLine = aLines(i)
             If InStr(sLine, "@") <> 0 Then
-                If sLine.StartsWith(Sender) Then
+                If sLine.StartsWith(Sender & ",") Then
                     aLines(i) = Sender & ",DISABLED"
                     mydebug.message("a", "Disable.Disabling sender " & Sender)
                     bFound = True
@@ -203,6 +211,10 @@ eh:
         Dim oSWs As New StreamWriter(sDataDir & "\CONTROL\SENDERS")
         oSWs.Write(sEncrypt)
         oSWs.Close()
+        If oSWs Is Nothing Then
+            Disable = "ERR, Could not write SENDERS file"
+            Exit Function
+        End If
         Disable = "OK"
         Exit Function
 eh:
@@ -235,12 +247,12 @@ eh:
         Dim bFirst As Boolean = False
         Dim sLine As String
         Dim i As Integer
-        ' These are the same steps as Enable: a prefix match is switched to ENABLED, and otherwise
+        ' These are the same steps as Enable: a matching line is switched to ENABLED, and otherwise
         ' a new line is appended.
         For i = 0 To aLines.GetUpperBound(0)
             sLine = aLines(i)
             If InStr(sLine, "@") <> 0 Then
-                If sLine.StartsWith(Sender) Then
+                If sLine.StartsWith(Sender & ",") Then
                     aLines(i) = Sender & ",ENABLED"
                     mydebug.message("a", "Add.Sender already exists, enabling " & Sender)
                     bFound = True
@@ -265,6 +277,10 @@ eh:
         Dim oSWs As New StreamWriter(sDataDir & "\CONTROL\SENDERS")
         oSWs.Write(sEncrypt)
         oSWs.Close()
+        If oSWs Is Nothing Then
+            Add = "ERR, Could not write SENDERS file"
+            Exit Function
+        End If
         Add = "OK"
         Exit Function
 eh:
@@ -337,6 +353,10 @@ eh:
         Dim oSWs As New StreamWriter(sDataDir & "\CONTROL\UNUSED")
         oSWs.Write(sUnused)
         oSWs.Close()
+        If oSWs Is Nothing Then
+            AddDomain = "ERR, Could not write UNUSED file"
+            Exit Function
+        End If
         AddDomain = "OK"
         Exit Function
 eh:
@@ -407,6 +427,10 @@ eh:
         Dim oSWu As New StreamWriter(sDataDir & "\CONTROL\UNUSED")
         oSWu.Write(sUnused)
         oSWu.Close()
+        If oSWu Is Nothing Then
+            DeleteDomain = "ERR, Could not write UNUSED file"
+            Exit Function
+        End If
 
         'Now senders
         aLines = Split(sSenders, vbCrLf)
@@ -415,7 +439,7 @@ eh:
             sLine = aLines(i)
             If InStr(sLine, "@") <> 0 Then
                 mydebug.message("a", "DeleteDomain.checking line " & sLine)
-                If InStr(aLines(i), "@" & Domain) <> 0 Then
+                If InStr(aLines(i), "@" & Domain & ",") <> 0 Then
                     aLines(i) = ""
                     mydebug.message("a", "DeleteDomain.Found line in SENDERS, deleting")
                     bFound = True
@@ -438,6 +462,10 @@ eh:
         Dim oSWs As New StreamWriter(sDataDir & "\CONTROL\SENDERS")
         oSWs.Write(sEncrypt)
         oSWs.Close()
+        If oSWs Is Nothing Then
+            DeleteDomain = "ERR, Could not write SENDERS file"
+            Exit Function
+        End If
         DeleteDomain = "OK"
         Exit Function
 eh:
@@ -476,7 +504,7 @@ eh:
         For i = 0 To aLines.GetUpperBound(0)
             sLine = aLines(i)
             If InStr(sLine, "@") <> 0 Then
-                If InStr(sLine, "@" & Domain) > 0 Then
+                If InStr(sLine, "@" & Domain & ",") > 0 Then
                     sUser = Left(sLine, InStr(sLine, ",") - 1)
                     mydebug.message("a", "EnableDomain.Enabling sender " & sUser)
                     aLines(i) = sUser & ",ENABLED"
@@ -501,6 +529,10 @@ eh:
         Dim oSWs As New StreamWriter(sDataDir & "\CONTROL\SENDERS")
         oSWs.Write(sEncrypt)
         oSWs.Close()
+        If oSWs Is Nothing Then
+            EnableDomain = "ERR, Could not write SENDERS file"
+            Exit Function
+        End If
         EnableDomain = "OK"
         Exit Function
 eh:
@@ -543,7 +575,7 @@ eh:
         For i = 0 To aLines.GetUpperBound(0)
             sLine = aLines(i)
             If InStr(sLine, "@") <> 0 Then
-                If InStr(sLine, "@" & Domain) > 0 Then
+                If InStr(sLine, "@" & Domain & ",") > 0 Then
                     sUser = Left(sLine, InStr(sLine, ",") - 1)
                     mydebug.message("a", "DisableDomain.Enabling sender " & sUser)
                     aLines(i) = sUser & ",DISABLED"
@@ -568,6 +600,10 @@ eh:
         Dim oSWs As New StreamWriter(sDataDir & "\CONTROL\SENDERS")
         oSWs.Write(sEncrypt)
         oSWs.Close()
+        If oSWs Is Nothing Then
+            DisableDomain = "ERR, Could not write SENDERS file"
+            Exit Function
+        End If
         DisableDomain = "OK"
         Exit Function
 eh:
