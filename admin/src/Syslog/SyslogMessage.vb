@@ -81,37 +81,37 @@ Public Enum Facility
     ''' </summary>
     Cron = 9
     ''' <summary>
-    ''' Local use 0 (10)
+    ''' Local use 0 (16)
     ''' </summary>
-    Local0 = 10
+    Local0 = 16
     ''' <summary>
-    ''' Local use 1 (11)
+    ''' Local use 1 (17)
     ''' </summary>
-    Local1 = 11
+    Local1 = 17
     ''' <summary>
-    ''' Local use 2 (12)
+    ''' Local use 2 (18)
     ''' </summary>
-    Local2 = 12
+    Local2 = 18
     ''' <summary>
-    ''' Local use 3 (13)
+    ''' Local use 3 (19)
     ''' </summary>
-    Local3 = 13
+    Local3 = 19
     ''' <summary>
-    ''' Local use 4 (14)
+    ''' Local use 4 (20)
     ''' </summary>
-    Local4 = 14
+    Local4 = 20
     ''' <summary>
-    ''' Local use 5 (15)
+    ''' Local use 5 (21)
     ''' </summary>
-    Local5 = 15
+    Local5 = 21
     ''' <summary>
-    ''' Local use 6 (16)
+    ''' Local use 6 (22)
     ''' </summary>
-    Local6 = 16
+    Local6 = 22
     ''' <summary>
-    ''' Local use 7 (17)
+    ''' Local use 7 (23)
     ''' </summary>
-    Local7 = 17
+    Local7 = 23
 End Enum
 
 End Namespace
