@@ -119,8 +119,8 @@ Class YubiKeyAuthenticator
         '******************************************************************
         Dim i As Integer
         For i = 1 To lTimeout
-            If sResponse = "" Then
-                'no response yet
+            If Not (sResponse1 + sResponse2 + sResponse3 + sResponse4 + sResponse5).Contains("OK") AndAlso (t1.IsAlive OrElse t2.IsAlive OrElse t3.IsAlive OrElse t4.IsAlive OrElse t5.IsAlive) Then
+                'no ok response yet and servers still answering
                 mydebug.message("a", sLogPrefix + "yubikey.auth.no response from any servers yet", "")
 
             Else
