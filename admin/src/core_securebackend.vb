@@ -179,6 +179,7 @@ Public Class reportajax
     Private envm As EnvironmentConfig = New EnvironmentConfig
     Private secommon As secommon = New secommon(envm)
     Private sCookieNonce As String = ""
+    Private lockStream As FileStream = Nothing
 
     Public Function GetFilename() As String
         Return AppEnvironment.sDirData & "\LOCALADMINTMP\session" & sSessionID & ".txt"
@@ -190,14 +191,19 @@ Public Class reportajax
     ''' There is no time limit: this waits for as long as the lock file exists.
     ''' </summary>
     Public Sub LockSessionFile()
-        While (File.Exists(GetLockFilename))
-            Thread.Sleep(50)
+        While True
+            Try
+                lockStream = New FileStream(GetLockFilename, FileMode.CreateNew, FileAccess.Write, FileShare.None, 1, FileOptions.DeleteOnClose)
+                Exit While
+            Catch ex As IOException When Not TypeOf ex Is DirectoryNotFoundException
+                Thread.Sleep(50)
+            End Try
         End While
-        File.WriteAllText(GetLockFilename, "lock")
     End Sub
     Public Sub UnlockSessionFile()
         Try
-            File.Delete(GetLockFilename)
+            If lockStream IsNot Nothing Then lockStream.Dispose()
+            lockStream = Nothing
         Catch ex As Exception
 
         End Try
@@ -259,6 +265,7 @@ Public Class reportajax
         Dim sDays2 As String = ""
         For Each q In query
             Dim a() As String = q.Split("="c)
+            If a.Length < 2 Then a = {a(0), ""}
             Select Case a(0).ToLower
                 Case "action"
                     If a(1).ToLower = "reportprogress" Then bDefiniteProgressReportRequest = True
@@ -293,7 +300,7 @@ Public Class reportajax
         If Not bDefiniteProgressReportRequest Then
             If sDomainName Is Nothing Then Return "ERR No domain"
             If sReportName Is Nothing Then Return "ERR No report name"
-            reporttype = [Enum].Parse(GetType(report.eReportType), sReportName)
+            If Not [Enum].TryParse(sReportName, reporttype) Then Return "ERR Invalid report name"
             ' Both day-based report types fill the same iDays field. Each one reads its own query
             ' key.
             If reporttype = report.eReportType.UsersNotAuthInLastXXDays Then
@@ -325,7 +332,7 @@ Public Class reportajax
         ' For example, a raw value of 9000000 gives 1000001.
         sSessionID = (1000000 + CInt(BitConverter.ToUInt32(bytes, 0) Mod 8999999UI)).ToString
 
-        Dim p As New Process
+        Using p As New Process
         p.StartInfo.FileName = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "admin.exe")
         ' The whole query string goes as one quoted argument, so '&' and spaces reach the worker
         ' unsplit.
@@ -338,6 +345,7 @@ Public Class reportajax
             WriteSessionFile("ERR " & ex.Message)
             Return False
         End Try
+        End Using
 
         Return True
     End Function
@@ -489,7 +497,7 @@ Public Class reportajax
         Public Overrides Sub setProgress(value As Integer)
             ' If setProgressMax has not been called, the total is 0 and the bar falls back to a
             ' scale of 25.
-            If ra.sSessionID <> "0" Then ra.WriteSessionFile("PROGRESS " & ra.GenerateProgessBar(value, progressmax))
+            If ra.sSessionID IsNot Nothing AndAlso ra.sSessionID <> "0" Then ra.WriteSessionFile("PROGRESS " & ra.GenerateProgessBar(value, progressmax))
 
 
         End Sub
