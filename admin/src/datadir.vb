@@ -106,6 +106,9 @@ Class datadir
     End Function
     Friend Function Hash(ByVal filename As String, ByVal Optional hashalgorithm As System.Security.Cryptography.HashAlgorithm = Nothing) As String
         Dim bites() As Byte = getfilebytes(filename)
+        If bites Is Nothing Then
+            Return ""
+        End If
         If hashalgorithm Is Nothing Then
             hashalgorithm = New System.Security.Cryptography.SHA256CryptoServiceProvider
         End If
