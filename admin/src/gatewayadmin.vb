@@ -269,6 +269,7 @@ Public Class gatewayadmin
         Dim hl As HandlerList = Nothing
 
         For Each h As Handler In hc
+            hl = Nothing
             Select Case h.type
                 Case Handler.HandlerType.EMAIL
                 Case Handler.HandlerType.WEB
@@ -537,7 +538,7 @@ ErrorHandler:
                 prefix = "MailSMS"
                 ' Appends the address domain including the "@". For example, "user@host" gives
                 ' "MailSMS@host".
-                If ((hm.sAddressTemplate IsNot Nothing AndAlso hm.sAddressTemplate.Length > 0) And hm.sAddressTemplate.Contains("@")) Then
+                If ((hm.sAddressTemplate IsNot Nothing AndAlso hm.sAddressTemplate.Length > 0) AndAlso hm.sAddressTemplate.Contains("@")) Then
                     prefix += hm.sAddressTemplate.Substring(hm.sAddressTemplate.IndexOf("@"))
                 End If
 
