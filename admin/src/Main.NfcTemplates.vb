@@ -101,8 +101,8 @@ Partial Module Main
         hiddenhtml = "<table class=""table""><thead><tr><th>Name</th><th>Value</th><th>Include</th></tr></thead><tbody>"
         For Each item As KeyValuePair(Of String, Object) In parsedhidden
             Dim shtml As String
-            shtml = "<div class=""checkbox""><label><input type=""checkbox"" name=""IncludedHiddenFields"" value=""" & item.Key & """ checked /><span></span></label></div>"
-            hiddenhtml = hiddenhtml & String.Format("<tr><td>{0}</td><td>{1}</td><td>{2}</td></tr>", item.Key, item.Value.ToString, shtml)
+            shtml = "<div class=""checkbox""><label><input type=""checkbox"" name=""IncludedHiddenFields"" value=""" & HttpUtility.HtmlEncode(item.Key) & """ checked /><span></span></label></div>"
+            hiddenhtml = hiddenhtml & String.Format("<tr><td>{0}</td><td>{1}</td><td>{2}</td></tr>", HttpUtility.HtmlEncode(item.Key), HttpUtility.HtmlEncode(item.Value.ToString), shtml)
         Next item
         hiddenhtml = hiddenhtml & "</tbody></table>"
 
@@ -126,7 +126,7 @@ Partial Module Main
             shtml2 = shtml2.Replace("$PASSWORDHELPER$", "Will contain <span class=""input-content-box"">Password</span>")
             shtml2 = shtml2.Replace("$PASSCODEHELPER$", "Will contain <span class=""input-content-box"">Passcode</span><span class=""input-content-box"">Passcode2</span>")
         End If
-        shtml2 = shtml2.Replace("$PASSCODE$", sPasscode)
+        shtml2 = secommon.SafeHTMLReplace(shtml2, "$PASSCODE$", sPasscode)
 
         shtml2 = shtml2.Replace("$HIDDENFIELDSTABLE$", hiddenhtml)
         shtml2 = shtml2.Replace("$HIDDENFIELDS$", seURLEncode(shiddenfields))
@@ -227,7 +227,7 @@ eh:
         sbody.SetAttributeValue("onload", "document.formLogin.submit();")
 
         sform = stemplatefile.CreateElement("form")
-        sform.SetAttributeValue("action", seURLDecode(sFormAction))
+        sform.SetAttributeValue("action", sFormAction)
         sform.SetAttributeValue("name", "formLogin")
         sform.SetAttributeValue("method", "POST")
         If Not String.IsNullOrEmpty(sEncType) Then
@@ -267,9 +267,10 @@ eh:
 
         sbody.AppendChild(sform)
 
-        Dim includedparsedhidden As List(Of String) = sIncludedhiddenfields.Split(",").ToList
+        Dim includedparsedhidden As List(Of String) = sIncludedhiddenfields.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList
 
         For Each hiddenfield As String In includedparsedhidden
+            If parsedhidden Is Nothing OrElse Not parsedhidden.ContainsKey(hiddenfield) Then Continue For
             Dim shidden As HtmlAgilityPack.HtmlNode
             shidden = stemplatefile.CreateElement("input")
             shidden.SetAttributeValue("type", "hidden")
@@ -342,7 +343,9 @@ eh:
 eh:
         If Err.Number <> 0 Then
             mydebug.message("a", "goNFCTemplateComplete.---------- WARNING ERROR " & Err.Description, "")
-            Resume Next
+            sMessage = "Error: Error creating NFC template"
+            send_data("", sAdminURL & "?action=nfc&senonce=" & sCookieNonce)
+            Exit Sub
         End If
     End Sub
 
