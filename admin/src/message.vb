@@ -24,8 +24,7 @@ Friend Class Message
     '=====================================================================
     '=====================================================================
     Public Sub [Delete]()
-        ' Any error is logged, and execution resumes at the statement after the one that failed,
-        ' so later steps still run.
+        ' Any error is logged, and the remaining steps are skipped.
         On Error GoTo ErrorHandler
         Dim sFile As String
         Dim sMailBoxFile As String
@@ -82,26 +81,28 @@ Friend Class Message
         sContent = oCrypt.Decrypt(sContent, AppEnvironment.sKey)
         aFile = Split(sContent, vbCrLf)
         'Get the list of recipients waiting, array location 1
-        sRecipientList = aFile(1)
+        ' The line is "RECIPIENT_LIST:" followed by the entries, each ending in one space.
+        Dim sLabel As String = Left(aFile(1), InStr(aFile(1), ":"))
+        sRecipientList = Mid(aFile(1), Len(sLabel) + 1)
         If sFlag = "STORE" Then
             ' In STORE mode the entries are the recipient followed by one space.
-            sRecipientList = Replace(sRecipientList, sRecipient & " ", "")
+            sRecipientList = Mid(Replace(" " & sRecipientList, " " & sRecipient & " ", " "), 2)
         Else
-            ' This takes the text from the first match of the recipient up to and including the
-            ' next space. For example, "a1 bob2 c3 " with recipient "bob" gives "bob2 ", which
-            ' leaves "a1 c3 ".
-            sItemToRemove = Mid(sRecipientList, InStr(sRecipientList, sRecipient))
+            ' This takes the first entry "recipient:..." up to and including the next space. For
+            ' example, "a:1 bob:2 c:3 " with recipient "bob" gives "bob:2 ", which leaves "a:1 c:3 ".
+            Dim iStart As Integer = InStr(" " & sRecipientList, " " & sRecipient & ":")
+            If iStart > 0 Then sItemToRemove = Mid(sRecipientList, iStart)
             sItemToRemove = Left(sItemToRemove, InStr(sItemToRemove, " "))
             ' If no space follows the match, Left returns an empty string and the list stays
             ' unchanged.
             If Len(sItemToRemove) > 0 Then
-                sRecipientList = Replace(sRecipientList, sItemToRemove, "")
+                sRecipientList = Mid(Replace(" " & sRecipientList, " " & sItemToRemove, " "), 2)
             End If
         End If
 
         mydebug.message("a", "message.delete.Updated RECIPIENT_LIST=" & sRecipientList, "")
 
-        aFile(1) = sRecipientList
+        aFile(1) = sLabel & sRecipientList
         sContent = Join(aFile, vbCrLf)
         sContent = oCrypt.Encrypt(sContent, AppEnvironment.sKey)
         iFileNo = FreeFile()
@@ -113,7 +114,7 @@ Friend Class Message
 ErrorHandler:
         If Err.Number <> 0 Then
             mydebug.message("a", "message.delete.---------- WARNING ERROR " & Err.Description, "")
-            Resume Next
+            Exit Sub
         End If
     End Sub ' /message.Delete
 
@@ -158,7 +159,7 @@ ErrorHandler:
 ErrorHandler:
         If Err.Number <> 0 Then
             mydebug.message("a", "message.cleanup.---------- WARNING ERROR " & Err.Description, "")
-            Resume Next
+            Exit Sub
         End If
     End Sub   ' /message.Cleanup
     '=====================================================================
