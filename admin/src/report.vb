@@ -593,6 +593,7 @@ retry_runreport:
                 ri.setStatus("Report Stopped")
                 Application.DoEvents()
                 ri.setProgress(0)
+                SearchResultCollection.Dispose()
                 Exit Sub
             End If
             If Left(seldap.sLdapType, 2) = "AD" Then
@@ -618,6 +619,7 @@ retry_runreport:
 
             sLogin = Search.Properties(seldap.sLdapUserIDAttribute).Item(0)
             mydebug.message("a", "report.runreport.Login=" & sLogin, "")
+            sUserEMail = ""
             sUserEMail = Search.Properties(seldap.sLdapMailAttribute).Item(0)
             mydebug.message("a", "report.runreport.eMail=" & sUserEMail, "")
 
@@ -759,6 +761,7 @@ retry_runreport:
             End If
 
             If ReportType = eReportType.UsersSendingViaPrivateMobile Or ReportType = eReportType.UsersSendingViaPublicMobile Then  'find the users mobile number
+                sMobileNumber = ""
                 If bPrivate = True Then
                     seldap.getonepropertymulti(sDN, seldap.sLdapAttribute2, 2, False)
                     Dim privatestring As String = seldap.LDAPValue
@@ -1218,7 +1221,7 @@ transfer1:
                     If bMobile = True Then sSendMethod = "Public Mobile" : GoTo transfer
                     If bPrivate = True Then sSendMethod = "Private Mobile" : GoTo transfer
 transfer:
-                    sReportOutput += sDomainName2 & "," & sFirstName & "," & sSurname & "," & sLogin & "," & sMobileNumber & "," & sUserEMail & "," & sline & "," & sDepartment2 & "," & sLocation2 & "," & sSendMethod & vbCrLf
+                    sReportOutput += sDomainName2 & "," & sFirstName & "," & sSurname & "," & sLogin & "," & sUserEMail & "," & sline & "," & sLastEventType & "," & sDepartment2 & "," & sLocation2 & "," & sSendMethod & vbCrLf
                     sReportOutputShort += sLogin & "," & sMobileNumber & vbCrLf
                     HtmlOutput += "<tr><td>" & HttpUtility.HtmlEncode(sDomainName2) & "</td>"
                     HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</td>"
@@ -1334,6 +1337,7 @@ skip:
             Application.DoEvents()
             iRecord2 += 1
         Next
+        SearchResultCollection.Dispose()
 
         If ReportType = eReportType.All_Managed_Users_CSP Then
             For Each pair As KeyValuePair(Of String, Integer) In dAllDomains
