@@ -65,7 +65,7 @@ Public Class seradius
             Next
         End If
         On Error GoTo L2
-        udpSocket = New Socket(AddressFamily.InterNetwork,
+        udpSocket = New Socket(server.AddressFamily,
         SocketType.Dgram, ProtocolType.Udp)
         ' create must run before the reply is checked, because it sets bytAuthenticator and
         ' bytSessionID.
@@ -81,6 +81,7 @@ Public Class seradius
             End While
             If udpSocket.Available = 0 Then
                 mydebug.message("a", "seradius.send.error connection timed out")
+                udpSocket.Close()
                 Return "ERR,Connection Timed Out"
             End If
             ' One UDP datagram arrives whole, so the buffer is sized to the bytes now available.
@@ -88,6 +89,7 @@ Public Class seradius
             bytes = udpSocket.ReceiveFrom(receive, 0, udpSocket.Available, 0, ipPeer)
         Else
             mydebug.message("a", "seradius.send.error trying to send data to " & sServerAddress)
+            udpSocket.Close()
             Return "ERR,Failed to send data to " & sServerAddress
         End If
         udpSocket.Close()
@@ -144,7 +146,7 @@ Public Class seradius
         For i = 0 To bytBufferMD5.Length - 1
             out = out & Hex(bytBufferMD5(i)) & " "
         Next
-        mydebug.message("a", "seradius.send.Hex of Received data with sent authenticator and secret=" & out)
+        mydebug.message("a", "seradius.send.Hex of Received data with sent authenticator and secret=", out)
         bytHashedSharedSecret = MD5Hasher.ComputeHash(bytBufferMD5)
         out = ""
         For i = 0 To bytHashedSharedSecret.Length - 1
@@ -198,6 +200,16 @@ L2:
         Catch
             Return False
         End Try
+    End Function
+    ''' <summary>
+    ''' Returns the 16 bytes of the encoded password starting at iStart, padded with zero bytes.
+    ''' </summary>
+    Private Shared Function PasswordBlock(ByVal bytAll() As Byte, ByVal iStart As Integer) As Byte()
+        Dim bytBlock(15) As Byte
+        For n As Integer = 0 To 15
+            If iStart + n < bytAll.Length Then bytBlock(n) = bytAll(iStart + n)
+        Next
+        Return bytBlock
     End Function
     ''' <summary>
     ''' Walks the attributes after the 20-byte header. Each one is type, length, then a value of
@@ -394,7 +406,7 @@ L0:
         '***************************************************************
         mydebug.message("a", "seradius.create.password string value=", sPassword)
         'MD5 hash of SharedSecret & authenticator buffer  
-        Dim iSharedSecretLen As Integer = Len(sSharedSecret)
+        Dim iSharedSecretLen As Integer = e.GetByteCount(sSharedSecret)
         Dim bytSharedSecret(iSharedSecretLen) As Byte
         Dim bytHashedSharedSecret(15) As Byte
         Dim MD5Hasher As New System.Security.Cryptography.MD5CryptoServiceProvider()
@@ -413,7 +425,7 @@ L0:
         For i = 0 To UBound(bytBufferMD5)
             sOut = sOut & Hex(bytBufferMD5(i)) & " "
         Next
-        mydebug.message("a", "seradius.create.Hex SharedSecret & Authenticator=" & sOut)
+        mydebug.message("a", "seradius.create.Hex SharedSecret & Authenticator=", sOut)
         bytHashedSharedSecret = MD5Hasher.ComputeHash(bytBufferMD5)
         'end MD5 hash of SharedSecret & RequestAuthenticator buffer
         sOut = ""
@@ -426,17 +438,18 @@ L0:
         Dim sPassword3 As String = ""
         Dim sPassword4 As String = ""
         Dim iHowManyPasswords As Integer = 1
-        ' The password is split into 16-character blocks, at most four. Characters past the 64th
+        Dim bytPasswordAll() As Byte = e.GetBytes(sPassword)
+        ' The encoded password is split into 16-byte blocks, at most four. Bytes past the 64th
         ' are not sent.
-        If sPassword.Length > 16 Then
+        If bytPasswordAll.Length > 16 Then
             iHowManyPasswords = 2
             sPassword1 = Left(sPassword, 16)
             sPassword2 = Mid(sPassword, 17, 16)
-            If sPassword.Length > 32 Then
+            If bytPasswordAll.Length > 32 Then
                 sPassword3 = Mid(sPassword, 33, 16)
                 iHowManyPasswords = 3
             End If
-            If sPassword.Length > 48 Then
+            If bytPasswordAll.Length > 48 Then
                 sPassword4 = Mid(sPassword, 49, 16)
                 iHowManyPasswords = 4
             End If
@@ -448,15 +461,15 @@ L0:
         mydebug.message("a", "seradius.create.password3=", sPassword3)
         mydebug.message("a", "seradius.create.password4=", sPassword4)
         'lets convert the passwords to byte arrays (be carful not to enter more than 16 chars as it only is a 16 byte array)
-        Dim bytPassword1() As Byte = e.GetBytes(sPassword1)
+        Dim bytPassword1() As Byte = PasswordBlock(bytPasswordAll, 0)
         ' Each block is padded with zero bytes to exactly 16, as the hiding scheme requires whole
         ' 16-byte blocks.
         ReDim Preserve bytPassword1(15)
-        Dim bytPassword2() As Byte = e.GetBytes(sPassword2)
+        Dim bytPassword2() As Byte = PasswordBlock(bytPasswordAll, 16)
         ReDim Preserve bytPassword2(15)
-        Dim bytPassword3() As Byte = e.GetBytes(sPassword3)
+        Dim bytPassword3() As Byte = PasswordBlock(bytPasswordAll, 32)
         ReDim Preserve bytPassword3(15)
-        Dim bytPassword4() As Byte = e.GetBytes(sPassword4)
+        Dim bytPassword4() As Byte = PasswordBlock(bytPasswordAll, 48)
         ReDim Preserve bytPassword4(15)
         If mydebug.bDebug = True Then
             sOut = ""
@@ -517,7 +530,7 @@ L0:
             For i = 0 To UBound(bytBufferMD52)
                 sOut = sOut & Hex(bytBufferMD52(i)) & " "
             Next
-            mydebug.message("a", "seradius.create.Hex SharedSecret & Second Password XOR=" & sOut)
+            mydebug.message("a", "seradius.create.Hex SharedSecret & Second Password XOR=", sOut)
             Dim bytHashedSharedSecret2(15) As Byte
             bytHashedSharedSecret2 = MD5Hasher.ComputeHash(bytBufferMD52)
             sOut = ""
@@ -556,7 +569,7 @@ L0:
             For i = 0 To UBound(bytBufferMD53)
                 sOut = sOut & Hex(bytBufferMD53(i)) & " "
             Next
-            mydebug.message("a", "seradius.create.Hex SharedSecret & Third Password XOR=" & sOut)
+            mydebug.message("a", "seradius.create.Hex SharedSecret & Third Password XOR=", sOut)
             Dim bytHashedSharedSecret3(15) As Byte
             bytHashedSharedSecret3 = MD5Hasher.ComputeHash(bytBufferMD53)
             sOut = ""
@@ -592,7 +605,7 @@ L0:
             For i = 0 To UBound(bytBufferMD54)
                 sOut = sOut & Hex(bytBufferMD54(i)) & " "
             Next
-            mydebug.message("a", "seradius.create.Hex SharedSecret & Fourth Password XOR=" & sOut)
+            mydebug.message("a", "seradius.create.Hex SharedSecret & Fourth Password XOR=", sOut)
             Dim bytHashedSharedSecret4(15) As Byte
             bytHashedSharedSecret4 = MD5Hasher.ComputeHash(bytBufferMD54)
             sOut = ""
