@@ -102,7 +102,8 @@ Exit Function
 err_:
     If Err.Number Then
         mydebug.message("a", "smpp: bind.---------- WARNING ERROR " & Err.Description & Err.Number, "")
-        Resume Next
+        closeClient()
+        bind = "ERROR, " & Err.Description
     End If
     End Function
 
@@ -129,9 +130,9 @@ err_:
         SubmittedSms = client.PrepareSubmit(eSubmitMode, Byte.Parse(sSrcAdrTON), Byte.Parse(sSrcAdrNPI), sSrcAdr, Byte.Parse(sDestAdrTON), Byte.Parse(sDestAdrNPI), sDestAdr, eDataCoding, sMessage)
 
         For Each Sms As SubmitSm In SubmittedSms
-            ' Validity is two days after the local time now: twelve date and time digits, then
+            ' Validity is two days after the UTC time now: twelve date and time digits, then
             ' "000+", making the 16-character absolute time form of SMPP.
-            Sms.ValidityPeriod = DateTime.Now.AddDays(2D).ToString("yyMMddhhmmss000+")
+            Sms.ValidityPeriod = DateTime.UtcNow.AddDays(2D).ToString("yyMMddHHmmss000+")
             If bMessageOverwrite Then
                 Sms.ProtocolId = 67
             End If
@@ -147,6 +148,9 @@ err_:
             mydebug.message("a", "smpp.Message sent OK", "")
             mydebug.message("a", "smpp.MessageID=" & lSubmitSmResp.Item(0).MessageId, "")
             send = "OK"
+        ElseIf lSubmitSmResp.Count = 0 Then
+            mydebug.message("a", "smpp.Error sending message, no response", "")
+            send = "ERROR sending message, no response"
         Else
             mydebug.message("a", "smpp.Error sending message, Error=" & lSubmitSmResp(0).Status.ToString, "")
             send = "ERROR sending message Error=" & lSubmitSmResp(0).Status.ToString
@@ -155,7 +159,7 @@ Exit Function
 err_:
     If Err.Number Then
         mydebug.message("a", "smpp.send.---------- WARNING ERROR " & Err.Description & Err.Number, "")
-        Resume Next
+        send = "ERROR " & Err.Description
     End If
     End Function
 
@@ -189,9 +193,24 @@ Exit Function
 err_:
     If Err.Number Then
         mydebug.message("a", "smpp.disconnect.---------- WARNING ERROR " & Err.Description & Err.Number, "")
+        disconnect = "ERROR, " & Err.Description
+        ' Going on reaches the Disconnect calls, so the connection is still closed.
         Resume Next
     End If
     End Function
+
+    Private Sub closeClient()
+        Try
+            If client.Status = ConnectionStatus.Bound Then
+                client.UnBind()
+            End If
+            If client.Status = ConnectionStatus.Connected Then
+                client.Disconnect()
+            End If
+        Catch ex As Exception
+            mydebug.message("a", "smpp.closeClient.error:" & ex.Message, "")
+        End Try
+    End Sub
 
     Private Function GetSubmitMode() As SubmitMode
         GetSubmitMode = SubmitMode.Default
