@@ -192,7 +192,7 @@ eH:
         If ComputeOtp() = sNextPasscodeToCheck Then
             mydebug.message("softtoken.checknexttoken.passcode authenticated OK")
             Dim ts As TimeSpan = DateTime.UtcNow - New DateTime(1970, 1, 1)
-            iDrift = -(ts.TotalSeconds / iTokenPeriod - ulCount)
+            iDrift = -(Math.Floor(ts.TotalSeconds / iTokenPeriod) - ulCount)
             mydebug.message("softtoken.checknexttoken.drift set to " & iDrift)
             SetInfo()
             Return "OK,Accepted"
@@ -498,7 +498,7 @@ eH:
             Else
                 'increment to next count based on local time
                 Dim ts As TimeSpan = DateTime.UtcNow - New DateTime(1970, 1, 1)
-                ulCount = ts.TotalSeconds / iTokenPeriod + iDrift
+                ulCount = Math.Floor(ts.TotalSeconds / iTokenPeriod) + iDrift
                 mydebug.message("softtoken.oath.ulCount=" & ulCount)
             End If
         Else
@@ -524,10 +524,11 @@ eH:
         Dim offset As Integer = bytHash(bytHash.Length - 1) And &HF
         Dim binary As UInteger = ((bytHash(offset) And &H7F) << 24) Or ((bytHash(offset + 1) And &HFF) << 16) Or ((bytHash(offset + 2) And &HFF) << 8) Or bytHash(offset + 3) And &HFF And &H7FFFFFFF
 
-        Dim sOTP As String = CStr(binary Mod 1000000)
-        If sOTP.Length < 6 Then
+        Dim iDigits As Integer = If(b8DigitCode, 8, 6)
+        Dim sOTP As String = CStr(binary Mod If(b8DigitCode, 100000000UI, 1000000UI))
+        If sOTP.Length < iDigits Then
             Dim s0 As String = ""
-            For i As Integer = 1 To 6 - sOTP.Length
+            For i As Integer = 1 To iDigits - sOTP.Length
                 s0 &= "0"
             Next
             sOTP = s0 & sOTP
@@ -589,7 +590,7 @@ eH:
         Dim ch As Char
         Do While i < s.Length
             ch = s_chars(i)
-            If (ch.Equals("%"c)) Then
+            If (ch.Equals("%"c)) AndAlso (i + 1 < s.Length) Then
                 ch = s_chars((i + 1))
                 If (ch.Equals("u"c)) Then
                     len -= 5
@@ -612,7 +613,7 @@ eH:
 
             ch = s_chars(i)
 
-            If (ch.Equals("%"c)) Then
+            If (ch.Equals("%"c)) AndAlso (i + 1 < s.Length) Then
 
                 ch = s_chars((i + 1))
 
@@ -679,7 +680,7 @@ eH:
             sSeed = secommon.Base32Encode(byteSeed)
             mydebug.message("softtoken.CreateSeedURL.Base32 Seed generated")
         End If
-        sUserID = SoftTokenUrlEncode(sUserID)
+        sUserID = SoftTokenUrlEncode(sUserID.Replace("%", "%25")).Replace(" ", "%20")
 
         mydebug.message("softtoken.CreateSeedURL.encoded=" & sUserID)
         Dim sCreateSeedURL As String = ""
