@@ -50,6 +50,7 @@ Class yubikey
         nonce = oScrypt.Random(40)
 
         sResponse = ""
+        sResponse1 = "" : sResponse2 = "" : sResponse3 = "" : sResponse4 = "" : sResponse5 = ""
         Dim t1 As New Threading.Thread(AddressOf ybs1)
         t1.IsBackground = True
         mydebug.message("a", sTag & "yubikey.auth.starting connection thread to " & sServer1, "")
@@ -73,7 +74,7 @@ Class yubikey
 
         'now aggregate the results
         For i = 1 To CInt(lTimeout)
-            If sResponse = "" Then
+            If Not (sResponse1.Contains("OK") OrElse sResponse2.Contains("OK") OrElse sResponse3.Contains("OK") OrElse sResponse4.Contains("OK") OrElse sResponse5.Contains("OK")) AndAlso (sResponse1 = "" OrElse sResponse2 = "" OrElse sResponse3 = "" OrElse sResponse4 = "" OrElse sResponse5 = "") Then
                 mydebug.message("a", sTag & "yubikey.auth.no response from any servers yet", "")
             Else
                 'we have a response
@@ -173,7 +174,8 @@ Class yubikey
 ErrorHandler:
         If Err.Number Then
             mydebug.message("a", sTag & "yubikey.auth.---------- WARNING ERROR " & Err.Description, "")
-            Resume Next
+            auth = "Error, " & Err.Description
+            Exit Function
         End If
 
     End Function
@@ -287,7 +289,7 @@ ErrorHandler:
                     modHexDecoding &= "F"
             End Select
         Next
-        modHexDecoding = Convert.ToInt32(modHexDecoding, 16)
+        If modHexDecoding <> "" Then modHexDecoding = Convert.ToInt64(modHexDecoding, 16).ToString()
     End Function
 
 End Class
