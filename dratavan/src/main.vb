@@ -355,7 +355,7 @@ Module Main
                                 ' mailboxes look like abc=123456789012
                                 mydebug.message("a", "main.Checking " & sElement & " For match", "")
 
-                                If (sUserId Like Left(sElement, InStr(sElement, "=") - 1)) = True Then
+                                If (sUserId = Left(sElement, InStr(sElement, "=") - 1)) = True Then
                                     ' match found then get the MailBoxID Number abc=123456 agent will return this value
                                     mydebug.message("a", "main.Match Found", "")
                                     sMailBoxID = Mid(sElement, InStr(sElement, "=") + 1)
@@ -457,8 +457,14 @@ NewMailboxID:
                         End If
 
                         ' Update MAILBOXID_LIST with a new user
-                        ' Load and decrypt MAILBOXID_LIST file
+                        ' Load and decrypt MAILBOXID_LIST file; a list that exists but can't be read is not rewritten
+                        sMenu = Nothing
                         sMenu = getfile(sDirControl & "MAILBOXID_LIST")
+                        If sMenu Is Nothing AndAlso File.Exists(sDirControl & "MAILBOXID_LIST") Then
+                            mydebug.message("a", "main.ERROR Failed to read MAILBOXID_LIST", "")
+                            send_data("ERR,Failed to read MAILBOXID_LIST")
+                            Exit Sub
+                        End If
                         sMenu = aes.DecryptStrStr(sMenu, env.sKey, True)
                         sMenu = sMenu & vbCrLf & sUserId & "=" & sMailBoxID
 
@@ -2257,7 +2263,7 @@ ErrorHandler:
                         If Err.Number <> 0 Then
                             On Error GoTo ErrorHandler
                             mydebug.message("a", "flagmove.Error Starting Virus Program, file not found", "")
-                            send_data("ERR,VIRUS CHECKING PROGRAM NOT FOUND")
+                            sout = "ERR,VIRUS CHECKING PROGRAM NOT FOUND"
                             GoTo still_warning
                         End If
                         On Error GoTo ErrorHandler
@@ -2271,13 +2277,13 @@ ErrorHandler:
                         mydebug.message("a", "flagmove.Virus Program returned " & sViruscode, "")
                         If InStr(sViruscode, env.sVirusReturn) = 0 Then
                             mydebug.message("a", "flagmove.Error virus program didn't return " & env.sVirusReturn, "")
-                            send_data("ERR,POSSIBLE VIRUS")
+                            sout = "ERR,POSSIBLE VIRUS"
                             GoTo still_warning
                         End If
 
                         If File.Exists(sListFiles) = False Then
                             mydebug.message("a", "flagmove.Error virus found, file has been deleted!", "")
-                            send_data("ERR,VIRUS FOUND")
+                            sout = "ERR,VIRUS FOUND"
                             GoTo still_warning
                         End If
 
@@ -2544,7 +2550,7 @@ ErrorHandler:
         Dim sout As String = ""
 
 
-        Dim sDN As String = Mid(dBufferLine(2), InStr(dBufferLine(2), ":") + 1)
+        sDN = Mid(dBufferLine(2), InStr(dBufferLine(2), ":") + 1)
         mydebug.message("a", "flagoffline.DN=" & sDN, "")
 
         Dim seldap As New seldap
@@ -2717,7 +2723,7 @@ ErrorHandler:
         seldap.remoteldap("1")
         Dim sPasscode As String
 
-        Dim sDN As String
+        sDN = ""
         'Check that user is known
         If sUserID = "" Then
             mydebug.message("a", "flagresend.No UserID Entered", "")
@@ -2871,7 +2877,7 @@ ErrorHandler:
         Directory.CreateDirectory(sDir & "\" & sMessageid & "\setmp")
 
 
-        For iCount = 1 To iFiles
+        Do While Len(sDirEntry) > 0
             sFilename = sDirEntry.Replace("_SECRYPT", "")
             If sFilename <> "." And sFilename <> ".." And sFilename <> "CONTROL" And sFilename <> "BODY" And sFilename <> "setmp" Then
                 mydebug.message("a", "doEmailArchive.found attachment " & sFilename, "")
@@ -2885,7 +2891,7 @@ ErrorHandler:
 
             End If
             sDirEntry = Dir()
-        Next
+        Loop
 
         mydebug.message("a", "doEmailArchive.Sending archive mail to " & env.sMailArchive, "")
         Dim sPassword As String = ""
