@@ -333,6 +333,8 @@ ErrorHandler:
                 End If
                 mydebug.message("a", "securpassword.authenticate.Multiple Attributes are not defined in order")
                 log.Add(log.MessageType.Warning, sUserIDFQ, "Multiple attributes must be defined in order in server.ini")
+                sReturnStatus = "Denied"
+                Exit Sub
 
             End If
         End If
@@ -557,7 +559,7 @@ ErrorHandler:
             Dim i As Short = CType(Left(Mid(sUserData, 11), 1), Short) ' the failed auth counter
             mydebug.message("a", "securpassword.failedcount.current count=" & CStr(i))
             i = CType(i + 1, Short)
-            If i >= envm.iMaxFailedLogin Then
+            If i >= envm.iMaxFailedLogin OrElse i > 9 Then
                 'disable this user
                 'only disable the account if it is not disabled, no point writing logs every day when a id attacked and the four digit pin is cracked
                 If sUserData.Substring(0, 1) = "1" Then 'we need to disable the account id
@@ -862,7 +864,7 @@ ErrorHandler:
             If Convert.ToBoolean(uac And 16) Then
                 mydebug.message("a", "securpassword.setpassword.account is locked out, unlocking")
                 bLockedOut = True
-                seldap.setoneproperty(sDN, "userAccountControl", uac Xor 16)
+                seldap.setoneproperty(sDN, "lockoutTime", "0")
             Else
                 mydebug.message("a", "securpassword.setpassword.account is not locked")
             End If
