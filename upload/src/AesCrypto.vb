@@ -161,7 +161,7 @@ localerror:
         Dim key() As Byte
         Dim iv() As Byte
 
-        If b256 And sKey.Length > 32 Then
+        If b256 And sKey.Length > 63 Then
             RMCrypto.KeySize = 256
             key = GetKey256(sKey)
             iv = iv256
@@ -185,7 +185,7 @@ localerror:
 
         If Err.Number <> 0 Then
             mydebug.message("a", "aes.EncryptStreamStream.---------- WARNING ERROR " & Err.Description, "")
-            Resume Next
+            Return 0
         End If
     End Function
 
@@ -249,7 +249,7 @@ localerror:
 localerror:
         If Err.Number <> 0 Then
             mydebug.message("a", "aes.DecryptStreamStream.---------- WARNING ERROR " & Err.Description, "")
-            Resume Next
+            Return 0
         End If
     End Function
 
@@ -271,7 +271,7 @@ localerror:
         Dim b256 As Boolean
         b256 = AppEnvironment.bUse256BitCrypto
 
-        If b256 And sKey.Length > 32 Then
+        If b256 And sKey.Length > 63 Then
             mydebug.message("a", "aes.EncryptBinInBinOutCommon.Using 256 bit", "")
 
             If bAddPrefixFor256 Then
@@ -350,7 +350,7 @@ localerror:
 
             Dim iRes As Integer
             abObjectToDecrpt = Nothing
-            iRes = DecryptStreamStream(objMemStreamIn, objMemStreamOut, sKey, b256, , , True)
+            iRes = DecryptStreamStream(objMemStreamIn, objMemStreamOut, sKey, b256, , , bTruncateKey128)
 
             If iRes = 1 Then
 
@@ -457,7 +457,7 @@ localerror:
         Dim abEnc() As Byte
         Dim sEnc As String
 
-        If b256 And sKey.Length > 32 Then
+        If b256 And sKey.Length > 63 Then
             ab = New UTF8Encoding().GetBytes(sData)
             abEnc = EncryptBinInBinOut(ab, sKey)
             sEnc = Convert.ToBase64String(abEnc)
@@ -831,7 +831,7 @@ localerror:
         b256 = AppEnvironment.bUse256BitCrypto
 
 
-        If b256 And sKey.Length > 32 Then
+        If b256 And sKey.Length > 63 Then
 
             mydebug.message("a", "aes.EncryptFile.Using AES 256", "")
 
@@ -846,11 +846,15 @@ localerror:
 
             fso = New FileStream(sOutFile, FileMode.OpenOrCreate, FileAccess.Write)
 
-            EncryptStreamStream(fsi, fso, sKey)
+            Dim iEnc As Integer = EncryptStreamStream(fsi, fso, sKey)
 
             fsi.Close()
             fso.Close()
 
+            If iEnc <> 1 Then
+                File.Delete(sOutFile)
+                Return 0
+            End If
 
             WipeFile(sFileName)
 
@@ -872,13 +876,15 @@ localerror:
 
             fsi.Close()
 
-            mydebug.message("a", "aes.EncryptFile.Deleting " & sFileName & " ...", "")
-
-            WipeFile(sFileName)
-
             mydebug.message("a", "aes.EncryptFile.Encrypting ...", "")
 
             Dim abEnc() As Byte = EncryptBinInBinOutCommon(fileByteArray, sKey, False, True)
+
+            If abEnc Is Nothing OrElse abEnc.Length <= fileByteArray.Length Then Return 0
+
+            mydebug.message("a", "aes.EncryptFile.Deleting " & sFileName & " ...", "")
+
+            WipeFile(sFileName)
 
             mydebug.message("a", "aes.EncryptFile.Writing " & sFileName & " ...", "")
 
@@ -918,6 +924,7 @@ localerror:
         mydebug.message("a", "aes.DecryptFile.Begin", "")
 
         Dim fsi As FileStream, fso As FileStream
+        Dim iRes As Integer = 0
 
         If File.Exists(sEncryptFileName & "_SECRYPT") = True Then
             mydebug.message("a", "aes.DecryptFile.Using AES 256: '" & sEncryptFileName & " -> " & sDecryptFileName, "")
@@ -932,7 +939,7 @@ localerror:
             fsi = New FileStream(sEncryptFileName, FileMode.Open, FileAccess.Read)
             fso = New FileStream(sDecryptFileName, FileMode.OpenOrCreate, FileAccess.Write)
 
-            DecryptStreamStream(fsi, fso, sKey, True, 0, , True)
+            iRes = DecryptStreamStream(fsi, fso, sKey, True, 0, , True)
 
             fsi.Close()
             fso.Close()
@@ -977,8 +984,6 @@ localerror:
 
                 mydebug.message("a", "aes.DecryptFile.Encrypted payload:" & BitConverter.ToString(abFile), "")
 
-                File.Delete(sEncryptFileName)
-
                 ' STEP 4 Decrypt + remove padding
 
                 Dim msi As New MemoryStream(abFile)
@@ -993,21 +998,33 @@ localerror:
                 End If
 
 
-                DecryptStreamStream(msi, mso, sKey, False, CInt(unLen), pd, True)
+                iRes = DecryptStreamStream(msi, mso, sKey, False, CInt(unLen), pd, True)
 
                 Dim abData As Byte()
 
                 abData = mso.ToArray
 
-                fso = New FileStream(sDecryptFileName, FileMode.OpenOrCreate, FileAccess.Write)
-                fso.Write(abData, 0, abData.Length)
-                fso.Close()
-                fso.Dispose()
+                ' A file decrypted in place is only overwritten when the decryption worked.
+                Dim bInPlace As Boolean = String.Equals(sEncryptFileName, sDecryptFileName, StringComparison.OrdinalIgnoreCase)
+                If iRes = 1 OrElse Not bInPlace Then
+                    fso = New FileStream(sDecryptFileName, FileMode.Create, FileAccess.Write)
+                    fso.Write(abData, 0, abData.Length)
+                    fso.Close()
+                    fso.Dispose()
+                End If
+
+                If iRes = 1 AndAlso abData.Length > 0 AndAlso FileLen(sDecryptFileName) = abData.Length Then
+                    If Not bInPlace Then File.Delete(sEncryptFileName)
+                Else
+                    iRes = 0
+                End If
             Else
                 mydebug.message("a", "aes.DecryptFile.File length too short", "")
                 fsi.Close()
             End If
         End If
+
+        Return iRes
 
 localerror:
 
