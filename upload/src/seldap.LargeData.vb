@@ -208,7 +208,7 @@ Partial Friend Class seldap
             For i = 0 To entry.Properties(sProperty).Count - 1
                 entry.Properties(sProperty).RemoveAt(0)
             Next
-            On Error GoTo LocalError
+            Err.Clear()
 
             'replace data
             'sData is the dadta to write to ldap pass through utf8 to convert back to byte data
@@ -219,7 +219,7 @@ Partial Friend Class seldap
             For i = UBound(sData) To 0 Step -1
                 ' The shortest real chunk is 4 characters ("SE", a letter, one data character), so
                 ' blanked entries are skipped.
-                If sData(i).Length < 4 Then
+                If Len(sData(i)) < 4 Then
                     mydebug.message("a", "seldap.setlarge.element " & i & " blank, skipping it", "")
                 Else
                     mydebug.message("a", "seldap.setlarge.Writing element " & i & " with data " & sData(i), "")
@@ -257,7 +257,7 @@ Partial Friend Class seldap
 
             'generic
             Dim mydata As String = ""
-            For i = 0 To UBound(sData) - 1
+            For i = 0 To UBound(sData)
                 If sData(i).Length < 4 Then
                     mydebug.message("a", "seldap.setlarge.element " & i & " blank, skipping it", "")
                 Else
@@ -462,6 +462,11 @@ LocalError:
             Return ""
         End If
         result = CStr(LDAPValue)
+        If bDecompress = True And result <> "" Then
+            Using StreamIn As New IO.MemoryStream(Convert.FromBase64String(result)), GZipStreamIn As New IO.Compression.DeflateStream(StreamIn, IO.Compression.CompressionMode.Decompress), StreamReader As New IO.StreamReader(GZipStreamIn)
+                result = StreamReader.ReadToEnd()
+            End Using
+        End If
 
         mydebug.message("a", "seldap.getpushdata: end: returning: '" + result + "'", "")
         Return result
@@ -476,11 +481,11 @@ LocalError:
             Dim StreamOut As IO.MemoryStream
             StreamOut = New IO.MemoryStream
             Dim GZipStreamOut As IO.Compression.DeflateStream
-            GZipStreamOut = New IO.Compression.DeflateStream(StreamOut, IO.Compression.CompressionMode.Compress)
+            GZipStreamOut = New IO.Compression.DeflateStream(StreamOut, IO.Compression.CompressionMode.Compress, True)
             Dim StreamWriter As IO.StreamWriter
             StreamWriter = New IO.StreamWriter(GZipStreamOut)
             StreamWriter.Write(push_user_data)
-            StreamWriter.Flush()
+            StreamWriter.Close()
             StreamOut.Position = 0
             Dim compressed() As Byte
             ReDim compressed(StreamOut.Length - 1)
@@ -546,7 +551,7 @@ LocalError:
                 mydebug.message("a", "secommon.writeconnectorid.---------- WARNING ERROR " & Err.Description, "")
             End If
 
-            Resume Next
+            Return "ERROR"
         End If
         Return writeConnectorOutData
 
