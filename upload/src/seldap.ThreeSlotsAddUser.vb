@@ -39,9 +39,9 @@ Partial Class seldap
         Dim iErrorNumber As Integer
 
         Dim myAuthentication As AuthenticationTypes
-        mydebug.message("a", "seldap.setthreepropertymulti.Location " & iLocation1 & " Data To Update=" & sData1, "")
-        mydebug.message("a", "seldap.setthreepropertymulti.Location " & iLocation2 & " Data To Update=" & sData2, "")
-        mydebug.message("a", "seldap.setthreepropertymulti.Location " & iLocation3 & " Data To Update=" & sData3, "")
+        mydebug.message("a", "seldap.setthreepropertymulti.Location " & iLocation1 & " Data To Update=" & If(bEncrypt1, "", sData1), "")
+        mydebug.message("a", "seldap.setthreepropertymulti.Location " & iLocation2 & " Data To Update=" & If(bEncrypt2, "", sData2), "")
+        mydebug.message("a", "seldap.setthreepropertymulti.Location " & iLocation3 & " Data To Update=" & If(bEncrypt3, "", sData3), "")
         bData1Found = False
         bData2Found = False
         bData3Found = False
@@ -143,17 +143,17 @@ Partial Class seldap
                                 sExistingIndicator = ADUserData(i).Substring(2, 1)
                                 If sExistingIndicator = sIndicator1 Then
                                     ADUserData(i) = sEncodedData1
-                                    mydebug.message("a", "seldap.setthreepropertymulti.ExistingData at SE" & sExistingIndicator & " Updated To " & sData1, "")
+                                    mydebug.message("a", "seldap.setthreepropertymulti.ExistingData at SE" & sExistingIndicator & " Updated To " & sEncodedData1, "")
                                     bData1Found = True
                                 End If
                                 If sExistingIndicator = sIndicator2 Then
                                     ADUserData(i) = sEncodedData2
-                                    mydebug.message("a", "seldap.setthreepropertymulti.ExistingData at SE" & sExistingIndicator & " Updated To " & sData2, "")
+                                    mydebug.message("a", "seldap.setthreepropertymulti.ExistingData at SE" & sExistingIndicator & " Updated To " & sEncodedData2, "")
                                     bData2Found = True
                                 End If
                                 If sExistingIndicator = sIndicator3 Then
                                     ADUserData(i) = sEncodedData3
-                                    mydebug.message("a", "seldap.setthreepropertymulti.ExistingData at SE" & sExistingIndicator & " Updated To " & sData3, "")
+                                    mydebug.message("a", "seldap.setthreepropertymulti.ExistingData at SE" & sExistingIndicator & " Updated To " & sEncodedData3, "")
                                     bData3Found = True
                                 End If
                             Else
@@ -208,7 +208,7 @@ Partial Class seldap
                     ' Some directories hold malformed records, so as a stop-gap we need a way to
                     ' ignore these messed up records.
                     '
-                    If ADUserData(i).Length < 4 Then
+                    If Len(ADUserData(i)) < 4 Then
                         ' This is messed up. We are going to ignore this "blank" entry.
                         mydebug.message("a", "seldap.setthreepropertymulti.element " & i & " blank, skipping it", "")
                     Else
@@ -373,11 +373,12 @@ Partial Class seldap
 
         Exit Function
 L0:
-        ' Errors outside the Resume Next sections are logged and execution continues at the next
-        ' statement, so the function can still return OK after such an error.
+        ' Errors outside the Resume Next sections are logged and returned as text starting with
+        ' ERR.
         If Err.Number <> 0 Then
             mydebug.message("a", "seldap.setthreepropertymulti.---------- WARNING ERROR " & Err.Description, "")
-            Resume Next
+            setthreepropertymulti = "ERR, " & Err.Description
+            Exit Function
 
         End If
     End Function
