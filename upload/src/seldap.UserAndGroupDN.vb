@@ -119,6 +119,13 @@ Friend Partial Class seldap
         End If
         On Error GoTo Err_Renamed
         DistinguishedName = ""
+        ' A user that is not found has no data, as an unmanaged user.
+        If val Is Nothing Then
+            sDecryptedUserData = ""
+            sReturn = "OK"
+            bTryNextServer = False
+            Exit Sub
+        End If
         On Error Resume Next
         If Left(sLdapType, 2) = "AD" Then
             DistinguishedName = val.Properties("distinguishedname").Item(0)
@@ -129,7 +136,7 @@ Friend Partial Class seldap
         mydebug.message("a", "seldap.getldapuserthread.sDN=" & DistinguishedName, "")
 
         LDAPValue = ""
-        Dim sKeyData As String
+        Dim sKeyData As String = ""
         If sLdapAttribute2 = sLdapAttribute Then
             getonepropertymulti(DistinguishedName, sLdapAttribute, 7, False)
             sKeyData = LDAPValue
@@ -138,14 +145,20 @@ Friend Partial Class seldap
         End If
         On Error GoTo Err_Renamed   'we dont want to loose this error handler...
 
-        mydebug.message("a", "seldap.getldapuserthread.encrypted user data=" & sKeyData, "")
+        mydebug.message("a", "seldap.getldapuserthread.encrypted user data length=" & Len(sKeyData), "")
 
         If sKeyData.Length > 0 Then
             sDecryptedUserData = aes.DecryptASCII7(sKeyData, sKey)
-            mydebug.message("a", "seldap.getldapuserthread.LDAP User Data=" & sDecryptedUserData, "")
+            mydebug.message("a", "seldap.getldapuserthread.LDAP User Data length=" & Len(sDecryptedUserData), "")
             If Left(sDecryptedUserData, 1) <> "0" And Left(sDecryptedUserData, 1) <> "1" And Left(sDecryptedUserData, 1) <> "2" And Left(sDecryptedUserData, 1) <> "3" And Left(sDecryptedUserData, 1) <> "4" Then
                 mydebug.message("a", "seldap.getldapuserthread.Decrypted data failed to start with 0-4, ignoring it", "")
                 sDecryptedUserData = ""
+            End If
+            If Len(sDecryptedUserData) < 17 Then
+                ' Rejected data is ignored as no data; data too short to read is an error.
+                sReturn = If(sDecryptedUserData = "", "OK", "ERR,Invalid user data in LDAP")
+                bTryNextServer = False
+                Exit Sub
             End If
             If sDecryptedUserData.Substring(11, 1) = "E" Or sDecryptedUserData.Substring(11, 1) = "Z" Or sDecryptedUserData.Substring(12, 5) = "00002" Then  'mobile number disabled here so settle for email address (to notify on)
                 sMobile = "EMAIL" & val.Properties(sLdapMailAttribute).Item(0)
@@ -165,6 +178,10 @@ Friend Partial Class seldap
             bTryNextServer = False
             Exit Sub
         End If
+        ' A user without the key attribute is unmanaged and has no data.
+        sDecryptedUserData = ""
+        sReturn = "OK"
+        bTryNextServer = False
         Exit Sub
 Err_Renamed:
         If Err.Number <> 0 Then
@@ -208,7 +225,7 @@ Err_Renamed:
                 End If
             End If
 
-            If InStr(sUserID, "@") > 0 Then
+            If sLdapUserIDAttribute.ToLower <> "userprincipalname" And InStr(sUserID, "@") > 0 Then
                 sUserID = Left(sUserID, InStr(sUserID, "@") - 1)
                 mydebug.message("a", "seldap.getdnthread.domain name after @ stripped from userid", "")
 
@@ -276,6 +293,13 @@ Err_Renamed:
             End If
         End If
         On Error GoTo Err_Renamed
+        ' A user that is not found gives an empty distinguished name.
+        If val Is Nothing Then
+            DistinguishedName = ""
+            sReturn = "OK"
+            bTryNextServer = False
+            Exit Sub
+        End If
         If Left(sLdapType, 2) = "AD" Then
             DistinguishedName = val.Properties("distinguishedname").Item(0)
             DistinguishedName = Replace(DistinguishedName, "/", "\/")
@@ -376,6 +400,11 @@ Err_Renamed:
             End If
         End If
         On Error GoTo Err_Renamed
+        If val Is Nothing Then
+            sReturn = "ERR,Group not found in LDAP"
+            bTryNextServer = False
+            Exit Sub
+        End If
         If Left(sLdapType, 2) = "AD" Then
             DistinguishedName = val.Properties("distinguishedname").Item(0)
             DistinguishedName = Replace(DistinguishedName, "/", "\/")
