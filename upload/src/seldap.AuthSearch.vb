@@ -342,9 +342,9 @@ L0:
                     newDN = URLEncode(DistinguishedName)
                     mydebug.message("a", "seldap.searchldapuserthread.URL Encoded DN=" & newDN)
                     sUserList = sUserList + "<TR><TD width=130 >" + _
-                        sFirstname + "</TD><TD >" + sSurname + _
+                        HtmlEncode(sFirstname) + "</TD><TD >" + HtmlEncode(sSurname) + _
                         "</TD><TD><A href=""/secadmin/?ACTION=USER&DN=" _
-                        + newDN + "&DOMAIN=" + sDomainNumber + "&senonce=" + sCookieNonce + """>" + sLogin + "</A></TD></TR>"
+                        + newDN + "&DOMAIN=" + sDomainNumber + "&senonce=" + sCookieNonce + """>" + HtmlEncode(sLogin) + "</A></TD></TR>"
 
                     sDNList(s) = DistinguishedName
                     s = s + 1
@@ -356,6 +356,7 @@ L0:
 
             Next
         End If
+        searchresults.Dispose()
         sUserCount = CStr(iCount)
         sReturn = "OK"
         bTryNextServer = False
@@ -486,7 +487,7 @@ L0:
             sGroupList = sGroupList + "<TR><TD class=""style7""><A href=""/secadmin/" +
                 "?ACTION=GROUPUPDATE&senonce=" + sCookieNonce +
                      "&DOMAIN=" + sDomainName + "&GROUP=" + sGroupNEW + _
-                    """>" + sgroup + "</A></TD></TR>"
+                    """>" + HtmlEncode(sgroup) + "</A></TD></TR>"
             If i = 0 Then
                 sGroupDN = CType(searchresult.Properties("distinguishedname")(0), String)
                 mydebug.message("a", "seldap.searchldapgroupthread.First Group DN=" + sGroupDN)
@@ -498,6 +499,7 @@ L0:
             End If
 
         Next
+        searchresults.Dispose()
         sReturn = "OK"
         bTryNextServer = False
         Exit Sub
