@@ -10,7 +10,7 @@ Partial Friend Class seldap
 
     Private Shared Function EscapeLdapFilterValue(sValue As String) As String
         If sValue Is Nothing Then Return sValue
-        Return sValue.Replace("\", "\5c").Replace("(", "\28").Replace(")", "\29").Replace(vbNullChar, "\00")
+        Return sValue.Replace("\", "\5c").Replace("*", "\2a").Replace("(", "\28").Replace(")", "\29").Replace(vbNullChar, "\00")
     End Function
 
     Private Sub getgroupthread()
@@ -125,7 +125,7 @@ Partial Friend Class seldap
                 If Left(sLdapType, 2) = "AD" Then
                     Dim sDN As String
                     sDN = oMyEntry.Properties("distinguishedname")(0)
-                    sDN = Replace(sDN, "/", "\/")
+                    sDN = EscapeLdapFilterValue(sDN)
                     If AppEnvironment.bDCis2003SP2orHigher Then
                         sGroupFilter = "(memberof:1.2.840.113556.1.4.1941:=" & sDN & ")"
                     Else
@@ -140,7 +140,7 @@ Partial Friend Class seldap
                             objSubADReader = New DirectoryServices.DirectorySearcher(objMyADObject)
                             objSubADReader.SearchScope = DirectoryServices.SearchScope.Subtree
                             objSubADReader.PropertiesToLoad.Add("distinguishedname")
-                            objSubADReader.Filter = "(&(objectclass=group)(distinguishedname=" & oMyEntry.Properties("member")(iMemberCount) & "))"
+                            objSubADReader.Filter = "(&(objectclass=group)(distinguishedname=" & EscapeLdapFilterValue(oMyEntry.Properties("member")(iMemberCount)) & "))"
 
                             Dim bSubGroups As DirectoryServices.SearchResultCollection
                             bSubGroups = objSubADReader.FindAll
@@ -162,19 +162,25 @@ Partial Friend Class seldap
                     sGroupFilter = "(" & sLdapGroupAttribute & "=" & Mid(oMyEntry.Path, oMyEntry.Path.LastIndexOf("/") + 2) & ")"
                 End If
                 mydebug.message("a", "seldap.getgroupthread.GroupFilter=" & sGroupFilter, "")
+                bMyResult.Dispose()
                 Exit Sub
             End If
         Next oMyEntry
 
         sReturn = "OK"
         bTryNextServer = False
+        bMyResult.Dispose()
 
         Exit Sub
 
 ErrorHandler:
         If Not Err.Number = 0 Then
             mydebug.message("a", "seldap.getgroupthread.---------- WARNING ERROR " & Err.Description & " " & Err.Number, "")
-            Resume Next
+            ' A filter no entry matches, so callers that restrict by sGroupFilter stay restricted.
+            sGroupFilter = "(!(objectClass=*))"
+            sReturn = "ERR, " & Err.Description
+            bTryNextServer = False
+            Exit Sub
         End If
     End Sub
 
@@ -276,6 +282,7 @@ ErrorHandler:
 
         sReturn = "OK"
         bTryNextServer = False
+        bMyResult.Dispose()
 
         Exit Sub
 
@@ -407,6 +414,7 @@ ErrorHandler:
                             sDN = Replace(sDN, "/", "\/")
                             sGroupFilter = sGroupFilter & "(memberof=" & sDN & ")"
                         End If
+                        bSubGroups.Dispose()
                     Next iMemberCount
 
                     If bFoundSubGroup Then
@@ -436,7 +444,7 @@ ErrorHandler:
 
         End If
 
-        If sUserCount = "1" Then
+        If bMyResult.Count > 0 AndAlso sUserCount = "1" Then
             sReturn = "OK,True"
         Else
             sReturn = "OK,False"
@@ -449,7 +457,9 @@ ErrorHandler:
 ErrorHandler:
         If Not Err.Number = 0 Then
             mydebug.message("a", "seldap.checkgroupthread.---------- WARNING ERROR " & Err.Description & " " & Err.Number, "")
-            Resume Next
+            sReturn = "ERR, " & Err.Description
+            bTryNextServer = False
+            Exit Sub
         End If
     End Sub
 
