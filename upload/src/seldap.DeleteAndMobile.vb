@@ -215,8 +215,10 @@ ErrorHandler:
             ' The new value is written before the old fields are cleared. Each call overwrites
             ' sReturn, so only the last result remains there.
             sReturn = setonepropertymulti(DistinguishedName, sLdapAttribute2, 2, sValue, False)
-            sReturn = deloneproperty(DistinguishedName, sLdapMobileAttribute)
-            sReturn = deloneproperty(DistinguishedName, AppEnvironment.sLdapHiddenMBAttribute)
+            If Left(sReturn, 4) <> "ERR," Then
+                sReturn = deloneproperty(DistinguishedName, sLdapMobileAttribute)
+                sReturn = deloneproperty(DistinguishedName, AppEnvironment.sLdapHiddenMBAttribute)
+            End If
 
         End If
 
