@@ -170,6 +170,27 @@ Partial Friend Class seldap
                 ' read it like server.ini text.
                 sServerConfig = Replace(commentvalue, "#", vbCrLf & " ")
 
+                ' The nested call above loaded domain 1's settings, so they are cleared before the
+                ' tenant config is read.
+                sLdapServer1 = ""
+                sLdapServerHostAuth = ""
+                bLdapUseConnector = False
+                sLdapServer2 = ""
+                sLdapActiveServer = ""
+                sLdapBase = ""
+                sLdapType = ""
+                sLdapSearchScope = ""
+                sLdapAttribute = ""
+                sLdapAttribute2 = ""
+                sLdapUserIDAttribute = ""
+                sLdapUserIDAttribute2 = ""
+                sLdapMailAttribute = ""
+                sLdapMobileAttribute = ""
+                sLdapGroupAttribute = ""
+                sLdapFilter = ""
+                bLdapPasscodeOnly = False
+                sLdapChangePasswordOnNextLogin = ""
+
                 bTriedFromLocal = True
                 ' Because this flag is set, every config line is accepted in the loop below, not
                 ' only lines carrying the domain prefix.
@@ -189,7 +210,11 @@ Partial Friend Class seldap
                 ' but "123LdapServer1" is skipped because '3' is not a letter. Domain 1 has an
                 ' empty prefix, so any key starting with a letter matches.
                 If (sName.StartsWith(sMyDomainNumber) AndAlso Char.IsLetter(CChar(sName.Substring(sMyDomainNumber.Length, 1)))) Or bTriedFromLocal Then
-                    sName = sName.Substring(sMyDomainNumber.Length)
+                    If bTriedFromLocal Then
+                        sName = sName.Trim()
+                    Else
+                        sName = sName.Substring(sMyDomainNumber.Length)
+                    End If
 
                     Select Case sName
                         Case "LdapAdminUser"
