@@ -25,7 +25,7 @@ Partial Class seldap
         Dim item As String
         list = Split(sLdapMultiDomain, ",")
         For Each item In list
-            If item <> "" Then
+            If item <> "" AndAlso InStr(item, "=") > 0 Then
                 If Left(item, InStr(item, "=") - 1) = sDomainNumber Then
                     getdomainname = Mid(item, InStr(item, "=") + 1)
                     Exit Function
@@ -314,7 +314,7 @@ mysuberror:
 
     Public Function GetSafeLdapBase(UserInput As String) As String
 
-        mydebug.message("a", "seldap.GetSafeLdapBase.user input:'" & UserInput.ToLower.TrimEnd & "'")
+        mydebug.message("a", "seldap.GetSafeLdapBase.user input:'" & LCase(RTrim(UserInput)) & "'")
         GetSafeLdapBase = sLdapBase
         mydebug.message("a", "seldap.GetSafeLdapBase.ldapbase:'" & sLdapBase.ToLower.TrimEnd & "'")
         If UserInput IsNot Nothing Then
@@ -334,7 +334,7 @@ mysuberror:
 
     End Function
     Public Function GetSafeDN(UserInput As String) As String
-        mydebug.message("a", "seldap.GetSafeDN.user input:'" & UserInput.ToLower.TrimEnd & "'")
+        mydebug.message("a", "seldap.GetSafeDN.user input:'" & LCase(RTrim(UserInput)) & "'")
 
         mydebug.message("a", "seldap.GetSafeDN.sLdapBase'" & sLdapBase.ToLower.TrimEnd & "'")
         GetSafeDN = ""
