@@ -394,7 +394,10 @@ oops:
 oops:
         If Err.Number <> 0 Then
             mydebug.message("a", "seldap.getonepropertymultithread.---------- WARNING ERROR " & Err.Description, "")
-            Resume Next
+            oReturn = "ERR, Error reading from LDAP, " & Err.Description
+            bTryNextServer = False
+            LDAPValue = ""
+            Exit Sub
         End If
 
     End Sub
@@ -573,7 +576,7 @@ oops:
 
                 ' Entries shorter than 4 characters carry no data after the "SE" + tag prefix,
                 ' e.g. "SE1" or "", and are not written.
-                If sExistingDataArray(i).Length < 4 Then
+                If Len(sExistingDataArray(i)) < 4 Then
 
                     mydebug.message("a", "seldap.setonepropertymulti.element " & CStr(i) & " blank, skipping it", "")
 
@@ -735,7 +738,8 @@ oops:
 oops:
         If Err.Number <> 0 Then
             mydebug.message("a", "seldap.setonepropertymulti.---------- WARNING ERROR " & Err.Description, "")
-            Resume Next
+            setonepropertymulti = "ERR, Error writing to LDAP, " & Err.Description
+            Exit Function
         End If
 
     End Function
