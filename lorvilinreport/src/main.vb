@@ -128,13 +128,17 @@ Module main
 
                 ' /hidegui only takes effect here, by minimizing the window.
                 If Not lRun Then Form1.WindowState = FormWindowState.Minimized
+                Err.Clear()
                 Form1.Show()
                 Form1.button_run.PerformClick()
+                ' button_run_Click handles its own errors and leaves "ERR..." or "ERROR ..." in Label2.
+                Dim iExit As Integer = 0
+                If Err.Number <> 0 OrElse Left(Form1.Label2.Text, 3) = "ERR" Then iExit = 1
                 ' Returning from Main ends the program, so pending messages are processed first. A
                 ' visible window stays up three more seconds.
                 Application.DoEvents()
                 If lRun Then Thread.Sleep(3000)
-                Exit Function
+                Return iExit
 
             End If
         End If
