@@ -484,6 +484,7 @@ NextServer:
                     log.Add(lorvilin.log.MessageType.Warning, "", "No LDAP servers responded for domain " & seldap.getdomainname(seldap.sDomainNumber), lorvilin.log.AlertType.None)
 
                     ri.setStatus("ERR,No LDAP servers responded for domain " & seldap.getdomainname(seldap.sDomainNumber))
+                    DisposeSearch(oResults, oSearcher, oADSI)
                     Exit Sub
                 Else
                     'away around to servers
@@ -493,6 +494,7 @@ NextServer:
                             log.Add(lorvilin.log.MessageType.Warning, "", "No LDAP servers responded for domain " & seldap.getdomainname(seldap.sDomainNumber), lorvilin.log.AlertType.None)
 
                             ri.setStatus("ERR,No LDAP servers responded for domain " & seldap.getdomainname(seldap.sDomainNumber))
+                            DisposeSearch(oResults, oSearcher, oADSI)
                             Exit Sub
                         Else
                             mydebug.message("a", "report.runreport.Trying server " & seldap.sLdapServer2)
@@ -504,6 +506,7 @@ NextServer:
                             End If
 
                             j = j + 1
+                            DisposeSearch(oResults, oSearcher, oADSI)
                             GoTo NextServer
                         End If
                     Else
@@ -516,6 +519,7 @@ NextServer:
                         End If
 
                         j = j + 1
+                        DisposeSearch(oResults, oSearcher, oADSI)
                         GoTo NextServer
 
                     End If
@@ -524,6 +528,7 @@ NextServer:
             Else
                 mydebug.message("a", "report.runreport.LDAP Error " & sLdapError & " " & iLdapErrNumber)
                 ri.setStatus("ERR, LDAP Connect Returned " & sLdapError)
+                DisposeSearch(oResults, oSearcher, oADSI)
                 Exit Sub
             End If
         End If
@@ -561,6 +566,7 @@ NextServer:
                 ri.setStatus("Report Stopped")
                 Application.DoEvents()
                 ri.setProgress(0)
+                DisposeSearch(oResults, oSearcher, oADSI)
                 Exit Sub
             End If
             If Left(seldap.sLdapType, 2) = "AD" Then
@@ -584,6 +590,7 @@ NextServer:
             mailbox = oResult.Properties(seldap.sLdapUserIDAttribute).Item(0)
             mydebug.message("a", "report.runreport.Login=" & mailbox)
 
+            sEmail = ""
             sEmail = oResult.Properties(seldap.sLdapMailAttribute).Item(0)
             mydebug.message("a", "report.runreport.eMail=" & sEmail)
 
@@ -1139,8 +1146,8 @@ NextServer:
                             sHTML = sHTML & "<TD><FONT face=" & Chr(34) & "Tahoma" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & days & "</FONT></TD></TR>"
                         Else
                             sHTML = sHTML & "<tr><td>" & Domain & "</td>"
-                            sHTML = sHTML & "<td>" & first & "</a>"
-                            sHTML = sHTML & "<td>" & sLastName & "</a>"
+                            sHTML = sHTML & "<td>" & first & "</td>"
+                            sHTML = sHTML & "<td>" & sLastName & "</td>"
                             sHTML = sHTML & "<td><a onClick=" & Chr(34) & "window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(UserDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');" & Chr(34) & ">" & mailbox & "</a></td>"
                             sHTML = sHTML & "<td>" & days & "</td></tr>"
 
@@ -1175,8 +1182,8 @@ NextServer:
                             sHTML = sHTML & "<TD><FONT face=" & Chr(34) & "Tahoma" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & days & "</FONT></TD></TR>"
                         Else
                             sHTML = sHTML & "<tr><td>" & Domain & "</td>"
-                            sHTML = sHTML & "<td>" & first & "</a>"
-                            sHTML = sHTML & "<td>" & sLastName & "</a>"
+                            sHTML = sHTML & "<td>" & first & "</td>"
+                            sHTML = sHTML & "<td>" & sLastName & "</td>"
                             sHTML = sHTML & "<td><a onClick=" & Chr(34) & "window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(UserDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');" & Chr(34) & ">" & mailbox & "</a></td>"
                             sHTML = sHTML & "<td>" & days & "</td></tr>"
                         End If
@@ -1237,15 +1244,15 @@ NextServer:
                     ElseIf PrivMobileNumberPresent = True Then
                         sms = "Private Mobile"
                     End If
-                    sReportOutput = sReportOutput & Domain & "," & csvFirst & "," & csvLastName & "," & csvMailbox & "," & csvMobile & "," & csvEmail & "," & UserDisplayName & "," & _
-                          department & "," & location & "," & sms & vbCrLf
+                    sReportOutput = sReportOutput & Domain & "," & csvFirst & "," & csvLastName & "," & csvMailbox & "," & csvEmail & "," & UserDisplayName & "," & _
+                          days & "," & department & "," & location & "," & sms & vbCrLf
                     sReportOutputShort = sReportOutputShort & csvMailbox & "," & csvMobile & vbCrLf
                     sHTML = sHTML & "<tr><td>" & Domain & "</td>"
                     sHTML = sHTML & "<td>" & first & "</td>"
                     sHTML = sHTML & "<td>" & sLastName & "</td>"
-                    sHTML = sHTML & "<td><a onClick=" & Chr(34) & "window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(UserDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes')" & Chr(34) & " width=" & Chr(34) & "135" & Chr(34) & ">" & mailbox & "</a></FONT></TD>"
+                    sHTML = sHTML & "<td><a onClick=" & Chr(34) & "window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(UserDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes')" & Chr(34) & " width=" & Chr(34) & "135" & Chr(34) & ">" & mailbox & "</a></td>"
                     sHTML = sHTML & "<td>" & sms & "</td>"
-                    sHTML = sHTML & "<td>" & MobileNumber & "</td></tr>"
+                    sHTML = sHTML & "<td>" & days & "</td></tr>"
                     lDisplayCount = lDisplayCount + 1
 
 
@@ -1283,8 +1290,8 @@ NextServer:
                             sHTML = sHTML & "<TD><FONT face=" & Chr(34) & "Tahoma" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & days & "</FONT></TD></TR>"
                         Else
                             sHTML = sHTML & "<tr><td>" & Domain & "</td>"
-                            sHTML = sHTML & "<td>" & first & "</a>"
-                            sHTML = sHTML & "<td>" & sLastName & "</a>"
+                            sHTML = sHTML & "<td>" & first & "</td>"
+                            sHTML = sHTML & "<td>" & sLastName & "</td>"
                             sHTML = sHTML & "<td><a onClick=" & Chr(34) & "window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(UserDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');" & Chr(34) & ">" & mailbox & "</a></td>"
                             sHTML = sHTML & "<td>" & days & "</td></tr>"
                         End If
@@ -1303,8 +1310,8 @@ NextServer:
                             sHTML = sHTML & "<TD><FONT face=" & Chr(34) & "Tahoma" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & days & "</FONT></TD></TR>"
                         Else
                             sHTML = sHTML & "<tr><td>" & Domain & "</td>"
-                            sHTML = sHTML & "<td>" & first & "</a>"
-                            sHTML = sHTML & "<td>" & sLastName & "</a>"
+                            sHTML = sHTML & "<td>" & first & "</td>"
+                            sHTML = sHTML & "<td>" & sLastName & "</td>"
                             sHTML = sHTML & "<td><a onClick=" & Chr(34) & "window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(UserDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');" & Chr(34) & ">" & mailbox & "</a></td>"
                             sHTML = sHTML & "<td>" & days & "</td></tr>"
                         End If
@@ -1322,8 +1329,8 @@ NextServer:
                         sHTML = sHTML & "<TD><FONT face=" & Chr(34) & "Tahoma" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & days & "</FONT></TD></TR>"
                     Else
                         sHTML = sHTML & "<tr><td>" & Domain & "</td>"
-                        sHTML = sHTML & "<td>" & first & "</a>"
-                        sHTML = sHTML & "<td>" & sLastName & "</a>"
+                        sHTML = sHTML & "<td>" & first & "</td>"
+                        sHTML = sHTML & "<td>" & sLastName & "</td>"
                         sHTML = sHTML & "<td><a onClick=" & Chr(34) & "window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(UserDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');" & Chr(34) & ">" & mailbox & "</a></td>"
                         sHTML = sHTML & "<td>" & days & "</td></tr>"
                     End If
@@ -1340,8 +1347,8 @@ NextServer:
                             sHTML = sHTML & "<TD><FONT face=" & Chr(34) & "Tahoma" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & days & "</FONT></TD></TR>"
                         Else
                             sHTML = sHTML & "<tr><td>" & Domain & "</td>"
-                            sHTML = sHTML & "<td>" & first & "</a>"
-                            sHTML = sHTML & "<td>" & sLastName & "</a>"
+                            sHTML = sHTML & "<td>" & first & "</td>"
+                            sHTML = sHTML & "<td>" & sLastName & "</td>"
                             sHTML = sHTML & "<td><a onClick=" & Chr(34) & "window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(UserDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');" & Chr(34) & ">" & mailbox & "</a></td>"
                             sHTML = sHTML & "<td>" & days & "</td></tr>"
                         End If
@@ -1379,6 +1386,7 @@ Next_:
         mydebug.message("a", "report.runreport.bDownload=" & bDownloadReport)
         ri.setHTML(sHTML)
         ri.setStatus("Report Complete for Domain " & Domain)
+        DisposeSearch(oResults, oSearcher, oADSI)
         Exit Sub
 Err_:
         If Err.Number <> 0 Then
@@ -1437,6 +1445,12 @@ Err_:
             Resume Next
         End If
         Exit Sub
+    End Sub
+
+    Private Sub DisposeSearch(ByVal oResults As System.DirectoryServices.SearchResultCollection, ByVal oSearcher As System.DirectoryServices.DirectorySearcher, ByVal oADSI As System.DirectoryServices.DirectoryEntry)
+        If oResults IsNot Nothing Then oResults.Dispose()
+        If oSearcher IsNot Nothing Then oSearcher.Dispose()
+        If oADSI IsNot Nothing Then oADSI.Dispose()
     End Sub
 
     Private Function create_cookie(ByVal sMailBoxID As String) As String
