@@ -14,7 +14,7 @@ Partial Module getmessage
         If f = "MESSAGE.msg" Then Return False
         If f = "MESSAGE.msg_SECRYPT" Then Return False
         If f.EndsWith(".msg_SECRYPT") Then Return False '2014/09/06
-        If Microsoft.VisualBasic.Right(f, 13) = "tmplorvilin" Then Return False 'OK its a duplicated attachment, so remove it !
+        If Microsoft.VisualBasic.Right(f, 11) = "tmplorvilin" Then Return False 'OK its a duplicated attachment, so remove it !
         Return True
     End Function
     Private Sub goGETMESS()
@@ -30,6 +30,7 @@ Partial Module getmessage
                 On Error GoTo L0
                 mydebug.message("a", "goGETMESS.Error getting this messsageID, Displaying inbox")
                 goINBOX()
+                Exit Sub
             Else
                 On Error GoTo L0
             End If
