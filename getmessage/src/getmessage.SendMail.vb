@@ -252,10 +252,10 @@ Partial Module getmessage
 
 								sHeader = "FLAG:" & env.sMailReply & vbCrLf
 								sHeader = sHeader & "VERSION:1.0" & vbCrLf
-								sHeader = sHeader & "RECIPIENT_MOBILE_LIST:SMTP=" & sRecipient & ":MOBILE=" & Mid(FileLine(6), InStr(FileLine(6), ":") + 1) & vbCrLf
-								sHeader = sHeader & "SENDER:" & sSender & vbCrLf
+								sHeader = sHeader & "RECIPIENT_MOBILE_LIST:SMTP=" & StripLineBreaks(sRecipient) & ":MOBILE=" & Mid(FileLine(6), InStr(FileLine(6), ":") + 1) & vbCrLf
+								sHeader = sHeader & "SENDER:" & StripLineBreaks(sSender) & vbCrLf
 								sHeader = sHeader & "RECORDED_DELEVERY:False" & vbCrLf
-								sHeader = sHeader & "SUBJECT:" & sSubject & vbCrLf
+								sHeader = sHeader & "SUBJECT:" & StripLineBreaks(sSubject) & vbCrLf
 								sHeader = sHeader & "MESSAGEID:" & sMessageID2 & vbCrLf
 								sHeader = sHeader & "SENDERMOBILE:" & sSenderMobile & vbCrLf
 								sHeader = sHeader & "REPLY:True"
@@ -342,9 +342,15 @@ Partial Module getmessage
 errorhandler:
 		If Err.Number <> 0 Then
 			mydebug.message("a", "goMAIL.---------- WARNING ERROR " & Err.Description)
-			Resume Next
+			send_error("Error: The mail could not be processed, please try again.")
+			Exit Sub
 		End If
 	End Sub
+
+	Private Function StripLineBreaks(ByVal s As String) As String
+		If s Is Nothing Then Return s
+		Return s.Replace(vbCr, "").Replace(vbLf, "")
+	End Function
 
 	Private Function IsMessageSubDir(ByVal sID As String) As Boolean
 		Try
