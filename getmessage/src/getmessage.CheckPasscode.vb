@@ -53,7 +53,18 @@ Partial Module getmessage
             sLine2 = sMailBoxID
         End If
 checkmessageid:
-        If InStr(sMessageInfoArray(1), sLine2) Then
+        Dim bMatch As Boolean = False
+        If sLine2 <> "" Then
+            For Each sEntry As String In Split(Mid(sMessageInfoArray(1), InStr(sMessageInfoArray(1), ":") + 1))
+                Dim sFields() As String = Split(sEntry, ":")
+                If sMessageInfoArray(0) = "FLAG:STORE" Then
+                    If sFields(0) = sLine2 Then bMatch = True
+                ElseIf UBound(sFields) >= 1 AndAlso sFields(1) = sLine2 Then
+                    bMatch = True
+                End If
+            Next
+        End If
+        If bMatch Then
             mydebug.message("a", "CheckID.Message Checked Out OK", "")
             CheckID = True
         Else
@@ -65,7 +76,8 @@ checkmessageid:
 checkid_exit:
         If Err.Number Then
             mydebug.message("a", "CheckID.---------- WARNING ERROR " & Err.Description, "")
-            Resume Next
+            CheckID = False
+            Exit Function
         End If
     End Function
 
