@@ -103,7 +103,7 @@ Partial Module getmessage
     ''' Win32 call with no arguments that ends any impersonation on the calling thread, so later
     ''' work runs under the process account.
     ''' </summary>
-    Public Declare Auto Function RevertToSelf Lib "advapi32.dll" () As Long
+    Public Declare Auto Function RevertToSelf Lib "advapi32.dll" () As Integer
 
     Private mydebug As New mydebug()
     Private oCrypt As New scrypt()
