@@ -276,8 +276,9 @@ errorhandler:
 			ElseIf sResult = "OK,Access Challange" Then ' This is  a PIN less user as we performed an Access Request without Passcode
 
 			ElseIf sResult = "OK,Access Accepted" Then
-				sAuthSessionID = Guid.NewGuid().ToString().Replace("-", "")
-				Return New LorviLinAdapterPresentation(sMessage, sUserID, "", sADFSString1, False, sADFSString3, sADFSString4, sAuthSessionID)
+				Dim sNewAuthSessionID As String = Guid.NewGuid().ToString().Replace("-", "")
+				context.Data("authsessionid") = sNewAuthSessionID
+				Return New LorviLinAdapterPresentation(sMessage, sUserID, "", sADFSString1, False, sADFSString3, sADFSString4, sNewAuthSessionID)
 			Else
 				mydebug.message("a", "BeginAuthentication.Error, Server returned " & sResult)
 				sMessage = "security server " & sServer1 & " responded with error message " & sResult
@@ -312,21 +313,26 @@ errorhandler:
 			mydebug.message("a", "TryEndAuthentication.Prop=" & prop.ToString)
 		Next
 
-		Dim sPasscode As String = proofData.Properties("passcode").ToString
+		' The self-submitting forms post no passcode or state.
+		Dim sPasscode As String = ""
+		If proofData.Properties.ContainsKey("passcode") Then sPasscode = proofData.Properties("passcode").ToString
 		Dim sUserID As String = context.Data("uid").ToString
-		Dim sPassState As String = proofData.Properties("state").ToString
+		Dim sPassState As String = ""
+		If proofData.Properties.ContainsKey("state") Then sPassState = proofData.Properties("state").ToString
 
 		'Retrieve AuthSessionID using proofData.Properties ("authsessionid")
 		Dim sRecAuthSessionID As String = ""
-		sRecAuthSessionID = proofData.Properties("authsessionid").ToString
+		If proofData.Properties.ContainsKey("authsessionid") Then sRecAuthSessionID = proofData.Properties("authsessionid").ToString
 		Dim sCallingStationID As String = ""
 
 		mydebug.message("a", "TryEndAuthentication.sAuthSessionID=" & sAuthSessionID)
 		mydebug.message("a", "TryEndAuthentication.sRecAuthSessionID=" & sAuthSessionID)
 
-		If sRecAuthSessionID <> "" AndAlso sAuthSessionID <> "" Then
-			If sRecAuthSessionID = sAuthSessionID Then
-				sAuthSessionID = ""
+		Dim sCtxAuthSessionID As String = ""
+		If context.Data.ContainsKey("authsessionid") Then sCtxAuthSessionID = context.Data("authsessionid").ToString
+		If sRecAuthSessionID <> "" AndAlso sCtxAuthSessionID <> "" Then
+			If sRecAuthSessionID = sCtxAuthSessionID Then
+				context.Data.Remove("authsessionid")
 				Dim c As Claim = New Claim("http://schemas.microsoft.com/ws/2008/06/identity/claims/authenticationmethod", "http://schemas.microsoft.com/ws/2012/12/authmethod/otp")
 				claims = New Claim() {c}
 
@@ -385,7 +391,8 @@ errorhandler:
 errorhandler:
 		If Err.Number <> 0 Then
 			mydebug.message("a", "TryEndAuthentication.---------- WARNING ERROR " & Err.Description)
-			Resume Next
+			claims = Nothing
+			Return New LorviLinAdapterPresentation(sADFSString2, "", "", "", False, sADFSString3, sADFSString4, "")
 		End If
 
 	End Function
