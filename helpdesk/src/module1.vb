@@ -303,6 +303,9 @@ L1:
 				mydebug.message("a", "update.TmpNotLost=True")
 			End If
 		Next
+		Dim oUserAuth As New auth(envm)
+		sDomainNumber = oUserAuth.getusersdomain(sUserID, "1")
+		mydebug.message("a", "update.Domain from UserID=" & sDomainNumber)
 		envm.getconfig(sDomainNumber)
 		SetupUserIDFQ()
 
@@ -891,6 +894,7 @@ L0:
 								Return "False"
 							End If
 						Else
+							updatectrl(sDN)
 							Return sDN
 						End If
 					End If
@@ -1272,6 +1276,8 @@ L0:
 		End If
 
 		sData = seldap.LDAPValue
+		' A user who never enrolled secret questions has no control data, which stays empty.
+		If sData = "" Then Exit Sub
 		tNow = Date.Now
 		sMonth = tNow.Month
 		If sMonth < 10 Then
