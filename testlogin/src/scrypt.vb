@@ -44,7 +44,7 @@ L0:
             On Error Resume Next
             e = New CAPICOM.EncryptedData
             If (Err.Number <> 0) And (Not bDllAttempt) Then
-                Shell("regsvr32 /s capicom.dll", AppWinStyle.MinimizedFocus)
+                Shell("regsvr32 /s capicom.dll", AppWinStyle.MinimizedFocus, True)
                 bDllAttempt = True
             Else
                 Exit Do
