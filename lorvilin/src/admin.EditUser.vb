@@ -1054,7 +1054,7 @@ loop1:
             'check Offline changed
             sOptions2 = Mid(sUserData, 2)
 
-            If Left(sOptions2, 1) = "0" And bOffline = True Or Left(sOptions2, 1) = "1" And bOffline = True Or Left(sOptions2, 1) = "4" And bOffline = True Or Left(sOptions2, 1) = "6" And bOffline = True Then
+            If Left(sOptions2, 1) = "0" And bOffline = True Or Left(sOptions2, 1) = "1" And bOffline = True Or Left(sOptions2, 1) = "4" And bOffline = True Or Left(sOptions2, 1) = "6" And bOffline = True Or Left(sOptions2, 1) = "8" And bOffline = True Then
                 log.Add(AuditLog.MessageType.Information, sAdministrator, "User " & sNewUserIDFQ & " Offline Access Enabled", AuditLog.AlertType.None)
                 bOfflineUpdated = True
                 ' With Windows password update on, turning offline on for a day-code user forces a
@@ -1066,7 +1066,7 @@ loop1:
                     End If
                 End If
             End If
-            If Left(sOptions2, 1) = "2" And bOffline = False Or Left(sOptions2, 1) = "3" And bOffline = False Or Left(sOptions2, 1) = "5" And bOffline = False Or Left(sOptions2, 1) = "7" And bOffline = False Then
+            If Left(sOptions2, 1) = "2" And bOffline = False Or Left(sOptions2, 1) = "3" And bOffline = False Or Left(sOptions2, 1) = "5" And bOffline = False Or Left(sOptions2, 1) = "7" And bOffline = False Or Left(sOptions2, 1) = "9" And bOffline = False Then
                 log.Add(AuditLog.MessageType.Information, sAdministrator, "User " & sNewUserIDFQ & " Offline Access Disabled", AuditLog.AlertType.None)
                 bOfflineUpdated = True
             End If
@@ -1581,7 +1581,7 @@ loop1:
                 End If
                 bWeekendDayCodes = False
                 'get current week day code mode
-                If Mid(sPasscode, 2, 1) = "1" Or Mid(sPasscode, 2, 1) = "3" Then
+                If Mid(sPasscode, 2, 1) = "1" Or Mid(sPasscode, 2, 1) = "3" Or Mid(sPasscode, 2, 1) = "5" Then
                     bWeekendDayCodes = True
                 End If
                 If Not bWeekendDayCodes = bWeekend Then
