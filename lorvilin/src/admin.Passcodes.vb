@@ -58,7 +58,7 @@ Partial Public Class admin
 
         sPasscodeSpaces = sNewPasscode
         Dim sPasscodeSpacingChar As String = AppSettings.sPasscodeSpacingChar
-        If sPasscodeSpacingChar = "" Then sPasscodeSpacingChar = sPasscodeSpacingChar
+        If sPasscodeSpacingChar = "" Then sPasscodeSpacingChar = " "
 
         ' Spacing 2 splits "123456" with "-" into "12-34-56", and spacing 1 gives "1-2-3-4-5-6".
         ' Any other value leaves the codes unspaced. Both branches assume six characters.
