@@ -120,8 +120,8 @@ Partial  Public Class admin
     Private sMessage As String 'generic used by functions
 
     Public Function Init() As String
-        ' Any runtime error below is logged at L0 and execution resumes at the statement after the
-        ' one that failed, so Init can still set bInitOK and return "OK".
+        ' Any runtime error below is logged at L0 and Init returns an error without setting
+        ' bInitOK.
         On Error GoTo L0
 
         ' Returned unchanged only when the registry key is missing.
@@ -200,11 +200,12 @@ Partial  Public Class admin
         Return sReturn
 
 L0:
-        ' Resume Next returns to the statement after the failing one; this handler never returns
-        ' an error to the caller.
+        ' The error is logged and returned to the caller.
         If Err.Number <> 0 Then
             mydebug.message("a", "init.---------- WARNING ERROR " + Err.Description + "Error Number " + CStr(Err.Number))
-            Resume Next
+            bInitOK = False
+            sReturn = "ERR, " + Err.Description
+            Return sReturn
         End If
         Return sReturn
     End Function
