@@ -70,7 +70,8 @@ label1:
                 mydebug.message("a", "enableuserinldap.Microsoft account is disabled, re-enabling", "")
                 ' Xor clears the bit only because the test above proved it set. For example, 514
                 ' becomes 512.
-                seldap.setoneproperty(DistinguishedName, "userAccountControl", i Xor 2)
+                i = i Xor 2
+                seldap.setoneproperty(DistinguishedName, "userAccountControl", i)
                 log.Add(AuditLog.MessageType.Information, sAdministrator, "User " + sUserID + " Windows Account Has Been Enabled", AuditLog.AlertType.None)
             End If
 
@@ -207,7 +208,8 @@ label1:
 label1:
         If Err.Number Then
             mydebug.message("a", "adduser.---------- WARNING ERROR " + Err.Description, "")
-            Resume Next
+            adduser = "ERR," + Err.Description
+            Exit Function
         End If
     End Function
 
@@ -281,7 +283,8 @@ label1:
 label1:
         If Err.Number Then
             mydebug.message("a", "deluser.---------- WARNING ERROR " + Err.Description, "")
-            Resume Next
+            deluser = "ERR," + Err.Description
+            Exit Function
         End If
     End Function
 
