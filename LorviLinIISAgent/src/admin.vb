@@ -136,7 +136,7 @@ L0:
 
         ' This sub does not call env(), so sConfigs must already hold the current file (from
         ' getenvsettings or another call). The file is replaced by sConfigs plus the new line.
-        If InStr(sConfigs, sNewsetting) = 0 Then    'if this setting is not there then carry on
+        If InStr(vbCrLf & sConfigs & vbCrLf, vbCrLf & sNewsetting & vbCrLf) = 0 Then    'if this setting is not there then carry on
             sConfigs = sConfigs & vbCrLf & sNewsetting
             mydebug.message("a", "addlogoffURL.updating " + Environ("windir") + "\seiis.ini")
             Dim sR As New StreamWriter(Environ("windir") & "\seiis.ini")
@@ -181,12 +181,13 @@ L0:
         Dim sDeletesetting As String = vbCrLf & "LogoffURL=" & sLogoffURL
         mydebug.message("a", "deletelogoffURL.checking " + sDeletesetting)
 
-        ' The leading vbCrLf means only text that follows a line break is matched, and Replace
-        ' drops every occurrence. addlogoffURL always writes its line after one. sConfigs must be
+        ' The leading vbCrLf means only text that follows a line break is matched, and the match
+        ' must run to the end of the line. addlogoffURL always writes its line after one. sConfigs must be
         ' loaded first, as in addlogoffURL.
-        If InStr(sConfigs, sDeletesetting) > 0 Then    'only delete if this setting is there
+        If InStr(sConfigs & vbCrLf, sDeletesetting & vbCrLf) > 0 Then    'only delete if this setting is there
             mydebug.message("a", "deletelogoffURL.match found, deleting")
-            sConfigs = Replace(sConfigs, sDeletesetting, "")
+            sConfigs = Replace(sConfigs & vbCrLf, sDeletesetting & vbCrLf, vbCrLf)
+            sConfigs = Left(sConfigs, Len(sConfigs) - 2)
             mydebug.message("a", "deletelogoffURL.updating " + Environ("windir") + "\seiis.ini")
             Dim sR As New StreamWriter(Environ("windir") & "\seiis.ini")
             sR.Write(sConfigs)
@@ -205,11 +206,12 @@ L0:
         Dim sDeletesetting As String = vbCrLf & "TrustedClient=" & sTrustedClient
         mydebug.message("a", "deletetrusted.checking " + sDeletesetting)
 
-        ' Same rule as deletelogoffURL: the match needs a preceding line break, every occurrence
-        ' is removed, and sConfigs must already be loaded.
-        If InStr(sConfigs, sDeletesetting) > 0 Then    'only delete if this setting is there
+        ' Same rule as deletelogoffURL: the match needs a preceding line break, it must cover the
+        ' whole line, and sConfigs must already be loaded.
+        If InStr(sConfigs & vbCrLf, sDeletesetting & vbCrLf) > 0 Then    'only delete if this setting is there
             mydebug.message("a", "deletetrusted.match found, deleting")
-            sConfigs = Replace(sConfigs, sDeletesetting, "")
+            sConfigs = Replace(sConfigs & vbCrLf, sDeletesetting & vbCrLf, vbCrLf)
+            sConfigs = Left(sConfigs, Len(sConfigs) - 2)
             mydebug.message("a", "deletetrusted.updating " + Environ("windir") + "\seiis.ini")
             Dim sR As New StreamWriter(Environ("windir") & "\seiis.ini")
             sR.Write(sConfigs)
@@ -266,17 +268,19 @@ L0:
 
         bChanged = False
         mydebug.message("a", "unprotect.checking " + sFORM)
-        If InStr(sConfigs, sFORM) > 0 Then  'make sure we have the setting
+        If InStr(sConfigs & vbCrLf, sFORM & vbCrLf) > 0 Then  'make sure we have the setting
             mydebug.message("a", "unprotect.match found")
             bChanged = True
-            sConfigs = Replace(sConfigs, sFORM, "")
+            sConfigs = Replace(sConfigs & vbCrLf, sFORM & vbCrLf, vbCrLf)
+            sConfigs = Left(sConfigs, Len(sConfigs) - 2)
         End If
 
         mydebug.message("a", "unprotect.checking " + sBASE)
-        If InStr(sConfigs, sBASE) > 0 Then  'make sure we have the setting
+        If InStr(sConfigs & vbCrLf, sBASE & vbCrLf) > 0 Then  'make sure we have the setting
             mydebug.message("a", "unprotect.match found")
             bChanged = True
-            sConfigs = Replace(sConfigs, sBASE, "")
+            sConfigs = Replace(sConfigs & vbCrLf, sBASE & vbCrLf, vbCrLf)
+            sConfigs = Left(sConfigs, Len(sConfigs) - 2)
         End If
 
         'update the file if we have found a setting to delete
@@ -336,7 +340,7 @@ L0:
 
         bFORM = False
         mydebug.message("a", "geturlsettings.checking " + sFORM)
-        If InStr(sConfigs, sFORM) > 0 Then  'make sure we have the setting
+        If InStr(vbCrLf & sConfigs & vbCrLf, vbCrLf & sFORM & vbCrLf) > 0 Then  'make sure we have the setting
             mydebug.message("a", "geturlsettings.match found")
             bFORM = True
             bBasicAuth = False    'set Form based
@@ -344,7 +348,7 @@ L0:
 
         mydebug.message("a", "geturlsettings.checking " + sBASE)
         ' This is checked after the form entry, so if both exist the dir reads as basic.
-        If InStr(sConfigs, sBASE) > 0 Then  'make sure we have the setting
+        If InStr(vbCrLf & sConfigs & vbCrLf, vbCrLf & sBASE & vbCrLf) > 0 Then  'make sure we have the setting
             mydebug.message("a", "geturlsettings.match found")
             bFORM = True
             bBasicAuth = True     'set BasicAuth
@@ -371,7 +375,7 @@ L0:
                 End If
 
                 sFORM = sChecker & "/" & "F"      'check form
-                If InStr(sConfigs, "URL=" & sID & sFORM) > 0 Then  'make sure we have the setting
+                If InStr(vbCrLf & sConfigs & vbCrLf, vbCrLf & "URL=" & sID & sFORM & vbCrLf) > 0 Then  'make sure we have the setting
                     bFORM = True
                 End If
                 mydebug.message("a", "geturlsettings.Checking cutdown URL " & sID & sFORM)
@@ -381,7 +385,7 @@ L0:
                 If bFORM = False Then    'if no match then check basic
                     sFORM = sChecker & "/" & "B"        'check base
                     mydebug.message("a", "geturlsettings.Checking cutdown URL " & sID & sFORM)
-                    If InStr(sConfigs, "URL=" & sID & sFORM) > 0 Then  'make sure we have the setting
+                    If InStr(vbCrLf & sConfigs & vbCrLf, vbCrLf & "URL=" & sID & sFORM & vbCrLf) > 0 Then  'make sure we have the setting
                         bFORM = True
                     End If
                     bBasicAuth = bFORM    'set BasicAuth to bFORM if is it true false
@@ -613,6 +617,10 @@ L0:
         ' match grows its array by one with ReDim Preserve.
         ll = 0  'set logofurl counting to zero
         ls = 0  'set trustedclient counting to zero
+        bLogoffURLFound = False
+        bTrustedClientFound = False
+        sLogoffURLs = Nothing
+        sTrustedClients = Nothing
 
         sConfigs = getfile(Environ("windir") & "\seiis.ini")     'read the file to a string
 
@@ -868,7 +876,7 @@ L0:
         sName = ""
 
         For Each vline In myarray
-            If InStr(vline, "(id:" & sSiteID) > 0 Then
+            If InStr(vline, "(id:" & sSiteID & ",") > 0 Then
                 bMatch = True
                 ' Drops the first six characters and reads to the next double quote, e.g. SITE
                 ' "Main" (id:2,...) gives Main. The loop does not stop, so the last matching line
