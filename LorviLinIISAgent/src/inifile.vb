@@ -26,12 +26,13 @@ Friend Class inifile
         Dim sMoniker As String = "[" & Thread.CurrentThread.ManagedThreadId.ToString & "]"
         Dim sString As String
         Dim sr As StreamReader 'file
+        sMultiUpdateBuffer = Nothing
         sr = New StreamReader(sInifile)
         mydebug.message("a", sMoniker & "inifile.beginMultiUpdate.opening file " & sInifile)
         'read everything into buffer
         sMultiUpdateBuffer = sr.ReadToEnd()
         sr.Close()
-        bMultiUpdate = True
+        bMultiUpdate = sMultiUpdateBuffer IsNot Nothing OrElse Not File.Exists(sInifile)
 
         Exit Sub
 err:
@@ -77,6 +78,7 @@ err:
             mydebug.message("a", sMoniker & "inifile.update.opening file " & sInifile)
             sString = sr.ReadToEnd()
             sr.Close()
+            If sString Is Nothing AndAlso File.Exists(sInifile) Then mydebug.message("a", sMoniker & "inifile.update.could not read " & sInifile & " exiting") : Exit Sub
         End If
         ' A server.ini without "Version=" is taken as unreadable and left untouched. Other files
         ' only have domain 1.
