@@ -22,7 +22,8 @@ Friend Class restart
         Exit Sub
 err:
         mydebug.message("a", "env.---------- WARNING ERROR " & Err.Description)
-        Resume Next 'failes silently
+        MsgBox("IIS restart failed: " & Err.Description, MsgBoxStyle.Exclamation)
+        Resume Next 'continues after reporting the error
     End Sub
 
     Private Sub restart_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
