@@ -87,6 +87,7 @@ Class AuthClass
             sender = New System.Net.IPEndPoint(System.Net.IPAddress.Any, 0)
             sglobalsocket = New System.Net.Sockets.Socket(sender.Address.AddressFamily, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp)
 
+            sglobalsocket.Close()
             sglobalsocket = sThread
             mydebug.message("a", "radauth.Protocol Type received=" & sglobalsocket.ProtocolType.ToString)
         Else
@@ -349,7 +350,7 @@ Class AuthClass
             sAttLines = ""
             getldapgroups(mycustomer.UserDn, mycustomer.sDomainNumber, False, bGroupToAuthenticateNested, "", "", "")
             mydebug.message("a", "radauth.this user is a member of the following LDAP groups:" & vbCrLf & sAttLines)
-            If InStr(sAttLines, sGroupToAuthenticate & vbCrLf) > 0 Then
+            If InStr(vbCrLf & sAttLines, vbCrLf & sGroupToAuthenticate & vbCrLf) > 0 Then
                 mydebug.message("a", "radauth.user is a member of " & sGroupToAuthenticate)
                 GoTo groupOK : End If
             mydebug.message("a", "radauth.user is not a member of the LDAP group " & sGroupToAuthenticate)
@@ -519,6 +520,7 @@ WARNINGERROR:
 
             If Result = "OK" Then
                 Dim UserGroup As String = ""
+                Dim sAddedGroups As String = vbCrLf
                 If seldap.sLDAPSingleValue = "" Then		'the field can be multivalued
                     If sPassbackSep <> "" Then sAttLines = sAttLines & sPassbackAttributeAll & sPassbackPrepend
                     For Each UserGroup In seldap.LDAPValue
@@ -529,9 +531,10 @@ WARNINGERROR:
                                 mydebug.message("a", "getldapgroups.group=" & sGroup)
                                 UserGroup = sGroup
                             End If
-                            If InStr(sAttLines, UserGroup) > 0 Then
+                            If InStr(sAddedGroups, vbCrLf & UserGroup & vbCrLf) > 0 Then
                                 mydebug.message("a", "getldapgroups.ignoring this group as it's already in the list")
                             Else
+                                sAddedGroups = sAddedGroups & UserGroup & vbCrLf
                                 If sPassbackSep = "" Then
                                     sAttLines = sAttLines & sPassbackAttributeAll & sPassbackPrepend & UserGroup & vbCrLf
                                 Else
@@ -1054,6 +1057,10 @@ WWARNINGERROR:
                             Dim sArrayData As Byte()
                             ReDim sArrayData(AttributeStringValue.Length)
                             sArrayData = System.Text.UTF8Encoding.UTF8.GetBytes(AttributeStringValue)
+                            If (sAttributeValue(0) = 26 AndAlso sArrayData.Length + 8 > 255) OrElse sArrayData.Length + 2 > 255 Then
+                                log.Add(log.MessageType.Warning, sUserID, "Radius attribute value is too long for a single attribute, skipping it", log.AlertType.None)
+                                Continue For
+                            End If
                             If BytDataPos + UBound(sArrayData) + 9 > 4054 Then
                                 log.Add(log.MessageType.Warning, sUserID, "Radius return data is too large truncating try shortening the number of groups returned by this user", log.AlertType.None)
                                 Exit For
