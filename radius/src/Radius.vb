@@ -83,6 +83,7 @@ Public Class radius : Inherits System.ServiceProcess.ServiceBase
     Private sInstallDir As String
     Private Init_thread As Threading.Thread
     Private Listen_thread As Threading.Thread
+    Private Listen_threads As New System.Collections.Generic.List(Of Threading.Thread)
     Private Pipe_Listen_thread As Threading.Thread
     Private bListener_Running As Boolean
     Private auth_thread As Threading.Thread
@@ -141,7 +142,9 @@ err:
 
         If bListener_Running Then
             mydebug.message("a", "OnStop.Stopping Listening Sockets", "")
-            Listen_thread.Abort()
+            For Each t As Threading.Thread In Listen_threads
+                t.Abort()
+            Next
         End If
         bStop = True
 
@@ -172,6 +175,7 @@ INITSTART:
                 bLoopback = True
                 mydebug.message("a", "init.Starting listener thread for loopback only", "")
                 Listen_thread = New Threading.Thread(AddressOf LocalListen)
+                Listen_threads.Add(Listen_thread)
                 Listen_thread.Start()
                 bListener_Running = True
                 Exit Sub
@@ -190,6 +194,7 @@ INITSTART:
                 End If
                 mydebug.message("a", "init.Starting new listener thread for Address " & hostEntry.AddressList(iLocalNIC).ToString, "")
                 Listen_thread = New Threading.Thread(AddressOf LocalListen)
+                Listen_threads.Add(Listen_thread)
                 Listen_thread.Start()
                 bListener_Running = True
                 Threading.Thread.Sleep(1000)
@@ -200,6 +205,7 @@ skipthis:
                 bLoopback = True
                 mydebug.message("a", "init.Starting listener thread for loopback", "")
                 Listen_thread = New Threading.Thread(AddressOf LocalListen)
+                Listen_threads.Add(Listen_thread)
                 Listen_thread.Start()
                 bListener_Running = True
             End If
@@ -354,6 +360,7 @@ err:
 errorexit:
         mydebug.message("a", "LocalListen.Error opening port, " & sError & " Aborting Thread", "")
         log.Add(log.MessageType.Fatal, "N/A", "Error Opening Local Port IP=" & myIP & ":" & CStr(iRadiusPort) & " Maybe in use with another Radius service such as Microsoft NPS", log.AlertType.None)
+        listener.Close()
         Exit Sub
 startlistening:
 
@@ -368,7 +375,8 @@ startlistening:
             ' AH ha a packet.
             Dim Data(4096) As Byte 'initialises array to zero
 
-            listener.ReceiveFrom(Data, senderEndPoint)
+            Dim clientEndPoint As IPEndPoint = New IPEndPoint(System.Net.IPAddress.Any, 0)
+            listener.ReceiveFrom(Data, clientEndPoint)
             Dim DataSize(1) As Byte
             DataSize(0) = Data(3)
             DataSize(1) = Data(2)
@@ -382,6 +390,7 @@ startlistening:
             Else
                 If bStop Then
                     mydebug.message("a", "LocalListen.Stop is True, Aborting Thread", "")
+                    listener.Close()
                     Exit Sub
                 End If
 
@@ -428,7 +437,7 @@ startlistening:
                 AuthClass.sThread = listener
                 AuthClass.sInstallDir = sInstallDir
                 AuthClass.iRadiusPort = Me.iRadiusPort
-                AuthClass.senderEndPoint = Me.senderEndPoint
+                AuthClass.senderEndPoint = clientEndPoint
                 AuthClass.bDebug = mydebug.bDebug
                 AuthClass.bLicSecurAccess = bLicSecurAccess
                 AuthClass.bEnterpriseLicense = bEnterpriseLicense
