@@ -211,7 +211,7 @@ Partial Class auth
             ElseIf sLdapPasscodes.Substring(0, 1) = "V" Then
                 sPasscodes(1) = "V#####"
                 sPasscodes(2) = "######"
-                sPasscodes(3) = "######" & sLdapPasscodes.Substring(17, 1)
+                sPasscodes(3) = "######" & sLdapPasscodes.Substring(18, 1)
 
             ElseIf sLdapPasscodes.Substring(0, 1) = "S" Then
                 If softtoken.sPasscodes = "" Then
@@ -433,6 +433,7 @@ Partial Class auth
             ' END ST-1196
         End If
 
+        If iFailedAuth > 9 Then iFailedAuth = 9
         mydebug.message("a", "auth.updateuser.Updating Failed Auth Count to " & iFailedAuth)
         sNewUserData = Left(sUserData, 10)
         sUserData = sNewUserData & CStr(iFailedAuth) & Mid(sUserData, 12)
@@ -459,9 +460,10 @@ Partial Class auth
 
 e1:
         If Err.Number <> 0 Then
-            ' log error message but resume program
+            ' log error message and return the error
             mydebug.message("a", "auth.updateuser.---------- WARNING ERROR " & Err.Description)
-            Resume Next
+            updateuser = "ERR," & Err.Description
+            Exit Function
         End If
 
     End Function
