@@ -243,9 +243,8 @@ Partial Class auth
 PROC_ERR:
         If Err.Number <> 0 Then
             mydebug.message("a", "auth.sendauthcode2.---------- WARNING ERROR " & Err.Description, "")
-            ' Any error is logged and execution resumes at the next statement, so later steps run
-            ' with whatever values were already set.
-            Resume Next
+            ' Any error is logged and "######" is returned in place of the code.
+            Return ("######")
         End If
         Exit Function
 
@@ -300,7 +299,7 @@ PROC_ERR:
 PROC_ERR:
         If Err.Number <> 0 Then
             mydebug.message("a", "auth.sendauthpush.---------- WARNING ERROR " & Err.Description, "")
-            Resume Next
+            Return ("ERROR")
         End If
         Exit Function
 
