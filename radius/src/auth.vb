@@ -606,7 +606,7 @@ Partial Friend Class auth
                         Else
                             sTempData = Mid(sUserData, 3)
                             sTempData = Left(sTempData, iPinLength)
-                            mydebug.message("a", "auth.auth.Pin Source=LORVILIN, data from Ldap=" & sTempData)
+                            mydebug.message("a", "auth.auth.Pin Source=LORVILIN, data from Ldap=" & New String("*"c, sTempData.Length))
                             If sTempData = sPinNotSet Then
                                 log.Add(log.MessageType.AccessDeniad, sUserIDFQ, "Login Request From ClientIP=" & sRemoteIPAddress & " RemoteID=" & sRemoteID & " Rejected As User Must Set Their Pin First", log.AlertType.None)
                                 GoTo InValidPIN
@@ -691,7 +691,7 @@ CheckPasscode:
                             sStaticPasscode = sStaticPasscode & Mid(sLdapPasscodes, iCharIndex, 1)
                         End If
                     Next
-                    mydebug.message("a", "auth.auth.Static Password from LDAP=" & sStaticPasscode)
+                    mydebug.message("a", "auth.auth.Static Password from LDAP=" & New String("*"c, sStaticPasscode.Length))
                     If sStaticPasscode = sEnteredPasscode Then
                         mydebug.message("a", "auth.auth.Passcode OK")
                         Mode = eMode.STATICPW
@@ -1327,7 +1327,7 @@ InValidPIN:
                 If bUseTwoStepAuthentication And Not bSkipCheckPin Then
                     bSendPasscode = False
                 End If
-                If bPasswordWarning And ((sMobile <> "") Or (sMobile <> "User Enrol")) Then
+                If bPasswordWarning And ((sMobile <> "") And (sMobile <> "User Enrol")) Then
                     bSendPasscode = True
                 End If
                 If Left(sLdapPasscodes, 1) = "S" AndAlso envm.bOneSwipeAllowOnLine Then
