@@ -39,7 +39,7 @@ Public Class SkinnyAes
 
 
 oops:
-    If Err.Number <> 0 Then Me.mydebug.message("a", "aes.GetKey256.---------- WARNING ERROR " & Err.Description, "") : Resume Next
+    If Err.Number <> 0 Then Me.mydebug.message("a", "aes.GetKey256.---------- WARNING ERROR " & Err.Description, "") : Return Nothing
     Return ba
   End Function
 
@@ -119,7 +119,7 @@ oops:
     Dim IV() As Byte
 
     '** Use both a flag and the key length to calculate if we are doing 256 bit crypto
-    If bReallyUse256 = True And sKey.Length > 32 Then
+    If bReallyUse256 = True And sKey.Length > 63 Then
 
       MyCipher.KeySize = 256
       bKey = GetKey256(sKey)
@@ -143,7 +143,7 @@ oops:
     Return 1
 
 oops:
-    If Err.Number <> 0 Then Me.mydebug.message("a", "aes.EncryptStreamStream.---------- WARNING ERROR " & Err.Description, "") : Resume Next
+    If Err.Number <> 0 Then Me.mydebug.message("a", "aes.EncryptStreamStream.---------- WARNING ERROR " & Err.Description, "") : Return 0
     Return 0
 
   End Function
@@ -239,7 +239,7 @@ oops:
     '** for 256 bit crypto, add a code char 126 to the data we are hashing.
     '    '** I'm not going to automatically switch back and forth.
 
-    If bUse256BitCrypto = True And sKey.Length > 32 Then
+    If bUse256BitCrypto = True And sKey.Length > 63 Then
       Me.mydebug.message("a", "aes.EncryptBinInBinOutCommon.Using 256 bit", "")
 
       If bAddPrefixFor256 = True Then
@@ -410,7 +410,7 @@ oops:
     If sData = vbNullString Then Return ""
     '** for encrypting, there is no reason to handle the old two step since you shouldn't
     '   be encrypting into 128 bit
-    If bUse256BitCrypto = True And sKey.Length > 32 Then
+    If bUse256BitCrypto = True And sKey.Length > 63 Then
 
 
       '** This isn't very important...but I prefer UTF8 encoding
@@ -452,7 +452,7 @@ oops:
     ' Convert Base64 Encoded string to Byte Array.
     Dim bytes() As Byte = Convert.FromBase64String(sData)
     Me.mydebug.message("a", "aes.DecryptStrStr.Base64 decoded:" & bytes.Length.ToString & " bytes", "")
-    Dim sReturnString As String = Nothing
+    Dim sReturnString As String = ""
     Dim bUnencrypted() As Byte
 
     bUnencrypted = Me.DecryptBinInBinOutCommon(bytes, sKey, True, True, bTruncate128)
