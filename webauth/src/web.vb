@@ -210,6 +210,9 @@ Module Web
                 If InStr(redirectURL, "&") > 0 Then
                     redirectURL = Left(redirectURL, InStr(redirectURL, "&") - 1)
                 End If
+                If Not IsLocalRedirect(redirectURL) Then
+                    redirectURL = "https://" & Environ("SERVER_NAME") & "/"
+                End If
                 mydebug.message("a", "main.redirect URL=" & redirectURL, "")
 
                 sOutput = getfile(sHtmlDir & "\redirecthttps.htm")
@@ -271,6 +274,9 @@ Module Web
                 Console.Write("Cache-Control: no-store, no-cache, must-revalidate" & vbCrLf)
                 Console.Write("X-Frame-Options: DENY" & vbCrLf)
                 Console.Write("Set-cookie: LorviLin= ; path=/ ; expires=Fri, 1 Jan 1980 1:00:00" & vbCrLf)
+                If (sCookieDomain.Length > 0) Then
+                    Console.Write("Set-cookie: LorviLin= ; Domain=" & sCookieDomain & "; path=/ ; expires=Fri, 1 Jan 1980 1:00:00" & vbCrLf)
+                End If
                 Console.Write(vbCrLf)
                 mydebug.message("a", "Sending logout.htm", "")
                 Console.Write(sOutput)
@@ -637,7 +643,7 @@ processuser:
             sLogonAns = "OK,DENIED"
         Else
             mydebug.message("a", "Error, Server returned " & answer, "")
-            senderr("security server " & sLogonName & " responded with Error Message " & answer)
+            senderr("security server " & sc.sServerAddress & " responded with Error Message " & answer)
             GoTo finish
         End If
         Dim sAns As String = Mid(sLogonAns, InStr(sLogonAns, ",") + 1)
@@ -825,7 +831,7 @@ badpasscode:            ' bad passcode jump here if sUserID corrupt, etc. empty 
                 sTmp = Mid(sQueryString, InStr(sQueryString, "redirect=") + 9)
                 sTmp = Left(sTmp, InStr(sTmp, "&") - 1)
 
-                sOutput = Replace(sOutput, "$RETRY$", sTmp)
+                sOutput = Replace(sOutput, "$RETRY$", HttpUtility.HtmlEncode(sTmp))
 
                 sName = "LorviLin4=AccessDenied"
                 Console.Write("Set-cookie:" & sName & "; path=/; " & sSecure & vbCrLf)
@@ -1038,7 +1044,7 @@ errhandle:
 
         sOutput = getfile(sHtmlDir & "\error.htm")
         If (sOutput = "") Then
-            sOutput = sMessage
+            sOutput = HttpUtility.HtmlEncode(sMessage)
         Else
             sOutput = ReplaceVar(sOutput, "$MESSAGE$", sMessage)
         End If
@@ -1067,6 +1073,19 @@ errhandle:
             End If
         Next
         Return True
+    End Function
+
+    Private Function IsLocalRedirect(ByVal sUrl As String) As Boolean
+        Dim u As System.Uri = Nothing
+        If Not System.Uri.TryCreate(sUrl, System.UriKind.RelativeOrAbsolute, u) Then Return False
+        If Not u.IsAbsoluteUri Then
+            Return sUrl.StartsWith("/") AndAlso Not sUrl.StartsWith("//") AndAlso Not sUrl.StartsWith("/\")
+        End If
+        If u.Scheme <> System.Uri.UriSchemeHttp AndAlso u.Scheme <> System.Uri.UriSchemeHttps Then Return False
+        If String.Equals(u.Host, Environ("SERVER_NAME"), System.StringComparison.OrdinalIgnoreCase) Then Return True
+        ' The login cookie is for the whole cookie domain, so its hosts are local too.
+        Dim sDom As String = sCookieDomain.TrimStart("."c)
+        Return sDom <> "" AndAlso (String.Equals(u.Host, sDom, System.StringComparison.OrdinalIgnoreCase) OrElse u.Host.EndsWith("." & sDom, System.StringComparison.OrdinalIgnoreCase))
     End Function
 
     Public Function ReplaceVar(ByRef str As String, _
