@@ -27,6 +27,9 @@ Public Class mydebug
     ' PWDs shared across threads. tryadd automatically ignores exisitng elements. the value is ignored.
     Private Shared Password_list As New Concurrent.ConcurrentDictionary(Of String, String)
 
+    ' Random key created once per process for the password hash in debug output.
+    Private Shared HashKey As Byte() = New System.Security.Cryptography.HMACSHA256().Key
+
     Private Shared sFile As String = ""
 
     Public Shared Property sDebugFile() As String
@@ -152,9 +155,9 @@ Public Class mydebug
                 sMessage &= sPassword
             Else
                 Try
-                    ' The fixed salt makes the same password always produce the same hash, so
-                    ' occurrences can be matched across lines.
-                    Dim Sha256Hasher As New System.Security.Cryptography.SHA256CryptoServiceProvider
+                    ' The per-process key makes the same password always produce the same hash
+                    ' within a run, so occurrences can be matched across lines.
+                    Dim Sha256Hasher As New System.Security.Cryptography.HMACSHA256(HashKey)
                     Dim Salt As String = "NaCl"
                     Dim bytes() As Byte = System.Text.Encoding.UTF8.GetBytes(sPassword & Salt)
                     bytes = Sha256Hasher.ComputeHash(bytes)
@@ -293,7 +296,7 @@ Public Class mydebug
                     End Try
                     ' EXTRACT SMS PASSWORDS FROM REGISTRY
                     Try
-                        Dim oParent As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\LorviLin\\WebSMS Gateway", False)
+                        Using oParent As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\LorviLin\\WebSMS Gateway", False)
                         If oParent IsNot Nothing Then
                             Dim sSMSPassword As String
                             Dim sSMSProxyPassword As String
@@ -309,6 +312,7 @@ Public Class mydebug
                                 password_list_add(decpass)
                             End If
                         End If
+                        End Using
                     Catch ex As Exception
                     End Try
                     ' This is only reached when bDebug was True at the check above, so it restores
