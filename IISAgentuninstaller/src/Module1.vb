@@ -85,19 +85,19 @@ On Error Resume Next
                     FiltersObject = GetObject("IIS://LocalHost/W3SVC/" & iWebInstance & "/Filters")
                     If Err.Number <> 0 Then
 On Error GoTo done
-                        mydebug.message("a", "Main.No filters Installed, exitting")
-                        Exit Sub
+                        mydebug.message("a", "Main.No filters Installed, skipping site")
+                        Continue For
                     End If
 On Error GoTo done
                     sSiteFilter = FiltersObject.FilterLoadOrder
                     mydebug.message("a", "Main.existing load order=" & sSiteFilter)
                     ' If we have LorviLinISAPIFilter installed then remove it by modifying the load order and removing it from the list
                     If InStr(sSiteFilter, sFilterId) Then
-                        ' If other filters are listed, only the "LorviLin," entry is removed, so
-                        ' "LorviLin,Compression" becomes "Compression". Otherwise the id is the
-                        ' only entry and the list is cleared.
+                        ' If other filters are listed, only the "LorviLin," or ",LorviLin" entry is
+                        ' removed, so "LorviLin,Compression" becomes "Compression". Otherwise the
+                        ' id is the only entry and the list is cleared.
                         If Len(sSiteFilter) > Len(sFilterId) Then
-                            sSiteFilter = Replace(sSiteFilter, sFilterId & ",", "")
+                            sSiteFilter = Replace(Replace(sSiteFilter, sFilterId & ",", ""), "," & sFilterId, "")
                         Else
                             sSiteFilter = ""
                         End If
