@@ -63,9 +63,9 @@ Module DeployCommand
 
     <STAThread()> _
     Public Function Main(ByVal args() As String) As Integer
-        ' Any runtime error resumes at the next statement, so a failing step does not stop the
-        ' later automated steps, and Main always returns 0 because nothing assigns its result.
-        On Error Resume Next
+        ' Any runtime error ends the run before the later automated steps, and Main then
+        ' returns 1.
+        On Error GoTo Failed
         Dim bAuto As Boolean
         Dim bShowGUI As Boolean
         Dim bUnmanage As Boolean
@@ -151,8 +151,8 @@ Module DeployCommand
                         Case "/import"
                             Dim sFile As String
                             sFile = Mid$(arg, InStr(arg, "=") + 1)
-                            ' A missing import file only shows a message. bImport stays False,
-                            ' so an automated run searches as usual.
+                            ' A missing import file shows a message and ends the run, so no
+                            ' search is started.
                             If File.Exists(sFile) Then
                                 f.sImportFile = f.getfile(sFile)
                                 Split(f.sImportFile, vbCrLf)
@@ -160,6 +160,7 @@ Module DeployCommand
                                 f.bButton1 = True
                             Else
                                 MsgBox("Import file " & sFile & " not found")
+                                Return 1
                             End If
                         Case Else
                             ' An unknown option name, or an argument that is neither a known
@@ -255,6 +256,10 @@ ShowForm:
         ' /debug but no /auto.
         f.ShowDialog()
         Windows.Forms.Application.DoEvents()
+        Exit Function
+
+Failed:
+        Return 1
 
 
     End Function
