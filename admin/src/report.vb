@@ -1135,8 +1135,8 @@ transfer1:
                             HtmlOutput += "<TD><FONT face=""Tahoma"" size=""2"">" & HttpUtility.HtmlEncode(sLastEventType) & "</FONT></TD></TR>"
                         Else
                             HtmlOutput += "<tr><td>" & HttpUtility.HtmlEncode(sDomainName2) & "</td>"
-                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</a>"
-                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</a>"
+                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</td>"
+                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</td>"
                             HtmlOutput += "<td><a onClick=""window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(sDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sToCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');"">" & HttpUtility.HtmlEncode(sLogin) & "</a></td>"
                             HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sLastEventType) & "</td></tr>"
                         End If
@@ -1170,8 +1170,8 @@ transfer1:
                             HtmlOutput += "<TD><FONT face=""Tahoma"" size=""2"">" & HttpUtility.HtmlEncode(sLastEventType) & "</FONT></TD></TR>"
                         Else
                             HtmlOutput += "<tr><td>" & HttpUtility.HtmlEncode(sDomainName2) & "</td>"
-                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</a>"
-                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</a>"
+                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</td>"
+                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</td>"
                             HtmlOutput += "<td><a onClick=""window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(sDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sToCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');"">" & HttpUtility.HtmlEncode(sLogin) & "</a></td>"
                             HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sLastEventType) & "</td></tr>"
                         End If
@@ -1256,8 +1256,8 @@ transfer:
                             HtmlOutput += "<TD><FONT face=""Tahoma"" size=""2"">" & HttpUtility.HtmlEncode(sLastEventType) & "</FONT></TD></TR>"
                         Else
                             HtmlOutput += "<tr><td>" & HttpUtility.HtmlEncode(sDomainName2) & "</td>"
-                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</a>"
-                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</a>"
+                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</td>"
+                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</td>"
                             HtmlOutput += "<td><a onClick=""window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(sDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sToCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');"">" & HttpUtility.HtmlEncode(sLogin) & "</a></td>"
                             HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sLastEventType) & "</td></tr>"
                         End If
@@ -1276,8 +1276,8 @@ transfer:
                             HtmlOutput += "<TD><FONT face=""Tahoma"" size=""2"">" & HttpUtility.HtmlEncode(sLastEventType) & "</FONT></TD></TR>"
                         Else
                             HtmlOutput += "<tr><td>" & HttpUtility.HtmlEncode(sDomainName2) & "</td>"
-                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</a>"
-                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</a>"
+                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</td>"
+                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</td>"
                             HtmlOutput += "<td><a onClick=""window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(sDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sToCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');"">" & HttpUtility.HtmlEncode(sLogin) & "</a></td>"
                             HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sLastEventType) & "</td></tr>"
                         End If
@@ -1295,8 +1295,8 @@ transfer:
                         HtmlOutput += "<TD><FONT face=""Tahoma"" size=""2"">" & HttpUtility.HtmlEncode(sLastEventType) & "</FONT></TD></TR>"
                     Else
                         HtmlOutput += "<tr><td>" & HttpUtility.HtmlEncode(sDomainName2) & "</td>"
-                        HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</a>"
-                        HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</a>"
+                        HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</td>"
+                        HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</td>"
                         HtmlOutput += "<td><a onClick=""window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(sDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sToCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');"">" & HttpUtility.HtmlEncode(sLogin) & "</a></td>"
                         HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sLastEventType) & "</td></tr>"
                     End If
@@ -1314,8 +1314,8 @@ transfer:
                             HtmlOutput += "<TD><FONT face=""Tahoma"" size=""2"">" & HttpUtility.HtmlEncode(sLastEventType) & "</FONT></TD></TR>"
                         Else
                             HtmlOutput += "<tr><td>" & HttpUtility.HtmlEncode(sDomainName2) & "</td>"
-                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</a>"
-                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</a>"
+                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sFirstName) & "</td>"
+                            HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sSurname) & "</td>"
                             HtmlOutput += "<td><a onClick=""window.open('" & env.sURLAdmin & "?ACTION=USER&DN=" & seURLEncode(sDN) & "&DOMAIN=" & seldap.sDomainNumber & "&senonce=" & sCookieNonce & "&" & sToCookie & "','help','width=1000,height=680,resizable=yes,menubar=yes,toolbar=yes,scrollbars=1,status=yes,location=yes');"">" & HttpUtility.HtmlEncode(sLogin) & "</a></td>"
                             HtmlOutput += "<td>" & HttpUtility.HtmlEncode(sLastEventType) & "</td></tr>"
                         End If
