@@ -70,7 +70,7 @@ Partial Module Main
                 sFound = Left(Line.ToLower, InStr(Line, ",") - 1)
                 ' This is a prefix match against the stored address, which is lower-cased. An
                 ' empty search matches every sender, up to the cap.
-                If account Like Left(sFound, account.Length) = True Then
+                If account = Left(sFound, account.Length) Then
                     ' Counting goes on past 1000, so the total is reported while only the first
                     ' 1000 rows are built.
                     If iIndex < 1000 Then
@@ -176,7 +176,7 @@ vbErrorHandler:
                 ' empty search lists every mailbox, up to the cap.
                 If Line.Length >= strString.Length And Len(Line) > 0 Then
                     mydebug.message("a", "goRECIPIENTS.Checking " & Line & " For match")
-                    If strString Like Left(Line, strString.Length).ToLower() = True Then
+                    If strString = Left(Line, strString.Length).ToLower() Then
                         If iIndex < 1000 Then
                             mydebug.message("a", "goRECIPIENTS.Found Recipient " & Line)
                             ' Each line is "address=MailboxID", split at the first "=".

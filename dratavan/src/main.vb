@@ -453,7 +453,7 @@ NewMailboxID:
                             log.Add(log.MessageType.Information, sSender, "New Email To " & sUserId & " Send Mode STORE Authentication via SMS New MailboxID=" & sMailBoxID, log.AlertType.None)
                             sAuthCode = sendauthcode(sCode, sSender, sMessageid, sUserId, sMailBoxID, sFlag, bLastRecipient, sMailSubject)
 
-                            mydebug.message("a", "main.Auth Code=" & sAuthCode, "")
+                            mydebug.message("a", "main.Auth Code=********", "")
                         End If
 
                         ' Update MAILBOXID_LIST with a new user
@@ -484,7 +484,7 @@ NewMailboxID:
                         sKey = sKey & "AUTH_EXPIRE_DATE " & "None" & vbCrLf
                         sKey = sKey & "MESSAGE_LIST " & sMessageid & vbCrLf
                         sKey = sKey & "FIRST " & "True" & vbCrLf
-                        mydebug.message("a", "main." & sKey, "")
+                        mydebug.message("a", "main.CTL created for " & sUserId, "")
 
                         sKey = oCrypt.Encrypt(sKey, env.sKey)
                         MyFileNum = FreeFile()
@@ -653,7 +653,7 @@ DoBilling:
                                 mydebug.message("a", "main.Calling sAuthCode", "")
                                 sAuthCode = sendauthcode(sCode, sSender, sMessageid, sUserId, sOneTimeMailBoxID, sFlag, bLastRecipient, sMailSubject)
 
-                                mydebug.message("a", "main.Auth Code=" & sAuthCode, "")
+                                mydebug.message("a", "main.Auth Code=********", "")
                             End If
 
                             If env.bHostedService = True Then
@@ -1007,7 +1007,7 @@ ErrorHandler:
                     ' mailboxes looks like name=123456789012
                     mydebug.message("a", "FlagGetInfo.Checking " & sMailBoxIDListItem & " For match", "")
 
-                    If sRecipient Like Left(sMailBoxIDListItem, InStr(sMailBoxIDListItem, "=") - 1) Then
+                    If sRecipient = Left(sMailBoxIDListItem, InStr(sMailBoxIDListItem, "=") - 1) Then
                         mydebug.message("a", "Match Found", "")
                         ' match found
                         sMailBoxID = Mid(sMailBoxIDListItem, InStr(sMailBoxIDListItem, "=") + 1)
@@ -1016,7 +1016,7 @@ ErrorHandler:
                         mydebug.message("a", "FlagGetInfo.Opening " & sMailBoxIDDir & "\" & sMailBoxID & "_CTL for Read", "")
                         sMailBoxID_CTL = getfile(sMailBoxIDDir & "\" & sMailBoxID & "_CTL")
                         sMailBoxID_CTL = oCrypt.Decrypt(sMailBoxID_CTL, env.sKey)
-                        mydebug.message("a", "FlagGetInfo." & sMailBoxID & "_CTL=" & sMailBoxID_CTL, "")
+                        mydebug.message("a", "FlagGetInfo." & sMailBoxID & "_CTL read, length=" & Len(sMailBoxID_CTL), "")
                         aMailBoxID_CTL = Split(sMailBoxID_CTL, vbCrLf)
                         ' we have all the valus of (MailBoxID)_CTL
 
