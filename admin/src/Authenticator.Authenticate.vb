@@ -111,7 +111,7 @@ Partial Friend Class Authenticator
         End If
 
         Dim domain As String = seldap.getdomainname(Me.seldap.sDomainNumber)
-        If sTheseDomainsOnly = "" Or InStr(sTheseDomainsOnly, domain) > 0 Then
+        If sTheseDomainsOnly = "" Or InStr("," & sTheseDomainsOnly & ",", "," & domain & ",") > 0 Then
             mydebug.message("a", "auth.auth.this domain is allowed", "")
         Else
             mydebug.message("a", "auth.auth.this domain is not allowed", "")

@@ -223,9 +223,8 @@ Partial Friend Class Authenticator
                         mydebug.message("a", "auth.getusersdomain.searching all domains for userID " & sUserID, "")
                         Dim sSearchDomainName As String
                         Dim sSearchDomainNumber As String = ""
-                        ' sTheseDomainsOnly is matched by substring, so a domain name contained in
-                        ' a longer listed name also passes.
-                        If sTheseDomainsOnly = "" Or InStr(sTheseDomainsOnly, seldap.getdomainname(CStr(1))) > 0 Then
+                        ' sTheseDomainsOnly is a comma-separated list matched by whole names.
+                        If sTheseDomainsOnly = "" Or InStr("," & sTheseDomainsOnly & ",", "," & seldap.getdomainname(CStr(1)) & ",") > 0 Then
                             seldap.sUserID = sUserID
                             seldap.remoteldap("1")
                             sLdapType = seldap.sLdapType
@@ -254,7 +253,7 @@ Partial Friend Class Authenticator
                                 If sCheckedDomainNumber = sSearchDomainNumber Then
                                     mydebug.message("a", "auth.getusersdomain.skipping domain " & sMatch & " already checked", "")
                                 Else
-                                    If sTheseDomainsOnly = "" Or InStr(sTheseDomainsOnly, sSearchDomainName) > 0 Then
+                                    If sTheseDomainsOnly = "" Or InStr("," & sTheseDomainsOnly & ",", "," & sSearchDomainName & ",") > 0 Then
                                         mydebug.message("a", "auth.getusersdomain.checking to see if user exists in " & sSearchDomainName, "")
                                         seldap.remoteldap(sSearchDomainNumber)
                                         sLdapType = seldap.sLdapType
