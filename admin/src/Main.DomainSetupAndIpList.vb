@@ -137,9 +137,9 @@ vbError:
         sDomains = ""
         sNeedDomain = sDefaultDomain
         sTemp1 = ""
-        ' The default and primary domains count as allowed when their name followed by a comma
-        ' occurs in sAllowedDomains, so that list is expected to be comma-terminated.
-        If InStr(sAllowedDomains, sNeedDomain & ",") > 0 Then
+        ' The default and primary domains count as allowed when their name is a whole entry of
+        ' sAllowedDomains, so that list is expected to be comma-terminated.
+        If InStr("," & sAllowedDomains, "," & sNeedDomain & ",") > 0 Then
             'Selected
             sTemp1 = "<div class=""checkbox""><label>" & sCheckStart & "<span></span>" & secommon.webdisplay(sNeedDomain) & "</label></div>"
         Else
@@ -154,7 +154,7 @@ vbError:
             'Primary Domain
             sNeedDomain = AppEnvironment.sLdapPrimaryDomain
             sTemp1 = ""
-            If InStr(sAllowedDomains, sNeedDomain & ",") > 0 Then
+            If InStr("," & sAllowedDomains, "," & sNeedDomain & ",") > 0 Then
                 'Selected
                 sTemp1 = "<div class=""checkbox""><label>" & sCheckStart & "<span></span>" & secommon.webdisplay(sNeedDomain) & "</label></div>"
             Else
