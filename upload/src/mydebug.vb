@@ -45,6 +45,8 @@ Public Class mydebug
     End Sub
 
     Private Shared Password_list As New System.Collections.Concurrent.ConcurrentDictionary(Of String, String)
+    ' Random key created once per process for the password hash in debug output.
+    Private Shared ReadOnly HashKey As Byte() = New System.Security.Cryptography.HMACSHA256().Key
     ''' <summary>
     ''' sMessage is ByRef, so the caller's variable comes back with passwords replaced and any hash
     ''' note appended.
@@ -130,7 +132,7 @@ Public Class mydebug
             Else
                 Try
 
-                    Dim Sha As New System.Security.Cryptography.SHA256CryptoServiceProvider
+                    Dim Sha As New System.Security.Cryptography.HMACSHA256(HashKey)
                     Dim salt As String = "NaCl" 'Salt is hardcoded for simplicity, but could be different for each user
                     Dim EncodedPwdData As Byte() = System.Text.Encoding.UTF8.GetBytes(sPassword + salt)
                     EncodedPwdData = Sha.ComputeHash(EncodedPwdData)
@@ -267,7 +269,7 @@ Public Class mydebug
                         If sPassword <> "" Then
                             password_list_add(myaes.DecryptStrStr(sPassword, AppEnvironment.sKey, True))
                         End If
-
+                        key.Close()
                     End If
                 Catch ex As Exception
 
