@@ -98,6 +98,7 @@ Public Class secommon
         ' Released only after the new value is written, so the next caller reads the updated
         ' number.
         tsmsidmutex.ReleaseMutex()
+        tsmsidmutex.Dispose()
 
 ' Any error above is logged, and execution continues at the statement after the one that failed.
 e1:     If Err.Number <> 0 Then
