@@ -134,13 +134,13 @@ Partial Module getmessage
 					mydebug.message("a", "goMAIL.sMailReply set to STORE, Requesting Recipient Address status")
 					sHeader = "FLAG:GETINFO" & vbCrLf
 					sHeader = sHeader & "VERSION:1.0" & vbCrLf
-					sHeader = sHeader & "SENDER:" & sSender & vbCrLf
-					sHeader = sHeader & "RECIPIENT_LIST:" & sRecipient
+					sHeader = sHeader & "SENDER:" & StripLineBreaks(sSender) & vbCrLf
+					sHeader = sHeader & "RECIPIENT_LIST:" & StripLineBreaks(sRecipient)
 				Else
 					mydebug.message("a", "goMAIL.sFlag NOT set to STORE, Requesting MessageID Only")
 					sHeader = "FLAG:GETID" & vbCrLf
 					sHeader = sHeader & "VERSION:1.0" & vbCrLf
-					sHeader = sHeader & "SENDER:" & sSender
+					sHeader = sHeader & "SENDER:" & StripLineBreaks(sSender)
 				End If
 
 				http.sGetPost = "POST"
