@@ -100,7 +100,7 @@ Public Class admin
         ' step.
         Dim sNewsetting As String = "URL=" & sID & sVirtualDir + sAuthmethod  'set dir with new auth method
         mydebug.message("a", "protect.ini file setting to add=" + sNewsetting)
-        If InStr(sConfigs, sNewsetting) = 0 Then    'if this setting is not there then carry on
+        If InStr(vbCrLf & sConfigs & vbCrLf, vbCrLf & sNewsetting & vbCrLf) = 0 Then    'if this setting is not there then carry on
             sConfigs = sConfigs & vbCrLf & sNewsetting
             mydebug.message("a", "protect.updating " + Environ("windir") + "\seiis.ini")
             Dim sR As New StreamWriter(Environ("windir") & "\seiis.ini")
@@ -159,7 +159,7 @@ L0:
 
         ' This sub does not call env() either; sConfigs must be loaded first, because the whole
         ' file is rewritten from it.
-        If InStr(sConfigs, sNewsetting) = 0 Then    'if this setting is not there then carry on
+        If InStr(vbCrLf & sConfigs & vbCrLf, vbCrLf & sNewsetting & vbCrLf) = 0 Then    'if this setting is not there then carry on
             sConfigs = sConfigs & vbCrLf & sNewsetting
             mydebug.message("a", "addtrusted.updating " + Environ("windir") + "\seiis.ini")
             Dim sR As New StreamWriter(Environ("windir") & "\seiis.ini")
