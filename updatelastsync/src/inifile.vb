@@ -25,11 +25,13 @@ Class inifile
         ' The prefix is the managed thread id in brackets, for example "[7]", so interleaved log
         ' lines can be told apart.
         sTitle = String.Concat(sTitle, iThreadID.ToString, "]")
+        sMultiUpdateBuffer = Nothing
         Dim objReader As New StreamReader(sInifile)
         mydebug.message("a", sTitle & "inifile.beginMultiUpdate.opening file " & sInifile)
         sMultiUpdateBuffer = objReader.ReadToEnd()
         objReader.Close()
-        bMultiUpdate = True
+        ' A file that exists but could not be read is not batched, so its content is not lost.
+        bMultiUpdate = sMultiUpdateBuffer IsNot Nothing OrElse Not File.Exists(sInifile)
         Exit Sub
 bad:
         If Err.Number <> 0 Then
@@ -86,6 +88,7 @@ bad:
             mydebug.message("a", sTitle & "inifile.update.opening file " & sInifile)
             sFileContents = objReader.ReadToEnd()
             objReader.Close()
+            If sFileContents Is Nothing AndAlso File.Exists(sInifile) Then mydebug.message("a", sTitle & "inifile.update.could not read " & sInifile & " exiting") : Exit Sub
         End If
         ' A server.ini whose contents lack "Version=", including an empty read, is left alone, so
         ' a bad read is never written back.
