@@ -22,7 +22,7 @@ Module Main
     Private dBufferLine As String()
     Private sToID As String
 
-    Public Declare Auto Function RevertToSelf Lib "advapi32.dll" () As Long
+    Public Declare Auto Function RevertToSelf Lib "advapi32.dll" () As Integer
 
     Private env As New env
     Private envm As New envm
