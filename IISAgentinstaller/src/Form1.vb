@@ -122,12 +122,13 @@ Err_Handler:
                     Else
                         On Error GoTo Err_Handler
                         mydebug.message("a", "uninstall.No filters Installed, skipping")
+                        Continue For
                     End If
 
                     mydebug.message("a", "uninstall.existing load order=" & filter)
                     If InStr(filter, sFilter) <> 0 Then
                         If Len(filter) > Len(sFilter) Then
-                            filter = Replace(filter, sFilter & ",", "")
+                            filter = Replace(Replace(filter, sFilter & ",", ""), "," & sFilter, "")
                         Else
                             filter = ""
                         End If
