@@ -125,6 +125,9 @@ eh:
         If Not IsNullOrBlank(nvQuery, "domainname") Then
             sDomain = nvQuery("domainname")
         End If
+        If bHelpDeskAdmin And AppEnvironment.bSAASEnabled Then
+            sDomain = Mid(sAdministrator, InStr(sAdministrator, "@") + 1)
+        End If
         mydebug.message("a", "goSecurICEUpdate.Domain=" & sDomain, "")
         Dim idomainNumber As Integer
         idomainNumber = domainnumber(sDomain)
