@@ -218,7 +218,7 @@ enderror:
                 ' Only the exact type "AD" excludes computer objects here; "ADAM" takes the other
                 ' branch. TextBox3 is inserted as typed, so it must already be a bracketed filter
                 ' or be empty.
-                sFilter = sFilter & "(" & seldap.sLdapMobileAttribute & "=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)(!(objectClass=computer))))"
+                sFilter = sFilter & "(" & seldap.sLdapMobileAttribute & "=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*))(!(objectClass=computer)))"
             Else
                 sFilter = sFilter & "(" & seldap.sLdapMobileAttribute & "=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)))"
             End If
@@ -721,7 +721,7 @@ enderror:
             ' wrong users.
             sFilter = "(&(objectClass=" & sObjectClass & ")"
             If Strings.Left(seldap.sLdapType, 2) = "AD" Then
-                sFilter = sFilter & "(" & seldap.sLdapMobileAttribute & "=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)(!(objectClass=computer))))"
+                sFilter = sFilter & "(" & seldap.sLdapMobileAttribute & "=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*))(!(objectClass=computer)))"
             Else
                 sFilter = sFilter & "(" & seldap.sLdapMobileAttribute & "=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)))"
             End If
@@ -1340,7 +1340,7 @@ enderror:
         If Not bImport Then
             sFilter = "(&(objectClass=" & sObjectClass & ")"
             If seldap.sLdapType = "AD" Then
-                sFilter = sFilter & "(" & seldap.sLdapMailAttribute & "=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)(!(objectClass=computer))))"
+                sFilter = sFilter & "(" & seldap.sLdapMailAttribute & "=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*))(!(objectClass=computer)))"
             Else
                 sFilter = sFilter & "(" & seldap.sLdapMailAttribute & "=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)))"
             End If
@@ -1643,7 +1643,7 @@ enderror:
             ' that "Deploy via email" works on the users found in step 3.
             sFilter = "(&(objectClass=" & sObjectClass & ")"
             If Strings.Left(seldap.sLdapType, 2) = "AD" Then
-                sFilter = sFilter & "(mail=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)(!(objectClass=computer))))"
+                sFilter = sFilter & "(mail=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*))(!(objectClass=computer)))"
             Else
                 sFilter = sFilter & "(mail=*)" & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)))"
             End If
@@ -1742,7 +1742,7 @@ enderror:
         End If
         sFilter = "(&(objectClass=" & sObjectClass & ")"
         If seldap.sLdapType = "AD" Then
-            sFilter = sFilter & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)(!(objectClass=computer))))"
+            sFilter = sFilter & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*))(!(objectClass=computer)))"
         Else
             sFilter = sFilter & TextBox3.Text & "(!(" & seldap.sLdapAttribute & "=*)))"
         End If
