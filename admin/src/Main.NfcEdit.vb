@@ -459,6 +459,7 @@ eTrap:
                 i = i + 1
             End While
             File.WriteAllBytes(fPath & fName & fExt, multipartform.Files(0).FileContents)
+            If Not File.Exists(fPath & fName & fExt) Then sMessage = "Error: Error saving icon file" : GoTo Form
             sIcon = fName & fExt
         End If
 
