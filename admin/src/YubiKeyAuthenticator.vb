@@ -73,6 +73,7 @@ Class YubiKeyAuthenticator
         nonce = scrypt.Random(40)
 
         sResponse = ""
+        sResponse1 = "" : sResponse2 = "" : sResponse3 = "" : sResponse4 = "" : sResponse5 = ""
 
         '***********************
         'SERVER 1
@@ -246,7 +247,7 @@ Class YubiKeyAuthenticator
 L5:
         If Err.Number <> 0 Then
             mydebug.message("a", sLogPrefix + "yubikey.auth.---------- WARNING ERROR " + Err.Description, "")
-            Resume Next
+            Return "Error, " + Err.Description
         End If
 
         Return Authenticate
@@ -385,6 +386,7 @@ L5:
 
         Next
 
-        Return Convert.ToInt32(finalSerialNumber, 16)
+        If finalSerialNumber = "" Then Return ""
+        Return Convert.ToInt64(finalSerialNumber, 16).ToString()
     End Function
 End Class

@@ -729,7 +729,7 @@ err:
         Dim sDomainNames() As String
         sDomainNames = Split(env.sLdapMultiDomain, ",")
         For Each sDomainLine As String In sDomainNames
-            If sDomainLine <> "" Then
+            If sDomainLine <> "" AndAlso InStr(sDomainLine, "=") > 0 Then
                 If Left(sDomainLine, InStr(sDomainLine, "=") - 1) = sDomainNumber Then
                     Return (Mid(sDomainLine, InStr(sDomainLine, "=") + 1))
                 End If

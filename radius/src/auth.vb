@@ -59,8 +59,8 @@ Partial Friend Class auth
             sFirstPasscode = Left(sTwoStepAuthenticationCombined, 6)
 
             mydebug.message("a", "auth.auth.sPassword=", New String("*"c, sPasscode.Length))
-            mydebug.message("a", "auth.auth.sFirstPasscode=", sFirstPasscode)
-            mydebug.message("a", "auth.auth.sNextPasscode=", sNextPasscode)
+            mydebug.message("a", "auth.auth.sFirstPasscode=********")
+            mydebug.message("a", "auth.auth.sNextPasscode=********")
         End If
 
         Dim sDomain As String
@@ -443,7 +443,7 @@ Partial Friend Class auth
                     sPinNotSet = sPinNotSet & "#"
                 Next
                 sLdapPasscodes = Mid(sUserData, 18)
-                mydebug.message("a", "auth.auth.LDAP Passcodes=" & sLdapPasscodes)
+                mydebug.message("a", "auth.auth.LDAP Passcodes=********")
                 If sLdapPasscodes = "" Then
                     mydebug.message("a", "auth.auth.No Passcode Data Found")
                     log.Add(log.MessageType.Warning, sUserIDFQ, "Error No Passcode Data Found ClientIP=" & sRemoteIPAddress & " RemoteID=" & sRemoteID, log.AlertType.None)
@@ -596,7 +596,7 @@ Partial Friend Class auth
 
                                 sTempData = Mid(sUserData, 3)
                                 sTempData = Left(sTempData, iPinLength)
-                                mydebug.message("a", "auth.auth.Pin from Ldap=" & sTempData)
+                                mydebug.message("a", "auth.auth.Pin from Ldap=********")
                                 If sTempData <> sPinNotSet Then
                                     mydebug.message("a", "auth.auth.Pin isn't blank!")
                                     log.Add(log.MessageType.AccessDeniad, sUserIDFQ, "User Already Has a Pin Set", log.AlertType.None)
@@ -639,7 +639,7 @@ Partial Friend Class auth
                 GoTo CheckPin
 
 CheckPasscode:
-                mydebug.message("a", "auth.auth.User Entered Passcode=" & sEnteredPasscode)
+                mydebug.message("a", "auth.auth.User Entered Passcode=********")
                 seldap.getonepropertymulti(sDN, seldap.sLdapAttribute2, 17, True)
                 sYubikeySerial = CStr(seldap.LDAPValue)
                 If sEnteredPasscode.Length >= 44 And sYubikeySerial = "" Then
@@ -708,8 +708,8 @@ CheckPasscode:
                     mydebug.message("a", "auth.auth.authentication mode=Day Code")
                     sDayCode(1) = sLdapPasscodes.Substring(2, 6)
                     sDayCode(2) = sLdapPasscodes.Substring(8, 6)
-                    mydebug.message("a", "auth.auth.Daycode 1=" & sDayCode(2))
-                    mydebug.message("a", "auth.auth.Daycode 2=" & sDayCode(1))
+                    mydebug.message("a", "auth.auth.Daycode 1=********")
+                    mydebug.message("a", "auth.auth.Daycode 2=********")
                     If (sDayCode(1) <> "######" And sDayCode(1) = sEnteredPasscode) Or (sDayCode(2) <> "######" And sDayCode(2) = sEnteredPasscode) Then
                         mydebug.message("a", "auth.auth.Daycode OK")
                         If sDayCode(2) = sEnteredPasscode Then
@@ -754,7 +754,7 @@ CheckPasscode:
                             sStaticPasscode = sStaticPasscode & Mid(sLdapPasscodes, iCharIndex, 1)
                         End If
                     Next
-                    mydebug.message("a", "auth.auth.Tmp Password from LDAP=", sStaticPasscode)
+                    mydebug.message("a", "auth.auth.Tmp Password from LDAP=********")
                     If sStaticPasscode = sEnteredPasscode Then
                         mydebug.message("a", "auth.auth.Passcode OK")
                         Mode = eMode.TMPPW
@@ -885,7 +885,7 @@ CheckPasscode:
                     sDTMF = sDTMF.Trim
                     mydebug.message("a", "auth.auth.FLAG=" & sFlag)
                     mydebug.message("a", "auth.auth.STATUS=" & sStatusFromGateway)
-                    mydebug.message("a", "auth.auth.DTMF=" & sDTMF)
+                    mydebug.message("a", "auth.auth.DTMF=********")
                     System.IO.File.Delete(sResponseFile)
                     Dim sTempResponseCodeHashed As String
                     Dim sTempChallengeHashed As String
@@ -893,7 +893,7 @@ CheckPasscode:
                     sDayCode(1) = sLdapPasscodes.Substring(1, 6)
                     sTempResponseCodeHashed = sLdapPasscodes.Substring(12, 6)
                     sTempChallengeHashed = sLdapPasscodes.Substring(7, 5)
-                    mydebug.message("a", "auth.auth.Stored Passcode=" & sDayCode(1))
+                    mydebug.message("a", "auth.auth.Stored Passcode=********")
                     If sDayCode(1) <> "######" And sDayCode(1) = sDTMF Then
                         mydebug.message("a", "auth.auth.Passcode Checked Out OK")
                         Dim dToday As Date
@@ -1006,7 +1006,7 @@ InSoftToken:
                             If bUseTwoStepAuthenticationNFC Then
                                 sEnteredPasscode = sNextPasscode
                                 sTempData = sUserData.Substring(17, 24) & "=" & CStr(softtoken.ulLastAuthCount)
-                                mydebug.message("a", "auth.auth.passcode data and last auth count to hash with sKey=" & sTempData)
+                                mydebug.message("a", "auth.auth.passcode data and last auth count to hash with sKey=********")
                                 sSessionKey = "SE" & oCrypt.HashSha1(sTempData & seldap.sKey) & "=" & CStr(softtoken.ulLastAuthCount)
                                 mydebug.message("a", "auth.auth.SessionKey=" & sSessionKey)
                                 GoTo SoftToken
@@ -1140,7 +1140,7 @@ CheckPin:
                     Else
                         sTempData = Mid(sUserData, 3)
                         sTempData = Left(sTempData, iPinLength)
-                        mydebug.message("a", "auth.auth.Pin Source=LORVILIN, data from Ldap=" & sTempData)
+                        mydebug.message("a", "auth.auth.Pin Source=LORVILIN, data from Ldap=********")
                         If Mode = eMode.REALTIME And envm.bRealTimePINFirst Or bUseTwoStepAuthentication And envm.bRealTimePINFirst Or Mode = eMode.VOICECALL Then
                             sEnteredPIN = sPasscode
                         Else
@@ -1168,7 +1168,7 @@ CheckPin:
                                 sEnteredPasscode = sPasscode
                             End If
                         End If
-                        mydebug.message("a", "auth.auth.sPasscode_nopin=" & sEnteredPasscode)
+                        mydebug.message("a", "auth.auth.sPasscode_nopin=********")
                     End If
                 End If
 
@@ -1253,7 +1253,7 @@ CheckPin:
                     If Not bUseTwoStepAuthentication Or bSkipCheckPin Then
                         log.Add(log.MessageType.PasscodeOK, sUserIDFQ, "Access Accepted with One Time Passcode (Three Codes) From ClientIP=" & sRemoteIPAddress & " RemoteID=" & sRemoteID, log.AlertType.None)
                         sPasscodeToLock = sEnteredPasscode
-                        mydebug.message("a", "auth.auth.sPasscodeToLock=" & sPasscodeToLock)
+                        mydebug.message("a", "auth.auth.sPasscodeToLock=********")
                     Else
                         logpin()
                         bSendPasscode = False
@@ -1261,7 +1261,7 @@ CheckPin:
                 ElseIf Not bUseTwoStepAuthentication Or bSkipCheckPin Then
                     log.Add(log.MessageType.PasscodeOK, sUserIDFQ, "Access Accepted with One Time Passcode From ClientIP=" & sRemoteIPAddress & " RemoteID=" & sRemoteID, log.AlertType.None)
                     sPasscodeToLock = sEnteredPasscode
-                    mydebug.message("a", "auth.auth.sPasscodeToLock=" & sPasscodeToLock)
+                    mydebug.message("a", "auth.auth.sPasscodeToLock=********")
                 Else
                     logpin()
                     bSendPasscode = False
@@ -1290,7 +1290,7 @@ CheckPin:
                 mydebug.message("a", "auth.auth.bSendPasscode=" & CStr(bSendPasscode))
                 If bNextTokenRequied Then
                     sTempData = sUserData.Substring(17, 24) & "=" & CStr(softtoken.ulLastAuthCount)
-                    mydebug.message("a", "auth.auth.passcode data and last auth count to hash with sKey=" & sTempData)
+                    mydebug.message("a", "auth.auth.passcode data and last auth count to hash with sKey=********")
                     sNewSessionKey = "SE" & oCrypt.HashSha1(sTempData & seldap.sKey) & "=" & CStr(softtoken.ulLastAuthCount)
                     mydebug.message("a", "auth.auth.SessionKey=" & sNewSessionKey)
                     log.Add(log.MessageType.Information, sUserIDFQ, "Next Token Code Required From Soft Token ClientIP=" & sRemoteIPAddress & " RemoteID=" & sRemoteID, log.AlertType.None)

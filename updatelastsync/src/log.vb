@@ -95,8 +95,8 @@ Dim SyslogMessageText       As String
     ' lines.
     UserID  = Replace(UserID, ",", " ")
     message = Replace(message, ",", " ")
-    UserID  = Replace(UserID, vbCrLf, " ")
-    message = Replace(message, vbCrLf, " ")
+    UserID  = Replace(Replace(Replace(UserID, vbCrLf, " "), vbCr, " "), vbLf, " ")
+    message = Replace(Replace(Replace(message, vbCrLf, " "), vbCr, " "), vbLf, " ")
     
     Select Case MessageType
         Case MessageType.Success

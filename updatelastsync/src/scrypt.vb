@@ -73,10 +73,10 @@ check:
     oCapicom = New CAPICOM.EncryptedData()
     
     ' If creating the COM object fails, capicom.dll is registered silently and creation is retried
-    ' once. bError stops any further retry. Shell does not wait for regsvr32 to finish, so the
-    ' retry can run before registration completes.
+    ' once. bError stops any further retry. Shell waits for regsvr32 to finish, so the
+    ' retry runs after registration completes.
     If Err.Number <> 0 And bError = False Then
-        Call Shell("regsvr32 /s capicom.dll", AppWinStyle.MinimizedFocus)
+        Call Shell("regsvr32 /s capicom.dll", AppWinStyle.MinimizedFocus, True)
         bError = True
         GoTo check 
     End If

@@ -374,7 +374,7 @@ myerror:
         End If
 
         sDecryptedUserData = myaes.DecryptASCII7(sLdapUserId, AppSettings.sKey)
-        mydebug.message("a", mythreadstring & "seldap.getldapuserthread.LDAP User Data=" & sDecryptedUserData)
+        mydebug.message("a", mythreadstring & "seldap.getldapuserthread.LDAP User Data length=" & Len(sDecryptedUserData))
 
         'changed 3 -> 4 in version 4.3 as the state has changed to indicate AN user while 3 is protected admin approved
         If Left(sDecryptedUserData, 1) <> "0" And Left(sDecryptedUserData, 1) <> "1" And Left(sDecryptedUserData, 1) <> "2" And Left(sDecryptedUserData, 1) <> "3" And Left(sDecryptedUserData, 1) <> "4" Then

@@ -319,8 +319,10 @@ errorhandler:
             sReturn = setonepropertymulti(DistinguishedName, sLdapAttribute2, 2, sOutEncoded, False)
 
             'Delete any obsolete attributes
-            sReturn = deloneproperty(DistinguishedName, sLdapMobileAttribute)
-            sReturn = deloneproperty(DistinguishedName, AppSettings.sLdapHiddenMBAttribute)
+            If Left(sReturn, 4) <> "ERR," Then
+                sReturn = deloneproperty(DistinguishedName, sLdapMobileAttribute)
+                sReturn = deloneproperty(DistinguishedName, AppSettings.sLdapHiddenMBAttribute)
+            End If
 
         End If
 

@@ -245,7 +245,7 @@ On Error GoTo merror
     'domain 2+
     sDomainNames = Split(AppSettings.sLdapMultiDomain, ",")
     For Each sDomainName In sDomainNames
-      If sDomainName <> "" Then
+      If sDomainName <> "" AndAlso InStr(sDomainName, "=") > 0 Then
         If Left(sDomainName, InStr(sDomainName, "=") - 1) = sDomainNumber Then
           getdomainname = Mid(sDomainName, InStr(sDomainName, "=") + 1)
           Exit Function

@@ -399,7 +399,7 @@ checkerror:
                         DirSearch4b.PropertiesToLoad.Add("distinguishedname")
 
                         'search for the specific dn and sub groups
-                        DirSearch4b.Filter = "(&(objectclass=group)(distinguishedname=" & lstResults(0).Properties("member").Item(a5) & "))"
+                        DirSearch4b.Filter = "(&(objectclass=group)(distinguishedname=" & ldapfiltervalue(lstResults(0).Properties("member").Item(a5)) & "))"
 
                         Dim lstResults4b As System.DirectoryServices.SearchResultCollection
                         lstResults4b = DirSearch4b.FindAll
@@ -449,7 +449,7 @@ checkerror:
         End If
 
         ' Only a count of exactly "1" counts as membership.
-        If sUserCount = "1" Then
+        If lstResults.Count > 0 AndAlso sUserCount = "1" Then
             sReturn = "OK,True"
         Else
             sReturn = "OK,False"
@@ -464,7 +464,9 @@ checkerror:
         'check for errors
         If Err.Number <> 0 Then
             mydebug.message("a", sTextID & "seldap.checkgroupthread.---------- WARNING ERROR " & Err.Description & " " & CStr(Err.Number))
-            Resume Next
+            sReturn = "ERR, " & Err.Description
+            bTryNextServer = False
+            Exit Sub
         End If
     End Sub
 

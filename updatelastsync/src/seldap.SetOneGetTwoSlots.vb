@@ -48,7 +48,7 @@ Partial Class seldap
         Dim LdapEncoding As System.Text.Encoding
         LdapEncoding = System.Text.Encoding.GetEncoding(AppSettings.sStringEncoding)
 
-        mydebug.message("a", sCurrentThreadId & sFunctionName & "Location " & iLocation1 & " Data To Update=" & sData1)
+        mydebug.message("a", sCurrentThreadId & sFunctionName & "Location " & iLocation1 & " Data To Update=" & If(bEncrypt, "", sData1))
         bFound = False
         bFoundSafeGuardEntry = False
 
@@ -138,7 +138,7 @@ Partial Class seldap
                             sLoc = aOldAD(iCounter).Substring(2, 1)
                             If sLoc = sLocation Then
                                 aOldAD(iCounter) = sDataWithoutLocation
-                                mydebug.message("a", sCurrentThreadId + sFunctionName + "ExistingData at SE" + sLoc + " Updated To " + sData1)
+                                mydebug.message("a", sCurrentThreadId + sFunctionName + "ExistingData at SE" + sLoc + " Updated To " + sDataWithoutLocation)
                                 bFound = True
                             End If
                         Else

@@ -42,7 +42,7 @@ Partial Class seldap
                     mydebug.message("a", sMyName & "seldap.getdnthread.domain name after . stripped from userid")
                 End If
             End If
-            If InStr(sUserID, "@") > 0 Then
+            If sLdapUserIDAttribute.ToLower <> "userprincipalname" And InStr(sUserID, "@") > 0 Then
                 sUserID = Microsoft.VisualBasic.Left(sUserID, InStr(sUserID, "@") - 1)
                 mydebug.message("a", sMyName & "seldap.getdnthread.domain name after @ stripped from userid")
             End If
