@@ -413,7 +413,7 @@ oops:
 
         e = System.Text.Encoding.GetEncoding(AppEnvironment.sStringEncoding)
 
-        mydebug.message("a", "seldap.setonepropertymulti.Location " & CStr(iLocation1) & " Data To Update=" & sData1, "")
+        mydebug.message("a", "seldap.setonepropertymulti.Location " & CStr(iLocation1) & " Data To Update=" & If(bEncrypt, "", sData1), "")
 
         Dim bUpdated As Boolean = False
 
@@ -521,7 +521,7 @@ oops:
 
                                 sExistingDataArray(i) = sNewEntry
 
-                                mydebug.message("a", "seldap.setonepropertymulti.ExistingData at SE" & sCurrentLoc & " Updated To " & sData1, "")
+                                mydebug.message("a", "seldap.setonepropertymulti.ExistingData at SE" & sCurrentLoc & " Updated To " & sNewEntry, "")
 
                                 bUpdated = True
 
