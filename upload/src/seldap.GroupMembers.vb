@@ -148,7 +148,7 @@ Partial Friend Class seldap
                             If bSubGroups.Count > 0 Then
                                 bFoundSubGroup = True
                                 sDN = oMyEntry.Properties("member")(iMemberCount)
-                                sDN = Replace(sDN, "/", "\/")
+                                sDN = EscapeLdapFilterValue(sDN)
                                 sGroupFilter = sGroupFilter & "(memberof=" & sDN & ")"
                             End If
                         Next iMemberCount
@@ -388,7 +388,7 @@ ErrorHandler:
             If Left(sLdapType, 2) = "AD" Then
                 Dim sDN As String
                 sDN = bMyResult.Item(0).Properties("distinguishedname")(0)
-                sDN = Replace(sDN, "/", "\/")
+                sDN = EscapeLdapFilterValue(sDN)
                 If AppEnvironment.bDCis2003SP2orHigher Then
                     sGroupFilter = "(memberof:1.2.840.113556.1.4.1941:=" & sDN & ")"
                 Else
@@ -403,7 +403,7 @@ ErrorHandler:
                         objSubADReader = New DirectoryServices.DirectorySearcher(objMyADObject)
                         objSubADReader.SearchScope = DirectoryServices.SearchScope.Subtree
                         objSubADReader.PropertiesToLoad.Add("distinguishedname")
-                        objSubADReader.Filter = "(&(objectclass=group)(distinguishedname=" & bMyResult.Item(0).Properties("member")(iMemberCount) & "))"
+                        objSubADReader.Filter = "(&(objectclass=group)(distinguishedname=" & EscapeLdapFilterValue(bMyResult.Item(0).Properties("member")(iMemberCount)) & "))"
 
                         Dim bSubGroups As DirectoryServices.SearchResultCollection
                         bSubGroups = objSubADReader.FindAll
@@ -411,7 +411,7 @@ ErrorHandler:
                         If bSubGroups.Count > 0 Then
                             bFoundSubGroup = True
                             sDN = bMyResult.Item(0).Properties("member")(iMemberCount)
-                            sDN = Replace(sDN, "/", "\/")
+                            sDN = EscapeLdapFilterValue(sDN)
                             sGroupFilter = sGroupFilter & "(memberof=" & sDN & ")"
                         End If
                         bSubGroups.Dispose()
