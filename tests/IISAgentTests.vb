@@ -329,23 +329,30 @@ Public Class IISAgentTests
         a.sTimeout = "30"
         a.setenvsettings()
         a.getenvsettings()
+        ' A setting whose text starts another one's is a setting of its own.
+        a.sLogoffURL = "/logout2"
+        a.addlogoffURL()
         a.sLogoffURL = "/logout"
         a.addlogoffURL()
         a.addlogoffURL()
+        a.sTrustedClient = "10.0.0.50"
+        a.addtrusted()
         a.sTrustedClient = "10.0.0.5"
         a.addtrusted()
         Dim b = Admin("Intranet", "/")
         b.getenvsettings()
         Assert.Equal("www.example.local", b.sHostname)
         Assert.Equal("30", b.sTimeout)
-        Assert.Equal({"/logout"}, b.sLogoffURLs)
-        Assert.Equal({"10.0.0.5"}, b.sTrustedClients)
+        Assert.Equal({"/logout2", "/logout"}, b.sLogoffURLs)
+        Assert.Equal({"10.0.0.50", "10.0.0.5"}, b.sTrustedClients)
         b.sLogoffURL = "/logout"
         b.deletelogoffURL()
         b.sTrustedClient = "10.0.0.5"
         b.deletetrusted()
-        Assert.DoesNotContain("LogoffURL=", Ini())
-        Assert.DoesNotContain("TrustedClient=", Ini())
+        Dim c = Admin("Intranet", "/")
+        c.getenvsettings()
+        Assert.Equal({"/logout2"}, c.sLogoffURLs)
+        Assert.Equal({"10.0.0.50"}, c.sTrustedClients)
     End Sub
 
     <Fact>

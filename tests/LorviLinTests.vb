@@ -135,6 +135,11 @@ Public Class LorviLinTests
     Public Sub GetDnFindsUserOrSaysUnknown()
         Assert.Equal("cn=alice,cn=Users,dc=example,dc=local", d.Admin().GetDn("alice"))
         Assert.Equal("ERR, Unknown User", d.Admin().GetDn("nobody"))
+        ' A group that does not exist holds nobody, whatever the last user count was.
+        Dim ldap As New lorvilin.seldap
+        ldap.remoteldap("1") : ldap.sUserID = "alice" : ldap.sFilter = ldap.getuserquery() : ldap.bCountOnly = True : ldap.searchldapuser()
+        ldap.sDN = "cn=alice,cn=Users,dc=example,dc=local" : ldap.sGroup = "No Such Group"
+        Assert.Equal("OK,False", ldap.checkgroup())
     End Sub
 
     <Fact>
@@ -340,5 +345,11 @@ Public Class LorviLinTests
         Dim sc As New lorvilin.scrypt
         Assert.Equal("secret text", sc.Decrypt(sc.Encrypt("secret text", key), key))
         Assert.NotEqual("secret text", aes.DecryptStrStr(aes.EncryptStrStr("secret text", key, True), key.Replace("A", "B").Replace("1", "2"), True))
+    End Sub
+
+    <Fact>
+    Public Sub SoftTokenGivesEightDigitCodesWhenSetTo()
+        Dim token As New lorvilin.softtoken(Nothing) With {.bytSeed = Text.Encoding.ASCII.GetBytes("12345678901234567890"), .bTOTP = False, .iCount = 1, .b8DigitCode = True}
+        Assert.Equal("94287082", token.ComputeOtp())
     End Sub
 End Class

@@ -303,6 +303,13 @@ Public Class RadiusTests
         s.Nas("192.0.2.35", "USEPIN", "THESEDOMAINSONLY=other.example")
         Assert.Equal(3, Send("raduser", "1234333333", nas:="192.0.2.35").Code)
         Assert.Equal(2, Send("raduser", "1234333333").Code)
+        ' Allowed domains and the group to authenticate match whole names, not parts of them.
+        Manage(Codes)
+        s.Nas("192.0.2.36", "USEPIN", "THESEDOMAINSONLY=myexample.local")
+        Assert.Equal(3, Send("raduser", "1234111111", nas:="192.0.2.36").Code)
+        Assert.Equal(2, Send("raduser", "1234111111").Code)
+        s.Nas("192.0.2.37", "USEPIN", "GROUPTOAUTHENTICATE=Users")
+        Assert.Equal(3, Send("raduser", "1234222222", nas:="192.0.2.37").Code)
     End Sub
 
     <Fact>
