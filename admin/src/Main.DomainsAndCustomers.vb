@@ -324,6 +324,8 @@ Partial Module Main
                 sTemp = secommon.SafeHTMLReplace(sTemp, "$ADMINPASSWORD2$", sAdminPassword2)
                 sTemp = secommon.SafeHTMLReplace(sTemp, "$USECONNECTOR$", If(bUseConnector, "checked", ""))
                 sTemp = secommon.SafeHTMLReplace(sTemp, "$CONNECTORAUTH$", sConnectorAuth)
+                sTemp = secommon.SafeHTMLReplace(sTemp, "$CONNECTORDOMAIN$", sDomainNumber)
+                sTemp = secommon.SafeHTMLReplace(sTemp, "$LDSPASSCODEONLY$", If(bLDSPasscodeOnly, "checked", ""))
                 If sServer1Name.Contains(":636") Then
                     sTemp = secommon.SafeHTMLReplace(sTemp, "$USESSL1$", "checked")
                 Else
