@@ -93,24 +93,7 @@ Partial Friend Class seldap
         ' Every field is reset because this instance is reused across domains and by the nested
         ' call. Without this, a key missing from the current config would keep the previous
         ' domain's value.
-        sLdapServer1 = ""
-        sLdapServerHostAuth = ""
-        bLdapUseConnector = False
-        sLdapServer2 = ""
-        sLdapActiveServer = ""
-        sLdapBase = ""
-        sLdapType = ""
-        sLdapSearchScope = ""
-        sLdapAttribute = ""
-        sLdapAttribute2 = ""
-        sLdapUserIDAttribute = ""
-        sLdapUserIDAttribute2 = ""
-        sLdapMailAttribute = ""
-        sLdapMobileAttribute = ""
-        sLdapGroupAttribute = ""
-        sLdapFilter = ""
-        bLdapPasscodeOnly = False
-        sLdapChangePasswordOnNextLogin = ""
+        ClearDomainFields()
         sKey = ""
         ' Directory entries stored for an earlier domain are dropped so they are not reused for
         ' this one.
@@ -172,24 +155,7 @@ Partial Friend Class seldap
 
                 ' The nested call above loaded domain 1's settings, so they are cleared before the
                 ' tenant config is read.
-                sLdapServer1 = ""
-                sLdapServerHostAuth = ""
-                bLdapUseConnector = False
-                sLdapServer2 = ""
-                sLdapActiveServer = ""
-                sLdapBase = ""
-                sLdapType = ""
-                sLdapSearchScope = ""
-                sLdapAttribute = ""
-                sLdapAttribute2 = ""
-                sLdapUserIDAttribute = ""
-                sLdapUserIDAttribute2 = ""
-                sLdapMailAttribute = ""
-                sLdapMobileAttribute = ""
-                sLdapGroupAttribute = ""
-                sLdapFilter = ""
-                bLdapPasscodeOnly = False
-                sLdapChangePasswordOnNextLogin = ""
+                ClearDomainFields()
 
                 bTriedFromLocal = True
                 ' Because this flag is set, every config line is accepted in the loop below, not
@@ -463,4 +429,25 @@ vbErrorHandler:
         End If
     End Function
 
+    ''' <summary>Clears the per-domain directory settings that remoteldap reads from the config.</summary>
+    Private Sub ClearDomainFields()
+        sLdapServer1 = ""
+        sLdapServerHostAuth = ""
+        bLdapUseConnector = False
+        sLdapServer2 = ""
+        sLdapActiveServer = ""
+        sLdapBase = ""
+        sLdapType = ""
+        sLdapSearchScope = ""
+        sLdapAttribute = ""
+        sLdapAttribute2 = ""
+        sLdapUserIDAttribute = ""
+        sLdapUserIDAttribute2 = ""
+        sLdapMailAttribute = ""
+        sLdapMobileAttribute = ""
+        sLdapGroupAttribute = ""
+        sLdapFilter = ""
+        bLdapPasscodeOnly = False
+        sLdapChangePasswordOnNextLogin = ""
+    End Sub
 End Class
