@@ -697,13 +697,17 @@ Err_Handler:
 
     Private Sub TestButton1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TestButton1.Click
 
-        test(TextboxServer1.Text, TextboxSecret1.Text, TextboxPort1.Text)
+        Dim iPort1 As Integer
+        Integer.TryParse(TextboxPort1.Text, iPort1)
+        test(TextboxServer1.Text, TextboxSecret1.Text, iPort1)
 
     End Sub
 
     Private Sub TestButton2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TestButton2.Click
 
-        test(TextboxServer2.Text, TextboxSecret2.Text, TextboxPort2.Text)
+        Dim iPort2 As Integer
+        Integer.TryParse(TextboxPort2.Text, iPort2)
+        test(TextboxServer2.Text, TextboxSecret2.Text, iPort2)
 
     End Sub
 
@@ -990,6 +994,7 @@ Err_Handler:
 
         End If
         bRDGatewayChanged = False
+        bRDWebChanged = False
         bIISReset = False
         CheckBoxRDGatewayProtect.Checked = RDGatewayEnabled()
         LabelRDUpdateOK.Visible = True
@@ -1042,8 +1047,8 @@ Err_Handler:
     Private Sub CheckBoxRDWebTrace_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxRDWebTrace.CheckedChanged
         If bStartup = False Then
             bRDWebChanged = True
+            bIISReset = True
         End If
-        bIISReset = True
     End Sub
 
     Private Sub CheckBoxRDGatewaySign_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxRDGatewaySign.CheckedChanged
