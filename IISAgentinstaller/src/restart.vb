@@ -43,13 +43,14 @@ Class restart
                 For i = 1 To 180
                     ProgressBar1.PerformStep()
                     If sc.Status.Equals(ServiceControllerStatus.Stopped) Then Exit For
-                    System.Threading.Thread.Sleep(1000)
+                    WaitPumping(1000)
                     ' Status is cached until Refresh, so without it the loop never sees the state
                     ' change.
                     sc.Refresh()
                     If (i = 180) Then
                         Label1.Text = "Error trying to stop ADFS Service"
                         mydebug.message("a", "restart.Button2.Error trying to stop World Wide Web Publishing Service")
+                        sc.Dispose()
                         Exit Sub
                     End If
                 Next
@@ -63,11 +64,12 @@ Class restart
                 For i = 1 To 180
                     ProgressBar1.PerformStep()
                     If sc.Status.Equals(ServiceControllerStatus.Running) Then Exit For
-                    System.Threading.Thread.Sleep(1000)
+                    WaitPumping(1000)
                     sc.Refresh()
                     If (i = 180) Then
                         Label1.Text = "Error trying to start ADFS Service"
                         mydebug.message("a", "restart.Button2.Error trying to start ADFS Service")
+                        sc.Dispose()
                         Exit Sub
                     End If
                 Next
@@ -85,14 +87,25 @@ Class restart
             mydebug.message("a", "restart.Button2.ADFS Service is not running")
         End If
 
-' Any error after this point is logged and execution resumes at the following statement, so a
-' failed Stop or Start doesn't end the sequence.
+' Any error after this point is logged and the sequence ends, so a failed Stop or Start is
+' reported rather than polled.
 IIS_To_G0:
 
         If Err.Number() <> 0 Then
             mydebug.message("a", "restart.Button2.---------- WARNING ERROR " & Err.Description)
-            Resume Next
+            Label1.Text = "Error restarting ADFS Service"
+            If sc IsNot Nothing Then sc.Dispose()
+            Exit Sub
         End If
+        If sc IsNot Nothing Then sc.Dispose()
+    End Sub
+
+    Private Sub WaitPumping(ByVal ms As Integer)
+        Dim until As Date = Date.Now.AddMilliseconds(ms)
+        Do While Date.Now < until
+            System.Windows.Forms.Application.DoEvents()
+            System.Threading.Thread.Sleep(50)
+        Loop
     End Sub
 
     Private Sub restart_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
