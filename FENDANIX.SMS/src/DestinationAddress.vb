@@ -76,17 +76,23 @@ Public Class DestinationAddress
 
     Friend Function ToSmppBuffer() As SmppBuffer
         Dim buf As SmppBuffer
-        ' The wire order is flag, TON, NPI, then the address as a null-terminated string, and
-        ' ReadFromBuffer reads in the same order.
-        buf = SmppBuffer.ByteToSmppBuffer(CByte(Me._dest_flag)) + SmppBuffer.ByteToSmppBuffer(Me._dest_addr_ton) + SmppBuffer.ByteToSmppBuffer(Me._dest_addr_npi) + SmppBuffer.CStringToSmppBuffer(Me._dest_addr)
+        ' For an SME address the wire order is flag, TON, NPI, then the address as a null-terminated
+        ' string; a distribution list name has only the flag and the name. ReadFromBuffer reads in the same order.
+        If Me._dest_flag = DestinationAddressType.DistributionListName Then
+            buf = SmppBuffer.ByteToSmppBuffer(CByte(Me._dest_flag)) + SmppBuffer.CStringToSmppBuffer(Me._dest_addr)
+        Else
+            buf = SmppBuffer.ByteToSmppBuffer(CByte(Me._dest_flag)) + SmppBuffer.ByteToSmppBuffer(Me._dest_addr_ton) + SmppBuffer.ByteToSmppBuffer(Me._dest_addr_npi) + SmppBuffer.CStringToSmppBuffer(Me._dest_addr)
+        End If
         Return buf
     End Function
 
     Friend Sub ReadFromBuffer(ByVal buf As SmppBuffer, ByRef offset As Integer)
         ' The flag byte is cast without a range check, so any value is accepted.
         Me._dest_flag = CType(buf.SmppBufferToByte(offset), DestinationAddressType)
-        Me._dest_addr_ton = buf.SmppBufferToByte(offset)
-        Me._dest_addr_npi = buf.SmppBufferToByte(offset)
+        If Me._dest_flag <> DestinationAddressType.DistributionListName Then
+            Me._dest_addr_ton = buf.SmppBufferToByte(offset)
+            Me._dest_addr_npi = buf.SmppBufferToByte(offset)
+        End If
         Me._dest_addr = buf.SmppBufferToCString(offset)
     End Sub
 
