@@ -356,16 +356,7 @@ Friend Class SmppBuffer
         Shift = 7
         i = 0
         pos = 0
-        ' bild′kod
-        ReDim inBuf(4)
-        inBuf(0) = 206
-        inBuf(1) = 234
-        inBuf(2) = 246
-        inBuf(3) = 89
-        inBuf(4) = 13
-        length = 5
-        ' Edn bild′kod
-        ReDim outBuf(((length * 8) Mod 7) - 1)
+        ReDim outBuf(((length * 8) \ 7) - 1)
         While (i < length)
             outBuf(pos) = Convert.ToByte(CByte(CByte(((inBuf(i) And 127) << (CInt(7 - Shift) And 7)) And &HFF) Or CInt(temp)))
             temp = Convert.ToByte(CByte(inBuf(i) >> (CInt(Shift) And 7)))
