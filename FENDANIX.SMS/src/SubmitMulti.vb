@@ -592,6 +592,7 @@ SmppBuffer.ByteToSmppBuffer(_default_msg_id)
         ' The key "bytes" must match the one written in ISerializable_GetObjectData.
         Dim buf As New SmppBuffer(CType(info.GetValue("bytes", GetType(Byte())), Byte()))
         Dim offset As Integer = 0
+        _user_data = New UserData()
         Me.ReadFromBuffer(buf, offset)
     End Sub
 
