@@ -115,16 +115,17 @@ Public Class SubmitMultiResp
     ''' <param name = "head">Parsed base class fields of the PDU.</param>
     ''' <param name = "buf">Buffer contains the PDU.</param>
     Friend Sub New(ByVal head As Header, ByVal buf As SmppBuffer)
-        ' This constructor skips the parameterless constructor, so _optional stays Nothing.
-        ' Reading starts at offset 16, which assumes buf begins at the start of the PDU. Only
-        ' the message id is read.
+        ' This constructor calls the parameterless constructor, so _optional is created.
+        ' Reading starts at offset 0, which assumes buf begins at the start of the PDU. The
+        ' whole packet is read.
+        Me.New()
         _length = head.Length
         _command = head.Command
         _status = head.Status
         _sequence = head.Sequence
 
-        Dim offset As Integer = 16
-        _message_id = buf.SmppBufferToCString(offset)
+        Dim offset As Integer = 0
+        Me.ReadFromBuffer(buf, offset)
     End Sub
 
     ''' <summary>
@@ -180,6 +181,7 @@ Public Class SubmitMultiResp
     ''' <param name = "context"></param>
     ''' <exception cref = "ArgumentNullException">If <paramref name = "info" /> is null.</exception>
     Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+        Me.New()
         If info Is Nothing Then
             Throw New ArgumentNullException("info")
         End If
