@@ -261,12 +261,14 @@ Public Class SubmitSm
         End Get
         Set(ByVal value As String)
             ' Encoding uses the current DataCoding. The bytes are stored before the length
-            ' check, so when it throws, the oversized text stays in UserDataPdu.
+            ' check, and the previous bytes are put back when it throws.
+            Dim old_bytes As Byte() = _user_data.ShortMessage
             _user_data.ShortMessage = SmppClient.GetMessageBytes(value, DataCoding)
             ' The limit covers headers plus text, because the length sent ahead of them is a
             ' single byte.
             Dim len As Integer = 254
             If ((_user_data.ToSmppBuffer().Length > len)) Then
+                _user_data.ShortMessage = old_bytes
                 Throw New ArgumentOutOfRangeException("ShortMessage", "Length too long. Should be less than 255 bytes.")
             End If
         End Set
@@ -294,12 +296,12 @@ Public Class SubmitSm
 
     Public Property MessageMode() As MessageModes
         Get
-            ' Bits 0-1 of esm_class. Setting ORs the value into esm_class, so bits already set
-            ' are kept.
+            ' Bits 0-1 of esm_class. Setting clears bits 0-1 and then ORs the value into
+            ' esm_class, so the other bits are kept.
             Return _esm_class And &H3
         End Get
         Set(ByVal value As MessageModes)
-            _esm_class = _esm_class Or Convert.ToByte(value)
+            _esm_class = Convert.ToByte((_esm_class And &HFC) Or Convert.ToByte(value))
         End Set
     End Property
 
@@ -327,7 +329,7 @@ Public Class SubmitSm
             Return _registered_delivery And &H3
         End Get
         Set(ByVal value As SMSCDeliveryReceipt)
-            _registered_delivery = _registered_delivery Or Convert.ToByte(value)
+            _registered_delivery = Convert.ToByte((_registered_delivery And &HFC) Or Convert.ToByte(value))
         End Set
     End Property
 
@@ -501,6 +503,8 @@ Public Class SubmitSm
 
         Dim offset As Integer = 0
 
+        _optional = New TLVCollection()
+        _user_data = New UserData()
         ReadFromBuffer(buf, offset)
     End Sub
 
