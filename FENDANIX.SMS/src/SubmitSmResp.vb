@@ -83,10 +83,14 @@ Public Class SubmitSmResp
         _status = head.Status
         _sequence = head.Sequence
 
-        ' Skips the 16 header bytes already held in head. Only the message id is read, and
-        ' _optional stays Nothing with this constructor.
+        ' Skips the 16 header bytes already held in head. The message id is read, then TLVs
+        ' until the command length is used up.
+        _optional = New TLVCollection()
         Dim offset As Integer = 16
         _message_id = buf.SmppBufferToCString(offset)
+        While (offset < _length)
+            _optional.Add(New TLV(buf, offset))
+        End While
     End Sub
 
 
@@ -121,6 +125,7 @@ Public Class SubmitSmResp
             Throw New ArgumentNullException("info")
         End If
 
+        _optional = New TLVCollection()
         Dim buf As New SmppBuffer(CType(info.GetValue("bytes", GetType(System.Byte())), Byte()))
 
         Dim offset As Integer = 0
