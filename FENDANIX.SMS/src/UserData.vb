@@ -105,8 +105,8 @@ Public Class UserData
     Public Shared Widening Operator CType(ByVal bytes As Byte()) As UserData
         ' fill SMS object with data from PDU.
         Dim res As New UserData()
-        ' Parsed with udhi False, so every byte, including any header, becomes ShortMessage.
-        res.ParseBytes(bytes, False)
+        ' Parsed with udhi True, so the leading header length byte and headers are read first.
+        res.ParseBytes(bytes, True)
         Return res
     End Operator
 
