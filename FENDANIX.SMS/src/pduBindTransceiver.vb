@@ -190,7 +190,9 @@ Public Class pduBindResp
             bndRes._command = DirectCast(buf.SmppBufferToInt(offset), CommandSet)
             bndRes._status = DirectCast(buf.SmppBufferToInt(offset), CommandStatus)
             bndRes._sequence = buf.SmppBufferToInt(offset)
-            bndRes._system_id = buf.SmppBufferToCString(offset)
+            If (offset - off) < CType(bndRes._length, Long) Then
+                bndRes._system_id = buf.SmppBufferToCString(offset)
+            End If
             ' Reads TLVs until the bytes consumed since the start of the packet reach the
             ' command length. Example: length 25, with 16 head bytes and a system id taking 4
             ' bytes, leaves 5 bytes to be read as TLVs.
