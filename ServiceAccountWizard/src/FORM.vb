@@ -8,6 +8,10 @@ Public Class FORM
     ''' Set only when the first command-line argument is "/debug"; it adds dsacls output to the log.
     ''' </summary>
     Dim verbose As Boolean = False
+    ''' <summary>
+    ''' Set when a dsacls call fails or exits with a non-zero code during the current apply.
+    ''' </summary>
+    Dim applyFailed As Boolean = False
 
 'Get DN
     Private Function GetDN(ByRef user As String) As String
@@ -136,28 +140,39 @@ Public Class FORM
             log("Command:")
             log("  " & command & " " & arguments)
 
-            Dim proc As New Process
-            proc.StartInfo.UseShellExecute = False
-            proc.StartInfo.CreateNoWindow = True
-            proc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            proc.StartInfo.RedirectStandardOutput = True
-            proc.StartInfo.FileName = command
-            proc.StartInfo.Arguments = arguments
-            proc.Start()
-            ' Standard output is read to the end before WaitForExit. Waiting first could block if
-            ' dsacls fills the pipe buffer.
-            Dim commandOutput As String = proc.StandardOutput.ReadToEnd
-            proc.WaitForExit()
-            If verbose Then
-                log("Output:")
-                log(commandOutput)
-                log("")
-                log("------------------------------------------------------------------------------------------------")
-                log("")
-                log("")
-            End If
+            Using proc As New Process
+                proc.StartInfo.UseShellExecute = False
+                proc.StartInfo.CreateNoWindow = True
+                proc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                proc.StartInfo.RedirectStandardOutput = True
+                proc.StartInfo.FileName = command
+                proc.StartInfo.Arguments = arguments
+                proc.Start()
+                ' Standard output is read to the end before WaitForExit. Waiting first could block if
+                ' dsacls fills the pipe buffer.
+                Dim commandOutput As String = proc.StandardOutput.ReadToEnd
+                proc.WaitForExit()
+                If verbose Then
+                    log("Output:")
+                    log(commandOutput)
+                    log("")
+                    log("------------------------------------------------------------------------------------------------")
+                    log("")
+                    log("")
+                End If
+                If proc.ExitCode <> 0 Then
+                    If Not verbose Then
+                        log("Output:")
+                        log(commandOutput)
+                    End If
+                    log("  error: dsacls exit code " & proc.ExitCode)
+                    applyFailed = True
+                    Return "ERROR: dsacls exit code " & proc.ExitCode
+                End If
+            End Using
         Catch ex As System.Exception
             log("  error:" & ex.Message)
+            applyFailed = True
             Return "ERROR: " & ex.Message
         End Try
 
@@ -169,6 +184,7 @@ Public Class FORM
 'APPLY
     Private Sub APPLY_Click(ByVal sender As Object, ByVal e As EventArgs) Handles APPLY.Click
         LabelComplete.Visible = False
+        applyFailed = False
         OUTPUT.Text = ""
         ' Lets the cleared log and hidden label repaint before the dsacls calls block the UI
         ' thread.
@@ -244,6 +260,6 @@ Public Class FORM
             dsacls(targetOu, netbios, "RP", "userAccountControl")
             dsacls(targetOu, netbios, "WP", "userAccountControl")
         End If
-        LabelComplete.Visible = True
+        LabelComplete.Visible = Not applyFailed
     End Sub
 End Class
