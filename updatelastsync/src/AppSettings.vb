@@ -195,6 +195,7 @@ Friend Class AppSettings
         'merges the local and server .ini together to get the current configuration of the script. Important we run this first
         On Error GoTo errorhandler
         Dim sPrefix As String, sTextPrefix As String
+        Dim sLocalText As String, sServerText As String
         Dim arrConfigs() As String, arrConfigs2() As String, sConfig As String
         Dim bFound As Boolean
         Dim sTmpKey As String
@@ -235,13 +236,13 @@ Friend Class AppSettings
         ' current directory, not the folder of the executable.
         sInstallDirFromEnv = If(sInstallDir = "", "..", sInstallDir.TrimEnd("\"c)) & "\"
         If sInstallDir = "" Then
-            sConfigs = getfile("..\local.ini")
+            sLocalText = getfile("..\local.ini")
         Else
-            sConfigs = getfile(sInstallDir & "\local.ini")
+            sLocalText = getfile(sInstallDir & "\local.ini")
         End If
         ' Only CR LF ends a line. A file saved with bare LF line endings is read as a single line,
         ' and its keys are not found one by one.
-        arrConfigs = Split(sConfigs, vbCrLf)
+        arrConfigs = Split(sLocalText, vbCrLf)
 
         ' mydebug.bDebug is True during the local.ini loop whenever a debug type is given. It is
         ' cleared after the loop if no matching key was seen.
@@ -295,11 +296,12 @@ Friend Class AppSettings
         sConfigs = ""
         sConfig = ""
         If sInstallDir = "" Then
-            sConfigs = getfile("..\server.ini")
+            sServerText = getfile("..\server.ini")
         Else
-            sConfigs = getfile(sInstallDir & "\server.ini")
+            sServerText = getfile(sInstallDir & "\server.ini")
         End If
-        arrConfigs2 = Split(sConfigs, vbCrLf)
+        sConfigs = sServerText
+        arrConfigs2 = Split(sServerText, vbCrLf)
         For Each sConfig In arrConfigs2
             If Left(sConfig, 1) <> "#" And Left(sConfig, 1) <> "[" And sConfig <> "" And InStr(sConfig, "=") Then
                 'only bother to process lines which have a = sign and are not commented or the first line
