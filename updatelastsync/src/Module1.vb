@@ -37,6 +37,7 @@ Module Module1
         Dim dTokenLasttime As Date
 
         Dim bNoUMA As Boolean
+        Dim bUserError As Boolean
         Dim sCN As String
         Dim iActiveServer As Short
         Dim iError As Integer
@@ -182,6 +183,8 @@ Module Module1
 
         ' If no active server is stored, the first configured server is used.
         If sLdapserver = "" Then sLdapserver = sLdapServer1
+        ' Each server tried, the first or the one failed over to, sets its own bind type.
+last0:
         myAuthStyle = AuthenticationTypes.ServerBind
 
         ' A server string ending in port 636 switches the bind to an encrypted connection, e.g.
@@ -199,7 +202,6 @@ Module Module1
         End If
 
         'get list of users and save their DN
-last0:
         mydebug.message("a", sTitle & "updatelastsync.Main.Binding to LDAP with LDAP://" & sLdapserver & sLdapBaseNormal & " with Admin User " & sLdapUser)
         objDirectoryEntry = New DirectoryEntry("LDAP://" & sLdapserver & sLdapBaseNormal, sLdapUser, sLdapPassword, myAuthStyle)
         objDirectorySearcher = New DirectorySearcher(objDirectoryEntry)
@@ -318,6 +320,7 @@ last0:
         sThisUser = ""
 
         For Each colProperties In objSearchResultCollection
+            bUserError = False
             'save username info, we are grabbing mostly everything
             If Left(seldap.sLdapType, 2) = "AD" Then
                 ' For AD the DN comes from the attribute, and each "/" is escaped as "\/", so
@@ -452,7 +455,7 @@ last0:
 
                     ' The directory is written only when the stored record differs from the new
                     ' stamp.
-                    If sCurrentLastSyncTime <> sNewLastSyncTime Then
+                    If sCurrentLastSyncTime <> sNewLastSyncTime And Not bUserError Then
                         'update time
                         sNewOfflineIniFileRecord = sNewLastSyncTime & sRecordTail
                         mydebug.message("a", sTitle & "updatelastsync.Main.New Offline Date Info=" & sNewOfflineIniFileRecord)
@@ -465,6 +468,7 @@ last0:
             End If
 next0:
         Next
+        objSearchResultCollection.Dispose()
         ' The console output is the run's result: "OK" on completion, or a line starting with
         ' "ERROR".
         Console.Write("OK")
@@ -475,6 +479,7 @@ Errorhandler:
         ' logged.
         If Err.Number <> 0 Then
             mydebug.message("a", sTitle & "updatelastsync.Main.---------- WARNING ERROR " & Err.Description)
+            bUserError = True
             Resume Next
         End If
     End Sub
