@@ -11,6 +11,10 @@ Imports Utimaco.SafeGuard.AdministrationConsole.Scripting
 
 Partial Class seldap
 
+    ' Counts delete attempts that were given up after the timeout. A delete thread whose attempt
+    ' is no longer current leaves the shared results alone.
+    Private iDelUserAttempt As Integer = 0
+
     ''' <summary>
     ''' Thread body that clears every value of sProperty on DistinguishedName at sLdapActiveServer.
     ''' It reports only through sReturn and bTryNextServer.
@@ -116,6 +120,7 @@ Trynextserver:
             mydebug.message("a", sTID & "seldap.delldapuser.thread completed OK")
         Else
             mydebug.message("a", sTID & "seldap.delldapuser.### Thread Timed Out ###")
+            Interlocked.Increment(iDelUserAttempt)
             bTryNextServer = True
             timer.Abort()
         End If
@@ -198,6 +203,7 @@ errorhandler:
             Exit Sub
         End If
 
+        Dim iMyAttempt As Integer = Thread.VolatileRead(iDelUserAttempt)
         mydebug.message("a", sTID & "seldap.delldapuserthread.Binding to LDAP with LDAP://" & sLdapActiveServer & "/" & DistinguishedName & " with Admin User " & sLdapAdminUser)
         Dim entry As New DirectoryEntry("LDAP://" & sLdapActiveServer & "/" & DistinguishedName, sLdapAdminUser, sLdapAdminPassword, Logontype)
 
@@ -207,6 +213,7 @@ errorhandler:
         entry.CommitChanges()
         Dim sErrorDescription As String = Err.Description
         Dim sNumber As Integer = Err.Number
+        If iMyAttempt <> Thread.VolatileRead(iDelUserAttempt) Then Exit Sub
 
 
         If sNumber <> 0 Then
@@ -280,6 +287,10 @@ errorhandler:
                 ' The decrypted buffer holds an 8-byte Int64 in BitConverter byte order, so the
                 ' number comes back as plain digits with no leading zero or "+".
                 bBuffer = _cipher.DecryptASCII7BinOut(sOut, AppSettings.sKey)
+                If bBuffer Is Nothing OrElse bBuffer.Length < 8 Then
+                    mydebug.message("a", sTID & "seldap.getmobilenumber.Decrypted value from " & sLdapAttribute2 & " is too short")
+                    Return "ERR,Mobile number could not be decrypted"
+                End If
                 Dim lOut As Int64
                 lOut = BitConverter.ToInt64(bBuffer, 0)
                 sOut = lOut
