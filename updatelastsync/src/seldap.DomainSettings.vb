@@ -106,6 +106,10 @@ On Error GoTo merror
     ' The password is decrypted only after the emptiness check. The clear value is kept in
     ' sLdapAdminPassword and is masked in every debug line.
     sLdapAdminPassword = _cipher.DecryptStrStr(sEncryptedPassword, AppSettings.sKey)
+    If sLdapAdminPassword = "" Then
+      log.Add(AuditLogger.MessageType.Warning, sUserID, "Remote Authentication Server " & sMyDomainNumber & " LdapAdminPassword could not be decrypted check advanced config setting", AuditLogger.AlertType.None)
+      Return False
+    End If
 
     If sLdapType = "" Then
       log.Add(AuditLogger.MessageType.Warning, sUserID, "Remote Authentication Server " & sMyDomainNumber & " LdapType is not configured check advanced config setting or server.ini", AuditLogger.AlertType.None)
