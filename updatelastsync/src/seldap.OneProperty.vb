@@ -135,6 +135,7 @@ PROC_ERR:
                 log.Add(AuditLogger.MessageType.Warning, sUserID, "LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber), AuditLogger.AlertType.LDAPTimeout)
                 oReturn = "ERR,LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber)
                 bTryNextServer = True
+                eConnect.Dispose()
                 Exit Sub
 
             Else
@@ -142,6 +143,7 @@ PROC_ERR:
                 log.Add(AuditLogger.MessageType.Warning, sUserID, "Error getting data from LDAP " & sErr, AuditLogger.AlertType.None)
                 oReturn = "ERR, LDAP Connect Returned " & sErr
                 bTryNextServer = False
+                eConnect.Dispose()
                 Exit Sub
             End If
         End If
@@ -169,6 +171,7 @@ PROC_ERR:
             If eConnect.Properties(sProperty).Count = 1 Then sLDAPSingleValue = pvc(0)
             LDAPValue = eConnect.Properties(sProperty).Value
         End If
+        eConnect.Dispose()
         oReturn = "OK"
         bTryNextServer = False
         Exit Sub
@@ -229,6 +232,7 @@ PROC_ERR:
 
         sErr = Err.Description
         iErr = Err.Number
+        eConnect.Dispose()
         If iErr <> 0 Then
             If iErr = -2147016646 Or iErr = -2147016689 Then
                 'LDAP Server Timed Out
@@ -282,13 +286,9 @@ Retry:
         ldapthread.IsBackground = True
         ldapthread.Start()
 
-        If ldapthread.Join(CType((dLdaptimeout * 1000), Integer)) Then
-            mydebug.message("a", sTNo & "seldap.getonepropertymulti.thread completed OK")
-        Else
-            mydebug.message("a", sTNo & "seldap.getonepropertymulti.### Thread Timed Out ###")
-            bTryNextServer = True
-            ldapthread.Abort()
-        End If
+        ' The worker's getonepropertybinary runs its own timeout and failover, so this waits for it.
+        ldapthread.Join()
+        mydebug.message("a", sTNo & "seldap.getonepropertymulti.thread completed OK")
         ldapthread = Nothing
 
         If bTryNextServer = True Then
@@ -362,13 +362,17 @@ PROC_ERR:
         ' is passed on unchanged as the result.
         If Left(oReturn, 3) = "ERR" Then
             'do not try to bind again as already tested with getonepropertybinarythread
+            bTryNextServer = False
             Exit Sub
         End If
 
         mydebug.message("a", sTNo & "seldap.getonepropertymultithread.getonepropertybinary returned OK")
         Dim oLDAPValue
         oLDAPValue = LDAPValue
+        ' A non-AD value is one string, not an array; UBound raises and sReturnAll is left as it is.
+        On Error Resume Next
         ReDim sReturnAll(UBound(oLDAPValue))
+        On Error GoTo PROC_ERR
 
         ' Cleared before the search so that a missing slot comes back as "" while oReturn is still
         ' "OK".
@@ -479,8 +483,10 @@ PROC_ERR:
 
 PROC_ERR:
         If Err.Number <> 0 Then
+            oReturn = "ERR," & Err.Description
             mydebug.message("a", sTNo & "seldap.getonepropertymultithread.---------- WARNING ERROR " & Err.Description)
-            Resume Next
+            bTryNextServer = False
+            Exit Sub
         End If
 
 
