@@ -8,8 +8,8 @@ Partial Friend Class seldap
 
     Private Sub gettwopropertymultithread()
 
-        ' Any error is logged and execution resumes at the next statement, so the later steps
-        ' still run and may still reach the "OK" at the end.
+        ' Any error is logged and the sub returns an "ERR" result without reaching the "OK" at
+        ' the end.
         On Error GoTo myerror
         Dim sDebugLocation As String = "["
         Dim sAuthType As System.DirectoryServices.AuthenticationTypes
@@ -153,7 +153,8 @@ Partial Friend Class seldap
 myerror:
         If Err.Number <> 0 Then
             mydebug.message("a", sDName & "seldap.gettwopropertymultithread.---------- WARNING ERROR " & Err.Description)
-            Resume Next
+            oReturn = "ERR " & Err.Description
+            Exit Sub
         End If
 
     End Sub
