@@ -173,13 +173,14 @@ nextloop:
             objldapuserEntry.CommitChanges()
             Dim errDesc As String = Err.Description
             Dim errNumber As Integer = Err.Number
+            objldapuserEntry.Dispose()
             If errNumber <> 0 Then
                 ' These two codes are reported as the server not responding and return an ERR
                 ' string with a warning. Any other commit error is logged as fatal.
                 If errNumber = -2147016646 Or errNumber = -2147016689 Then
                     mydebug.message("a", sThreadId & "seldap.settwopropertymulti.LDAP Server failed to respond")
                     settwopropertymulti = "ERR,Error Writing To LDAP, LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber)
-                    log.Add(updatelastsync.AuditLogger.MessageType.Warning, sUserID, "Error Writing To LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber), updatelastsync.AuditLogger.AlertType.None)
+                    log.Add(updatelastsync.AuditLogger.MessageType.Warning, sUserID, "Error Writing To LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber), updatelastsync.AuditLogger.AlertType.LDAPTimeout)
                     Exit Function
                 Else
                     mydebug.message("a", sThreadId & "seldap.settwopropertymulti.LDAP Error " & errDesc & " " & errNumber)
@@ -265,6 +266,7 @@ nextloop:
             objldapuserEntry.CommitChanges()
             Dim errDesc As String = Err.Description
             Dim errNumber As Integer = Err.Number
+            objldapuserEntry.Dispose()
             If errNumber <> 0 Then
                 If errNumber = -2147016646 Or errNumber = -2147016689 Then
                     mydebug.message("a", sThreadId & "seldap.settwopropertymulti.LDAP Server failed to respond")
