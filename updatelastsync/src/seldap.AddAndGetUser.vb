@@ -50,6 +50,7 @@ Partial Friend Class seldap
         mydebug.message("a", mythreadstring & "seldap.addldapuserthread.children.add=" & sLdapRDN & sUserID & "," & sLdapOC)
 
         Child = entry.Children.Add(sLdapRDN & sUserID, sLdapOC)
+        If Err.Number = 0 Then
         Child.Properties("displayName").Value = sUserID
 
         If sFirstName <> "" Then
@@ -63,10 +64,13 @@ Partial Friend Class seldap
         End If
 
         Child.CommitChanges()
+        End If
 
 
         sErrorDesc = Err.Description
         iErrorNum = Err.Number
+        If Child IsNot Nothing Then Child.Dispose()
+        entry.Dispose()
 
         If Err.Number <> 0 Then
             ' As in the search, these codes mark a server that did not answer. The code sets
@@ -319,6 +323,8 @@ myerror:
         results = enquirer.FindOne()
         sErrorDesc = Err.Description
         iErrorNum = Err.Number
+        enquirer.Dispose()
+        entry.Dispose()
 
 
         If Err.Number <> 0 Then
@@ -370,6 +376,8 @@ myerror:
         If sLdapUserId = "" Then
             mydebug.message("a", mythreadstring & "seldap.getldapuserthread.no ldap user data found!")
             sDecryptedUserData = ""
+            sReturn = "OK"
+            bTryNextServer = False
             Exit Sub
         End If
 
@@ -380,6 +388,12 @@ myerror:
         If Left(sDecryptedUserData, 1) <> "0" And Left(sDecryptedUserData, 1) <> "1" And Left(sDecryptedUserData, 1) <> "2" And Left(sDecryptedUserData, 1) <> "3" And Left(sDecryptedUserData, 1) <> "4" Then
             mydebug.message("a", mythreadstring & "seldap.getldapuserthread.Decrypted data failed to start with 0-4, ignoring it")
             sDecryptedUserData = ""
+        End If
+        If Len(sDecryptedUserData) < 17 Then
+            sDecryptedUserData = ""
+            sReturn = "OK"
+            bTryNextServer = False
+            Exit Sub
         End If
         'SPSTS1356-43 
         If sDecryptedUserData.Substring(11, 1) = "E" Or sDecryptedUserData.Substring(11, 1) = "Z" Or sDecryptedUserData.Substring(12, 5) = "00002" Then
