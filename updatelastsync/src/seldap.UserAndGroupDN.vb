@@ -104,7 +104,9 @@ Partial Class seldap
         Dim ldapconn As SearchResult = dsLookFor.FindOne()
         ldaperror = Err.Description
         ldaperrornumber = Err.Number
-        If Err.Number <> 0 Then
+        dsLookFor.Dispose()
+        de.Dispose()
+        If ldaperrornumber <> 0 Then
             ' Only these two codes count as the server not answering and set bTryNextServer, so
             ' the caller switches servers. Any other error ends the lookup with no failover.
             If ldaperrornumber = &H8007203A Or ldaperrornumber = &H8007200F Then
@@ -128,6 +130,13 @@ Partial Class seldap
         End If
 
         On Error GoTo errorhandler
+
+        If ldapconn Is Nothing Then
+            mydebug.message("a", sMyName & "seldap.getdnthread.User not found in LDAP")
+            sReturn = "ERR, User " & sUserID & " not found in LDAP"
+            bTryNextServer = False
+            Exit Sub
+        End If
 
         ' Find out if the object is a AD or eDir Object
         If Microsoft.VisualBasic.Left(sLdapType, 2) = "AD" Then
@@ -262,8 +271,8 @@ errorhandler:
         mydebug.message("a", sMyName & "seldap.getgroupdnthread.env.sLdapHiddenMBAttribute=" & AppSettings.sLdapHiddenMBAttribute)
         mydebug.message("a", sMyName & "seldap.getgroupdnthread.Group=" & sGroup)
 
-        ' The group filter is fixed and does not use sGroup, which is only logged.
-        ldapsearchfilter = "(&(objectClass=group) (&(cn=ras)))"
+        ' The group filter matches cn against sGroup, escaped the same way as the user filter.
+        ldapsearchfilter = "(&(objectClass=group)(cn=" & Replace(Replace(Replace(Replace(sGroup, "\", "\5c"), "*", "\2a"), "(", "\28"), ")", "\29") & "))"
         mydebug.message("a", sMyName & "seldap.getgroupdnthread.LDAP Filter Query=" & ldapsearchfilter)
 
         ldapbase = ""
@@ -306,7 +315,9 @@ errorhandler:
         Dim ldapconn As SearchResult = dsLookFor.FindOne()
         ldaperror = Err.Description
         ldaperrornumber = Err.Number
-        If Err.Number <> 0 Then
+        dsLookFor.Dispose()
+        de.Dispose()
+        If ldaperrornumber <> 0 Then
             If ldaperrornumber = &H8007203A Or ldaperrornumber = &H8007200F Then
                 mydebug.message("a", sMyName & "seldap.getgroupdnthread.LDAP Server failed to respond")
                 log.Add(AuditLogger.MessageType.Warning, sUserID, "LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber), AuditLogger.AlertType.LDAPTimeout)
@@ -328,6 +339,13 @@ errorhandler:
         End If
 
         On Error GoTo errorhandler
+
+        If ldapconn Is Nothing Then
+            mydebug.message("a", sMyName & "seldap.getgroupdnthread.Group not found in LDAP")
+            sReturn = "ERR, Group " & sGroup & " not found in LDAP"
+            bTryNextServer = False
+            Exit Sub
+        End If
 
         ' Find out if the object is a AD or eDir Object
         If Microsoft.VisualBasic.Left(sLdapType, 2) = "AD" Then
@@ -355,7 +373,7 @@ errorhandler:
         Dim sMyName As String = "[" & System.Threading.Thread.CurrentThread.ManagedThreadId.ToString() & "]"
 
 
-        Dim ldapconn As DirectoryEntry
+        Dim ldapconn As DirectoryEntry = Nothing
 
         Try
             ' This value is returned only if an exception reaches the outer Catch, because that
@@ -398,14 +416,18 @@ errorhandler:
                     setldap = "ERR,LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber)
                     log.Add(AuditLogger.MessageType.Warning, sUserID, "LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber), AuditLogger.AlertType.LDAPTimeout)
 
+                Else
+                    mydebug.message("a", sMyName & "seldap.setldap.LDAP Error " & ldapex.Message)
+                    setldap = "ERR, Error writing to ldap " & ldapex.Message
+                    log.Add(AuditLogger.MessageType.Fatal, sUserID, "Error writing to ldap " & ldapex.Message, AuditLogger.AlertType.None)
                 End If
-
-                mydebug.message("a", sMyName & "seldap.setldap.LDAP Error " & ldapex.Message)
-                setldap = "ERR, Error writing to ldap " & ldapex.Message
-                log.Add(AuditLogger.MessageType.Fatal, sUserID, "Error writing to ldap " & ldapex.Message, AuditLogger.AlertType.None)
             End Try
         Catch ex As Exception
             mydebug.message("a", sMyName & "seldap.setldap.---------- WARNING ERROR " & ex.Message)
+        Finally
+            If ldapconn IsNot Nothing Then
+                ldapconn.Dispose()
+            End If
         End Try
 
     End Function
