@@ -51,6 +51,7 @@ Friend Partial Class seldap
                 log.Add(AuditLogger.MessageType.Warning, sUserID, "LDAP server " + sLdapActiveServer + " failed to respond in domain " + getdomainname(sDomainNumber), AuditLogger.AlertType.LDAPTimeout)
                 sReturn = "ERR,LDAP server " + sLdapActiveServer + " failed to respond in domain " + getdomainname(sDomainNumber)
                 bTryNextServer = True
+                loDirEntry.Close()
                 Exit Sub
             Else
                 mydebug.message("a", sThreadPrefix + "seldap.authldapuserthread.---------- WARNING ERROR " + sErr + " Error number=" + CStr(lError))
@@ -64,6 +65,7 @@ Friend Partial Class seldap
         loDirEntry.Close()
 
 setreturn:
+        loDirEntry.Close()
         sReturn = sAv
         mydebug.message("a", sThreadPrefix + "seldap.authldapuserthread.returning " + sAv)
         bTryNextServer = False
@@ -241,12 +243,14 @@ errorhandler:
                 log.Add(AuditLogger.MessageType.Warning, sUserID, "LDAP server " + sLdapActiveServer + " failed to respond in domain " + getdomainname(sDomainNumber), AuditLogger.AlertType.LDAPTimeout)
                 sReturn = "ERR,LDAP server " + sLdapActiveServer + " failed to respond in domain " + getdomainname(sDomainNumber)
                 bTryNextServer = True
+                loDirEntry.Close()
                 Exit Sub
             Else
                 mydebug.message("a", sThreadPrefix + "seldap.searchldapuserthread.LDAP Error " + sErr + " " + CStr(lError))
                 log.Add(AuditLogger.MessageType.Warning, sUserID, "Error getting data from LDAP " + sErr, AuditLogger.AlertType.None)
                 sReturn = "ERR, LDAP Connect Returned " + sErr
                 bTryNextServer = False
+                loDirEntry.Close()
                 Exit Sub
             End If
         End If
@@ -284,6 +288,7 @@ errorhandler:
                 Else
                     DistinguishedName = sSearchUserID
 
+                    sBasicLogin = ""
                     sBasicLogin = loRow.Properties(sLdapUserIDAttribute)(0)
                     mydebug.message("a", sThreadPrefix + "seldap.searchldapuserthread.Login=" + sBasicLogin)
                     On Error Resume Next
@@ -307,13 +312,15 @@ errorhandler:
                                 + "&DOMAIN=" + sDomainNumber + """>" + System.Net.WebUtility.HtmlEncode(sBasicLogin) + "</A></TD></TR>"
                     sDNList(iLoop) = DistinguishedName
                     iLoop = iLoop + 1
-                    If iLoop > 200 Then
+                    If iLoop >= 200 Then
                         mydebug.message("a", sThreadPrefix + "seldap.200 Limit Reached")
                         Exit For
                     End If
                 End If
             Next
         End If
+        loRes.Dispose()
+        loDirEntry.Close()
         sUserCount = CStr(iCount)
         sReturn = "OK"
         bTryNextServer = False
