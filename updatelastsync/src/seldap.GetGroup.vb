@@ -86,12 +86,16 @@ Partial Class seldap
                 log.Add(AuditLogger.MessageType.Warning, sUserID, "LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber), AuditLogger.AlertType.LDAPTimeout)
                 sReturn = "ERR,LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber)
                 bTryNextServer = True
+                searcher.Dispose()
+                LDAPConnect.Dispose()
                 Exit Sub
             Else
                 mydebug.message("a", sThreadID & "seldap.searchldapgroupthread.LDAP Error " & sErrMsg & " " & lErr)
                 log.Add(AuditLogger.MessageType.Warning, sUserID, "Error getting data from LDAP " & sErrMsg, AuditLogger.AlertType.None)
                 sReturn = "ERR, LDAP Connect Returned " & sErrMsg
                 bTryNextServer = False
+                searcher.Dispose()
+                LDAPConnect.Dispose()
                 Exit Sub
             End If
         End If
@@ -138,6 +142,9 @@ Partial Class seldap
         sReturn = "OK"
         bTryNextServer = False
 
+        results.Dispose()
+        searcher.Dispose()
+        LDAPConnect.Dispose()
         Exit Sub
 
 eh:
@@ -301,7 +308,7 @@ eh:
         ' equal cn exactly.
         If sGroupCN.Length = 14 Then sWildcard = "*"
 
-        Dim sFilter As String = "(&(cn=" & sGroupCN & sWildcard & ")(objectClass=group))"
+        Dim sFilter As String = "(&(cn=" & Replace(Replace(Replace(Replace(Replace(sGroupCN, "\", "\5c"), "*", "\2a"), "(", "\28"), ")", "\29"), vbNullChar, "\00") & sWildcard & ")(objectClass=group))"
 
         searcher.Filter = sFilter
 
@@ -316,12 +323,16 @@ eh:
                 log.Add(AuditLogger.MessageType.Warning, sUserID, "LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber), AuditLogger.AlertType.LDAPTimeout)
                 sReturn = "ERR,LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber)
                 bTryNextServer = True
+                searcher.Dispose()
+                LDAPConnect.Dispose()
                 Exit Sub
             Else
                 mydebug.message("a", sThreadID & "seldap.getgroupthread.LDAP Error " & sErrMsg & " " & lErr)
                 log.Add(AuditLogger.MessageType.Warning, sUserID, "Error getting data from LDAP " & sErrMsg, AuditLogger.AlertType.None)
                 sReturn = "ERR, LDAP Connect Returned " & sErrMsg
                 bTryNextServer = False
+                searcher.Dispose()
+                LDAPConnect.Dispose()
                 Exit Sub
             End If
         End If
@@ -361,7 +372,7 @@ eh:
                             Dim searcher2 As New DirectorySearcher(LDAPConnect)
                             searcher2.SearchScope = SearchScope.Subtree
                             searcher2.PropertiesToLoad.Add("distinguishedname")
-                            searcher2.Filter = "(&(objectclass=group)(distinguishedname=" & result.Properties("member")(i) & "))"
+                            searcher2.Filter = "(&(objectclass=group)(distinguishedname=" & Replace(Replace(Replace(Replace(Replace(result.Properties("member")(i), "\", "\5c"), "*", "\2a"), "(", "\28"), ")", "\29"), vbNullChar, "\00") & "))"
                             Dim results2 As SearchResultCollection = searcher2.FindAll()
                             mydebug.message("a", sThreadID & "seldap.getgroupthread.SubGroups Count=" & results2.Count)
                             If results2.Count > 0 Then
@@ -370,6 +381,8 @@ eh:
                                 sDN = Replace(sDN, "/", "\/")
                                 sGroupFilter = sGroupFilter & "(memberof=" & sDN & ")"
                             End If
+                            results2.Dispose()
+                            searcher2.Dispose()
                         Next
 
                         ' The OR wrapper is added only when a subgroup term was appended. For
@@ -391,13 +404,16 @@ eh:
 
 
                 ' The first result whose hash matches wins, and later results are not examined.
-                Exit Sub
+                Exit For
             End If
         Next
 
         sReturn = "OK"
         bTryNextServer = False
 
+        results.Dispose()
+        searcher.Dispose()
+        LDAPConnect.Dispose()
         Exit Sub
 
 eh:
