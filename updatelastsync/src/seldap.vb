@@ -224,7 +224,7 @@ ErrorHandler:
                 sLine = getfile(AppSettings.sDirData & "\RESETPWTEMPLATE\ssh.txt")
                 sLine = Replace(sLine, "$LORVILINLDAPPASSWORD$", sLdapAdminPassword)
                 sLine = Replace(sLine, "$USERID$", getoneproperty(sDN, "uid"))
-                sLine = Replace(sLine, "$PASSWORD$", sPassword)
+                sLine = Replace(sLine, "$PASSWORD$", "'" & Replace(sPassword, "'", "'\''") & "'")
 
                 mydebug.message("a", sThreadID & "seldap.setuserpassword.ssh username=" & sUsername)
                 mydebug.message("a", sThreadID & "seldap.setuserpassword.ssh password=********")
@@ -448,18 +448,21 @@ ErrorHandler:
 
                 oReturn = "ERR,LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber)
                 bTryNextServer = True
+                AdminConnection.Dispose()
                 Exit Sub
             Else
                 mydebug.message("a", sThreadID & "seldap.getonepropertythread.LDAP Error " & sError & " " & iError)
                 oReturn = "ERR, LDAP Connect Returned " & sError
                 bError = True
                 bTryNextServer = False
+                AdminConnection.Dispose()
                 Exit Sub
             End If
         End If
         On Error GoTo ErrorHandler
         oReturn = oValue
         bTryNextServer = False
+        AdminConnection.Dispose()
 
         Exit Sub
 
