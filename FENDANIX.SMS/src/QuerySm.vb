@@ -133,11 +133,13 @@ Public Class QuerySmResp
             resp._command = DirectCast(buf.SmppBufferToInt(offset), CommandSet)
             resp._status = DirectCast(buf.SmppBufferToInt(offset), CommandStatus)
             resp._sequence = buf.SmppBufferToInt(offset)
-            resp._message_id = buf.SmppBufferToCString(offset)
-            resp._final_date = buf.SmppBufferToCString(offset)
-            resp._message_state = DirectCast(buf.SmppBufferToByte(offset), MessageState)
-            ' The error code is a single byte on the wire, widened into the UInt32 property.
-            resp._error_code = buf.SmppBufferToByte(offset)
+            If (offset - off) < CType(resp._length, Long) Then
+                resp._message_id = buf.SmppBufferToCString(offset)
+                resp._final_date = buf.SmppBufferToCString(offset)
+                resp._message_state = DirectCast(buf.SmppBufferToByte(offset), MessageState)
+                ' The error code is a single byte on the wire, widened into the UInt32 property.
+                resp._error_code = buf.SmppBufferToByte(offset)
+            End If
         Catch
             resp = Nothing
         End Try

@@ -279,11 +279,13 @@ Public Class SubmitMulti
         End Get
         Set(
                 ByVal value As String)
+            Dim old_bytes As Byte() = _user_data.ShortMessage
             _user_data.ShortMessage = SmppClient.GetMessageBytes(value, Me.DataCoding)
 
             ' The limit counts the whole packed user data, headers included, not just the text
             ' bytes.
             If _user_data.ToSmppBuffer().Length > 254 Then
+                _user_data.ShortMessage = old_bytes
                 Throw New ArgumentOutOfRangeException("ShortMessage", "Length too long. Should be less than 255 bytes.")
             End If
 
@@ -328,12 +330,12 @@ Public Class SubmitMulti
     Public Property MessageMode() As MessageModes
         Get
             ' Mask 3 keeps bits 0-1 of esm_class, mask 60 keeps bits 2-5 and mask 192 keeps
-            ' bits 6-7. The setters OR the value into the byte, so bits set earlier stay set:
-            ' mode 1 then mode 2 reads back as 3. Assign EsmClass to replace the whole byte.
+            ' bits 6-7. Each setter replaces only its own bits: mode 1 then mode 2 reads back
+            ' as 2. Assign EsmClass to replace the whole byte.
             Return CType(_esm_class And 3, MessageModes)
         End Get
         Set
-            _esm_class = CByte(_esm_class Or Convert.ToByte(value))
+            _esm_class = CByte((_esm_class And &HFC) Or Convert.ToByte(value))
         End Set
     End Property
 
@@ -345,7 +347,7 @@ Public Class SubmitMulti
             Return CType(_esm_class And 60, MessageTypes)
         End Get
         Set
-            _esm_class = CByte(_esm_class Or Convert.ToByte(value))
+            _esm_class = CByte((_esm_class And &HC3) Or Convert.ToByte(value))
         End Set
     End Property
 
@@ -368,11 +370,11 @@ Public Class SubmitMulti
     Public Property SMSCReceipt() As SMSCDeliveryReceipt
         Get
             ' Registered delivery uses masks 3 (bits 0-1), 12 (bits 2-3) and 16 (bit 4). Like
-            ' the esm_class setters, these OR into the byte and never clear bits.
+            ' the esm_class setters, these replace only their own bits of the byte.
             Return CType(_registered_delivery And 3, SMSCDeliveryReceipt)
         End Get
         Set
-            _registered_delivery = CByte(_registered_delivery Or Convert.ToByte(value))
+            _registered_delivery = CByte((_registered_delivery And &HFC) Or Convert.ToByte(value))
         End Set
     End Property
 
@@ -384,7 +386,7 @@ Public Class SubmitMulti
             Return CType(_registered_delivery And 12, SMEAcknowledgement)
         End Get
         Set
-            _registered_delivery = CByte(_registered_delivery Or Convert.ToByte(value))
+            _registered_delivery = CByte((_registered_delivery And &HF3) Or Convert.ToByte(value))
         End Set
     End Property
 
@@ -396,7 +398,7 @@ Public Class SubmitMulti
             Return CType(_registered_delivery And 16, IntermediateNotification)
         End Get
         Set
-            _registered_delivery = CByte(_registered_delivery Or Convert.ToByte(value))
+            _registered_delivery = CByte((_registered_delivery And &HEF) Or Convert.ToByte(value))
         End Set
     End Property
 
@@ -562,6 +564,7 @@ SmppBuffer.ByteToSmppBuffer(_default_msg_id)
 
         If _sm_length > 0 Then
             _user_data_buf = New SmppBuffer(buf.SmppBufferToByteArray(offset, _sm_length))
+            _user_data = UserData.Parse(_user_data_buf.Buffer, (_esm_class And &H40) <> 0)
         End If
 
         ' Every byte left before the declared length is read as a TLV.
@@ -592,6 +595,7 @@ SmppBuffer.ByteToSmppBuffer(_default_msg_id)
         ' The key "bytes" must match the one written in ISerializable_GetObjectData.
         Dim buf As New SmppBuffer(CType(info.GetValue("bytes", GetType(Byte())), Byte()))
         Dim offset As Integer = 0
+        _optional = New TLVCollection()
         _user_data = New UserData()
         Me.ReadFromBuffer(buf, offset)
     End Sub

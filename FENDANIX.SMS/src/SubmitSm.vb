@@ -307,11 +307,11 @@ Public Class SubmitSm
 
     Public Property MessageType() As MessageTypes
         Get
-            ' Bits 2-5 of esm_class; the setter ORs in the same way as MessageMode.
+            ' Bits 2-5 of esm_class; the setter replaces them in the same way as MessageMode.
             Return _esm_class And &H3C
         End Get
         Set(ByVal value As MessageTypes)
-            _esm_class = _esm_class Or Convert.ToByte(value)
+            _esm_class = Convert.ToByte((_esm_class And &HC3) Or Convert.ToByte(value))
         End Set
     End Property
 
@@ -325,7 +325,7 @@ Public Class SubmitSm
     Public Property SMSCReceipt() As SMSCDeliveryReceipt
         Get
             ' Bits 0-1 of registered_delivery. Acknowledgement uses bits 2-3 and Notification
-            ' bit 4, and each setter ORs into the same byte.
+            ' bit 4, and each setter replaces only its own bits of the same byte.
             Return _registered_delivery And &H3
         End Get
         Set(ByVal value As SMSCDeliveryReceipt)
@@ -338,7 +338,7 @@ Public Class SubmitSm
             Return _registered_delivery And &HC
         End Get
         Set(ByVal value As SMEAcknowledgement)
-            _registered_delivery = _registered_delivery Or Convert.ToByte(value)
+            _registered_delivery = Convert.ToByte((_registered_delivery And &HF3) Or Convert.ToByte(value))
         End Set
     End Property
 
@@ -347,7 +347,7 @@ Public Class SubmitSm
             Return _registered_delivery And &H10
         End Get
         Set(ByVal value As IntermediateNotification)
-            _registered_delivery = _registered_delivery Or Convert.ToByte(value)
+            _registered_delivery = Convert.ToByte((_registered_delivery And &HEF) Or Convert.ToByte(value))
         End Set
     End Property
 
