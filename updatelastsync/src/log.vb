@@ -180,6 +180,7 @@ Dim SyslogMessageText       As String
             'Event.Source in event log
             EventLog1.Source = "LorviLin " + CallingProcess
             EventLog1.WriteEntry("UserID=" + UserID + " " + message, eventtype)
+            EventLog1.Dispose()
         End If
     End If 'USE LOG FILE
 

@@ -104,6 +104,7 @@ Partial Friend Class seldap 'v 6.0.4
                 bTryNextServer = False
             End If
             ' The member arrays keep whatever a previous call left in them.
+            DE.Dispose()
             Exit Sub
         End If
 
@@ -131,6 +132,9 @@ Partial Friend Class seldap 'v 6.0.4
 
         sReturn = "OK"
         bTryNextServer = False
+
+        lstResults.Dispose()
+        DE.Dispose()
 
         Exit Sub
 
@@ -360,6 +364,8 @@ checkerror:
                 sReturn = "ERR, LDAP Connect Returned " & sErr
                 bTryNextServer = False
             End If
+            DirSearch.Dispose()
+            DE.Dispose()
             Exit Sub
         End If
 
@@ -375,7 +381,7 @@ checkerror:
 
             If Strings.Left(sLdapType, 2) = "AD" Then
                 sDomainDN = CStr(lstResults(0).Properties("distinguishedname")(0))
-                sDomainDN = Replace(sDomainDN, "/", "\/") 'escape characters in the dn as per LDAP standards
+                sDomainDN = Replace(ldapfiltervalue(sDomainDN), "/", "\/") 'escape characters in the dn as per LDAP standards
 
                 ' On newer domain controllers one in-chain memberof clause covers every nesting
                 ' level.
@@ -408,11 +414,13 @@ checkerror:
                             'sub group returned from search, therefore there must be a group in the group
                             bGroupOfGroups = True 'group in group detected
                             sDomainDN = CStr(lstResults(0).Properties("member").Item(a5))
-                            sDomainDN = Replace(sDomainDN, "/", "\/") 'escape characters in the dn as per LDAP standards
+                            sDomainDN = Replace(ldapfiltervalue(sDomainDN), "/", "\/") 'escape characters in the dn as per LDAP standards
                             ' Clauses accumulate, e.g. group G with sub-groups S1 and S2 gives
                             ' (memberof=G)(memberof=S1)(memberof=S2).
                             sGroupFilter = sGroupFilter & "(memberof=" & sDomainDN & ")"
                         End If
+                        lstResults4b.Dispose()
+                        DirSearch4b.Dispose()
                     Next
                     ' The OR wrapper is added only when a sub-group was found, so a plain group
                     ' keeps the single "(memberof=G)" clause.
@@ -445,7 +453,12 @@ checkerror:
             mydebug.message("a", sTextID & "seldap.checkgroupthread.search returned " & sReturn)
             ' An error from the user search is passed on unchanged. bTryNextServer keeps whatever
             ' value the search left in it.
-            If Strings.Left(sReturn, 3) = "ERR" Then Exit Sub
+            If Strings.Left(sReturn, 3) = "ERR" Then
+                lstResults.Dispose()
+                DirSearch.Dispose()
+                DE.Dispose()
+                Exit Sub
+            End If
         End If
 
         ' Only a count of exactly "1" counts as membership.
@@ -457,6 +470,10 @@ checkerror:
 
         ' Reaching this line means the query answered, so no failover.
         bTryNextServer = False
+
+        lstResults.Dispose()
+        DirSearch.Dispose()
+        DE.Dispose()
 
         Exit Sub
 

@@ -192,6 +192,7 @@ Partial Class seldap
 
             sErr = Err.Description
             iErr = Err.Number
+            oDE.Dispose()
 
             If iErr <> 0 Then
                 If iErr = -2147016646 Or iErr = -2147016689 Then
@@ -304,6 +305,7 @@ Partial Class seldap
 
             sErr = Err.Description
             iErr = Err.Number
+            oDE.Dispose()
 
             If iErr <> 0 Then
                 If iErr = -2147016646 Or iErr = -2147016689 Then
@@ -330,11 +332,12 @@ Partial Class seldap
         Exit Function
 
 myerror:
-        ' After logging, execution resumes at the statement after the one that failed, so the
-        ' remaining steps still run.
+        ' After logging, the error is returned and the remaining steps do not run.
         If Err.Number <> 0 Then
             mydebug.message("a", sCurrentThreadId + sFunctionName + "---------- WARNING ERROR " + Err.Description)
-            Resume Next
+            setonepropertymulti = "ERR," + Err.Description
+            If Not oDE Is Nothing Then oDE.Dispose()
+            Exit Function
         End If
 
         Exit Function
