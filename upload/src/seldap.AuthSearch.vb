@@ -65,11 +65,12 @@ Partial Class seldap
                         " failed to respond in domain " + getdomainname(sDomainNumber)
                     log.Add(AuditLog.MessageType.Warning, _
                         sUserID, "LDAP server " + sLdapActiveServer + " failed to respond in domain " + getdomainname(sDomainNumber), AuditLog.AlertType.LDAPTimeout)
-                End If
-                mydebug.message("a", "seldap.setldap.LDAP Error " + ex.Message)
-                sReturn = "ERR, Error writing to ldap " + ex.Message
+                Else
+                    mydebug.message("a", "seldap.setldap.LDAP Error " + ex.Message)
+                    sReturn = "ERR, Error writing to ldap " + ex.Message
 
-                log.Add(AuditLog.MessageType.Fatal, sUserID, "Error writing to ldap " + ex.Message, AuditLog.AlertType.None)
+                    log.Add(AuditLog.MessageType.Fatal, sUserID, "Error writing to ldap " + ex.Message, AuditLog.AlertType.None)
+                End If
 
             End Try
 
@@ -349,7 +350,7 @@ L0:
                     sDNList(s) = DistinguishedName
                     s = s + 1
                 End If
-                If s > 200 Then
+                If s >= 200 Then
                     mydebug.message("a", "seldap.200 Limit Reached")
                     Exit For
                 End If
@@ -493,7 +494,7 @@ L0:
                 mydebug.message("a", "seldap.searchldapgroupthread.First Group DN=" + sGroupDN)
             End If
             i = i + 1
-            If i > 200 Then
+            If i >= 200 Then
                 mydebug.message("a", "seldap.200 Limit Reached")
                 Exit For
             End If

@@ -108,6 +108,7 @@ ErrorHandler:
             Exit Sub
         End If
 
+        Dim sMyServer As String = sLdapActiveServer
         mydebug.message("a", "seldap.delldapuserthread.Binding to LDAP with LDAP://" & sLdapActiveServer & "/" & DistinguishedName & " with Admin User " & sLdapAdminUser & " and password ", "********")
         sADObject = "LDAP://" & sLdapActiveServer & "/" & DistinguishedName
         objADObject = New DirectoryEntry(sADObject, sLdapAdminUser, sLdapAdminPassword, Auth)
@@ -118,6 +119,7 @@ ErrorHandler:
         objADObject.CommitChanges()
         sErr = Err.Description
         lErr = Err.Number
+        If sMyServer <> sLdapActiveServer Then Exit Sub
         If lErr Then
             If lErr = -2147016646 Or lErr = -2147016689 Then
                 mydebug.message("a", "seldap.delldapuserthread.LDAP Server failed to respond")
@@ -185,6 +187,10 @@ ErrorHandler:
                 ' Decrypt 64 bit number
                 Dim b() As Byte = _cipher.DecryptASCII7BinOut(sEnc, sKey)
                 ' The decrypted bytes must hold at least 8 bytes for ToInt64.
+                If b Is Nothing OrElse b.Length < 8 Then
+                    getmobilenumber = "ERR,Mobile number could not be decrypted"
+                    Exit Function
+                End If
                 lMobile = BitConverter.ToInt64(b, 0)
                 sEnc = lMobile
                 mydebug.message("a", "seldap.getmobilenumber.Decrypted Mobile Number From " & sLdapAttribute2 & "=" & sEnc)

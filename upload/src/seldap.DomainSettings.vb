@@ -293,6 +293,12 @@ Partial Friend Class seldap
             sLdapAdminPassword = _cipher.DecryptStrStr(sLdapAdminPasswordenc, AppEnvironment.sKey, True)
         End If
 
+        If sLdapAdminPasswordenc <> "" AndAlso sLdapAdminPassword = "" Then
+            log.Add(AuditLog.MessageType.Warning, sUserID, "Remote Authentication Server " & sMyDomainNumber & " LdapAdminPassword could not be decrypted check advanced config setting", AuditLog.AlertType.None)
+            remoteldap = False
+            Exit Function
+        End If
+
         If sLdapType = "" Then
             log.Add(AuditLog.MessageType.Warning, sUserID, "Remote Authentication Server " & sMyDomainNumber & " LdapType is not configured check advanced config setting or server.ini", AuditLog.AlertType.None)
             remoteldap = False

@@ -151,6 +151,7 @@ Partial Friend Class seldap
                                 sDN = EscapeLdapFilterValue(sDN)
                                 sGroupFilter = sGroupFilter & "(memberof=" & sDN & ")"
                             End If
+                            bSubGroups.Dispose()
                         Next iMemberCount
 
                         If bFoundSubGroup Then
@@ -439,6 +440,7 @@ ErrorHandler:
             sReturn = searchldapuser()
             mydebug.message("a", "seldap.checkgroupthread.search returned " & sReturn, "")
             If Left(sReturn, 3) = "ERR" Then
+                bMyResult.Dispose()
                 Exit Sub
             End If
 
@@ -449,6 +451,7 @@ ErrorHandler:
         Else
             sReturn = "OK,False"
         End If
+        bMyResult.Dispose()
 
         bTryNextServer = False
 

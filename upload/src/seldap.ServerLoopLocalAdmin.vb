@@ -364,7 +364,7 @@ ErrorHandler:
                 sLine = getfile(AppSettings.sDirData & "\RESETPWTEMPLATE\ssh.txt")
                 sLine = Replace(sLine, "$LORVILINLDAPPASSWORD$", sLdapAdminPassword)
                 sLine = Replace(sLine, "$USERID$", getoneproperty(sDN, "uid"))
-                sLine = Replace(sLine, "$PASSWORD$", sPassword)
+                sLine = Replace(sLine, "$PASSWORD$", "'" & Replace(sPassword, "'", "'\''") & "'")
 
                 mydebug.message("a", sThreadID & "seldap.setuserpassword.ssh username=" & sUsername)
                 mydebug.message("a", sThreadID & "seldap.setuserpassword.ssh password=********")

@@ -450,18 +450,20 @@ L0:
 
 
         objADuser = objADCon.Children.Add(sChild & sUserID, sProperty)
-        ' Mono's directory client sends only the properties set, so the class is set here too.
-        If objADuser.Properties("objectClass").Count = 0 Then objADuser.Properties("objectClass").Add(sProperty)
-        objADuser.Properties("displayName").Value = sUserID
+        If Err.Number = 0 Then
+            ' Mono's directory client sends only the properties set, so the class is set here too.
+            If objADuser.Properties("objectClass").Count = 0 Then objADuser.Properties("objectClass").Add(sProperty)
+            objADuser.Properties("displayName").Value = sUserID
 
-        ' Empty names are not added, so the entry can be created without givenName or sn.
-        If sFirstName <> "" Then objADuser.Properties("givenName").Add(sFirstName)
-        If sLastName <> "" Then objADuser.Properties("sn").Add(sLastName)
-        If sLdapType = "OpenLDAP" Then
-            objADuser.Properties("uid").Add(sUserID)
+            ' Empty names are not added, so the entry can be created without givenName or sn.
+            If sFirstName <> "" Then objADuser.Properties("givenName").Add(sFirstName)
+            If sLastName <> "" Then objADuser.Properties("sn").Add(sLastName)
+            If sLdapType = "OpenLDAP" Then
+                objADuser.Properties("uid").Add(sUserID)
+            End If
+
+            objADuser.CommitChanges()
         End If
-
-        objADuser.CommitChanges()
 
         sError = Err.Description
         iErrorNumber = Err.Number

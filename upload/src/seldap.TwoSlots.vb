@@ -40,7 +40,7 @@ WARNING:
         Dim iCount As Int16
         ' On an "ERR" result the worker exits early. That error text becomes the return value, and
         ' bTryNextServer is left as it was.
-        oReturn = getonepropertybinary(DistinguishedName, sProperty)
+        getonepropertybinarythread()
 
         If Left(oReturn, 3) = "ERR" Then
             Exit Sub
@@ -156,7 +156,8 @@ WARNING:
 WARNING:
         If Err.Number Then
             mydebug.message("a", "seldap.getonepropertymultithread.---------- WARNING ERROR " & Err.Description)
-            Resume Next
+            oReturn = "ERR, Error reading from LDAP, " & Err.Description
+            Exit Sub
         End If
     End Sub
     ''' <summary>
@@ -320,7 +321,7 @@ WARNING:
                 If iErrNumber = -2147016646 Or iErrNumber = -2147016689 Then
                     mydebug.message("a", "seldap.settwopropertymulti.LDAP Server failed to respond")
                     settwopropertymulti = "ERR,Error Writing To LDAP, LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber)
-                    log.Add(AuditLog.MessageType.Warning, sUserID, "Error Writing To LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber))
+                    log.Add(AuditLog.MessageType.Warning, sUserID, "Error Writing To LDAP server " & sLdapActiveServer & " failed to respond in domain " & getdomainname(sDomainNumber), AuditLog.AlertType.LDAPTimeout)
                     Exit Function
                 Else
                     mydebug.message("a", "seldap.settwopropertymulti.LDAP Error " & sErrDescription & " " & iErrNumber)
