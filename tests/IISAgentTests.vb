@@ -123,6 +123,11 @@ Public Class IISAgentTests
         f.TextboxSecret2.Text = "secret"
         Click(f, "TestButton2")
         Assert.StartsWith("Error,", f.Text3.Text)
+        ' An empty port field is tested too, not thrown out of the handler.
+        f.Text3.Text = ""
+        f.TextboxPort2.Text = ""
+        Click(f, "TestButton2")
+        Assert.StartsWith("Error", f.Text3.Text)
     End Sub
 
     <Fact>
@@ -222,6 +227,8 @@ Public Class IISAgentTests
 
     <Fact>
     Public Sub RDGatewayUpdateSetsAndResetsThePlugins()
+        ' RD Web tracing already on: the window's start changes nothing that needs IIS restarted.
+        File.AppendAllText(Path.Combine(windir, "seiis.ini"), vbCrLf & "Rdweb_Debug=True")
         Dim f = Window()
         f.CheckBoxRDGatewayProtect.Checked = True
         Click(f, "ButtonRDUpdate")
@@ -229,6 +236,7 @@ Public Class IISAgentTests
         Assert.Contains("cscript SetAuthorizationPlugin.vbs LorviLinPolicyEngine native", Commands())
         Assert.Contains("Paa_Debug=False", Ini())
         Assert.True(f.CheckBoxRDGatewayProtect.Checked)
+        Assert.DoesNotContain("iisreset", Commands())
 
         f.CheckBoxRDGatewayProtect.Checked = False
         Click(f, "ButtonRDUpdate")
