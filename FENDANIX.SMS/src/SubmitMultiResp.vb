@@ -117,13 +117,8 @@ Public Class SubmitMultiResp
     Friend Sub New(ByVal head As Header, ByVal buf As SmppBuffer)
         ' This constructor calls the parameterless constructor, so _optional is created.
         ' Reading starts at offset 0, which assumes buf begins at the start of the PDU. The
-        ' whole packet is read.
+        ' whole packet, header included, is read; head holds the same header fields.
         Me.New()
-        _length = head.Length
-        _command = head.Command
-        _status = head.Status
-        _sequence = head.Sequence
-
         Dim offset As Integer = 0
         Me.ReadFromBuffer(buf, offset)
     End Sub

@@ -179,7 +179,7 @@ Err_Handler:
         End If
     End Sub
 
-    Private Sub test(ByRef sServer As String, ByRef sSharedSecret As String, ByRef iPort As Integer)
+    Private Sub test(ByRef sServer As String, ByRef sSharedSecret As String, ByVal sPort As String)
         On Error GoTo Err_Handler
 
         Text3.Text = "Testing Server, Please Wait ..."
@@ -191,6 +191,9 @@ Err_Handler:
         sr.sEncoding = "ISO-8859-1"
 
         sr.sServerAddress = sServer
+        ' An empty or non-numeric port field is tested as port 0, which reports an error.
+        Dim iPort As Integer
+        Integer.TryParse(sPort, iPort)
         sr.iPort = iPort
         sr.sSharedSecret = sSharedSecret
         sr.iTimeout = 5
@@ -697,17 +700,13 @@ Err_Handler:
 
     Private Sub TestButton1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TestButton1.Click
 
-        Dim iPort1 As Integer
-        Integer.TryParse(TextboxPort1.Text, iPort1)
-        test(TextboxServer1.Text, TextboxSecret1.Text, iPort1)
+        test(TextboxServer1.Text, TextboxSecret1.Text, TextboxPort1.Text)
 
     End Sub
 
     Private Sub TestButton2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TestButton2.Click
 
-        Dim iPort2 As Integer
-        Integer.TryParse(TextboxPort2.Text, iPort2)
-        test(TextboxServer2.Text, TextboxSecret2.Text, iPort2)
+        test(TextboxServer2.Text, TextboxSecret2.Text, TextboxPort2.Text)
 
     End Sub
 

@@ -94,8 +94,6 @@ IIS_To_G0:
         If Err.Number() <> 0 Then
             mydebug.message("a", "restart.Button2.---------- WARNING ERROR " & Err.Description)
             Label1.Text = "Error restarting ADFS Service"
-            If sc IsNot Nothing Then sc.Dispose()
-            Exit Sub
         End If
         If sc IsNot Nothing Then sc.Dispose()
     End Sub
