@@ -267,7 +267,7 @@ error_handler:
         mydebug.message("a", "goUSERMENU.Called", "")
         Dim sUserCreateButton As String
         Dim sResult As String
-        sUserCreateButton = "<button type=""submit"" fendanix=""Create User"" name=""btnSource"" value=""createuser"" class=""btn btn-primary"">Create User</button>"
+        sUserCreateButton = "<button type=""submit"" alt=""Create User"" name=""btnSource"" value=""createuser"" class=""btn btn-primary"">Create User</button>"
 
         ' check the user is allowed to use this menu
         If bFullAdmin Or bHelpDeskAdmin Then

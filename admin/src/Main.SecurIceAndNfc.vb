@@ -384,7 +384,7 @@ eh:
             End If
             Dim url As String = String.Format("{0}?action=nfcedit&app={1}&senonce={2}", sAdminURL, nfcApp.name, sCookieNonce)
             appsStr += """><a href=""" & System.Web.HttpUtility.HtmlEncode(url) & """>"
-            appsStr += "<img class=""img-responsive"" fendanix=""Embedded Image"" src=""data:image/png;base64," & iconB64 & """ />" & sEncName & "</a>"
+            appsStr += "<img class=""img-responsive"" alt=""Embedded Image"" src=""data:image/png;base64," & iconB64 & """ />" & sEncName & "</a>"
             appsStr += "<div class=""checkbox""><label><input type=""checkbox"" name=""deleteapps"" value=""" & sEncName & """/><span></span></label></div>"
             appsStr += "</li>"
         Next

@@ -27,7 +27,7 @@ Partial Module Main
         Dim bSecond As Boolean
         Dim sLoginID As String
         mydebug.message("a", "############ goUSER.Called ##############", "")
-        Dim sCreateUserButton As String = "<button type=""submit"" fendanix=""Create User"" name=""btnSource"" value=""createuser"" class=""btn btn-primary"">Create User</button>"
+        Dim sCreateUserButton As String = "<button type=""submit"" alt=""Create User"" name=""btnSource"" value=""createuser"" class=""btn btn-primary"">Create User</button>"
         Dim sPrivateMobileNumber As String = "<span>Private</span><INPUT id=mbhidden type=checkbox name=mbhidden $MBHIDDEN$>" & _
             "&nbsp;&nbsp;<td><INPUT id=UserCreateMobile type=image src=""images/buttons/user_create_mobile.png"" name=UserCreateMobile></td>"
 

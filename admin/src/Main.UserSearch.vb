@@ -16,7 +16,7 @@ Partial Module Main
         On Error GoTo ErrorHandler
         mydebug.message("a", "goSEARCH.Called", "")
 
-        Dim sCreateUser As String = "<button type=""submit"" fendanix=""Create User"" name=""btnSource"" value=""createuser"" class=""btn btn-primary"">Create User</button>"
+        Dim sCreateUser As String = "<button type=""submit"" alt=""Create User"" name=""btnSource"" value=""createuser"" class=""btn btn-primary"">Create User</button>"
 
         ' The permission check comes before any query value is read or any page is built.
         If bFullAdmin = True Or bHelpDeskAdmin = True Then

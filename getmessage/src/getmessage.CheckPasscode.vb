@@ -336,14 +336,14 @@ checkpasscode_exit:
 
         Dim sTemp As String
         If env.sMailReply <> "NONE" Then
-            sTemp = "<input type=" & Chr(34) & "image" & Chr(34) & " name=" & Chr(34) & "button2" & Chr(34) & " id=" & Chr(34) & "button2" & Chr(34) & " value=" & Chr(34) & "Reply" & Chr(34) & " src=" & Chr(34) & "images/buttons/reply.png" & Chr(34) & " fendanix=" & Chr(34) & "Reply" & Chr(34) & " onClick=" & Chr(34) & "doButton2()" & Chr(34) & ">"
+            sTemp = "<input type=" & Chr(34) & "image" & Chr(34) & " name=" & Chr(34) & "button2" & Chr(34) & " id=" & Chr(34) & "button2" & Chr(34) & " value=" & Chr(34) & "Reply" & Chr(34) & " src=" & Chr(34) & "images/buttons/reply.png" & Chr(34) & " alt=" & Chr(34) & "Reply" & Chr(34) & " onClick=" & Chr(34) & "doButton2()" & Chr(34) & ">"
             sHtmlTemplate = Replace(sHtmlTemplate, "$REPLY$", sTemp)
         Else
             sHtmlTemplate = Replace(sHtmlTemplate, "$REPLY$", "")
         End If
 
         If sBackOption = "STORE" Then 'Add the goto inbox button
-            sTemp = "<input type=" & Chr(34) & "image" & Chr(34) & " src=" & Chr(34) & "images/buttons/gotoinbox.png" & Chr(34) & " fendanix=" & Chr(34) & "Goto Inbox" & Chr(34) & " onClick=" & Chr(34) & "doButton1()" & Chr(34) & ">"
+            sTemp = "<input type=" & Chr(34) & "image" & Chr(34) & " src=" & Chr(34) & "images/buttons/gotoinbox.png" & Chr(34) & " alt=" & Chr(34) & "Goto Inbox" & Chr(34) & " onClick=" & Chr(34) & "doButton1()" & Chr(34) & ">"
             sHtmlTemplate = Replace(sHtmlTemplate, "$GOTOINBOX$", sTemp)
             sHtmlTemplate = Replace(sHtmlTemplate, "$MAILBOXID$", secommon.webdisplay(sMailBoxID))
         Else
@@ -378,14 +378,14 @@ message_missing_error:
 
         Dim sTemp As String
         If env.sMailReply <> "NONE" Then
-            sTemp = "<input type=" & Chr(34) & "image" & Chr(34) & " name=" & Chr(34) & "button2" & Chr(34) & " id=" & Chr(34) & "button2" & Chr(34) & " value=" & Chr(34) & "Reply" & Chr(34) & " src=" & Chr(34) & "images/buttons/reply.png" & Chr(34) & " fendanix=" & Chr(34) & "Reply" & Chr(34) & " onClick=" & Chr(34) & "doButton2()" & Chr(34) & ">"
+            sTemp = "<input type=" & Chr(34) & "image" & Chr(34) & " name=" & Chr(34) & "button2" & Chr(34) & " id=" & Chr(34) & "button2" & Chr(34) & " value=" & Chr(34) & "Reply" & Chr(34) & " src=" & Chr(34) & "images/buttons/reply.png" & Chr(34) & " alt=" & Chr(34) & "Reply" & Chr(34) & " onClick=" & Chr(34) & "doButton2()" & Chr(34) & ">"
             sHtmlTemplate = Replace(sHtmlTemplate, "$REPLY$", sTemp)
         Else
             sHtmlTemplate = Replace(sHtmlTemplate, "$REPLY$", "")
         End If
 
         If sBackOption = "STORE" Then 'Add the goto inbox button
-            sTemp = "<input type=" & Chr(34) & "image" & Chr(34) & " src=" & Chr(34) & "images/buttons/gotoinbox.png" & Chr(34) & " fendanix=" & Chr(34) & "Goto Inbox" & Chr(34) & " onClick=" & Chr(34) & "doButton1()" & Chr(34) & ">"
+            sTemp = "<input type=" & Chr(34) & "image" & Chr(34) & " src=" & Chr(34) & "images/buttons/gotoinbox.png" & Chr(34) & " alt=" & Chr(34) & "Goto Inbox" & Chr(34) & " onClick=" & Chr(34) & "doButton1()" & Chr(34) & ">"
             sHtmlTemplate = Replace(sHtmlTemplate, "$GOTOINBOX$", sTemp)
             sHtmlTemplate = Replace(sHtmlTemplate, "$MAILBOXID$", secommon.webdisplay(sMailBoxID))
         Else

@@ -108,13 +108,13 @@ Partial Module getmessage
                 dtExpiryDate = dtExpiryDate.AddDays(env.iMailStoredTimeToLive)
                 mydebug.message("a", "goGETMESS.Expiry Date=" & dtExpiryDate.ToString)
                 sFlag = "This message will be stored until " & dtExpiryDate.Day & " " & dtExpiryDate.ToString("MMM") & " " & dtExpiryDate.Year ' MM=Month(Integer), MMM=Month(Text)
-                sTmp = "<input type=""image"" name=""button4"" id=""button4"" value=""Delete"" src=""images/buttons/delete.png"" fendanix=""Delete"" onClick=""doButton4()"">"
+                sTmp = "<input type=""image"" name=""button4"" id=""button4"" value=""Delete"" src=""images/buttons/delete.png"" alt=""Delete"" onClick=""doButton4()"">"
                 sHTML = Replace(sHTML, "$DELETE$", sTmp)
-                sTmp = "<input type=""image"" name=""button3"" id=""button3"" value=""Go to inbox"" src=""images/buttons/gotoinbox.png"" fendanix=""Go to inbox"" onClick=""doButton3()"">"
+                sTmp = "<input type=""image"" name=""button3"" id=""button3"" value=""Go to inbox"" src=""images/buttons/gotoinbox.png"" alt=""Go to inbox"" onClick=""doButton3()"">"
                 sHTML = Replace(sHTML, "$GOTOINBOX$", sTmp)
             End If
             If env.sMailReply <> "NONE" Then
-                sTmp = "<input type=""image"" name=""button2"" id=""button2"" value=""Reply"" src=""images/buttons/reply.png"" fendanix=""Reply"" onClick=""doButton2()"">"
+                sTmp = "<input type=""image"" name=""button2"" id=""button2"" value=""Reply"" src=""images/buttons/reply.png"" alt=""Reply"" onClick=""doButton2()"">"
                 sHTML = Replace(sHTML, "$REPLY$", sTmp)
             Else
                 sHTML = Replace(sHTML, "$REPLY$", "")
@@ -206,7 +206,7 @@ Partial Module getmessage
             '----------------------------- add save to outlook button on condition 20140906 start
             If System.IO.File.Exists(sMessageDir & "\" & sOption(1) & "\" & "MESSAGE.msg") Or System.IO.File.Exists(sMessageDir & "\" & sOption(1) & "\" & "MESSAGE.msg_SECRYPT") Then
                 Dim sTmpHTML As String = "<tr><td width=""20%"" align=""right"" class=""message"">"
-                sTmpHTML = sTmpHTML & "<input type=""image"" name=""button6"" id=""button4"" value=""Save To Outlook"" src=""images/buttons/savetooutlook.png"" fendanix=""Select this option if you want to move this message into Outlook"" onClick=""doButton6()""></td>"
+                sTmpHTML = sTmpHTML & "<input type=""image"" name=""button6"" id=""button4"" value=""Save To Outlook"" src=""images/buttons/savetooutlook.png"" alt=""Select this option if you want to move this message into Outlook"" onClick=""doButton6()""></td>"
                 sTmpHTML = sTmpHTML & "<td width=""80%"" align=""left"" class=""message"">open this file with outlook then press send to add to your inbox</td></tr>"
                 sHTML = Replace(sHTML, "$SAVETOOUTLOOK$", sTmpHTML)
             Else
