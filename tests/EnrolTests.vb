@@ -37,7 +37,7 @@ Public Class EnrolTests
     End Function
 
     ''' <summary>
-    ''' What the browser enrolment (not in the first commit) leaves for the app: the administrator sets the user
+    ''' What the browser enrolment (a page this suite does not hold) leaves for the app: the administrator sets the user
     ''' to soft-token enrolment, the enrolment page gives a new seed, whose root is kept in the enrolment slot. The app completes the
     ''' seed with 20 bits of its own and sends them after its current passcode as the check code.
     ''' </summary>
