@@ -67,7 +67,7 @@ Module Module1
         ComOSBInformation = 11
         ComOSBChallengeResponse = 12
         ComEnterpriseServerInformation = 15
-        ComEnrolmentSeed = 18 ' not given in the files: the first slot no other code uses
+        ComEnrolmentSeed = 18 ' the first slot no other code uses
     End Enum
 
 End Module

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Per-domain settings from server.ini (known to callers also as envm, EnvironmentSettings,
-''' DomainEnvironment, DomainConfig, EnvironmentState and ModeSettings). Domain 1 reads the plain
+''' DomainConfig, EnvironmentState and ModeSettings). Domain 1 reads the plain
 ''' keys, domain n above 1 reads the keys prefixed with n ("2PinLength="), as the admin portal's
 ''' configuration pages write them. Like AppSettings every value is Shared: the last getconfig or
 ''' SwitchDomain call decides what all instances read. AppSettings.getconfig must run first; its

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The licence: decodes the server.ini License key, tells its warnings, and keeps the list of
-''' revoked licences (CONTROL\REVOKED, encrypted with the master key). The key seed is the
-''' first commit's placeholder, so a licence that does not decrypt gives the built-in default
+''' revoked licences (CONTROL\REVOKED, encrypted with the master key). The key seed is a
+''' placeholder, so a licence that does not decrypt gives the built-in default
 ''' licence (a 10-user trial).
 ''' </summary>
 Public Class license

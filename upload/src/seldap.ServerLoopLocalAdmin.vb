@@ -6,10 +6,9 @@ Imports System.Collections.Concurrent
 Imports Renci.SshNet
 
 ''' <summary>
-''' The rest of seldap: the members only the other rendition of this class had (LocalAdmin0,
-''' setuserpassword, getoneproperty ...), and the helpers neither rendition held (constructor,
-''' server_loop, getauthenticationtype, getdirectoryentry, getuserquery, watcher,
-''' getnextConnectorOutID, sDN, ssh).
+''' Part of seldap: the constructor, server_loop, getauthenticationtype, getdirectoryentry,
+''' getuserquery, watcher, getnextConnectorOutID, sDN and ssh, with LocalAdmin0,
+''' setuserpassword and getoneproperty.
 ''' </summary>
 Partial Friend Class seldap
     Public bEnterpriseLicense As Boolean
