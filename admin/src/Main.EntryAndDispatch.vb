@@ -87,12 +87,12 @@ Partial Module Main
         bRunWizard = String.IsNullOrEmpty(AppEnvironment.sLicense)
 
         ' Cookies: LorviLinAdmin (session), LorviLinNonce, LorviLinGroup (group picker), LorviLinMessage
-        Dim Value As String
+        Dim sPart As String
         sCookieGroup = ""
-        For Each Value In Split(Environ("HTTP_COOKIE"), ";")
-            If InStr(Value, "=") > 0 Then
-                Dim sName As String = Trim(Left(Value, InStr(Value, "=") - 1))
-                Dim sValue As String = Trim(Mid(Value, InStr(Value, "=") + 1))
+        For Each sPart In Split(Environ("HTTP_COOKIE"), ";")
+            If InStr(sPart, "=") > 0 Then
+                Dim sName As String = Trim(Left(sPart, InStr(sPart, "=") - 1))
+                Dim sValue As String = Trim(Mid(sPart, InStr(sPart, "=") + 1))
                 Select Case sName
                     Case "LorviLinAdmin"
                         sCookie = seURLDecode(sValue)
