@@ -7,8 +7,9 @@ Imports Renci.SshNet
 
 ''' <summary>
 ''' Part of seldap: the constructor, server_loop, getauthenticationtype, getdirectoryentry,
-''' getuserquery, watcher, getnextConnectorOutID, sDN and ssh, with LocalAdmin0,
-''' setuserpassword and getoneproperty.
+''' getuserquery, watcher, getnextConnectorOutID, sDN and ssh, with getoneproperty,
+''' getonepropertybinary, LocalAdmin0 (Get/Set), setuserpassword, bEnterpriseLicense and
+''' bManagedUsersOnly.
 ''' </summary>
 Partial Friend Class seldap
     Public bEnterpriseLicense As Boolean
