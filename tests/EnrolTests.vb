@@ -193,6 +193,8 @@ Public Class EnrolTests
         Dim reply = Run(Signed("OneswipeOnline=8000&ACTION=GETPENDING&USERID=enr8", seed)) ' enr7's seed
         Assert.DoesNotContain("CHALLENGE:", reply)
         Assert.Contains("MESSAGE:" & vbCrLf, reply)
+        ' A request with no signature at all gets nothing either.
+        Assert.DoesNotContain("CHALLENGE:", Run("OneswipeOnline=8000&ACTION=GETPENDING&USERID=enr8"))
     End Sub
 
 End Class

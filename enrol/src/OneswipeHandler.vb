@@ -180,7 +180,7 @@ L0:
         do_accept_deny = False
         do_nfc = False
         do_debug = False
-        require_signature = False
+        require_signature = True
         challenge_hex = ""
         remoteip = ""
         sldap = Nothing
