@@ -524,8 +524,9 @@ Private Function goDomains(Optional bFromWizard As Boolean = False) As String
             sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$SERVER1$", sServer1)
             sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$SERVER2$", sServer2)
             sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$ADMINUSER$", sAdminUser)
-            sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$ADMINPASSWORD$", sAdminPass)
-            sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$ADMINPASSWORD2$", sAdminPass)
+            ' The stored password is not sent to the browser: left blank, the update keeps it
+            sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$ADMINPASSWORD$", "")
+            sDomainAdmin = secommon.SafeHTMLReplace(sDomainAdmin, "$ADMINPASSWORD2$", "")
 
             'Let ssl get checked automatically for ldap(s) servers on port 636
             If sServer1.Contains(":636") Then
