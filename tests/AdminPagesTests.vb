@@ -169,7 +169,11 @@ Public Class AdminPagesTests
         Dim shown = Page("action=DOMAINS&domainname=corp.local")
         Assert.Contains("name=""delete-domains"" value=""2""", shown)
         Assert.Contains("name=""searchbase"" value=""DC=example,DC=local""", shown)
-        Assert.Contains("name=""adminpassword"" value=""AdminPass1""", shown)
+        ' The stored password is not shown; the form saved with its fields left blank keeps it.
+        Assert.Contains("name=""adminpassword"" value=""""", shown)
+        Dim stored = Regex.Match(Ini(), "2LdapAdminPassword=.*").Value
+        Assert.Contains("action=domains&DomainName=corp.local", Page("action=DOMAINS", "action=DOMAINUPDATE&addoredit=edit&domainnumber=2&domainname=corp.local&domaintype=OpenLdap&server1name=" & server & "&searchbase=DC%3Dexample%2CDC%3Dlocal&adminuser=" & admin & "&adminpassword=&adminpassword2="))
+        Assert.Equal(stored, Regex.Match(Ini(), "2LdapAdminPassword=.*").Value)
         Assert.Contains("Error: Admin passwords must match", Page("action=DOMAINS", "action=DOMAINUPDATE&addoredit=add&domainname=x.local&domaintype=AD&adminpassword=a&adminpassword2=b"))
         Assert.Contains("OK", Page("action=TESTLDAP&domaintype=OpenLdap&server=" & server & "&adminuser=" & admin & "&adminpassword=AdminPass1&base=DC%3Dexample%2CDC%3Dlocal").Split({vbCrLf & vbCrLf}, 2, StringSplitOptions.None)(1))
         Assert.Contains("ERROR Invalid Credentials", Page("action=TESTLDAP&domaintype=OpenLdap&server=" & server & "&adminuser=" & admin & "&adminpassword=Wrong&base=DC%3Dexample%2CDC%3Dlocal"))
@@ -177,6 +181,15 @@ Public Class AdminPagesTests
         Page("action=DOMAINS", "action=DOMAINDELETE&delete-domains=2")
         Assert.DoesNotContain("corp.local", Ini())
         Assert.DoesNotContain("2LdapServer1", Ini())
+        ' With SaaS on, a domain is saved under the name the form posts.
+        Dim saved = Ini()
+        Try
+            File.WriteAllText(dir.InstallDir & "/server.ini", saved.Replace("SAASEnabled=False", "SAASEnabled=True"))
+            Page("action=DOMAINS", "action=DOMAINUPDATE&addoredit=add&domainname=corp.local&domaintype=OpenLdap&server1name=" & server & "&adminuser=" & admin & "&adminpassword=AdminPass1&adminpassword2=AdminPass1")
+            Assert.Contains("2=corp.local", Ini())
+        Finally
+            File.WriteAllText(dir.InstallDir & "/server.ini", saved)
+        End Try
     End Sub
 
     <Fact>

@@ -24,7 +24,6 @@ Partial Module Main
         Dim bServer2UseTLS As Boolean = False
         Dim bSaaSLocalUsers As Boolean = False
 
-        Dim sCustomerID As String = ""
         Dim bADAM_FirstLDSServer As Boolean = False
         Dim sADAMPort As String = ""
         Dim sADAMServerToReplicateFrom As String = ""
@@ -200,7 +199,7 @@ Partial Module Main
             da.sConnectorAuth = sConnectorAuth
 
             If AppEnvironment.bSAASEnabled = True Then
-                da.sDomainName = sCustomerID
+                da.sDomainName = sDomainname
             Else
                 da.sDomainName = sDomainname
                 ' The LDS settings are applied only when SaaS is off. A true "ldsreplica" selects
