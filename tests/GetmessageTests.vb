@@ -195,6 +195,12 @@ Public Class GetmessageTests
         Dim page = Run("", "mailboxid=" & m.Mb & "&action=savebody&option1=" & m.Id, Cookies(Login(m)))
         Assert.Contains("filename=""ID" & m.Id & "_", page)
         Assert.Contains("From: alice@example.local" & vbCrLf & "Subject: RmlndXJlcw==" & vbCrLf & "<p>Q3 figures</p>", page) ' as stored (SUBJECT:, not SUBJECTB64:)
+        ' A subject with quotes, stored as SUBJECTB64:, names the file without them.
+        Dim ctl = dir.DataDir & "/MESSAGES/" & m.Id & "/CONTROL"
+        Dim lines = New scrypt().Decrypt(File.ReadAllText(ctl).Trim(), AppSettings.sKey).Split({vbCrLf}, 0)
+        lines(4) = "SUBJECTB64:" & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("The ""Q3"" figures"))
+        File.WriteAllText(ctl, New scrypt().Encrypt(String.Join(vbCrLf, lines), AppSettings.sKey) & vbCrLf)
+        Assert.Contains("filename=""ID" & m.Id & "_The Q3 figures.txt""" & vbCrLf, Run("", "mailboxid=" & m.Mb & "&action=savebody&option1=" & m.Id, Cookies(Login(m))))
     End Sub
 
     <Fact>

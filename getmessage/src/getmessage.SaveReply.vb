@@ -103,7 +103,7 @@ L0:
                 sBody2 = getfile(sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin")
                 secommon.WipeFile(sMessageDir + "\" + sOption(1) + "\BODYtmplorvilin")
                 sBody = sBody + sBody2
-                sFileName = "ID" + sOption(1) + "_" + sSubject + ".txt"
+                sFileName = "ID" + sOption(1) + "_" + sSubject.Replace(Chr(34), "").Replace(Chr(13), "").Replace(Chr(10), "") + ".txt"
                 Console.Write("Content-Type: octet-stream" + Chr(13) + Chr(10))
                 Console.Write("Content-Disposition: attachment; filename=" + Chr(34) + sFileName + Chr(34) + Chr(13) + Chr(10))
                 Console.Write("Content-Length: " & Len(sBody) & Chr(13) + Chr(10) + Chr(13) + Chr(10))
