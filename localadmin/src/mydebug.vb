@@ -301,12 +301,12 @@ Public Class mydebug
                             Dim sSMSPassword As String
                             Dim sSMSProxyPassword As String
                             ' Get values of two passwords from registry
-                            sSMSPassword = oParent.GetValue("GatewayPassword", 0)
+                            sSMSPassword = oParent.GetValue("GatewayPassword", "")
                             If Not sSMSPassword = "" Then
                                 decpass = aes.DecryptStrStr(sSMSPassword, env.sKey, True)
                                 password_list_add(decpass)
                             End If
-                            sSMSProxyPassword = oParent.GetValue("ProxyPassword", 0)
+                            sSMSProxyPassword = oParent.GetValue("ProxyPassword", "")
                             If Not sSMSProxyPassword = "" Then
                                 decpass = aes.DecryptStrStr(sSMSProxyPassword, env.sKey, True)
                                 password_list_add(decpass)

@@ -260,12 +260,12 @@ Public Class mydebug
                     Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\LorviLin\\WebSMS Gateway", False)
 
                     If key IsNot Nothing Then
-                        Dim sPassword As String = CStr(key.GetValue("GatewayPassword", 0))
+                        Dim sPassword As String = CStr(key.GetValue("GatewayPassword", ""))
                         If sPassword <> "" Then
                             password_list_add(myaes.DecryptStrStr(sPassword, AppEnvironment.sKey, True))
                         End If
 
-                        sPassword = CStr(key.GetValue("ProxyPassword", 0))
+                        sPassword = CStr(key.GetValue("ProxyPassword", ""))
                         If sPassword <> "" Then
                             password_list_add(myaes.DecryptStrStr(sPassword, AppEnvironment.sKey, True))
                         End If
