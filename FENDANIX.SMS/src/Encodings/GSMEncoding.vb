@@ -171,9 +171,8 @@ Namespace Encodings
         Public Overrides Function GetChars(ByVal bytes() As Byte, ByVal byteIndex As Integer, ByVal byteCount As Integer, ByVal chars() As Char, ByVal charIndex As Integer) As Integer
             ValidateParameters(bytes, byteIndex, byteCount, "GetChars")
             ValidateParameters(chars, charIndex, 0, "GetChars")
-            ' Decoding never produces more characters than bytes, so byteCount is a sufficient
-            ' size.
-            If charIndex + byteCount > chars.Length Then
+            ' An escape byte gives no character, so the array needs room for GetCharCount characters.
+            If charIndex + GetCharCount(bytes, byteIndex, byteCount) > chars.Length Then
                 Throw New ArgumentException("Character array passed to GetChars is too short")
             End If
             Dim currChar As Integer = charIndex
