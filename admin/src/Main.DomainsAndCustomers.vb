@@ -198,10 +198,8 @@ Partial Module Main
             da.bUseConnector = bUseConnector
             da.sConnectorAuth = sConnectorAuth
 
-            If AppEnvironment.bSAASEnabled = True Then
-                da.sDomainName = sDomainname
-            Else
-                da.sDomainName = sDomainname
+            da.sDomainName = sDomainname
+            If AppEnvironment.bSAASEnabled = False Then
                 ' The LDS settings are applied only when SaaS is off. A true "ldsreplica" selects
                 ' Replica, and false selects FirstServer.
                 If da.LDAPTYPE = domainadmin.eLDAPType.ADAM Then

@@ -407,7 +407,6 @@ Private Function goDomains(Optional bFromWizard As Boolean = False) As String
             Dim sServer1 As String = ""
             Dim sServer2 As String = ""
             Dim sAdminUser As String = ""
-            Dim sAdminPass As String = ""
             Dim sNetBios As String = ""
             Dim sSearchBase As String = ""
             Dim sLdapDomainNumber As String = ""
@@ -475,7 +474,6 @@ Private Function goDomains(Optional bFromWizard As Boolean = False) As String
             End If
             sSearchBase = CStr(dctConfigs(sLdapDomainNumber & "LdapBase"))
             sAdminUser = CStr(dctConfigs(sLdapDomainNumber & "LdapAdminUser"))
-            sAdminPass = _aesCipher.DecryptStrStr(CStr(dctConfigs(sLdapDomainNumber & "LdapAdminPassword")), AppEnvironment.sKey, True)
             bUseConnector = CBool(dctConfigs(sLdapDomainNumber & "LdapUseConnector"))
             sConnectorAuth = CStr(dctConfigs(sLdapDomainNumber & "LdapServerHostAuth"))
 

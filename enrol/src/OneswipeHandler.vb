@@ -246,8 +246,6 @@ L0:
                     softtoken_url = value
                 Case "CHECKCODE"
                     passcode = value
-                Case "SIGNATURE"
-                    require_signature = True
 
             End Select
 
