@@ -94,6 +94,11 @@ Public Class SubmitMultiResp
 
     Friend Function ToSmppBuffer() As SmppBuffer
         Dim tmp_buf As SmppBuffer = SmppBuffer.UIntToSmppBuffer(CUInt(_command)) + SmppBuffer.UIntToSmppBuffer(CUInt(_status)) + SmppBuffer.UIntToSmppBuffer(_sequence) + SmppBuffer.CStringToSmppBuffer(_message_id)
+        ' The failed-address count and entries, in the order ReadFromBuffer reads them.
+        tmp_buf += SmppBuffer.ByteToSmppBuffer(Convert.ToByte(unsuccessAddresses.Count))
+        For Each item As UnsuccessDestinationAddress In unsuccessAddresses
+            tmp_buf += item.ToSmppBuffer()
+        Next
         If _optional.Count > 0 Then
             Dim options As New SmppBuffer()
             For Each opt As TLV In _optional

@@ -60,7 +60,7 @@ Namespace Encodings
             ValidateParameters(chars, index, count, "GetByteCount")
             Dim requiredBytes As Integer = 0
             Dim iCharIn As Integer = index
-            While iCharIn < chars.Length
+            While iCharIn < index + count
                 Dim i As Char = chars(iCharIn)
                 Dim gsmChar As Int16 = GetGsmChar(i)
                 ' A character in the extension table needs two bytes, escape plus code. Every
@@ -107,7 +107,7 @@ Namespace Encodings
             Trace("GetBytes: Output array OK")
             Dim currByte As Integer = byteIndex
             Dim currChar As Integer = charIndex
-            While currChar < chars.Length
+            While currChar < charIndex + charCount
                 Trace("GetBytes: Loop start: " & currChar.ToString())
                 Dim i As Char = CType(chars(currChar), Char)
                 Trace("GetBytes: got current char")
@@ -150,7 +150,7 @@ Namespace Encodings
             Dim iByte As Integer
             Dim unpackEsc As Boolean = False
             iByte = index
-            While iByte < count
+            While iByte < index + count
                 Dim i As Short = System.Convert.ToInt16(bytes(iByte))
                 Dim c As Short = -1
                 ' An escape byte produces no character itself, and the byte after it produces one,
@@ -179,7 +179,7 @@ Namespace Encodings
             Dim unpackEsc As Boolean = False
             Dim readByte As Integer
             readByte = byteIndex
-            While readByte < byteCount
+            While readByte < byteIndex + byteCount
                 Dim currByte As Short = System.Convert.ToInt16(bytes(readByte))
                 Dim converted As Short = -1
                 ' This only sets the flag; the next byte is then read from the extension table.
