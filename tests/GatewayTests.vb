@@ -252,6 +252,17 @@ Public Class GatewayTests
         Assert.Contains("""path"": ""/voice/credit"", ""query"": """", ""content_type"": ""application/x-www-form-urlencoded"", ""body"": ""user=gw1&password=secret""", got(0))
         Assert.Contains("""path"": ""/gcm/send""", got(1))
         Assert.Equal("Error: unexpected input", TestGateway("type=p").Result)
+        ' DocumentEncoding=URL sends the body URL-encoded.
+        Retarget("WEBSMSTEMPLATE/httpvoice_control.txt", "TextEncoding=URL", "TextEncoding=URL" & vbCrLf & "DocumentEncoding=URL")
+        TestGateway("type=v&voice-template=httpvoice_control.txt&voiceuserid=gw1&voicepassword=secret")
+        Retarget("WEBSMSTEMPLATE/httpvoice_control.txt", vbCrLf & "DocumentEncoding=URL", "")
+        Assert.Contains("""body"": ""user%3dgw1%26password%3dsecret""", File.ReadAllLines(records).Last())
+        ' A first proxy that refuses hands over to the second one, which reaches the server.
+        Retarget("WEBSMSTEMPLATE/httpvoice_control.txt", "127.0.0.1:" & web, "gw.example.invalid:8025")
+        Page("action=GATEWAYS", "action=GATEWAYPROXYUPDATE&proxyaddress1=127.0.0.1&proxyport1=1&proxyaddress2=127.0.0.1&proxyport2=" & web)
+        Assert.Equal("OK", TestGateway("type=v&voice-template=httpvoice_control.txt&voiceuserid=gw1&voicepassword=secret&voiceuseproxy=true").Result)
+        Retarget("WEBSMSTEMPLATE/httpvoice_control.txt", "gw.example.invalid:8025", "127.0.0.1:" & web)
+        Page("action=GATEWAYS", "action=GATEWAYPROXYUPDATE")
     End Sub
 
     <Fact>

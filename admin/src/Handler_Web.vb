@@ -567,7 +567,7 @@ errorhandler:
                     debug("send.URL encoding post data")
                     Dim enc As Text.Encoding = Text.Encoding.GetEncoding("ISO-8859-1")
                     sReturn = HttpUtility.UrlEncode(s, enc)
-                    sReturn = Replace(s, "!", "%21")
+                    sReturn = Replace(sReturn, "!", "%21")
                 Case "UNICODE"
                     sReturn = System.Text.Encoding.Unicode.GetString(System.Text.Encoding.UTF8.GetBytes(s))
                 Case Else
@@ -751,12 +751,12 @@ errorhandler:
                 Dim bTryBackupProxy As Boolean = False
                 If httpsettings IsNot Nothing Then
                     bTryBackupProxy = (httpsettings.sProxy2.Length > 0)
+                    sActiveProxy = httpsettings.sProxy
                 End If
 
                 Do
                     ' load the proxy settings
                     If httpsettings IsNot Nothing Then
-                        sActiveProxy = httpsettings.sProxy
                         WebSMS.sProxyUserID = httpsettings.sProxyUserID
                         WebSMS.sProxyPassword = httpsettings.sProxyPassword
                         WebSMS.bHttpWebRequest_bKeepAlive = httpsettings.bHttpWebRequest_bKeepAlive
@@ -856,7 +856,7 @@ errorhandler:
 
                     Next
 
-                    If bTryBackupProxy = True Then
+                    If bTryBackupProxy = True AndAlso bSuccess = False Then
                         sActiveProxy = httpsettings.sProxy2
                         bTryBackupProxy = False
                     Else
