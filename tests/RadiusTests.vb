@@ -335,6 +335,16 @@ Public Class RadiusTests
             Assert.StartsWith("FLAG AUTH" & vbCrLf & "MOBILE_NUMBER " & If(via = "E", "EMAILraduser@example.local", "+447700900009"), req)
             Assert.StartsWith("222222333333", Mid(s.UserData("raduser"), 18))
         Next
+        ' With neither a mobile number nor a mail address the next passcode cannot be sent, and the login is refused.
+        Dim ldif = "dn: CN=raduser,CN=Users,DC=example,DC=local" & vbLf & "changetype: modify" & vbLf & "{0}: mobile" & vbLf & "{1}" & "-" & vbLf & "{0}: mail" & vbLf & "{2}"
+        Dim modify = Sub(change As String) RadiusService.Run("ldapmodify", "-x -H ldap://127.0.0.1:3898/ -D CN=Administrator,CN=Users,DC=example,DC=local -w AdminPass1", change)
+        modify(String.Format(ldif, "delete", "", ""))
+        Try
+            Manage(Codes)
+            Assert.Equal(3, Send("raduser", "1234111111").Code)
+        Finally
+            modify(String.Format(ldif, "add", "mobile: +447700900009" & vbLf, "mail: raduser@example.local" & vbLf))
+        End Try
     End Sub
 
     <Fact>

@@ -428,7 +428,7 @@ Partial Friend Class Authenticator
 
         If Left(sSetResult, 3) = "ERR" Then
             sResult = sSetResult
-        Else
+        ElseIf sResult = "" Then
             sResult = "OK"
         End If
 

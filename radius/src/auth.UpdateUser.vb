@@ -451,7 +451,7 @@ Partial Class auth
         sTemp = seldap.setldap(sNewUserData)
         If Left(sTemp, 3) = "ERR" Then
             msg = sTemp
-        Else
+        ElseIf msg = "" Then
             msg = "OK"
         End If
 
