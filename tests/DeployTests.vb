@@ -134,7 +134,7 @@ Public Class DeployTests
     <Fact>
     Public Sub CommandLineListsManagedUsersToFileThenUnmanagesThem()
         Dim dn = AddUser("dpcmd2", mobile:="07700900222")
-        Assert.Equal(0, RunDeploy("/auto", "/filter=uid=dpcmd2"))
+        Assert.Equal(0, RunDeploy("/auto", "/filter=uid=dpcmd2", "/sendto=sms"))
         Assert.True(Managed(dn))
         Dim list = NewFile()
         Assert.Equal(0, RunDeploy("/auto", "/findmanaged", "/filter=uid=dpcmd*", "/listtofile=" & list))

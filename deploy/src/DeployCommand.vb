@@ -143,9 +143,6 @@ Module DeployCommand
                                 Case Else
                                     MsgBox("Incorrect use of the command line option /sentto should be /sendto=sms or /sendto=email")
                             End Select
-                            ' Any /sendto value also switches steps 3 and 4 to e-mail. A
-                            ' /deploy=sms placed later on the line switches them back.
-                            bsms = False
                         Case "/listtofile"
                             f.sListToFile = Mid$(arg, InStr(arg, "=") + 1)
                         Case "/import"
