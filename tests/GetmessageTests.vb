@@ -101,6 +101,9 @@ Public Class GetmessageTests
         Dim m = Store(files:={"report.txt=numbers"})
         Dim page = Run("", "mailboxid=" & m.Mb & "&action=attachment&option1=" & m.Id & "&option2=report.txt", Cookies(Login(m)))
         Assert.Contains("Content-Disposition: attachment; filename=""report.txt""" & vbCrLf & "Content-Length: 7" & vbCrLf & vbCrLf & "numbers", page)
+        ' With the passcode in the request, the answer is the message page alone.
+        page = Run("", "mailboxid=" & m.Mb & "&action=attachment&option1=" & m.Id & "&option2=report.txt&passcode=Pw123456")
+        Assert.EndsWith("</body></html>" & vbCrLf, page)
         Assert.Equal({"BODY_SECRYPT", "CONTROL", "report.txt_SECRYPT"}, Directory.GetFiles(dir.DataDir & "/MESSAGES/" & m.Id).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f, StringComparer.Ordinal))
     End Sub
 

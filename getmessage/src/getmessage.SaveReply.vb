@@ -17,6 +17,7 @@ Partial Module getmessage
         If CheckID(sOption(1)) Then
             If bAuth Then
                 goGETMESS()
+                Exit Sub
             End If
             sFileBuffer = getfile(sMessageDir + "\" + sOption(1) + "\CONTROL")
             sFileBuffer = oCrypt.Decrypt(sFileBuffer, env.sKey)
@@ -81,6 +82,7 @@ L0:
         mydebug.message("a", "goSAVEBody.----- Processing Action save body ------------")
         If bAuth Then
             goGETMESS()
+            Exit Sub
         End If
         If CheckID(sOption(1)) Then
             If IO.File.Exists(sMessageDir + "\" + sOption(1) + "\CONTROL") Then

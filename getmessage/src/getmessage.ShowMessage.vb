@@ -292,7 +292,9 @@ L0:
         On Error GoTo L0
         mydebug.message("a", "goATTACTMENT.----- Processing Action Attachment ------------")
         If CheckID(sOption(1)) = True Then
-            If bAuth = True Then goGETMESS()
+            ' A passcode sent with the request logs in and answers with the message page; the
+            ' file is then fetched from that page.
+            If bAuth = True Then goGETMESS() : Exit Sub
             ' Splitting on both "/" and "\" keeps only the final name, so the file is always
             ' looked up directly inside the message folder.
             Dim bits() As String = sFileName.Split(New String() {"/", "\"}, StringSplitOptions.None)
