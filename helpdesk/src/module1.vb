@@ -831,7 +831,7 @@ L0:
 							retval = seldap.authldapuser(sPassword)
 							If Left(retval, 2) = "OK" Then
 								mydebug.message("a", "authenticate.Password OK")
-								If Left(sLdapInfo, 1) <> "1" And (Not (Left(sLdapInfo, 2) And bIceEnabled)) Then
+								If Left(sLdapInfo, 1) <> "1" And (Not (Left(sLdapInfo, 1) = "2" And bIceEnabled)) Then
 									' Disabled User
 									mydebug.message("a", "authenticate.User Disabled")
 									log.Add(log.MessageType.Information, sUserIDFQ, "User Disabled", log.AlertType.None)
