@@ -326,6 +326,6 @@ Public Class mydebug
     End Sub
 
     Friend Shared Sub password_list_add(ByVal value As String)
-        Password_list.TryAdd(value, "")
+        If value <> "" Then Password_list.TryAdd(value, "")
     End Sub
 End Class

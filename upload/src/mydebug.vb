@@ -285,8 +285,9 @@ Public Class mydebug
     End Sub
 
     Friend Shared Sub password_list_add(value As String)
-        ' TryAdd skips duplicates. The dictionary serves only as a thread-safe set of keys.
-        Password_list.TryAdd(value, "")
+        ' TryAdd skips duplicates, and an empty value is left out, as Replace cannot look for
+        ' it. The dictionary serves only as a thread-safe set of keys.
+        If value <> "" Then Password_list.TryAdd(value, "")
     End Sub
 
 End Class
