@@ -1008,6 +1008,8 @@ send_response:
 L56:
         If Err.Number Then
             mydebug.message("a", "OneswipeHandler.HandleRequest.---------- WARNING ERROR " + Err.Description + "Error Number " & Err.Number)
+            ' The first error answers the request as a bad one.
+            If sError = "" Then sError = ErrBadRequest : Resume send_response
             Resume Next
 
         End If
