@@ -132,6 +132,7 @@ Partial Class seldap
                         ' In this branch the existing data is indexed as one byte array per value
                         ' and decoded with the configured LDAP encoding.
                         aOldAD(iCounter) = LdapEncoding.GetString(vExistingData(iCounter))
+                        If Err.Number <> 0 Then setonepropertymulti = "ERR, Error reading existing data, " & Err.Description : Exit Function
                         mydebug.message("a", sCurrentThreadId & sFunctionName & "Existing Data At " & iCounter & "=" & aOldAD(iCounter))
                         If Left(aOldAD(iCounter), 2) = "SE" Then
                             ' The location character is the third character, right after "SE".

@@ -92,6 +92,7 @@ Partial Friend Class seldap
                     On Error Resume Next
                     If Err.Number = 0 Then
                         sExistingData(i) = textEncoding.GetString(ExistingData(i))
+                        If Err.Number <> 0 Then settwopropertymulti = "ERR, Error reading existing data, " & Err.Description : Exit Function
                         mydebug.message("a", sThreadId & "seldap.settwopropertymulti.Existing Data at " & i & "=" & sExistingData(i))
                         If Left(sExistingData(i), 2) = "SE" Then
                             Dim iLocation As String = sExistingData(i).Substring(2, 1)

@@ -134,6 +134,7 @@ Partial Class seldap
                             ' AppEnvironment.sStringEncoding, the same one GetBytes uses when
                             ' writing back.
                             ADUserData(i) = utf8.GetString(LDAPHolder(i))
+                            If Err.Number <> 0 Then setthreepropertymulti = "ERR, Error reading existing data, " & Err.Description : Exit Function
                             mydebug.message("a", "seldap.setthreepropertymulti.Existing Data at " & i & "=" & ADUserData(i), "")
                             ' Values not starting with SE are set to an empty string and then
                             ' skipped by the write loop, so they are removed from the attribute.

@@ -240,6 +240,7 @@ WARNING:
 
                     If Err.Number = 0 Then
                         aValues(iCount) = aEncoder.GetString(oExistingDataBin(iCount))
+                        If Err.Number <> 0 Then settwopropertymulti = "ERR, Error reading existing data, " & Err.Description : Exit Function
                         mydebug.message("a", "seldap.settwopropertymulti.Existing Data at " & iCount & "=" & aValues(iCount))
 
                         If Left(aValues(iCount), 2) = "SE" Then

@@ -506,6 +506,7 @@ oops:
                     If Err.Number = 0 Then
 
                         sExistingDataArray(i) = e.GetString(myExistingDataBin(i))
+                        If Err.Number <> 0 Then setonepropertymulti = "ERR, Error reading existing data, " & Err.Description : Exit Function
 
                         mydebug.message("a", "seldap.setonepropertymulti.Existing Data At " & i & "=" & sExistingDataArray(i), "")
 
