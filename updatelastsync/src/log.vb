@@ -167,14 +167,14 @@ Dim SyslogMessageText       As String
 
         oWriter.Write(sLogString & vbCrLf)
         oWriter.Close()
+    End If 'USE LOG FILE
         '**************** LOG FILE Code End ********************
 
 
         '**************** EVENT LOG Code Start ********************
         If AppSettings.bUseEventlog = True Then
-            ' This block sits inside the log file check, so event log entries are written only
-            ' when bUseLogFile is also set. WriteEntry registers a source name it has not seen
-            ' before, which needs rights to do so.
+            ' WriteEntry registers a source name it has not seen before, which needs rights to
+            ' do so.
             EventLog1 = New EventLog()
             EventLog1.Log = "Application"
             'Event.Source in event log
@@ -182,7 +182,6 @@ Dim SyslogMessageText       As String
             EventLog1.WriteEntry("UserID=" + UserID + " " + message, eventtype)
             EventLog1.Dispose()
         End If
-    End If 'USE LOG FILE
 
             
     'Log RSA host entry is the Host

@@ -347,8 +347,14 @@ myerror:
 
         On Error GoTo myerror
 
-        ' If FindOne found no entry, results is Nothing and the reads below fail silently.
-        ' sLdapUserId is then left empty, which the check further down treats as "no data".
+        ' A user that is not found has no data, as an unmanaged user. Reading on would take the
+        ' DN of the user looked up before.
+        If results Is Nothing Then
+            sDecryptedUserData = ""
+            sReturn = "OK"
+            bTryNextServer = False
+            Exit Sub
+        End If
         On Error Resume Next
 
         If Left(sLdapType, 2) = "AD" Then
