@@ -12,14 +12,14 @@ Namespace Encodings
 
         ''' <summary>
         ''' The position in this array is the 7-bit GSM code, with 128 entries for codes 0 to 127.
-        ''' Reordering the entries changes every encoded byte.
+        ''' Reordering the entries changes every encoded byte. Code 27 is the escape, ESC_BYTE.
         ''' </summary>
         Private IsoGsmMap() As Char = New Char() {ChrW(64), ChrW(163), ChrW(36), ChrW(165), ChrW(232), _
             ChrW(233), ChrW(249), ChrW(236), ChrW(242), ChrW(199), _
             System.Convert.ToChar(10), ChrW(216), ChrW(248), System.Convert.ToChar(13), ChrW(197), _
             ChrW(229), ChrW(916), ChrW(95), ChrW(934), ChrW(915), _
             ChrW(923), ChrW(937), ChrW(928), ChrW(936), ChrW(931), _
-            ChrW(920), ChrW(926), ChrW(96), ChrW(198), ChrW(230), _
+            ChrW(920), ChrW(926), ChrW(27), ChrW(198), ChrW(230), _
             ChrW(223), ChrW(201), ChrW(32), ChrW(33), ChrW(34), _
             ChrW(35), ChrW(164), ChrW(37), ChrW(38), ChrW(39), _
             ChrW(40), ChrW(41), ChrW(42), ChrW(43), ChrW(44), _
@@ -219,7 +219,8 @@ Namespace Encodings
         ''' <param name="charCount">The number of characters to encode</param>
         ''' <returns>The number of bytes required to store the resulting encoded character codes</returns>
         Public Overrides Function GetMaxByteCount(ByVal charCount As Integer) As Integer
-            Return charCount
+            ' An extension character takes two bytes, the escape and its code.
+            Return charCount * 2
         End Function
 
         ''' <summary>Determines the maximun number of encoded characters produced by decoding a given number of bytes</summary>
