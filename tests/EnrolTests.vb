@@ -118,6 +118,9 @@ Public Class EnrolTests
         Assert.Contains("RESOURCE:old.png%3aDELETE", reply)
         Assert.Contains("_nfc_sample.png%3a", reply)
         Assert.Equal("push-token-1", Ldap(dn).getpushdata(dn, False))
+        ' A token holding the directory's separator (OpenLDAP: ",") reads back whole.
+        Assert.Contains("RESULT:OK", Run(Signed("OneswipeOnline=8000&ACTION=REGISTER&USERID=enr2&PLATFORM=ANDROID:9&DATA=push,token-2&NFC=1", seed)))
+        Assert.Equal("push,token-2", Ldap(dn).getpushdata(dn, False))
         Assert.Equal("Android", dir.List(dn).sOneSwipePushType)
     End Sub
 

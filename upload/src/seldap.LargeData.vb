@@ -413,6 +413,18 @@ LocalError:
             If Left(sValue, 2) = "SE" And InStr(sValue, sSeperator) > 0 Then
                 'split up data
                 Dim sLine() As String = Split(sValue, sSeperator)
+                ' A piece without "SE" is the rest of the chunk before it, whose data held the
+                ' separator, so it is joined back on. The last piece is the empty one after the
+                ' closing separator.
+                Dim iChunk As Integer = 0
+                For iPiece As Integer = 1 To UBound(sLine) - 1
+                    If Left(sLine(iPiece), 2) = "SE" Then
+                        iChunk = iPiece
+                    Else
+                        sLine(iChunk) = sLine(iChunk) & sSeperator & sLine(iPiece)
+                        sLine(iPiece) = ""
+                    End If
+                Next
                 'parse elements into array
 
                 Dim sEntry As String
