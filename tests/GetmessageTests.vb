@@ -204,6 +204,11 @@ Public Class GetmessageTests
         lines(4) = "SUBJECTB64:" & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("The ""Q3"" figures"))
         File.WriteAllText(ctl, New scrypt().Encrypt(String.Join(vbCrLf, lines), AppSettings.sKey) & vbCrLf)
         Assert.Contains("filename=""ID" & m.Id & "_The Q3 figures.txt""" & vbCrLf, Run("", "mailboxid=" & m.Mb & "&action=savebody&option1=" & m.Id, Cookies(Login(m))))
+        ' The length counts the bytes sent, so a body with "ü" is not cut short.
+        File.WriteAllText(dir.DataDir & "/MESSAGES/" & m.Id & "/BODY", "Zahlen für Q3")
+        Call New AesCrypto().EncryptFile(dir.DataDir & "/MESSAGES/" & m.Id & "/BODY", AppSettings.sKey)
+        page = Run("", "mailboxid=" & m.Mb & "&action=savebody&option1=" & m.Id, Cookies(Login(m)))
+        Assert.Contains("Content-Length: " & Text.Encoding.UTF8.GetByteCount(page.Substring(page.IndexOf(vbCrLf & vbCrLf) + 4)) & vbCrLf, page)
     End Sub
 
     <Fact>

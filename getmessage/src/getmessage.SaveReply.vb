@@ -108,7 +108,7 @@ L0:
                 sFileName = "ID" + sOption(1) + "_" + sSubject.Replace(Chr(34), "").Replace(Chr(13), "").Replace(Chr(10), "") + ".txt"
                 Console.Write("Content-Type: octet-stream" + Chr(13) + Chr(10))
                 Console.Write("Content-Disposition: attachment; filename=" + Chr(34) + sFileName + Chr(34) + Chr(13) + Chr(10))
-                Console.Write("Content-Length: " & Len(sBody) & Chr(13) + Chr(10) + Chr(13) + Chr(10))
+                Console.Write("Content-Length: " & Console.OutputEncoding.GetByteCount(sBody) & Chr(13) + Chr(10) + Chr(13) + Chr(10))
                 Console.Write(sBody)
             Else
                 ' do message error page
