@@ -312,6 +312,9 @@ Public Class IISAgentTests
         Assert.DoesNotContain("URL=2/app", Ini())
         Assert.StartsWith("Error, can't find site id", Admin("Nowhere", "/").protect())
         Assert.StartsWith("Error setting application pool to RDWebAccess", Admin("Default Web Site", "/RDWeb").protect())
+        ' A seiis.ini that cannot be written is reported, not taken as done.
+        File.Delete(Path.Combine(windir, "seiis.ini")) : Directory.CreateDirectory(Path.Combine(windir, "seiis.ini"))
+        Assert.StartsWith("Error, ", Admin("Intranet", "/app").protect())
     End Sub
 
     <Fact>

@@ -8,8 +8,8 @@ Imports Microsoft.Win32
 ''' calls a method. Settings live in %windir%\seiis.ini, and sConfigs holds the whole file text;
 ''' every change rewrites the file from it. Every method uses On Error GoTo L0 with Resume Next in
 ''' the handler. An error is logged and execution carries on with the next statement, so a method
-''' can still return "OK" after a failed step. The L0 block is also reached on a normal finish,
-''' where Err.Number is 0.
+''' can still return "OK" after a failed step; protect and unprotect instead return "Error, " and
+''' the error's text. The L0 block is also reached on a normal finish, where Err.Number is 0.
 ''' </summary>
 Public Class admin
     Dim mydebug As New mydebug
@@ -126,7 +126,7 @@ Public Class admin
 L0:
         If Err.Number <> 0 Then
             mydebug.message("a", "protect.---------- WARNING ERROR " + Err.Description)
-            Resume Next
+            Return "Error, " & Err.Description
         End If
     End Function
     Public Sub addlogoffURL()
@@ -298,7 +298,7 @@ L0:
 L0:
         If Err.Number <> 0 Then
             mydebug.message("a", "unprotect.---------- WARNING ERROR " + Err.Description)
-            Resume Next
+            Return "Error, " & Err.Description
         End If
     End Function
 
