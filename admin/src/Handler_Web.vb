@@ -1466,11 +1466,10 @@ errorhandler:
 
         Private Function ToUnicodeHex(ByVal strVal As String) As String
             Dim UnicodeEnc As System.Text.Encoding = New System.Text.UnicodeEncoding(True, False)
-            Dim UTF8Enc As System.Text.Encoding = System.Text.Encoding.UTF8
 
 
-            Dim Unicodebytes() As Byte = UnicodeEnc.GetBytes(strVal)
-            Dim bytes() As Byte = Text.Encoding.Convert(UTF8Enc, UnicodeEnc, Unicodebytes)
+            ' Two bytes per character, high byte first, e.g. "Aé" gives 00 41 00 E9.
+            Dim bytes() As Byte = UnicodeEnc.GetBytes(strVal)
 
             Return ByteArrayToString(bytes)
 
@@ -1479,10 +1478,7 @@ errorhandler:
         Private Function ByteArrayToString(ByVal ba() As Byte) As String
             Dim hex As New Text.StringBuilder(ba.Length)
             For i As Integer = 0 To ba.Length - 1
-                If (i - 2) Mod (2 * 2) = 0 Then
-                    Continue For
-                End If
-                hex.AppendFormat("{0:x00}", ba(i))
+                hex.AppendFormat("{0:x2}", ba(i))
 
             Next
             Return hex.ToString()
