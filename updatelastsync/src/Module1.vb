@@ -435,9 +435,12 @@ last0:
 
                     sResults = seldap.gettwopropertymulti(sParentDN, seldap.sLdapAttribute2, 0, False, 1, True)
 
-                    ' Any result other than "OK" leaves the existing record empty, so a failed
-                    ' read is treated as no record.
-                    If sResults = "OK" Then sCurrentLastSyncTime = seldap.LDAPValue
+                    ' A failed read skips this user, so the stored record is not written over.
+                    If sResults <> "OK" Then
+                        mydebug.message("a", sTitle & "updatelastsync.Main.Error reading the existing record, " & sResults & " skipping this user")
+                        GoTo next0
+                    End If
+                    sCurrentLastSyncTime = seldap.LDAPValue
 
                     mydebug.message("a", sTitle & "updatelastsync.Main.Existing Dates=" & sCurrentLastSyncTime)
                     'split into parts
